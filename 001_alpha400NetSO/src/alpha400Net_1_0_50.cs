@@ -1,0 +1,18 @@
+using System;
+
+using System.Windows.Forms;
+using Lanvarel.alpha400Net;
+using Lanvarel.alpha400Net.EcrDevice;
+
+namespace alpha400NetSO
+{
+	[ServiceObject("Alpha-400K Service Object", "1.0.050")]
+	[HardwareIdAttribute(@"HID\Vid_0c70&Pid_0000&Rev_0100")]
+	public class alpha400Net_1_0_50 : alpha400Net_1_0_48
+	{
+		public override void Test()
+		{
+			MessageBox.Show("1.0.50");
+		}
+	}
+}

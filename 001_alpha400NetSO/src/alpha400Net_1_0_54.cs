@@ -1,0 +1,17 @@
+using System;
+
+using System.Windows.Forms;
+using Lanvarel.alpha400Net;
+
+namespace alpha400NetSO
+{
+	[ServiceObject("Alpha-400K Service Object", "1.0.054")]
+	[HardwareIdAttribute(@"HID\Vid_0c70&Pid_0000&Rev_0100")]
+	public class alpha400Net_1_0_54 : alpha400Net_1_0_53
+	{
+		public override void Test()
+		{
+			MessageBox.Show("1.0.54");
+		}
+	}
+}
