@@ -10,6 +10,7 @@ using JalreTia.PropertyGridExt;
 using System.IO.Ports;
 using System.IO;
 using JalreTia.Managers;
+using PropertyAttributes = JalreTia.PropertyGridExt.PropertyAttributes;
 
 namespace JalreTia
 {

@@ -213,6 +213,7 @@ Public Class WarehouseProGoodsOptimizer
 
         ' GlobalGoodsGroupsIDs is spliced in right after "where". When it is empty, every goods
         ' row is considered.
+        FindGoodsGroups()
         Dim dsGoodsNO As New DataSet
         Dim dsGoodsYES As New DataSet
 
@@ -261,7 +262,7 @@ Public Class WarehouseProGoodsOptimizer
                     management = management + 1
                 Next
 
-                Me.ServerMessage = "Updated " & Counter & " goods as frequently used" & vbCrLf & management & " as used"
+                Me.ServerMessage = "Updated " & Counter & " goods as deleted" & vbCrLf & management & " as used"
 
                 dsGoodsNO = Nothing
                 dsGoodsYES = Nothing
@@ -503,7 +504,7 @@ ReproduceAgain:
         ConfigArray = Me.GoodsGroupList.Split(";")
 
         Dim id As Integer
-        GlobalGoodsGroupsIDs = " and goods.groupid in ("
+        GlobalGoodsGroupsIDs = " goods.groupid in ("
         ' --- Compare value with that in the top
         For i = 0 To ConfigArray.Length - 2
 
@@ -525,7 +526,7 @@ ReproduceAgain:
 
         Next
 
-        ' With group ids 5 and 7 this gives " and goods.groupid in (5,7) and ".
+        ' With group ids 5 and 7 this gives " goods.groupid in (5,7) and ".
         GlobalGoodsGroupsIDs = GlobalGoodsGroupsIDs & ") and "
 
     End Sub

@@ -107,7 +107,7 @@ Public Class WarehouseProToPrecizCX
                 End If
                 ' The file name carries only the current date, so a second export on the same day
                 ' replaces the earlier file.
-                Dim FileXML As String = GlobalExchangeFolder.ToString() & "\ExportPrecizCX_" & Today.ToShortDateString & ".XML"
+                Dim FileXML As String = GlobalExchangeFolder.ToString() & "\ExportPrecizCX_" & Today.ToString("dd.MM.yyyy") & ".XML"
                 ' The file is written as UTF-16.
                 Dim writer As XmlTextWriter = New XmlTextWriter(FileXML, System.Text.Encoding.Unicode)
 

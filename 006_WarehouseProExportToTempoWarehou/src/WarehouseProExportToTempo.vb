@@ -151,8 +151,8 @@ Public Class WarehouseProExportToTempo
                         "%' group by o.opertype,o.acct,o.date,p.Bulstat,p.TaxNo,p.Company,p.city,ob.name")
                 End If
 
-                ' The dates in the file name follow the short date format of the current culture.
-                Dim path As String = Me.GlobalExchangeFolder.ToString() & "\ExportTempo_" + Me.StartDate.ToShortDateString + " - " + Me.EndDate.ToShortDateString + ".txt"
+                ' The dates in the file name are written as dd.MM.yyyy.
+                Dim path As String = Me.GlobalExchangeFolder.ToString() & "\ExportTempo_" + Me.StartDate.ToString("dd.MM.yyyy") + " - " + Me.EndDate.ToString("dd.MM.yyyy") + ".txt"
                 ' An existing file with the same name is overwritten. The text is written in the
                 ' system default ANSI code page.
                 Dim file As New System.IO.StreamWriter(path, False, Text.Encoding.Default)

@@ -341,24 +341,27 @@ Public Class WarehouseProMonthlyFees
 
 
     ''' <summary>
-    ''' Uses the first install folder holding the dictionary, Program Files before Program Files
-    ''' (x86). With neither present it returns with nothing changed.
+    ''' Uses the first install folder holding the dictionary: the registry's (where WarehousePro.Init
+    ''' reads App.config), Program Files, then Program Files (x86). With none present it returns with
+    ''' nothing changed.
     ''' </summary>
     Public Sub CheckforDictionary()
 
         Dim DictionaryPath As String = ""
         Dim DictionaryFound As Boolean = False
+        Dim WHProPath As String = CStr(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Telbebex\Warehouse Pro", "Install Path", ""))
+        If Not System.IO.File.Exists(WHProPath & "\Resources\Dictionary.bg.xml") Then WHProPath = "C:\Program Files\Telbebex\Warehouse Pro"
 
-        If System.IO.File.Exists("C:\Program Files\Telbebex\Warehouse Pro\Resources\Dictionary.bg.xml") Then
-            DictionaryPath = "C:\Program Files\Telbebex\Warehouse Pro"
+        If System.IO.File.Exists(WHProPath & "\Resources\Dictionary.bg.xml") Then
+            DictionaryPath = WHProPath
 
             ' The first run copies the dictionary to a backup that is never overwritten later.
-            If System.IO.File.Exists("C:\Program Files\Telbebex\Warehouse Pro\Resources\Dictionary.bg_original.xml") Then
+            If System.IO.File.Exists(WHProPath & "\Resources\Dictionary.bg_original.xml") Then
                 DictionaryFound = True
             Else
                 Try
-                    System.IO.File.Copy("C:\Program Files\Telbebex\Warehouse Pro\Resources\Dictionary.bg.xml", _
-                                        "C:\Program Files\Telbebex\Warehouse Pro\Resources\Dictionary.bg_original.xml")
+                    System.IO.File.Copy(WHProPath & "\Resources\Dictionary.bg.xml", _
+                                        WHProPath & "\Resources\Dictionary.bg_original.xml")
                 Catch ex As Exception
 
                 End Try

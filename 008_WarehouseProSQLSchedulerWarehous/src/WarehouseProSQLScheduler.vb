@@ -394,7 +394,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
                 Dim newFileName As String = Query.Substring(filestartindex, fileendindex - filestartindex).Trim
                 FileName = GlobalExchangeFolder + "\" + newFileName.Trim + ".csv"
                 'обрезаем запрос
-                Query = Query.ToLower.Replace("<" + "<file:" + newFileName.ToLower + ">>", "").Trim
+                Query = Query.Remove(filestartindex - 7, fileendindex + 9 - filestartindex).Trim
             End If
             If Query.ToLower.Contains("filed:") Then
                 'дополнение к названию файла
@@ -404,7 +404,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
                 Dim newFileName As String = Query.Substring(filestartindex, fileendindex - filestartindex).Trim
                 FileName = GlobalExchangeFolder + "\" + newFileName.Trim + "_" + Today.ToShortDateString + ".csv"
                 'обрезаем запрос
-                Query = Query.ToLower.Replace("<<filed:" + newFileName.ToLower + ">>", "").Trim
+                Query = Query.Remove(filestartindex - 8, fileendindex + 10 - filestartindex).Trim
             End If
 
             If Query.ToLower.Contains("filedt:") Then
@@ -416,7 +416,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
                 ' date>_14_30.csv".
                 FileName = GlobalExchangeFolder + "\" + newFileName.Trim + "_" + Today.ToShortDateString + "_" + Replace(DateTime.Now.ToShortTimeString, ":", "_") + ".csv"
                 'обрезаем запрос
-                Query = Query.ToLower.Replace("<<filedt:" + newFileName.ToLower + ">>", "").Trim
+                Query = Query.Remove(filestartindex - 9, fileendindex + 11 - filestartindex).Trim
             End If
             If Query.ToLower.Contains("<<delimiter:") Then
                 'разделитель в csv
@@ -425,7 +425,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
                 ' Trim strips whitespace, so a tab or space cannot serve as the delimiter.
                 Delimiter = Query.Substring(filestartindex, fileendindex - filestartindex).Trim
                 'обрезаем запрос
-                Query = Query.ToLower.Replace("<<delimiter:" + Delimiter + ">>", "").Trim
+                Query = Query.Remove(filestartindex - 12, fileendindex + 14 - filestartindex).Trim
             End If
             ' Only the first result table is written; any further result sets are ignored.
             ds = GlobalData.WHPro.dbApp.ExecuteDataset(Query.ToString())

@@ -145,14 +145,14 @@ Public Class WarehouseProExportToMegaSoft
                 ' Otherwise single quotes are doubled so the name stays inside the SQL string
                 ' literal.
                 If ServerObject = "" Or ServerObject = " " Then objF = "%" Else objF = ServerObject.Replace("'", "''")
-                ' File names use the raw ServerObject and today's short date in the current
-                ' culture, and with no object the name ends in '_.csv'. The writers open with
+                ' File names use the raw ServerObject and today's date as dd.MM.yyyy,
+                ' and with no object the name ends in '_.csv'. The writers open with
                 ' append False, so a second run on the same day for the same object overwrites
                 ' these files.
-                Dim file1MSInvProd As String = GlobalExchangeFolder.ToString & "\ExportMSInvProd_" & Today.ToShortDateString & "_" & ServerObject & ".csv"
-                Dim file1MSInvDost As String = GlobalExchangeFolder.ToString & "\ExportMSInvDost_" & Today.ToShortDateString & "_" & ServerObject & ".csv"
-                Dim file2MSInvProd As String = GlobalExchangeFolder.ToString & "\ExportMSReceiptsSaleCash_" & Today.ToShortDateString & "_" & ServerObject & ".csv"
-                Dim file2MSInvProd1 As String = GlobalExchangeFolder.ToString & "\ExportMSReceiptsSaleNoCash_" & Today.ToShortDateString & "_" & ServerObject & ".csv"
+                Dim file1MSInvProd As String = GlobalExchangeFolder.ToString & "\ExportMSInvProd_" & Today.ToString("dd.MM.yyyy") & "_" & ServerObject & ".csv"
+                Dim file1MSInvDost As String = GlobalExchangeFolder.ToString & "\ExportMSInvDost_" & Today.ToString("dd.MM.yyyy") & "_" & ServerObject & ".csv"
+                Dim file2MSInvProd As String = GlobalExchangeFolder.ToString & "\ExportMSReceiptsSaleCash_" & Today.ToString("dd.MM.yyyy") & "_" & ServerObject & ".csv"
+                Dim file2MSInvProd1 As String = GlobalExchangeFolder.ToString & "\ExportMSReceiptsSaleNoCash_" & Today.ToString("dd.MM.yyyy") & "_" & ServerObject & ".csv"
 
                 ' This is the number of decimal places passed to SQL ROUND for every amount and
                 ' quantity. It is 10 by default and 2 with BoolOption0, so 12.3456 exports as
@@ -353,7 +353,7 @@ Public Class WarehouseProExportToMegaSoft
                         ' the grouping. It is removed here so it is not written as an extra field.
                         ds.Tables(0).Columns.Remove("Opertype")
                         ' запис във файл
-                        Dim file1MS As String = GlobalExchangeFolder.ToString & "\ExportMS_" & Today.ToShortDateString & "_" & ServerObject & ".csv"
+                        Dim file1MS As String = GlobalExchangeFolder.ToString & "\ExportMS_" & Today.ToString("dd.MM.yyyy") & "_" & ServerObject & ".csv"
                         Dim sw As System.IO.StreamWriter = New System.IO.StreamWriter(file1MS, False, System.Text.Encoding.GetEncoding(1251))
                         Dim row As DataRow
                         Dim col As DataColumn

@@ -246,19 +246,19 @@ Public Class WarehouseProAutomaticTransfers
             If Not IO.Directory.Exists(Environment.CurrentDirectory & "\Documents") Then
                 IO.Directory.CreateDirectory(Environment.CurrentDirectory & "\Documents")
             End If
-            If Not IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & My.Resources.RptPrintDocBG.ToString & ".rpt") Then
+            If Not IO.File.Exists(Environment.CurrentDirectory & "\Documents\PrintDocBG.rpt") Then
                 Dim buffer() As Byte = My.Resources.RptPrintDocBG
                 IO.File.WriteAllBytes(Environment.CurrentDirectory & "\Documents\PrintDocBG.rpt", buffer)
             End If
-            If Not IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & My.Resources.RptPrintDocEN.ToString & ".rpt") Then
+            If Not IO.File.Exists(Environment.CurrentDirectory & "\Documents\PrintDocEN.rpt") Then
                 Dim buffer() As Byte = My.Resources.RptPrintDocEN
                 IO.File.WriteAllBytes(Environment.CurrentDirectory & "\Documents\PrintDocEN.rpt", buffer)
             End If
-            If Not IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & My.Resources.RptPrintDocRU.ToString & ".rpt") Then
+            If Not IO.File.Exists(Environment.CurrentDirectory & "\Documents\PrintDocRU.rpt") Then
                 Dim buffer() As Byte = My.Resources.RptPrintDocRU
                 IO.File.WriteAllBytes(Environment.CurrentDirectory & "\Documents\PrintDocRU.rpt", buffer)
             End If
-            If Not IO.File.Exists(Environment.CurrentDirectory & "\Documents\" & My.Resources.RptPrintDocRO.ToString & ".rpt") Then
+            If Not IO.File.Exists(Environment.CurrentDirectory & "\Documents\PrintDocRO.rpt") Then
                 Dim buffer() As Byte = My.Resources.RptPrintDocRO
                 IO.File.WriteAllBytes(Environment.CurrentDirectory & "\Documents\PrintDocRO.rpt", buffer)
             End If
@@ -580,6 +580,7 @@ Public Class WarehouseProAutomaticTransfers
                 If Me.Started = False Then
                     Me.Started = True
                     GlobalData.WHProInit(True)
+                    CopyFilesToDocuments()
                     Try
 
                         Select Case StartTypeGetData

@@ -147,7 +147,7 @@ Public Class WarehouseProDeleteExportedPeriod2
 
 		Me.FileTypes = New List(Of FileTypes) From
 		{
-			FileTypes.DBF
+			JalreTia.FileTypes.DBF
 		}
 	End Sub
 
@@ -352,10 +352,10 @@ Public Class WarehouseProDeleteExportedPeriod2
 
 							Case StartTypes.VariablePeriod ' Variable period
 
-								' The interval is in milliseconds. When StartTypeGetData is
+								' The interval is in milliseconds. When StartTypeSendData is
 								' VariablePeriod, SendDataInterval is in minutes, so 5 gives
 								' 300000. Otherwise it runs every 60000 ms.
-								Me.myTimer.Interval = CInt(If(Me.StartTypeGetData = StartTypes.VariablePeriod, Me.SendDataInterval * 60000, 60000))
+								Me.myTimer.Interval = CInt(If(Me.StartTypeSendData = StartTypes.VariablePeriod, Me.SendDataInterval * 60000, 60000))
 								Me.myTimer.Enabled = True
 								Me.myTimer.Start()
 

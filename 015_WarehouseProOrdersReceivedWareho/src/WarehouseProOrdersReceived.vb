@@ -200,8 +200,8 @@ Public Class WarehouseProOrdersReceived
    ''' Writes the report template embedded for the current culture into the Documents subfolder of
    ''' the install folder, but only when PrintDoc.rpt is not there yet, so an edited template is
    ''' kept. The Program Files path is tried before the x86 one. If neither install folder exists,
-   ''' nothing is written. Errors, including denied access to Program Files, end up in
-   ''' ServerMessage.
+   ''' it goes to Documents under the current folder, where WorkWithOrders loads it from. Errors,
+   ''' including denied access to Program Files, end up in ServerMessage.
    ''' </summary>
    Private Sub CheckForCrystalDocuments()
       Dim DocsFolder As String = ""
@@ -218,9 +218,8 @@ Public Class WarehouseProOrdersReceived
                End If
                DocsFolder = "C:\Program files (x86)\Telbebex\Utility Center\Documents"
             Else
-               If DocsFolder = "" Then
-                  Exit Sub
-               End If
+               DocsFolder = Environment.CurrentDirectory & "\Documents"
+               IO.Directory.CreateDirectory(DocsFolder)
             End If
          End If
          If Not IO.File.Exists(DocsFolder & "\PrintDoc.rpt") Then
@@ -327,7 +326,7 @@ Public Class WarehouseProOrdersReceived
       If PartnersGroupsListID = " " Or PartnersGroupsListID = "" Then
          ' Only the property is reset. The local keeps its blank value, so no group filter is
          ' appended to the query.
-         PartnersGroupsList = " "
+         PartnersGroupsListID = " "
       Else
          PartnersGroupsListID = PartnersGroupsListID.Replace(";", ",")
          PartnersGroupsListID = PartnersGroupsListID.Remove(0, 1)

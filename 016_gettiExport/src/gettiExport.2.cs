@@ -41,12 +41,12 @@ namespace gettiExport
             // grid.
             if (base.Interface == JalreTia.Interfaces.HTTP)
             {
-                PropertyGridExt.PropertyAttributes pSer = new PropertyGridExt.PropertyAttributes("UserLogin");
+                JalreTia.PropertyGridExt.PropertyAttributes pSer = new JalreTia.PropertyGridExt.PropertyAttributes("UserLogin");
                 pSer.Order = 0;
                 pSer.IsBrowsable = false;
                 pSer.IsReadOnly = false;
 
-                PropertyGridExt.PropertyAttributes pSer1 = new PropertyGridExt.PropertyAttributes("UserPassword");
+                JalreTia.PropertyGridExt.PropertyAttributes pSer1 = new JalreTia.PropertyGridExt.PropertyAttributes("UserPassword");
                 pSer1.Order = 0;
                 pSer1.IsBrowsable = false;
                 pSer1.IsReadOnly = false;
@@ -94,7 +94,7 @@ namespace gettiExport
                     }
                     catch (Exception ex)
                     {
-                        Managers.Logger.RegisterMessage(this, ex.Message);
+                        JalreTia.Managers.Logger.RegisterMessage(this, ex.Message);
                     }
 
                     GlobalData.WHProInit(true);
@@ -125,12 +125,12 @@ namespace gettiExport
 
                     #endregion
 
-                    Managers.Logger.RegisterMessage(this, "Started");
+                    JalreTia.Managers.Logger.RegisterMessage(this, "Started");
                 }
             }
             catch (Exception ex)
             {
-                Managers.Logger.RegisterMessage(this, ex);
+                JalreTia.Managers.Logger.RegisterMessage(this, ex);
                 // Any start failure rolls back through StopWorking, which only acts if Started was
                 // already set.
                 StopWorking();
@@ -167,12 +167,12 @@ namespace gettiExport
 
                      Started = false;
 			        
-			        Managers.Logger.RegisterMessage(this, "Stopped");
+			        JalreTia.Managers.Logger.RegisterMessage(this, "Stopped");
 			     }
 			} 
 			catch (Exception ex) 
 			{
-				Managers.Logger.RegisterMessage(this, ex);
+				JalreTia.Managers.Logger.RegisterMessage(this, ex);
 			}
             GC.Collect();
 		}
@@ -266,7 +266,7 @@ namespace gettiExport
 			}
 			catch (Exception ex)
 			{
-				Managers.Logger.RegisterMessage(this, ex);
+				JalreTia.Managers.Logger.RegisterMessage(this, ex);
 				StopWorking();
 			}
 		}
@@ -312,7 +312,7 @@ namespace gettiExport
 			}
 			catch (Exception ex)
 			{
-				Managers.Logger.RegisterMessage(this, ex);
+				JalreTia.Managers.Logger.RegisterMessage(this, ex);
 				StopWorking();
 			}
 		}

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Text;
 using System.Windows.Forms;
-using Zip;
+using Ionic.Zip;
 
 using SharpSsh;
 using System.IO;

@@ -453,7 +453,7 @@ namespace gettiExport
                 }
                 catch (Exception ex)
                 {
-                    Managers.Logger.RegisterMessage(this, ex);
+                    JalreTia.Managers.Logger.RegisterMessage(this, ex);
                 }
             }
             // Else for primitive types ...
@@ -479,7 +479,7 @@ namespace gettiExport
                 }
                 catch (Exception ex)
                 {
-                    Managers.Logger.RegisterMessage(this, ex);
+                    JalreTia.Managers.Logger.RegisterMessage(this, ex);
                 }
             }
         }

@@ -14,9 +14,8 @@ using Telbebex.Data;
 using JalreTia;
 using JalreTia.Managers;
 using JalreTia.PropertyGridExt;
-using JalreTia.Nomenclatures;
 
-using Zip;
+using Ionic.Zip;
 
 using Timer = System.Windows.Forms.Timer;
 
@@ -94,7 +93,7 @@ namespace ImportExportEDIDisco
             LicenseRequired = true;
             ExtendedLicenseRequired = true;
             MultiDevice = false;
-            SupportedInterfaces = new List<Interfaces> { Interfaces.DataBase };
+            SupportedInterfaces = new List<Interfaces> { Interfaces.Database };
             AssemblyVersion = Assembly.GetExecutingAssembly().GetName().ToString();
         }
 
@@ -128,7 +127,7 @@ namespace ImportExportEDIDisco
                                   "Automatic mode");
 
             // доп. атрибуты
-            PropertyGridExt.PropertyAttributes attrStartDate = new PropertyGridExt.PropertyAttributes("StartDate");
+            JalreTia.PropertyGridExt.PropertyAttributes attrStartDate = new JalreTia.PropertyGridExt.PropertyAttributes("StartDate");
             attrStartDate.Order = 2000;
             // The date-range fields are shown only in manual mode. Their visibility is set once
             // here from the current value of BoolOption1.
@@ -136,13 +135,13 @@ namespace ImportExportEDIDisco
             attrStartDate.IsReadOnly = false;
             AttributesList.Add(attrStartDate);
 
-            PropertyGridExt.PropertyAttributes attrEndDate = new PropertyGridExt.PropertyAttributes("EndDate");
+            JalreTia.PropertyGridExt.PropertyAttributes attrEndDate = new JalreTia.PropertyGridExt.PropertyAttributes("EndDate");
             attrEndDate.Order = 2001;
             attrEndDate.IsBrowsable = !BoolOption1;
             attrEndDate.IsReadOnly = false;
             AttributesList.Add(attrEndDate);
 
-            PropertyGridExt.PropertyAttributes attrBoolOption1 = new PropertyGridExt.PropertyAttributes("BoolOption1");
+            JalreTia.PropertyGridExt.PropertyAttributes attrBoolOption1 = new JalreTia.PropertyGridExt.PropertyAttributes("BoolOption1");
             attrBoolOption1.Order = 1999;
             attrBoolOption1.IsBrowsable = true;
             attrBoolOption1.IsReadOnly = false;

@@ -6,7 +6,7 @@ using System.Xml;
 using System.Collections.Generic;
 using JalreTia;
 using JalreTia.Managers;
-using Zip;
+using Ionic.Zip;
 #pragma warning disable 618
 
 namespace MelbeRio
@@ -521,9 +521,9 @@ namespace MelbeRio
                     // fixed-length prefix.
                     xmlStr = xmlStr.Remove(0, 40);
                     JalreTia.WEB_Tools w = new WEB_Tools();
-                    w.url = HTTPAddress + "invoice/XML_uploadinvoices?encodingResult=" + encoding + "&lang=en";
-                    w.encode = encoding;
-                    w.method = "POST";
+                    w.set_url(HTTPAddress + "invoice/XML_uploadinvoices?encodingResult=" + encoding + "&lang=en");
+                    w.set_encode(encoding);
+                    w.set_method("POST");
                     w.add_post_data("content", xmlStr);
                     string buffer = w.send_request();
                     bool hasErrorCode = false;
@@ -569,9 +569,9 @@ namespace MelbeRio
             JalreTia.WEB_Tools w = new WEB_Tools();
             // add_date_great limits the download to invoices added after the stored period. With
             // no stored value the default 01-01-2013 is sent.
-            w.url = HTTPAddress + "invoice/XML_downloadinvoices?encodingResult=" + encoding + "&lang=en&add_date_great=" + wHTTPPeriod;
-            w.encode = encoding;
-            w.method = "POST";
+            w.set_url(HTTPAddress + "invoice/XML_downloadinvoices?encodingResult=" + encoding + "&lang=en&add_date_great=" + wHTTPPeriod);
+            w.set_encode(encoding);
+            w.set_method("POST");
             w.add_post_data("content", xmlStr);
             string buffer = w.send_request();
             bool hasErrorCode = false;

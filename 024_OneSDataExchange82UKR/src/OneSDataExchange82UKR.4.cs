@@ -608,6 +608,7 @@ namespace OneSDataExchange82UKR
             public string SumIn;
             public string SumOut;
             public string Measure;
+            public int Number; // номер строки документа
         }
 
          
@@ -787,6 +788,8 @@ namespace OneSDataExchange82UKR
             public string ID;
             public string Value;
             public DocumentObject Modifier;
+            public string DocumentName;
+            public string Number;
         }
 
         internal class DocumentObjectValues : List<DocumentObjectValue>

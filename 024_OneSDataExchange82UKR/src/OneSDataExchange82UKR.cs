@@ -11,8 +11,6 @@ using JalreTia.Operations;
 using System.Reflection;
 using System.Xml.Linq;
 using System.Linq;
-using ICSharpCode.SharpZipLib;
-using ICSharpCode.SharpZipLib.Zip;
 using System.Text.RegularExpressions;
 using SharpSsh;
 using Document = JalreTia.Document;
@@ -750,7 +748,7 @@ namespace OneSDataExchange82UKR
             SendDataTimer.Tick += new EventHandler(SendDataTimerTick);
             SendDataTimer.Tag = false;
 
-            if (StartTypeSendData != StartTypes.Manual)
+            if (StartTypeSendData != StartTypes.DoNotStart)
             {
                 SendDataTimer.Start();
             }
@@ -788,7 +786,7 @@ namespace OneSDataExchange82UKR
 
             // Manual mode marks GetDataTimer done as well, but the watchdog does not read this
             // tag.
-            if (StartTypeGetData != StartTypes.Manual)
+            if (StartTypeGetData != StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else
             {

@@ -9,7 +9,7 @@ using JalreTia;
 using JalreTia.Managers;
 using JalreTia.Json;
 
-using JalreTia.GlobalData;
+using static JalreTia.GlobalData;
 using JalreTia.UserSettingsData;
 
 using Nomenclatures.DataSource;

@@ -24,7 +24,7 @@ namespace OpenCartDataExchange
         private void SelectCategories()
         {
             string sql = "SELECT b.ID AS category_id, (SELECT TOP 1 a.ID FROM GoodsGroups a WHERE a.Code = Left(b.Code, LEN(b.Code) - 3) AND a.Code <> b.Code and LEN(b.Code) > 2) AS parent_id, b.Name AS name, (SELECT TOP 1 '1' FROM goods WHERE b.Id = goods.GroupId  AND Catalog2 = 'top') AS [top] FROM GoodsGroups b WHERE LEN(b.Code)> 2  AND b.ID in " + GroupFilter ;
-            if (GlobalData.WHPro.config.DatabaseType == TDBAccessType.MySQL) 
+            if (GlobalData.WHPro.config.DatabaseType == TDBAccessType.MySql) 
             {
                 sql = "SELECT b.ID AS category_id, (SELECT a.ID FROM GoodsGroups a WHERE a.Code = Left(b.Code, LEN(b.Code) - 3) AND a.Code <> b.Code and LEN(b.Code) > 2 LIMIT 1) AS parent_id, b.Name AS name, (SELECT '1' FROM goods WHERE b.Id = goods.GroupId  AND Catalog2 = 'top' LIMIT 1) AS [top] FROM GoodsGroups b WHERE LEN(b.Code)> 2  AND b.ID in " + GroupFilter;
             }

@@ -15,9 +15,6 @@ namespace OpenCartDataExchange
 {
     public partial class OpenCartDataExchange : DeviceServer
     {
-        public const string SERVER_TYPE_NAME = "OpenCart Data Exchange (MSSQL)";
-
-        JalreTia.WarehousePro WHPro;
         /// <summary>
         /// Проверка за наличие партнер за поръчката
         /// </summary>

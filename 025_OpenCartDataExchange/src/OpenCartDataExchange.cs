@@ -596,7 +596,7 @@ namespace OpenCartDataExchange
 			catch (Exception e)
 			{
 				Logger.RegisterMessage(this, e.Message);
-				this.SendDataToERP();
+				base.ServerActiveState = ServerActiveState.saError;
 			}
 		}
 	}

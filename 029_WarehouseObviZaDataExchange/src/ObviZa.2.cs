@@ -177,7 +177,7 @@ namespace Warehouse.ObviZaDataExchange
             // Customers are matched by e-mail only. A missing e-mail is searched as "", which
             // matches every partner stored with an empty e-mail.
             object id = WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE eMail = ?", new object[] { order.OrderCustomerEmail ?? "" });
-            if (WHPro.config.DatabaseType == TDBAccessType.MySQL)
+            if (WHPro.config.DatabaseType == TDBAccessType.MySql)
             {
                 id = WHPro.dbApp.ExecuteScalar("SELECT ID FROM partners WHERE eMail = ? LIMIT 1", new object[] { order.OrderCustomerEmail ?? "" });
             }
@@ -469,7 +469,7 @@ namespace Warehouse.ObviZaDataExchange
             TPartner p = new TPartner();
 
             object id = WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE eMail = ?", new object[] { order.OrderCustomerEmail ?? "" });
-            if (WHPro.config.DatabaseType == TDBAccessType.MySQL)
+            if (WHPro.config.DatabaseType == TDBAccessType.MySql)
             {
                 id = WHPro.dbApp.ExecuteScalar("SELECT ID FROM partners WHERE eMail = ? LIMIT 1", new object[] { order.OrderCustomerEmail ?? "" });
             }
@@ -686,10 +686,9 @@ namespace Warehouse.ObviZaDataExchange
             try
             {
                 // Partners from the shop go into a group named ObviZa, which is created when
-                // missing. MIN(ID) returns DBNull instead of null when no row exists, and DBNull
-                // is not null, so the creation branch may not run.
+                // missing. MIN(ID) returns DBNull when no row exists.
                 object obj = WHPro.dbApp.ExecuteScalar("SELECT MIN(ID) FROM PartnersGroups WHERE Name = 'ObviZa'");
-                if (obj == null)
+                if (obj == null || obj is DBNull)
                 {
                     code = WHPro.dbApp.ExecuteScalar("SELECT MAX(Code) FROM PartnersGroups").ToString();
                     // "-1" is read here as the code value that means no group exists yet, in which

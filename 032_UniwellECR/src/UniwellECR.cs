@@ -106,7 +106,7 @@ namespace UniwellECR
             if ((int)this.StartTypeSendData == (int)StartTypes.StartNow)
                 SendDataTimer.Interval = 1000;
             SendDataTimer.Tick += this.SendDataTimerTick;
-            if ((int)this.StartTypeSendData != (int)StartTypes.Manual)
+            if ((int)this.StartTypeSendData != (int)StartTypes.DoNotStart)
                 SendDataTimer.Start();
             else
                 SendDataTimer.Tag = true;
@@ -123,7 +123,7 @@ namespace UniwellECR
             if ((int)this.StartTypeGetData == (int)StartTypes.StartNow)
                 GetDataTimer.Interval = 1000;
             GetDataTimer.Tick += this.GetDataTimerTick;
-            if ((int)this.StartTypeGetData != (int)StartTypes.Manual)
+            if ((int)this.StartTypeGetData != (int)StartTypes.DoNotStart)
                 GetDataTimer.Start();
             else
                 GetDataTimer.Tag = true;

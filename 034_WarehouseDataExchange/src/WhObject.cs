@@ -1247,7 +1247,7 @@ namespace WarehouseDataExchange
                         startDate, endDate).Tables[0];
                 }
 
-                FillObjStruct(objectType.ToString());
+                FillObjStruct(objectType == MITables.Documents ? "Invoices" : objectType.ToString());
             }
 
             #endregion
@@ -1383,7 +1383,7 @@ namespace WarehouseDataExchange
                 string sourcePath = Path.Combine(FolderToWrite, objectType + ".xml");
 
                 xmlWriter = XmlWriter.Create(sourcePath, xmlSettings);
-                WriteObjToXML(GetType().GetMember(objectType.ToString()).GetValue(0), this);
+                WriteObjToXML(GetType().GetMember(objectType == MITables.Documents ? "Invoices" : objectType.ToString()).GetValue(0), this);
                 xmlWriter.Flush();
                 xmlWriter.Close();
             }
@@ -2288,7 +2288,7 @@ namespace WarehouseDataExchange
                             row["OperType"] = 21;
                             if (NewReceipt == 0) NewReceipt = NextSimpleReceipt();
                             break;
-                        case MIOperation.MaterialsReceipt:
+                        case MIOperation.RecieptInitialMaterials:
                             row["OperType"] = 22;                            
                             break;
                         case MIOperation.GoodsReceipt:
@@ -2328,7 +2328,7 @@ namespace WarehouseDataExchange
                             case MIOperation.GoodsProduction:
                                 Document = new WasteOperation(whpro);
                                 break;
-                            case MIOperation.MaterialsReceipt:
+                            case MIOperation.RecieptInitialMaterials:
                                 Document = new WasteOperation(whpro);
                                 break;
                             case MIOperation.GoodsReceipt:

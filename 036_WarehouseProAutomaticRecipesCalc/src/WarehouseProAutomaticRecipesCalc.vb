@@ -113,7 +113,7 @@ Public Class WarehouseProAutomaticRecipesCalc
 
         Me.AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName().ToString()
 
-        Me.FileTypes = New List(Of FileTypes)(New FileTypes() {FileTypes.SBS})
+        Me.FileTypes = New List(Of FileTypes)(New FileTypes() {JalreTia.FileTypes.SBS})
         ' Replaces the label of the AlternativeUnload option in each language, so that the
         ' option reads as "information after recalculation".
         GlobalData.GlobalTranslateManager.Item(ToString).bg.Remove("AlternativeUnload")
@@ -135,7 +135,7 @@ Public Class WarehouseProAutomaticRecipesCalc
             Select Case StartTypeGetData
                 Case StartTypes.MinInterval
                     WorkWithRecipes()
-                Case StartTypes.OnStart
+                Case StartTypes.EveryDayAtExactTime
                     ' In this mode the timer ticks every second, and a run happens only on a
                     ' tick whose time matches TimeToGetData to the second, which is once a
                     ' day.
@@ -295,7 +295,7 @@ Public Class WarehouseProAutomaticRecipesCalc
                                 myTimer.Interval = If(StartTypeGetData = StartTypes.MinInterval, GetDataInterval * 60000, 1 * 60 * 1000)
                                 myTimer.Enabled = True
                                 myTimer.Start()
-                            Case StartTypes.OnStart
+                            Case StartTypes.EveryDayAtExactTime
                                 ' A one-second tick lets the tick handler test for the exact
                                 ' scheduled second.
                                 myTimer.Interval = 1 * 1000

@@ -503,9 +503,12 @@ Public Class WarehouseProDeletedDocumentsTrace
 		End If
 
 		' The report template goes into the UsersReports folder of whichever install folder
-		' exists, 64-bit Program Files first.
+		' exists: the registry's (where WarehousePro.Init reads App.config), then 64-bit Program Files.
 		Dim UsersReportsPath As String = ""
-		If File.Exists("C:\Program Files\Telbebex\Warehouse Pro\Telbebex Warehouse.exe") Then
+		Dim WHProPath As String = CStr(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Telbebex\Warehouse Pro", "Install Path", ""))
+		If File.Exists(WHProPath & "\Telbebex Warehouse.exe") Then
+			UsersReportsPath = WHProPath & "\UsersReports\"
+		ElseIf File.Exists("C:\Program Files\Telbebex\Warehouse Pro\Telbebex Warehouse.exe") Then
 			UsersReportsPath = "C:\Program Files\Telbebex\Warehouse Pro\UsersReports\"
 		ElseIf File.Exists("C:\Program files (x86)\Telbebex\Warehouse Pro\Telbebex Warehouse.exe") Then
 			UsersReportsPath = "C:\Program files (x86)\Telbebex\Warehouse Pro\UsersReports\"

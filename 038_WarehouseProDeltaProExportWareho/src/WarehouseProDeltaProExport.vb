@@ -220,7 +220,7 @@ Public Class WarehouseProDeltaProExport
     ''' <summary>
     ''' This runs on a thread-pool thread each time the timer elapses. StartTimeInterval exports on
     ''' every tick. OnlyTime and OnlyDateTime tick every second and export only when the clock,
-    ''' formatted to the second, equals TimeToSendData, so they depend on a tick landing inside that
+    ''' formatted to the second, equals TimeToGetData, so they depend on a tick landing inside that
     ''' second. OnlyDateTime also compares the date, so it can match only once. Any exception stops
     ''' the timer and the server.
     ''' </summary>
@@ -231,10 +231,10 @@ Public Class WarehouseProDeltaProExport
                     Me.ExportData()
                 Case JalreTia.StartTypes.OnlyTime
                     Dim myTime As Date = Date.Now
-                    If myTime.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then Me.ExportData()
+                    If myTime.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then Me.ExportData()
                 Case JalreTia.StartTypes.OnlyDateTime
                     Dim myTime As Date = Date.Now
-                    If myTime.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then Me.ExportData()
+                    If myTime.ToString("dd/MM/yyyy HH:mm:ss") = TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") Then Me.ExportData()
             End Select
 
             GC.Collect()

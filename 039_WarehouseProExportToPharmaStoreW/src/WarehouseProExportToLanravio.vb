@@ -1,5 +1,4 @@
 Imports JalreTia
-Imports Telbebex.DBUtils.MSAccessUtils
 Imports System.Data.Odbc
 Imports System.Data.OleDb
 Imports System.Text
@@ -228,9 +227,8 @@ Public Class WarehouseProExportToLanravio : Inherits DeviceServer
 
                         'записваме оправния статус и спираме сървъра
 
-                        ServerActiveState = ServerActiveState.Error
-                        Started = False
                         StopWorking()
+                        ServerActiveState = ServerActiveState.Stopped
                         MsgBox("Успешен експорт в файл: " & Path, MsgBoxStyle.Information + MsgBoxStyle.OkOnly, "Информация")
                     End If
                 Catch ex As Exception

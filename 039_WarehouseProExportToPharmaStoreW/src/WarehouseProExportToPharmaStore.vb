@@ -147,9 +147,8 @@ Public Class WarehouseProExportToPharmaStore
                 export.Close()
                 ds = Nothing
                 ' The export is one-shot: after writing the file, the service stops itself.
-                ServerActiveState = JalreTia.ServerActiveState.StoppedWithErrors
-                Started = False
                 StopWorking()
+                ServerActiveState = JalreTia.ServerActiveState.Stopped
                 MsgBox("Успешен експорт в файл: " & filepath, MsgBoxStyle.Information + MsgBoxStyle.OkOnly, "Информация")
             End If
         Catch ex As Exception

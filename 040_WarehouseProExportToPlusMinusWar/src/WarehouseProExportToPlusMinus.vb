@@ -250,9 +250,9 @@ Public Class WarehouseProExportToPlusMinus
             " left join Currencies c on o.CurrencyID=c.id where d.OperType in (1) and d.InvoiceDate>='" & StartDate.ToString("yyyy-MM-dd") & "' and d.InvoiceDate<='" & EndDate.ToString("yyyy-MM-dd") & "' " & _
             SQL & " group by d.Acct,o.Acct,d.Invoicenumber,d.InvoiceDate,p.Company2,p.Bulstat,p.TaxNo,ob.name,gg.Name,g.Name,o.VATIN,o.pricein,o.Qtty,c.ExchangeRate,g.Measure1,d.PaymentType ")
         End If
-        ' The name carries today's date in the current culture's short date format, and an export
+        ' The name carries today's date as dd.MM.yyyy, and an export
         ' on the same day overwrites the earlier file.
-        FileName = GlobalExchangeFolder.ToString & "\" & "PMExport" & Today.ToShortDateString & ".txt"
+        FileName = GlobalExchangeFolder.ToString & "\" & "PMExport" & Today.ToString("dd.MM.yyyy") & ".txt"
 
         If ds.Tables(0).Rows.Count > 0 Then
             ' Written in code page 1251; characters it cannot encode are replaced.

@@ -499,8 +499,8 @@ Public Class WarehouseProExportWizCount
                             Return
                         Case StartTypes.Interval
                             ' Converts minutes to milliseconds, e.g. SendDataInterval 5 gives
-                            ' 300000. If StartTypeGetData is not Interval, it uses one minute.
-                            myTimer.Interval = If(StartTypeGetData = StartTypes.Interval, SendDataInterval * 60000, 60000)
+                            ' 300000. The one-minute fallback is never taken here.
+                            myTimer.Interval = If(StartTypeSendData = StartTypes.Interval, SendDataInterval * 60000, 60000)
                             myTimer.Enabled = True
                             myTimer.Start()
                         Case StartTypes.Time

@@ -136,12 +136,12 @@ Public Class WarehouseProExportToWorkFlow
         & " when 37 then round(SUM(o.qtty*o.Vatin),2)*-1" _
         & " when 38 then round(SUM(o.qtty*o.Vatin),2) " _
         & " else 0 end) as SumVat,(case d.opertype when 2 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)" _
-        & " when 1 then round(SUM(o.qtty*(o.pricein+o.vatout*" & recivalue & ")),2) " _
+        & " when 1 then round(SUM(o.qtty*(o.pricein+o.vatin*" & recivalue & ")),2) " _
         & " when 16 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)" _
         & " when 26 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)" _
         & " when 27 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)*-1" _
-        & " when 37 then round(SUM(o.qtty*(o.pricein+o.vatout*" & recivalue & ")),2)*-1" _
-        & " when 38 then round(SUM(o.qtty*(o.pricein+o.vatout*" & recivalue & ")),2) " _
+        & " when 37 then round(SUM(o.qtty*(o.pricein+o.vatin*" & recivalue & ")),2)*-1" _
+        & " when 38 then round(SUM(o.qtty*(o.pricein+o.vatin*" & recivalue & ")),2) " _
         & " else 0 end) as SumWithVat,p.company2,p.bulstat,p.TaxNo," _
         & "(case d.opertype when 2 then 'ФАКТУРА' when 1 then 'ФАКТУРА' " _
         & " when 16 then 'ФАКТУРА' when 26 then 'ДЕБИТНО ИЗВЕСТИЕ' when 27 then 'КРЕДИТНО ИЗВЕСТИЕ' when 37 then 'ДЕБИТНО ИЗВЕСТИЕ' when 38 then 'КРЕДИТНО ИЗВЕСТИЕ' " _
@@ -183,9 +183,9 @@ Public Class WarehouseProExportToWorkFlow
         "' group by D.InvoiceDate,d.invoicenumber,o.acct,g.Name,g.Measure1,o.priceout,o.qtty,g.Catalog1,d.opertype,o.pricein,o.vatin,o.vatout" _
         & " order by d.invoicenumber")
 
-        ' The name depends on the current culture's short date format. A second export on the same
+        ' The name carries today's date as dd.MM.yyyy. A second export on the same
         ' day overwrites the file, because the writer does not append.
-        Dim fs As String = GlobalExchangeFolder.ToString & "\ExportWF_" & Today.ToShortDateString & ".txt"
+        Dim fs As String = GlobalExchangeFolder.ToString & "\ExportWF_" & Today.ToString("dd.MM.yyyy") & ".txt"
         ' Code page 1251 is Windows Cyrillic. It is needed so the Cyrillic labels and names reach
         ' the importing system unchanged.
         Dim srExportFile As New System.IO.StreamWriter(fs, False, System.Text.Encoding.GetEncoding(1251))
@@ -257,12 +257,12 @@ Public Class WarehouseProExportToWorkFlow
         & " when 37 then round(SUM(o.qtty*o.Vatin),2)*-1" _
         & " when 38 then round(SUM(o.qtty*o.Vatin),2) " _
         & " else 0 end) as SumVat,(case d.opertype when 2 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)" _
-        & " when 1 then round(SUM(o.qtty*(o.pricein+o.vatout*" & recivalue & ")),2) " _
+        & " when 1 then round(SUM(o.qtty*(o.pricein+o.vatin*" & recivalue & ")),2) " _
         & " when 16 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)" _
         & " when 26 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)" _
         & " when 27 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)*-1" _
-        & " when 37 then round(SUM(o.qtty*(o.pricein+o.vatout*" & recivalue & ")),2)*-1" _
-        & " when 38 then round(SUM(o.qtty*(o.pricein+o.vatout*" & recivalue & ")),2) " _
+        & " when 37 then round(SUM(o.qtty*(o.pricein+o.vatin*" & recivalue & ")),2)*-1" _
+        & " when 38 then round(SUM(o.qtty*(o.pricein+o.vatin*" & recivalue & ")),2) " _
         & " else 0 end) as SumWithVat,p.company2,p.bulstat,p.TaxNo," _
         & "(case d.opertype when 2 then 'ФАКТУРА' when 1 then 'ФАКТУРА' " _
         & " when 16 then 'ФАКТУРА' when 26 then 'ДЕБИТНО ИЗВЕСТИЕ' when 27 then 'КРЕДИТНО ИЗВЕСТИЕ' when 37 then 'ДЕБИТНО ИЗВЕСТИЕ' when 38 then 'КРЕДИТНО ИЗВЕСТИЕ' " _
@@ -300,7 +300,7 @@ Public Class WarehouseProExportToWorkFlow
         "' group by D.InvoiceDate,d.invoicenumber,g.code,o.acct,g.Name,g.Measure1,o.priceout,o.qtty,g.Catalog1,d.opertype,o.pricein,o.vatin,o.vatout" _
         & " order by d.invoicenumber")
 
-        Dim fs As String = GlobalExchangeFolder.ToString & "\ExportWF_" & Today.ToShortDateString & ".txt"
+        Dim fs As String = GlobalExchangeFolder.ToString & "\ExportWF_" & Today.ToString("dd.MM.yyyy") & ".txt"
         Dim srExportFile As New System.IO.StreamWriter(fs, False, System.Text.Encoding.GetEncoding(1251))
 
         Dim inumber As String = ""
@@ -372,12 +372,12 @@ Public Class WarehouseProExportToWorkFlow
          & " when 37 then round(SUM(o.qtty*o.Vatin),2)*-1" _
          & " when 38 then round(SUM(o.qtty*o.Vatin),2) " _
          & " else 0 end) as SumVAT,(case d.opertype when 2 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)" _
-         & " when 1 then round(SUM(o.qtty*(o.pricein+o.vatout*" & recivalue & ")),2) " _
+         & " when 1 then round(SUM(o.qtty*(o.pricein+o.vatin*" & recivalue & ")),2) " _
          & " when 16 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)" _
          & " when 26 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)" _
          & " when 27 then round(SUM(o.qtty*(o.priceout+o.vatout*" & recivalue & ")),2)*-1" _
-         & " when 37 then round(SUM(o.qtty*(o.pricein+o.vatout*" & recivalue & ")),2)*-1" _
-         & " when 38 then round(SUM(o.qtty*(o.pricein+o.vatout*" & recivalue & ")),2) " _
+         & " when 37 then round(SUM(o.qtty*(o.pricein+o.vatin*" & recivalue & ")),2)*-1" _
+         & " when 38 then round(SUM(o.qtty*(o.pricein+o.vatin*" & recivalue & ")),2) " _
          & " else 0 end) as SumWithVat, " _
         & "d.invoicenumber as [InvoiceNumber], convert(nvarchar(10),d.InvoiceDate,104) as Invoicedate, " _
         & "(case d.opertype when 2 then 'Продажба' when 1 then 'Покупка' " _
@@ -457,7 +457,7 @@ Public Class WarehouseProExportToWorkFlow
             End If
         Next
 
-        fs = GlobalExchangeFolder.ToString & "\ExportWF_" & Today.ToShortDateString & ".txt"
+        fs = GlobalExchangeFolder.ToString & "\ExportWF_" & Today.ToString("dd.MM.yyyy") & ".txt"
         Dim srExportFile As New System.IO.StreamWriter(fs, False, System.Text.Encoding.GetEncoding(1251))
 
         For row3 = 0 To invtable.Rows.Count - 1

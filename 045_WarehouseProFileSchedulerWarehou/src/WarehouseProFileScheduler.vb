@@ -221,7 +221,7 @@ Public Class WarehouseProFileScheduler
             Select Case StartTypeGetData
                 Case StartTypes.CONTINUALY
                     WorkWithFiles()
-                Case StartTypes.EVERYTIME
+                Case StartTypes.EveryDayAtExactTime
                     Dim s As String = DateTime.Now.ToString("HH:mm:ss")
                     If s = TimeToGetData.ToString("HH:mm:ss") Then
                         WorkWithFiles()
@@ -934,7 +934,7 @@ Public Class WarehouseProFileScheduler
                                 End If
                                 myTimer.Enabled = True
                                 myTimer.Start()
-                            Case StartTypes.EVERYTIME
+                            Case StartTypes.EveryDayAtExactTime
                                 ' One tick per second lets myTimer_Tick match TimeToGetData to the
                                 ' second.
                                 myTimer.Interval = 1000

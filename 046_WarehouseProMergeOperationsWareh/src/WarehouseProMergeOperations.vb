@@ -741,7 +741,7 @@ ContinueLoop:
                     sql = "INSERT INTO operations (OperType, Acct, PartnerID, ObjectID, OperatorID, GoodID, Qtty, Sign, " & _
                           "PriceIn, PriceOut, VATIn, VATOut, Discount, CurrencyID, CurrencyRate, " & _
                           "[Date], Lot, LotID, [Note], SrcDocID, UserID, UserRealTime) " & _
-                          " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & mseItem.Date.ToShortDateString() & "', ?, ?, ?, ?, ?, GETDATE())"
+                          " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & mseItem.Date.ToString("yyyy-MM-dd") & "', ?, ?, ?, ?, ?, GETDATE())"
 
                     ' The 20 values fill the 15 placeholders before the date literal and the 5
                     ' after it, in column order. Currency ID and rate are both 1, and SrcDocID
@@ -886,7 +886,7 @@ ContinueLoop:
                     sql = "INSERT INTO operations (OperType, Acct, PartnerID, ObjectID, OperatorID, GoodID, Qtty, Sign, " & _
                           "PriceIn, PriceOut, VATIn, VATOut, Discount, CurrencyID, CurrencyRate, " & _
                           "[Date], Lot, LotID, [Note], SrcDocID, UserID, UserRealTime) " & _
-                          " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & mseItem.Date.ToShortDateString() & "', ?, ?, ?, ?, ?, GETDATE())"
+                          " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & mseItem.Date.ToString("yyyy-MM-dd") & "', ?, ?, ?, ?, ?, GETDATE())"
 
                     Dim sqlParams() As Object = New Object() {5, hlpMShelper.MaxDocNumber, mseItem.CustomerID, mseItem.LocationID, cfg.ActiveUserID, _
                                                               mseItem.ItemID, mseItem.Quantity, -1, mseItem.PriceIn, mseItem.PriceOut, _
@@ -1075,7 +1075,7 @@ ContinueLoop:
                                           "(Acct, OperType, PartnerID, Qtty, [Mode], [Sign], [Date], UserID, ObjectID, " & _
                                           "[Type], TransactionNumber, EndDate, UserRealTime) " & _
                                           "VALUES  " & _
-                                          "(?, ?, ?, ?, ?, ?, '" & hlpMShelper.SaleItemsList(0).Date.ToShortDateString() & "' , ?, ?, ?, ?, ?, GETDATE())"
+                                          "(?, ?, ?, ?, ?, ?, '" & hlpMShelper.SaleItemsList(0).Date.ToString("yyyy-MM-dd") & "' , ?, ?, ?, ?, ?, GETDATE())"
 
                                 ' The single debt row goes under the merged number, with the
                                 ' first line's customer and location, Type 1 and an empty
@@ -1093,7 +1093,7 @@ ContinueLoop:
                                                   "(Acct, OperType, PartnerID, Qtty, [Mode], [Sign], [Date], UserID, ObjectID, " & _
                                                   "[Type], TransactionNumber, EndDate, UserRealTime) " & _
                                                   "VALUES  " & _
-                                                  "(?, ?, ?, ?, ?, ?, '" & hlpMShelper.SaleItemsList(0).Date.ToShortDateString() & "' , ?, ?, ?, ?, ?, GETDATE())"
+                                                  "(?, ?, ?, ?, ?, ?, '" & hlpMShelper.SaleItemsList(0).Date.ToString("yyyy-MM-dd") & "' , ?, ?, ?, ?, ?, GETDATE())"
 
                             sqlparam = New Object() {hlpMShelper.MaxDocNumber, 2, CInt(drl("PartnerID")), CDbl(drl("PaidAmount")), 1, 1, _
                                                      cfg.ActiveUserID, hlpMShelper.SaleItemsList(0).LocationID, CInt(drl("Type")), String.Empty, CDate(drl("EndDate"))}
@@ -1123,7 +1123,7 @@ ContinueLoop:
                     sql = "INSERT INTO operations (OperType, Acct, PartnerID, ObjectID, OperatorID, GoodID, Qtty, Sign, " & _
                           "PriceIn, PriceOut, VATIn, VATOut, Discount, CurrencyID, CurrencyRate, " & _
                           "[Date], Lot, LotID, [Note], SrcDocID, UserID, UserRealTime) " & _
-                          " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & mseItem.Date.ToShortDateString() & "', ?, ?, ?, ?, ?, GETDATE())"
+                          " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, '" & mseItem.Date.ToString("yyyy-MM-dd") & "', ?, ?, ?, ?, ?, GETDATE())"
 
                     ' Merged sale lines are written with Sign -1, in the same 20-value order
                     ' as the other merges.

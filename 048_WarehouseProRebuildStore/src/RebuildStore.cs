@@ -229,8 +229,8 @@ namespace WarehouseProRebuildStore
                         SendDataTimer.Start();
                         break;
 
-                    case StartTypes.OnlyTime:
-                        // OnlyTime fires once, at an exact date and minute. The timer is not
+                    case StartTypes.ExactDateTime:
+                        // ExactDateTime fires once, at an exact date and minute. The timer is not
                         // restarted afterwards.
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
@@ -264,7 +264,7 @@ namespace WarehouseProRebuildStore
                         if (DateTime.Now.ToString("HH:mm") == TimeToGetData.ToString("HH:mm"))
                             GetDataTimer.Start();
                         break;
-                    case StartTypes.OnlyTime:
+                    case StartTypes.ExactDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             GetDataTimer.Tag = true;

@@ -3,7 +3,7 @@ using System.Management.Instrumentation;
 using Telbebex.Common;
 using Telbebex.Operations;
 using JalreTia.Managers;
-using static Telbebex.Common.CommonModule;
+using Telbebex.Common.CommonModule;
 
 namespace JalreTia.Operations
 {

@@ -3,7 +3,7 @@ using Telbebex.Operations;
 using Telbebex.Common;
 using JalreTia.Managers;
 using System.Windows.Forms;
-using static Telbebex.Common.CommonModule;
+using Telbebex.Common.CommonModule;
 
 namespace JalreTia.Operations
 {

@@ -191,9 +191,9 @@ namespace BeldaTix
 			// скриване и показване  на допълнителни полета според текущите настойки
 			// -------------------------------------------------
 
-			PropertyGridExt.PropertyAttributes pa;
+			JalreTia.PropertyGridExt.PropertyAttributes pa;
 
-			pa = new PropertyGridExt.PropertyAttributes("StartDate");
+			pa = new JalreTia.PropertyGridExt.PropertyAttributes("StartDate");
 			pa.Order = 2000;
 			// Manual start and end dates are shown only when automatic mode is off, because
 			// automatic mode takes its dates from the stored marker.
@@ -201,25 +201,25 @@ namespace BeldaTix
 			pa.IsReadOnly = false;
 			AttributesList.Add(pa);
 
-			pa = new PropertyGridExt.PropertyAttributes("EndDate");
+			pa = new JalreTia.PropertyGridExt.PropertyAttributes("EndDate");
 			pa.Order = 2001;
 			pa.IsBrowsable = !BoolOption1;
 			pa.IsReadOnly = false;
 			AttributesList.Add(pa);
 
-			pa = new PropertyGridExt.PropertyAttributes("StringOption0");
+			pa = new JalreTia.PropertyGridExt.PropertyAttributes("StringOption0");
 			pa.Order = 2002;
 			pa.IsBrowsable = Interface == Interfaces.FTP;
 			pa.IsReadOnly = false;
 			AttributesList.Add(pa);
 
-			pa = new PropertyGridExt.PropertyAttributes("AlternativeUnload");
+			pa = new JalreTia.PropertyGridExt.PropertyAttributes("AlternativeUnload");
 			pa.Order = 2003;
 			pa.IsBrowsable = true;
 			pa.IsReadOnly = false;
 			AttributesList.Add(pa);
 
-			pa = new PropertyGridExt.PropertyAttributes("KIDField");
+			pa = new JalreTia.PropertyGridExt.PropertyAttributes("KIDField");
 			pa.Order = 2004;
 			pa.IsBrowsable = true;
 			pa.IsReadOnly = false;

@@ -11,13 +11,12 @@ using System.Windows.Forms;
 using System.Xml;
 using JalreTia;
 using JalreTia.Managers;
-using JalreTia.Nomenclatures;
 using JalreTia.Operations;
 using JalreTia.PropertyGridExt;
 using SharpSsh;
 using Timer = System.Windows.Forms.Timer;
 using PropertyAttributes = JalreTia.PropertyGridExt.PropertyAttributes;
-using Zip;
+using Ionic.Zip;
 
 namespace IxtaRo
 {

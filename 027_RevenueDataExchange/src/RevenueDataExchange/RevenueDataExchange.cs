@@ -13,7 +13,7 @@ using Invoices;
 using System.Reflection;
 using WayBill;
 using DatabaseLibrary;
-using Zip;
+using Ionic.Zip;
 namespace RevenueDataExchange
 {
     public class RevenueDataExchange : DeviceServer
@@ -62,6 +62,7 @@ namespace RevenueDataExchange
             _FTPServerPort = true;
             _UserLogin = true;
             _UserPassword = true;
+            _HTTPAddress = true;
             _OnlyTimeToGetData = true;
             _OnlyTimeToSendData = true;
             LicenseRequired = true;
@@ -607,14 +608,14 @@ namespace RevenueDataExchange
             try
             {
                 var id = WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE Bulstat = '" + customer.SELLER_TIN.Replace("'", "''") + "'");
-                if (WHPro.config.DatabaseType == Telbebex.Common.TDBAccessType.MySQL)
+                if (WHPro.config.DatabaseType == Telbebex.Common.TDBAccessType.MySql)
                 {
                     id = WHPro.dbApp.ExecuteScalar("SELECT ID FROM partners WHERE eMail = '" + customer.SELLER_TIN.Replace("'", "''") + "' LIMIT 1");
                 }
                 int idNum = 0;
                 if (id == null || !int.TryParse(id.ToString(), out idNum)) idNum=0;
                 
-                if (!(WHPro.partners.Find(idNum) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Nothing))
+                if (WHPro.partners.Find(idNum) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Nothing)
                 {
                     Telbebex.Common.CommonModule.TPartner partner = new Telbebex.Common.CommonModule.TPartner();
                     partner.Code = customer.SELER_UN_ID;
@@ -657,7 +658,7 @@ namespace RevenueDataExchange
         }
         public bool SaveOrder(WAYBILL order)
         {
-            if (!(WHPro.objects.Find(ServerObject) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Nothing)) WHPro.objects.Find(1);
+            if (WHPro.objects.Find(ServerObject) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Nothing) WHPro.objects.Find(1);
             string docComment = "Document" + order.WAYBILL_NUMBER + ";";
             if (DeliveryExist(docComment)) return true;
             operation = new DeliveryOperation(WHPro);
@@ -707,7 +708,7 @@ namespace RevenueDataExchange
         private int GetGoodID(WAYBILL.GOODS parameter)
         {
             int goodID = 1;
-            var goodsDataset = WHPro.dbApp.ExecuteDataset("SELECT goods.ID as ID FROM goods WHERE Code = '" + parameter + "' OR Barcode1 ='" + parameter + "' OR  Barcode2 ='" + parameter + "' OR Barcode3 LIKE '%" + parameter + "%' " , "goods");
+            var goodsDataset = WHPro.dbApp.ExecuteDataset("SELECT goods.ID as ID FROM goods WHERE Code = '" + parameter.ID + "' OR Barcode1 ='" + parameter.BAR_CODE + "' OR  Barcode2 ='" + parameter.BAR_CODE + "' OR Barcode3 LIKE '%" + parameter.BAR_CODE + "%' " , "goods");
             if (goodsDataset.Tables[0].Rows.Count > 0)
             {
                 if (goodsDataset.Tables[0].Rows[0]["ID"].GetType() == typeof(DBNull)) return 1;
@@ -755,7 +756,7 @@ namespace RevenueDataExchange
                 {
                     var adv = new DeliveryOperation(WHPro);
                     WHPro.partners.Find(1);
-                    if (!(WHPro.objects.Find(ServerObject) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Nothing)) WHPro.objects.Find(1);
+                    if (WHPro.objects.Find(ServerObject) == Telbebex.Nomenclatures.INomenclature.SearchResultsType.Nothing) WHPro.objects.Find(1);
                     adv.Init(WHPro.partners.Partner, WHPro.objects.Object);
                     adv.AddByID(goodID, 1000000, 0, "NA", "", "");
                     adv.Save();adv.Clear();
@@ -849,13 +850,13 @@ namespace RevenueDataExchange
         void ConnectToHostRService()
         {
             if (rService == null)
-                rService = new NtosService();            
+                rService = String.IsNullOrEmpty(HTTPAddress) ? new NtosService() : new NtosService(HTTPAddress);            
         }
 
         void ConnectToHostWService()
         {
             if (wService == null)
-                wService = new WayBills();            
+                wService = String.IsNullOrEmpty(HTTPAddress) ? new WayBills() : new WayBills(HTTPAddress);            
         }
 
         public override string ToString()

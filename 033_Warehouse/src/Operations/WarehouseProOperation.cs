@@ -2,9 +2,8 @@ using System;
 using Telbebex.Common.CommonModule;
 using Telbebex.Nomenclatures;
 using Telbebex.Operations;
-using Warehouse.ObviZaSynchronization;
 
-namespace Operations
+namespace JalreTia.Operations
 {
     /// <summary>
     /// Base for warehouse stock documents; subclasses supply the row storage through baseOperation
@@ -85,9 +84,15 @@ namespace Operations
         protected abstract void AddRow(TGood item, double qtty, double price, double discount);
         protected abstract void AddRow(TGood item, double qtty, double priceOut, double discount, double priceIn);
         protected abstract void AddRow(Telbebex.Common.CommonModule.TGood item, double qtty, double priceOut, double discount, double priceIn, double VATValue);
-        protected abstract void AddRow(TGood item, double qtty, double price);
-        protected abstract void AddRow(TGood item, double qtty, double price, string option1, string option2, string option3);
+        protected virtual void AddRow(TGood item, double qtty, double price) { AddRow(item, qtty); }
+        protected virtual void AddRow(TGood item, double qtty, double price, string option1, string option2, string option3) { AddRow(item, qtty, price); }
+        protected abstract void AddRow(TGood item, double qtty, double price, string option1, string option2, string option3, double discount);
         protected abstract void AddRow(TGood item, double qtty);
+
+        /// <summary>
+        /// Documents without payments keep the default and report that nothing was paid.
+        /// </summary>
+        public virtual bool Payment(TPaymentType paymentType, double value) { return false; }
 
         #endregion
 
@@ -124,6 +129,28 @@ namespace Operations
                 return false;
         }
 
+        public bool AddByID(int id, double qtty, double price, double discount)
+        {
+            if (whPro.goods.Find(id) == INomenclature.SearchResultsType.Record)
+            {
+                AddRow(whPro.goods.Good, qtty, price, discount);
+                return true;
+            }
+            else
+                return false;
+        }
+
+        public bool AddByID(int id, double qtty, double priceOut, double discount, double priceIn)
+        {
+            if (whPro.goods.Find(id) == INomenclature.SearchResultsType.Record)
+            {
+                AddRow(whPro.goods.Good, qtty, priceOut, discount, priceIn);
+                return true;
+            }
+            else
+                return false;
+        }
+
         public bool AddByID(int id, double qtty, double priceOut, double discount, double priceIn, double VATValue)
         {
             if (whPro.goods.Find(id) == INomenclature.SearchResultsType.Record)
@@ -135,7 +162,7 @@ namespace Operations
                 return false;
         }
 
-        public bool AddByID(int id, double qtty, double priceOut, string option1, string option2, string option3)
+        public bool AddByID(int id, double qtty, double priceOut, string option1, string option2 = "", string option3 = "")
         {
             if (whPro.goods.Find(id) == INomenclature.SearchResultsType.Record)
             {

@@ -1,0 +1,4 @@
+// The namespace the logger imports; it holds no types of its own.
+namespace JalreTia.Core
+{
+}

@@ -1,0 +1,155 @@
+#!/usr/bin/python3
+"""Stand-in for a Uniwell cash register (NX-5400 / LX-EX, optionally with an NA-720) in the RS and
+NA framings that 032_UniwellECR speaks over RS-232 (drivers 1-8). Run it behind a pseudo-terminal:
+
+    socat pty,raw,echo=0,link=COM9 EXEC:"python3 stubs/ecr/uniwell.py STATE.json"
+
+Frames (from the plug-in's code): hello EOT+id+ENQ, answered by EOT; data packets
+(SOH|STX) data (ETB|ETX) xor, each answered by EOT; a lone EOT ends the session. "R-N" STX "Z41"
+asks for the sales report and "Z02" for the payments report; the register then streams
+STX records ETB xor frames, each acknowledged by DLE '1', and ends with EOT. RS registers
+(drivers 1,3,5,7: "na": false) first want EOT and a second hello before streaming.
+
+STATE.json is the register's memory: "id", "na", "number" (next Z report number), "date",
+"plu" (PLU table it was sent: PLU -> record), "groups" (group records it was sent),
+"sales" (lines sold since the last report: {"plu", "qty"[, "amount"]}, amount in units, taken
+from the PLU price when missing; a negative qty is a refund), "payments" ({"115": 12.5, ...}),
+"reports" (what it sent) and "log". Rewritten after every session step.
+"""
+import json
+import os
+import re
+import select
+import sys
+
+SOH, STX, ETX, EOT, ENQ, ETB, DLE = 1, 2, 3, 4, 5, 0x17, 0x10
+
+
+def xor(data):
+    x = 0
+    for b in data:
+        x ^= b
+    return x
+
+
+class Register:
+    def __init__(self, path):
+        self.path = path
+        with open(path) as f:
+            self.st = json.load(f)
+        for k, v in (("plu", {}), ("groups", []), ("sales", []), ("payments", {}), ("reports", []),
+                     ("log", []), ("number", 1), ("date", "2026/12/15 12:00"), ("na", False)):
+            self.st.setdefault(k, v)
+        self.stream = []          # frames still to send
+        self.await_hello = None   # report waiting for the second hello (RS)
+
+    def save(self):
+        tmp = self.path + ".tmp"
+        with open(tmp, "w") as f:
+            json.dump(self.st, f, ensure_ascii=False, indent=1)
+        os.replace(tmp, self.path)
+
+    def price(self, plu):
+        rec = self.st["plu"].get(plu.rjust(14, "0"))
+        m = re.search(r"P(\d+)/\d+$", rec or "")
+        return int(m.group(1)) / 100 if m else 0.0
+
+    def report(self, name):
+        if name == "Z41":
+            recs = ["E12 %04d" % self.st["number"], "E31 %s" % self.st["id"].upper().rjust(4, "0")[-4:],
+                    "E51 %s" % self.st["date"]]
+            for s in self.st["sales"]:
+                qty = float(s["qty"])
+                amount = s.get("amount", round(qty * self.price(str(s["plu"])), 2))
+                a, q = "%d" % round(amount * 100), ("%g" % qty)
+                recs.append("10%s/%s/%s/%s/%s/%s/%s" % (str(s["plu"]).rjust(14, "0"), a, q, a, q, a, q))
+            self.st["reports"].append({"Z41": recs})
+            self.st["number"] += 1
+            self.st["sales"] = []
+        else:
+            recs = ["%s/0/1/%d" % (k, round(float(v) * 100)) for k, v in sorted(self.st["payments"].items())]
+            self.st["reports"].append({"Z02": recs})
+            self.st["payments"] = {}
+        frames = []
+        for i, r in enumerate(recs):
+            body = bytes(r + "\r", "ascii") + bytes([ETX if i == len(recs) - 1 else ETB])
+            frames.append(bytes([STX]) + body + bytes([xor(body)]))
+        return frames
+
+    def packet(self, first, data):
+        text = data.decode("latin-1")
+        if text.startswith("R-N\x02"):
+            cmd = text[4:].strip("\r")
+            self.st["log"].append({"command": cmd})
+            if cmd.startswith("S90"):
+                return bytes([EOT])
+            frames = self.report(cmd[:3])
+            if self.st["na"]:
+                self.stream = frames
+                return self.stream.pop(0)
+            self.await_hello = frames
+            return bytes([EOT])
+        if text.startswith("M-M\x02"):
+            text = text[4:]
+        for rec in filter(None, text.split("\r")):
+            if rec.startswith("91"):
+                self.st["plu"][rec[2:16]] = rec
+            elif rec[:2] in ("81", "83"):
+                self.st["groups"].append(rec)
+            else:
+                self.st["log"].append({"record": rec})
+        return bytes([EOT])
+
+    def hello(self, ident):
+        if self.await_hello is not None:
+            self.stream, self.await_hello = self.await_hello, None
+            return self.stream.pop(0) if self.stream else bytes([EOT])
+        self.st["log"].append({"hello": ident})
+        return bytes([EOT])
+
+
+def main():
+    reg = Register(sys.argv[1])
+    reg.save()
+    buf = b""
+    while True:
+        ready, _, _ = select.select([0], [], [], 0.3)
+        if ready:
+            chunk = os.read(0, 4096)
+            if not chunk:
+                break
+            buf += chunk
+        while buf:
+            out, b0 = None, buf[0]
+            if b0 == EOT:
+                end = buf.find(bytes([ENQ]))
+                if end > 0:
+                    out, buf = reg.hello(buf[1:end].decode("latin-1")), buf[end + 1:]
+                elif len(buf) > 1 or not ready:
+                    buf = buf[1:]
+                    if reg.await_hello is None:
+                        reg.st["log"].append({"end": True})
+                    out = b""
+                else:
+                    break
+            elif b0 in (SOH, STX):
+                ends = [i for i in (buf.find(bytes([ETB]), 1), buf.find(bytes([ETX]), 1)) if i > 0]
+                if not ends or len(buf) < min(ends) + 2:
+                    break
+                end = min(ends)
+                out, buf = reg.packet(b0 == SOH, buf[1:end]), buf[end + 2:]
+            elif b0 == DLE:
+                if len(buf) < 2:
+                    break
+                buf = buf[2:]
+                out = reg.stream.pop(0) if reg.stream else bytes([EOT])
+            else:
+                buf = buf[1:]
+                out = b""
+            reg.save()
+            if out:
+                os.write(1, out)
+
+
+if __name__ == "__main__":
+    main()

@@ -1,0 +1,169 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using JalreTia;
+using Microsoft.Win32;
+using UtilityCenter;
+using Xunit;
+
+namespace UtilityCenter.Tests
+{
+    /// <summary>
+    /// A licensed plug-in known only to these tests: it is put into GlobalData.ServerDictionary by
+    /// hand, and it notes whether it was started.
+    /// </summary>
+    public class LicensedProbe : DeviceServer
+    {
+        public const string SERVER_TYPE_NAME = "Licence Probe";
+        public bool Worked;
+
+        public LicensedProbe()
+        {
+            LicenseRequired = true;
+            WarehouseRequired = false;
+        }
+
+        public override void StartWorking()
+        {
+            Worked = true;
+            Started = true;
+        }
+
+        public override string ToString()
+        {
+            return SERVER_TYPE_NAME;
+        }
+    }
+
+    public class UtilityCenterTests
+    {
+        public UtilityCenterTests()
+        {
+            // As UtilityCenter.exe starts: the .config opened, the plug-ins of bin/DeviceDrivers loaded.
+            GlobalData.Instance(new string[0]);
+        }
+
+        /// <summary>
+        /// Mono keeps the registry in files; the licence state lives in these two keys.
+        /// </summary>
+        private static void EraseLicence()
+        {
+            Registry.ClassesRoot.DeleteSubKeyTree("MSWM", false);
+            Registry.LocalMachine.DeleteSubKeyTree(@"Software\Telbebex\Utility Center", false);
+        }
+
+        private static string ConfigText()
+        {
+            return File.ReadAllText(GlobalData.Config.FilePath);
+        }
+
+        [Fact]
+        public void PluginsAreRegisteredFromDeviceDrivers()
+        {
+            Assert.Equal("UCServerManager.UCServerManager", GlobalData.ServerDictionary["UC Server Manager"].FullName);
+        }
+
+        [Fact]
+        public void NewServerSectionIsWrittenAndDeletedOneRemoved()
+        {
+            using (MainForm form = new MainForm())
+            {
+                string id = form.NewServer("UC Server Manager");
+                Assert.Contains("<" + id + " ", ConfigText());
+                Assert.Contains("serverType=\"UC Server Manager\"", ConfigText());
+                Assert.True(GlobalData.ServerManager.GetServer(id) is DeviceServer);
+
+                form.DeleteServer(id);
+                Assert.DoesNotContain(id, ConfigText());
+                Assert.DoesNotContain(GlobalData.ServerCollection, s => s.ServerId == id);
+            }
+        }
+
+        [Fact]
+        public void GridShowsOnlyTheSettingsThePluginSwitchesOn()
+        {
+            using (MainForm form = new MainForm())
+            {
+                string id = form.NewServer("UC Server Manager");
+                GlobalData.CurrentSection = id;
+                DeviceServer server = GlobalData.ServerManager.GetCurrentServer();
+                ServerSettings settings = new ServerSettings((ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id), server);
+                PropertyDescriptorCollection shown = settings.GetProperties();
+                object owner = settings.GetPropertyOwner(shown["ServerName"]);
+                Assert.Same(GlobalData.SectionManager.SectionHandle(id), owner);
+                form.DeleteServer(id);
+
+                Assert.NotNull(shown["StartTypeSendData"]);
+                Assert.NotNull(shown["Clients"]);
+                Assert.Null(shown["BoolOption0"]);
+                Assert.Null(shown["IPAddress"]);
+                Assert.True(shown["ServerId"].IsReadOnly);
+            }
+        }
+
+        [Fact]
+        public void FreshInstallIsATrial()
+        {
+            EraseLicence();
+            Assert.Equal(0, LicenseForm.GetLicenseStatus());
+            // The trial goes on: each check counts one launch.
+            Assert.Equal(0, LicenseForm.GetLicenseStatus());
+        }
+
+        [Fact]
+        public void TrialThatHasRunOutIsExpired()
+        {
+            EraseLicence();
+            LicenseForm.WriteDefaults(true);
+            Assert.Equal(-1, LicenseForm.GetLicenseStatus());
+        }
+
+        [Fact]
+        public void PartlyErasedLicenceStateIsNotCertified()
+        {
+            EraseLicence();
+            LicenseForm.WriteDefaults();
+            using (RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\Telbebex\Utility Center", true))
+                key.DeleteValue("Meta6");
+            Assert.Equal(-2, LicenseForm.GetLicenseStatus());
+        }
+
+        /// <summary>
+        /// Every refusal of CheckLicense shows a modal box (the licence dialog for -1 and -2, a
+        /// message for a demo that NoDemo forbids): the test answers it with Cancel, as a user would.
+        /// </summary>
+        [Fact]
+        public void LicensedServerIsNotStartedWhenTheCheckFails()
+        {
+            GlobalData.ServerDictionary[LicensedProbe.SERVER_TYPE_NAME] = typeof(LicensedProbe);
+            using (MainForm form = new MainForm())
+            {
+                string id = form.NewServer(LicensedProbe.SERVER_TYPE_NAME);
+                EraseLicence();
+                LicenseForm.WriteDefaults(true);
+                List<string> shown = new List<string>();
+                Timer cancel = new Timer() { Interval = 300 };
+                cancel.Tick += delegate
+                {
+                    foreach (Form dialog in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+                    {
+                        shown.Add(dialog.GetType().Name);
+                        dialog.DialogResult = DialogResult.Cancel;
+                    }
+                };
+                cancel.Start();
+                GlobalData.ServerManager.StartServer(id);
+                cancel.Stop();
+                LicensedProbe server = (LicensedProbe)GlobalData.ServerManager.GetServer(id);
+                form.DeleteServer(id);
+
+                Assert.Equal(new[] { "LicenseForm" }, shown);
+                Assert.False(server.Worked);
+                Assert.False(server.Started);
+            }
+        }
+    }
+}
