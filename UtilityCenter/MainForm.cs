@@ -38,6 +38,7 @@ namespace UtilityCenter
         private readonly Label lblProperties = new Label();
         private readonly PropertyGrid pgSettings = new PropertyGrid();
         private readonly HashSet<DeviceServer> watched = new HashSet<DeviceServer>();
+        private ServerSettings shownSettings;
 
         private static readonly string[] Columns = { "ServerName", "ServerType", "ServerId", "Interface", "AutoStart", "Started", "ServerActiveState", "ServerMessage" };
         private static readonly string[] Languages = { "ru-RU", "en-US", "bg-BG", "ro-RO" };
@@ -66,7 +67,7 @@ namespace UtilityCenter
             mnuSettings.Click += (s, e) => DriverSettings();
             mnuLogs.Click += (s, e) => ShowLog();
             mnuExit.Click += (s, e) => Close();
-            mnuLicenseForm.Click += (s, e) => { using (LicenseForm form = new LicenseForm()) form.ShowDialog(this); };
+            mnuLicenseForm.Click += (s, e) => ShowLicenseForm();
             mnuRemoveLicense.Click += (s, e) => RemoveLicense();
             mnuAbout.Click += (s, e) => MessageBox.Show(Application.ProductName + " " + Application.ProductVersion, T("About"));
 
@@ -210,7 +211,13 @@ namespace UtilityCenter
             GlobalData.CurrentSection = SelectedId;
             DeviceServer server = GlobalData.ServerManager.GetCurrentServer();
             GlobalData.CurrentClientCollection = server.Clients;
-            pgSettings.SelectedObject = new ServerSettings((ServerSectionConfig)GlobalData.SectionManager.SectionHandle(SelectedId), server);
+            if (shownSettings != null)
+                shownSettings.Detach();
+            ServerSectionConfig section = (ServerSectionConfig)GlobalData.SectionManager.SectionHandle(SelectedId);
+            shownSettings = new ServerSettings(section, server);
+            shownSettings.Attach();
+            pgSettings.SelectedObject = null;
+            pgSettings.SelectedObject = section;
             Translate();
         }
 
@@ -288,6 +295,17 @@ namespace UtilityCenter
             Form log = new Form() { Text = T("Logs") + " - " + server.ServerName, Size = new Size(700, 450) };
             log.Controls.Add(new TextBox() { Multiline = true, ReadOnly = true, ScrollBars = ScrollBars.Both, Dock = DockStyle.Fill, Text = server.ReportLog() });
             log.Show(this);
+        }
+
+        /// <summary>
+        /// The licence state is read first: on a machine where it was never read, that writes the
+        /// trial defaults with the user ID the dialog shows.
+        /// </summary>
+        private void ShowLicenseForm()
+        {
+            LicenseForm.GetLicenseStatus();
+            using (LicenseForm form = new LicenseForm())
+                form.ShowDialog(this);
         }
 
         private void RemoveLicense()

@@ -12,22 +12,23 @@ namespace UtilityCenter
 {
     /// <summary>
     /// What the property grid edits: the server's section (ServerSectionConfig), showing only the
-    /// settings whose _X switch the plug-in turns on, in the order and with the visibility and
-    /// read-only marks of its AttributesList, each captioned and edited as the DeviceServer property
-    /// of the same name says.
+    /// settings whose _X switch the plug-in turns on, with the visibility, read-only marks and order
+    /// of its AttributesList, each captioned and edited as the DeviceServer property of the same name
+    /// says. It is put on the section itself (an instance provider), so the grid's selected object and
+    /// the editors' context.Instance are the section.
     /// </summary>
-    public class ServerSettings : CustomTypeDescriptor
+    public class ServerSettings : TypeDescriptionProvider
     {
         private readonly ServerSectionConfig section;
         private readonly PropertyDescriptorCollection settings;
 
         public ServerSettings(ServerSectionConfig section, DeviceServer server)
-            : base(TypeDescriptor.GetProvider(section).GetTypeDescriptor(section))
+            : base(TypeDescriptor.GetProvider(typeof(ServerSectionConfig)))
         {
             this.section = section;
             PropertyDescriptorCollection serverProperties = TypeDescriptor.GetProperties(server);
             List<KeyValuePair<int, PropertyDescriptor>> shown = new List<KeyValuePair<int, PropertyDescriptor>>();
-            foreach (PropertyDescriptor sectionProperty in TypeDescriptor.GetProperties(section))
+            foreach (PropertyDescriptor sectionProperty in base.GetTypeDescriptor(typeof(ServerSectionConfig), section).GetProperties())
             {
                 string name = sectionProperty.Name;
                 PropertyDescriptor serverProperty = serverProperties[name];
@@ -56,26 +57,52 @@ namespace UtilityCenter
             DictionaryResource dictionary;
             if (server == null || !GlobalData.GlobalTranslateManager.TryGetValue(server.ToString(), out dictionary))
                 dictionary = GlobalData.TranslateManager;
-            string text = dictionary.Localize(key);
-            return text == key ? fallback : text;
+            bool known = dictionary.en.ContainsKey(key) || dictionary.ru.ContainsKey(key) || dictionary.bg.ContainsKey(key) || dictionary.ro.ContainsKey(key);
+            return known ? dictionary.Localize(key) : fallback;
         }
 
-        public override PropertyDescriptorCollection GetProperties()
+        public PropertyDescriptorCollection Settings
         {
-            return settings;
-        }
-
-        public override PropertyDescriptorCollection GetProperties(Attribute[] attributes)
-        {
-            return settings;
+            get { return settings; }
         }
 
         /// <summary>
-        /// The editors read their settings from context.Instance, which must be the section.
+        /// From now on the section shows these settings (TypeDescriptor, the grid).
         /// </summary>
-        public override object GetPropertyOwner(PropertyDescriptor pd)
+        public void Attach()
         {
-            return section;
+            TypeDescriptor.AddProvider(this, section);
+        }
+
+        public void Detach()
+        {
+            TypeDescriptor.RemoveProvider(this, section);
+        }
+
+        public override ICustomTypeDescriptor GetTypeDescriptor(Type objectType, object instance)
+        {
+            return new Descriptor(base.GetTypeDescriptor(objectType, instance), settings);
+        }
+
+        class Descriptor : CustomTypeDescriptor
+        {
+            private readonly PropertyDescriptorCollection settings;
+
+            public Descriptor(ICustomTypeDescriptor parent, PropertyDescriptorCollection settings)
+                : base(parent)
+            {
+                this.settings = settings;
+            }
+
+            public override PropertyDescriptorCollection GetProperties()
+            {
+                return settings;
+            }
+
+            public override PropertyDescriptorCollection GetProperties(Attribute[] attributes)
+            {
+                return settings;
+            }
         }
 
         /// <summary>

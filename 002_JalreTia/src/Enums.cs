@@ -610,4 +610,14 @@ namespace JalreTia
     {
         AMD = 0                                     // 002
     }
+
+    /// <summary>
+    /// The kind of a receipt kept in ecrreceipts.ReceiptType (022 writes these for closes that book
+    /// no document; the other register parts write the numbers 1 sale, 3 refund, 6 journal import).
+    /// </summary>
+    public enum MIReceiptType
+    {
+        VoidFiscal = 2,                             // 022
+        RefundFiscal = 3                            // 022
+    }
 }

@@ -399,9 +399,11 @@ namespace JalreTia
             // The empty key maps to code page 0 as the "no encoding" choice. Add throws if two
             // encodings produce the same display string.
             EncodingDictionary.Add("", 0);
+            // The text is the encoding's own name, as RefreshServerData writes it into the section
+            // (Mono's EncodingInfo.DisplayName gives a resource key instead).
             foreach (EncodingInfo info in Encoding.GetEncodings())
             {
-                EncodingDictionary.Add(info.DisplayName + " (" + info.Name + ", " + info.CodePage.ToString() + ")", info.CodePage);
+                EncodingDictionary.Add(info.GetEncoding().EncodingName + " (" + info.Name + ", " + info.CodePage.ToString() + ")", info.CodePage);
             }
         }
 

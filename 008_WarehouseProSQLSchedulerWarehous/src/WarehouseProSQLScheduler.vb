@@ -180,7 +180,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
         MyBase.SetCulture()
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
 
-        Me.FileTypes = New List(Of JalreTia.FileTypes) From {FileTypes.ALL}
+        Me.FileTypes = New List(Of JalreTia.FileTypes) From {JalreTia.FileTypes.ALL}
     End Sub
 
     ''' <summary>

@@ -79,7 +79,7 @@ Public Class WarehouseProExportToMegaSoft
         ' Инициализиране версията на продукта
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
         ' инициализиране полето Разширение на файл
-        FileTypes = New List(Of FileTypes)((New FileTypes() {FileTypes.Accounting_file}))
+        FileTypes = New List(Of FileTypes)((New FileTypes() {JalreTia.FileTypes.Accounting_file}))
         Initialize()
     End Sub
 #End Region

@@ -334,8 +334,8 @@ namespace gettiExport
             {
                 // A DBNull value gives an empty string; any other non-string value makes the cast
                 // throw.
-                if (ds.Tables[0].Rows[0][GoodsIDField].GetType() == typeof(DBNull)) { return ""; }
-                idField = (string)ds.Tables[0].Rows[0][GoodsIDField];
+                if (ds.Tables[0].Rows[0][GoodsIDField.ToString()].GetType() == typeof(DBNull)) { return ""; }
+                idField = (string)ds.Tables[0].Rows[0][GoodsIDField.ToString()];
             }
             return idField;
         }

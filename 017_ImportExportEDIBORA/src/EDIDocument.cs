@@ -34,11 +34,11 @@ namespace ImportExportEDIBORA
                 "SELECT documents.InvoiceNumber, documents.InvoiceDate, partners.Code, partners.Company, partners.Bulstat " +
                 "FROM documents, operations, partners " +
                 "WHERE documents.ID = ? AND operations.Acct = documents.Acct AND operations.OperType = documents.OperType " +
-                "AND partners.ID = operations.PartnerID", "documents", mainDocumentID).Tables[0].Rows[0];
+                "AND partners.ID = operations.PartnerID", mainDocumentID).Tables[0].Rows[0];
             lines = GlobalData.WHPro.dbApp.ExecuteDataset(
                 "SELECT goods.Code, goods.Name, goods.BarCode1, goods.Measure1, operations.Qtty, operations.PriceOut, operations.VATOut " +
                 "FROM operations, goods WHERE operations.Acct = ? AND operations.OperType = 2 AND goods.ID = operations.GoodID " +
-                "ORDER BY operations.ID", "operations", mainOperationNumber).Tables[0];
+                "ORDER BY operations.ID", mainOperationNumber).Tables[0];
         }
 
         public void WriteDocument()

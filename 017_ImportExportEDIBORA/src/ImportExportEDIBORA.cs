@@ -501,6 +501,8 @@ namespace ImportExportEDIBORA
                 message.From = new MailAddress(MailFrom);
                 message.To.Add(new MailAddress(MailTo));
                 message.Subject = "TO=ZALVIVIA DSN=INVOIC ID=" + ID;
+                // Mono's SmtpClient fails on a message whose Body is null; an empty body sends the same file.
+                message.Body = "";
                 var attachment = new Attachment(filePath, "text/plain");
                 ContentDisposition disposition = attachment.ContentDisposition;
                 disposition.CreationDate = File.GetCreationTime(filePath);

@@ -99,7 +99,7 @@ namespace ImportExportEDIDisco
             DataSet ds = GlobalData.WHPro.dbApp.ExecuteDataset(
                 "SELECT goods." + GoodIDField + " AS ItemCode, SUM(store.Qtty) AS Qtty FROM store, goods, objects " +
                 "WHERE store.GoodID = goods.ID AND store.ObjectID = objects.ID AND objects.Name = ? " +
-                "AND goods.GroupID IN (" + groups + ") GROUP BY goods." + GoodIDField, "store", ServerObject ?? "");
+                "AND goods.GroupID IN (" + groups + ") GROUP BY goods." + GoodIDField, ServerObject ?? "");
             SendStock = new _SendStock { DistributorCode = ServerMainObject, Date = DateTime.Now.ToString("yyyy-MM-dd") };
             foreach (DataRow row in ds.Tables[0].Rows)
                 SendStock.StockLine.Add(new _StockLine { ItemCode = row["ItemCode"].ToString(), Quantity = Convert.ToDouble(row["Qtty"]).ToString("0.###", inv) });

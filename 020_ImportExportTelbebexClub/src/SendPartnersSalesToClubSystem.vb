@@ -124,6 +124,7 @@ Public Class SendPartnersSalesToClubSystem
                         End If
                     Next
 
+                    .dtOperations = dtOperations.DefaultView.ToTable(False, "goodName", "measureName", "quantity", "price", "discount", "sumdiscount", "rowSum").Clone()
                     For i As Integer = 0 To dtOperations.Rows.Count - 1
                         ' The total sums rowSum, so it shares its sign and VAT choice.
                         .documentTotal += dtOperations.Rows(i)("rowSum")

@@ -437,6 +437,8 @@ public class EDIDocument
 		xmlWriterSettings.Encoding = System.Text.Encoding.UTF8;
 		xmlWriterSettings.Indent = true;
 		xmlWriterSettings.IndentChars = ("\t");
+		// Windows line ends also under Mono: the upload drops the first 40 characters, the XML declaration and its CR LF.
+		xmlWriterSettings.NewLineChars = "\r\n";
 		// The file name is the document type, a local timestamp and the operation number, e.g.
 		// "Type_yyyy_MM_dd_HHmmss_42.xml". Two exports in the same second with the same number
 		// would use the same name.

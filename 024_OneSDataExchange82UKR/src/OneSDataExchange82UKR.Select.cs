@@ -59,6 +59,9 @@ namespace OneSDataExchange82UKR
             DictItemGroups.Add("", "");
             DictPartnerGroups = new DictionaryW<string, string>();
             DictPartnerGroups.Add("", "");
+            // Group id 0 is no group: a good or partner with it has no parent.
+            DictItemGroups.Add(Prefix + "100000", "");
+            DictPartnerGroups.Add(Prefix + "100000", "");
 
             // Group keys are Prefix + (ID + 100000), the form SelectItems and SelectPartners build
             // from ABS(GroupID) + 100000. Ordered by code, a parent comes before its children.

@@ -10,12 +10,7 @@ using JalreTia.Managers;
 using JalreTia.Json;
 
 using static JalreTia.GlobalData;
-using JalreTia.UserSettingsData;
 
-using Nomenclatures.DataSource;
-using Nomenclatures.DataSource.DataModel;
-using Operations.DocumentsApp;
-using Common.DataSource;
 
 
 namespace OpenCartDataExchange

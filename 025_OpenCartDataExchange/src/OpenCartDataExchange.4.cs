@@ -130,11 +130,11 @@ namespace OpenCartDataExchange
             catalog = new OpenCartDataExchange.Catalog();
             seowords = new OpenCartDataExchange.Url_Alias();
 
-            GlobalData.WHProInit();
+            GlobalData.WHProInit(false);
             // The import stops without changing the server state when the local system fails to
             // initialise or to load its nomenclatures.
             if (GlobalData.WHPro.Init() != WhProInitResult._Init) return;
-            if (!GlobalData.WHPro.LoadNomenclatures()) return;
+            if (!GlobalData.WHPro.LoadNomenclatures(true)) return;
             WHPro = GlobalData.WHPro;
             if (WHPro == null) return;
             

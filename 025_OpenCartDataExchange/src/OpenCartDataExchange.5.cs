@@ -10,6 +10,8 @@ using JalreTia.Operations;
 using Telbebex.Common;
 
 using Telbebex.Nomenclatures;
+using CommonModule = Telbebex.Common.CommonModule;
+using Json = JalreTia.Json;
 
 namespace OpenCartDataExchange
 {

@@ -340,6 +340,7 @@ namespace OpenCartDataExchange
             public int option_value_id = 0;
             public int language_id = langID;
             public int option_id = 0;
+            public int product_id = 0;
             public String name = "";
 
             public Option_Value_Description(System.Data.DataRow row)

@@ -8,17 +8,14 @@ namespace OpenCartDataExchange
     using System.Windows.Forms;
     using System.Data;
     using JalreTia;
-    using JalreTia.Constants;
-    using JalreTia.DataBaseExchange;
-    using JalreTia.Exceptions;
     using JalreTia.Json;
     using JalreTia.Managers;
-    using JalreTia.OpenCart;
     using JalreTia.Operations;
     using Telbebex.Common;
     using Telbebex.Data;
     using Telbebex.Setup;
     using Telbebex.Nomenclatures;
+    using CommonModule = Telbebex.Common.CommonModule;
 
     public class OpenCartImport : JalreTia.DeviceServer
     {

@@ -1477,7 +1477,7 @@ namespace OrionECROnline
                     {
                         commandCode = originalPacket[packetStartIndex + 1];
                         //Определяем ожидаемую длину пакета
-                        for (int i = 0; i < _request.Length / 2 - 1; i++)
+                        for (int i = 0; i < _request.Length / 2; i++)
                         {
                             if (commandCode == _request[i, 0]) packetSize = _request[i, 1];
                         }

@@ -16,6 +16,7 @@ using JalreTia.PropertyGridExt;
 using DeviceManager;
 
 using Timer = System.Windows.Forms.Timer;
+using PropertyAttributes = JalreTia.PropertyGridExt.PropertyAttributes;
 
 
 namespace ScalesModule

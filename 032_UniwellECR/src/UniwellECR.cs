@@ -12,8 +12,6 @@ namespace UniwellECR
     using Telbebex.Common.CommonModule;
     using Telbebex.Nomenclatures;
     using JalreTia;
-    using JalreTia.DeviceEditor;
-    using JalreTia.IO.Ports;
     using JalreTia.Json;
     using JalreTia.Managers;
     using JalreTia.Operations;

@@ -193,5 +193,10 @@ namespace WarehouseDataExchange
             if ((bool)SendDataTimer.Tag && (bool)GetDataTimer.Tag) StopWorking();
             else ThreadTimer.Start();
         }
+
+        public override string ToString()
+        {
+            return SERVER_TYPE_NAME;
+        }
     }
 }

@@ -78,7 +78,7 @@ Public Class WarehouseProExportToLanravio : Inherits DeviceServer
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly().GetName().ToString()
 
         FileTypes = New List(Of FileTypes)( _
-                                           {FileTypes.SDF})
+                                           {JalreTia.FileTypes.SDF})
 
 
         ' The same label is set for all four languages. The translation key is Me.ToString(),

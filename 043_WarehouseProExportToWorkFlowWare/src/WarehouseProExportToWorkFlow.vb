@@ -64,7 +64,7 @@ Public Class WarehouseProExportToWorkFlow
         GlobalData.WHProInit(True)
 
         Me.AssemblyVersion = Reflection.Assembly.GetExecutingAssembly.GetName.ToString
-        Me.FileTypes = New List(Of FileTypes) From {FileTypes.csv}
+        Me.FileTypes = New List(Of FileTypes) From {JalreTia.FileTypes.csv}
 
         ' The key is removed and then added again, so the entry is replaced rather than added a
         ' second time. All four languages get the same Bulgarian caption.

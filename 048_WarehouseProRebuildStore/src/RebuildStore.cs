@@ -570,9 +570,9 @@ namespace WarehouseProRebuildStore
                     connection.Open();
                     cmdselect = new SqlCommand(cmdSelectConfig, connection);
                     SqlDataReader sqlselect = cmdselect.ExecuteReader();
-                    // dt is created once and is never cleared, so rows from earlier databases stay
-                    // in it. The settings taken from the last matching row decide workWithLots and
-                    // rounding for this database.
+                    // dt is emptied first, so only this database's rows decide workWithLots and
+                    // rounding.
+                    dt.Clear();
                     dt.Load(sqlselect, LoadOption.OverwriteChanges);
                     sqlselect.Close();
                     connection.Close();
@@ -772,6 +772,7 @@ namespace WarehouseProRebuildStore
                     connection.Open();
                     cmdselect = new MySqlCommand(cmdSelectConfig, connection);
                     MySqlDataReader sqlselect = cmdselect.ExecuteReader();
+                    dt.Clear();
                     dt.Load(sqlselect, LoadOption.OverwriteChanges);
                     sqlselect.Close();
                     connection.Close();

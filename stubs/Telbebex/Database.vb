@@ -215,4 +215,9 @@ Namespace Telbebex.Data
 
     End Class
 
+    ' The SQL Server value under the name 037 writes (DatabaseType.SQL, through Imports Telbebex.Data).
+    Public Enum DatabaseType
+        SQL = 1
+    End Enum
+
 End Namespace

@@ -98,6 +98,11 @@ Namespace Telbebex.Operations
             OperationTable.Rows.Add(RowValues(data))
         End Sub
 
+        ' The user written as the document's operator (011).
+        Public Sub FillOperator(userID As Integer)
+            OperatorID = userID
+        End Sub
+
         Public Sub ModifyOperationRow(index As Integer, data As OperationData)
             OperationTable.Rows(index).ItemArray = RowValues(data)
         End Sub

@@ -39,6 +39,19 @@ Namespace Telbebex.Data
         End Function
 
         Public Shared Function Translate(sql As String, ByRef paramCount As Integer) As String
+            ' SQL Server's switches before an INSERT of explicit IDs (037): MariaDB needs neither.
+            sql = Regex.Replace(sql, "\bALTER\s+TABLE\s+\S+\s+NOCHECK\s+CONSTRAINT\s+ALL\b|\bSET\s+IDENTITY_INSERT\s+\S+\s+(ON|OFF)\b", "", RegexOptions.IgnoreCase)
+            ' A table made when missing (020): IF NOT EXISTS (SELECT .. sysobjects ..) CREATE TABLE .. [int] IDENTITY(1,1) ..
+            ' PRIMARY KEY CLUSTERED (..) WITH (..) ON [PRIMARY]) ON [PRIMARY] -> CREATE TABLE IF NOT EXISTS .. int AUTO_INCREMENT ..
+            If Regex.IsMatch(sql, "^\s*IF\s+NOT\s+EXISTS\s*\(\s*SELECT\s+\*\s+FROM\s+sysobjects\b[^)]*\)\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase) Then
+                sql = Regex.Replace(sql, "^\s*IF\s+NOT\s+EXISTS\s*\([^)]*\)\s*CREATE\s+TABLE\b", "CREATE TABLE IF NOT EXISTS", RegexOptions.IgnoreCase)
+                sql = Regex.Replace(sql, "\[(int|datetime)\]|\bIDENTITY\s*\(\s*1\s*,\s*1\s*\)|\bCLUSTERED\b|\bWITH\s*\([^)]*\)|\bON\s+\[PRIMARY\]", Function(m) If(m.Groups(1).Success, m.Groups(1).Value, If(m.Value.StartsWith("I", StringComparison.OrdinalIgnoreCase), "AUTO_INCREMENT", "")), RegexOptions.IgnoreCase)
+            End If
+            ' After a UNION, SQL Server orders by a column of the first SELECT named with its table (018:
+            ' ORDER BY operations.Date); MariaDB takes only the bare column name there.
+            If Regex.IsMatch(sql, "\bUNION\b", RegexOptions.IgnoreCase) Then
+                sql = Regex.Replace(sql, "(\bORDER\s+BY\s+)\w+\.(\[?\w+\]?)(?=[^()]*$)", "$1$2", RegexOptions.IgnoreCase)
+            End If
             Dim tr As New SqlTranslator(sql)
             Dim result As String = Join(tr.Seq(Nothing))
             paramCount = tr.params

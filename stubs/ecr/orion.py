@@ -62,7 +62,7 @@ class Register:
             if kind == "info":
                 return request(0x44, self.req_id, code)
             qty = int(round(float(todo.get("qty", 1)) * 1000))
-            flag = 0 if todo.get("first", False) else 1
+            flag = 1 if todo.get("first", False) else 0
             return request(0x41 if kind == "sale" else 0x42, self.req_id, bytes([flag]) + code + le(qty, 4))
         if kind == "void_last":
             return request(0x4F, self.req_id)

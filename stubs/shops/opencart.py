@@ -9,7 +9,8 @@ shop's own MariaDB database through the mariadb client; replies are the service'
 the shop database, uploaded images under <folder>/image/data/ and every call in <folder>/calls.log.
 
   python3 opencart.py --port 8090 --folder /tmp/shop --database opencart --secret s3cret [--reset]
-  (--host/--dbport/--user/--dbpassword name the MariaDB server, default 127.0.0.1:3306 root.)
+  (MariaDB: root over the socket that stubs/db.sh starts, --socket; or --socket "" with
+   --host/--dbport/--user/--dbpassword.)
 """
 import argparse
 import base64
@@ -27,8 +28,11 @@ NIL = "{http://www.w3.org/2001/XMLSchema-instance}nil"
 
 
 def mariadb(sql, xml=False, database=True):
-    cmd = ["mariadb", "-h", args.host, "-P", str(args.dbport), "-u", args.user,
-           "--default-character-set=utf8mb4", "--force"]
+    if args.socket:
+        cmd = ["mariadb", "--protocol=socket", "--socket=" + args.socket, "-u", args.user]
+    else:
+        cmd = ["mariadb", "-h", args.host, "-P", str(args.dbport), "-u", args.user]
+    cmd += ["--default-character-set=utf8mb4", "--force"]
     if args.dbpassword:
         cmd.append("-p" + args.dbpassword)
     if xml:
@@ -111,6 +115,7 @@ def main():
     ap.add_argument("--dbport", type=int, default=3306)
     ap.add_argument("--user", default="root")
     ap.add_argument("--dbpassword", default="")
+    ap.add_argument("--socket", default=os.path.join(os.environ.get("UC_DB_DIR", "/tmp/uc-mariadb"), "mysqld.sock"))
     args = ap.parse_args()
     os.makedirs(args.folder, exist_ok=True)
     if args.reset:

@@ -1,5 +1,6 @@
 -- Stand-in for the OpenCart shop's database (MySQL, table prefix oc_): only the tables that the
 -- 025 plug-ins' SQL names, with the columns that SQL reads and writes. Loaded by opencart.py --reset.
+-- As in OpenCart, the text columns of orders, customers and addresses are never NULL.
 DROP TABLE IF EXISTS oc_setting, oc_language, oc_category, oc_category_description, oc_category_to_store,
   oc_customer_group, oc_customer_group_description, oc_manufacturer, oc_manufacturer_to_store,
   oc_product, oc_product_description, oc_product_to_category, oc_product_to_store, oc_product_image,
@@ -52,31 +53,31 @@ CREATE TABLE oc_product_option_value (product_option_value_id INT PRIMARY KEY, p
   points_prefix VARCHAR(1), weight DECIMAL(15,8) NOT NULL DEFAULT 0, weight_prefix VARCHAR(1));
 CREATE TABLE `oc_order` (order_id INT AUTO_INCREMENT PRIMARY KEY, invoice_no INT NOT NULL DEFAULT 0,
   store_id INT NOT NULL DEFAULT 0, customer_id INT NOT NULL DEFAULT 0, customer_group_id INT NOT NULL DEFAULT 1,
-  firstname VARCHAR(32), lastname VARCHAR(32), email VARCHAR(96), telephone VARCHAR(32), fax VARCHAR(32),
-  payment_firstname VARCHAR(32), payment_lastname VARCHAR(32), payment_company VARCHAR(32), payment_company_id VARCHAR(32),
-  payment_tax_id VARCHAR(32), payment_address_1 VARCHAR(128), payment_address_2 VARCHAR(128), payment_city VARCHAR(128),
-  payment_postcode VARCHAR(10), payment_method VARCHAR(128), payment_code VARCHAR(128),
-  shipping_firstname VARCHAR(32), shipping_lastname VARCHAR(32), shipping_company VARCHAR(32), shipping_company_id VARCHAR(32),
-  shipping_address_1 VARCHAR(128), shipping_address_2 VARCHAR(128), shipping_city VARCHAR(128),
-  shipping_method VARCHAR(128), shipping_code VARCHAR(128), comment TEXT, total DECIMAL(15,4) NOT NULL DEFAULT 0,
-  order_status_id INT NOT NULL DEFAULT 0, currency_code VARCHAR(3), currency_value DECIMAL(15,8) NOT NULL DEFAULT 1,
+  firstname VARCHAR(32) NOT NULL DEFAULT '', lastname VARCHAR(32) NOT NULL DEFAULT '', email VARCHAR(96) NOT NULL DEFAULT '', telephone VARCHAR(32) NOT NULL DEFAULT '', fax VARCHAR(32) NOT NULL DEFAULT '',
+  payment_firstname VARCHAR(32) NOT NULL DEFAULT '', payment_lastname VARCHAR(32) NOT NULL DEFAULT '', payment_company VARCHAR(32) NOT NULL DEFAULT '', payment_company_id VARCHAR(32) NOT NULL DEFAULT '',
+  payment_tax_id VARCHAR(32) NOT NULL DEFAULT '', payment_address_1 VARCHAR(128) NOT NULL DEFAULT '', payment_address_2 VARCHAR(128) NOT NULL DEFAULT '', payment_city VARCHAR(128) NOT NULL DEFAULT '',
+  payment_postcode VARCHAR(10) NOT NULL DEFAULT '', payment_method VARCHAR(128) NOT NULL DEFAULT '', payment_code VARCHAR(128) NOT NULL DEFAULT '',
+  shipping_firstname VARCHAR(32) NOT NULL DEFAULT '', shipping_lastname VARCHAR(32) NOT NULL DEFAULT '', shipping_company VARCHAR(32) NOT NULL DEFAULT '', shipping_company_id VARCHAR(32) NOT NULL DEFAULT '',
+  shipping_address_1 VARCHAR(128) NOT NULL DEFAULT '', shipping_address_2 VARCHAR(128) NOT NULL DEFAULT '', shipping_city VARCHAR(128) NOT NULL DEFAULT '',
+  shipping_method VARCHAR(128) NOT NULL DEFAULT '', shipping_code VARCHAR(128) NOT NULL DEFAULT '', comment TEXT NOT NULL DEFAULT '', total DECIMAL(15,4) NOT NULL DEFAULT 0,
+  order_status_id INT NOT NULL DEFAULT 0, currency_code VARCHAR(3) NOT NULL DEFAULT '', currency_value DECIMAL(15,8) NOT NULL DEFAULT 1,
   date_added DATETIME, date_modified DATETIME);
 CREATE TABLE oc_order_product (order_product_id INT AUTO_INCREMENT PRIMARY KEY, order_id INT, product_id INT,
-  name VARCHAR(255), model VARCHAR(64), quantity INT NOT NULL DEFAULT 0, price DECIMAL(15,4) NOT NULL DEFAULT 0,
+  name VARCHAR(255) NOT NULL DEFAULT '', model VARCHAR(64) NOT NULL DEFAULT '', quantity INT NOT NULL DEFAULT 0, price DECIMAL(15,4) NOT NULL DEFAULT 0,
   total DECIMAL(15,4) NOT NULL DEFAULT 0, tax DECIMAL(15,4) NOT NULL DEFAULT 0, reward INT NOT NULL DEFAULT 0);
 CREATE TABLE oc_order_option (order_option_id INT AUTO_INCREMENT PRIMARY KEY, order_id INT, order_product_id INT,
-  product_option_id INT NOT NULL DEFAULT 0, product_option_value_id INT NOT NULL DEFAULT 0, name VARCHAR(255), value TEXT, type VARCHAR(32));
-CREATE TABLE oc_order_total (order_total_id INT AUTO_INCREMENT PRIMARY KEY, order_id INT, code VARCHAR(32),
-  title VARCHAR(255), text VARCHAR(255), value DECIMAL(15,4) NOT NULL DEFAULT 0, sort_order INT NOT NULL DEFAULT 0);
+  product_option_id INT NOT NULL DEFAULT 0, product_option_value_id INT NOT NULL DEFAULT 0, name VARCHAR(255) NOT NULL DEFAULT '', value TEXT NOT NULL DEFAULT '', type VARCHAR(32) NOT NULL DEFAULT '');
+CREATE TABLE oc_order_total (order_total_id INT AUTO_INCREMENT PRIMARY KEY, order_id INT, code VARCHAR(32) NOT NULL DEFAULT '',
+  title VARCHAR(255) NOT NULL DEFAULT '', text VARCHAR(255) NOT NULL DEFAULT '', value DECIMAL(15,4) NOT NULL DEFAULT 0, sort_order INT NOT NULL DEFAULT 0);
 CREATE TABLE oc_order_status (order_status_id INT, language_id INT, name VARCHAR(32), PRIMARY KEY (order_status_id, language_id));
 CREATE TABLE oc_customer (customer_id INT AUTO_INCREMENT PRIMARY KEY, store_id INT NOT NULL DEFAULT 0,
-  firstname VARCHAR(32), lastname VARCHAR(32), email VARCHAR(96), telephone VARCHAR(32), fax VARCHAR(32),
-  password VARCHAR(40), salt VARCHAR(9), newsletter TINYINT NOT NULL DEFAULT 0, address_id INT NOT NULL DEFAULT 0,
+  firstname VARCHAR(32) NOT NULL DEFAULT '', lastname VARCHAR(32) NOT NULL DEFAULT '', email VARCHAR(96) NOT NULL DEFAULT '', telephone VARCHAR(32) NOT NULL DEFAULT '', fax VARCHAR(32) NOT NULL DEFAULT '',
+  password VARCHAR(40) NOT NULL DEFAULT '', salt VARCHAR(9) NOT NULL DEFAULT '', newsletter TINYINT NOT NULL DEFAULT 0, address_id INT NOT NULL DEFAULT 0,
   customer_group_id INT NOT NULL DEFAULT 1, status TINYINT NOT NULL DEFAULT 1, approved TINYINT NOT NULL DEFAULT 1,
   date_added DATETIME);
-CREATE TABLE oc_address (address_id INT AUTO_INCREMENT PRIMARY KEY, customer_id INT, firstname VARCHAR(32),
-  lastname VARCHAR(32), company VARCHAR(32), company_id VARCHAR(32), tax_id VARCHAR(32), address_1 VARCHAR(128),
-  address_2 VARCHAR(128), city VARCHAR(128), postcode VARCHAR(10), country_id INT NOT NULL DEFAULT 0, zone_id INT NOT NULL DEFAULT 0);
+CREATE TABLE oc_address (address_id INT AUTO_INCREMENT PRIMARY KEY, customer_id INT, firstname VARCHAR(32) NOT NULL DEFAULT '',
+  lastname VARCHAR(32) NOT NULL DEFAULT '', company VARCHAR(32) NOT NULL DEFAULT '', company_id VARCHAR(32) NOT NULL DEFAULT '', tax_id VARCHAR(32) NOT NULL DEFAULT '', address_1 VARCHAR(128) NOT NULL DEFAULT '',
+  address_2 VARCHAR(128) NOT NULL DEFAULT '', city VARCHAR(128) NOT NULL DEFAULT '', postcode VARCHAR(10) NOT NULL DEFAULT '', country_id INT NOT NULL DEFAULT 0, zone_id INT NOT NULL DEFAULT 0);
 
 -- The shop's own settings: its admin language, the order statuses and the default customer group.
 INSERT INTO oc_setting(`group`, `key`, value) VALUES ('config', 'config_admin_language', 'en');

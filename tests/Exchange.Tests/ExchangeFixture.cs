@@ -81,7 +81,7 @@ namespace Exchange.Tests
         public static DeviceServer NewServer(string type, Action<ServerSectionConfig> settings)
         {
             string id = "S" + Guid.NewGuid().ToString("N");
-            GlobalData.SectionManager.CreateSection(id, type + " " + id.Substring(1, 6));
+            GlobalData.SectionManager.CreateSection(id, "T" + id.Substring(1, 8));
             ServerSectionConfig ssc = (ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id);
             ssc.ServerType = type;
             settings(ssc);

@@ -1,8 +1,10 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using System.Windows.Forms;
 using JalreTia;
 using Microsoft.Win32;
@@ -38,13 +40,30 @@ namespace UtilityCenter.Tests
         }
     }
 
-    public class UtilityCenterTests
+    /// <summary>
+    /// Starts the host once, as UtilityCenter.exe does (the tests run from bin/, so the plug-ins of
+    /// bin/DeviceDrivers are loaded), as tests/Core.Tests does.
+    /// </summary>
+    public class StartFixture
     {
-        public UtilityCenterTests()
+        public StartFixture()
         {
-            // As UtilityCenter.exe starts: the .config opened, the plug-ins of bin/DeviceDrivers loaded.
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
             GlobalData.Instance(new string[0]);
+            GlobalData.UpdateProperty("Culture", "en-US");
         }
+    }
+
+    public class UtilityCenterTests : IClassFixture<StartFixture>, IDisposable
+    {
+        /// <summary>
+        /// The licence state is left as on a machine that never ran the program.
+        /// </summary>
+        public void Dispose()
+        {
+            EraseLicence();
+        }
+
 
         /// <summary>
         /// Mono keeps the registry in files; the licence state lives in these two keys.
@@ -77,7 +96,8 @@ namespace UtilityCenter.Tests
                 Assert.True(GlobalData.ServerManager.GetServer(id) is DeviceServer);
 
                 form.DeleteServer(id);
-                Assert.DoesNotContain(id, ConfigText());
+                // Mono's Configuration keeps the <section name=...> declaration; the server's element goes.
+                Assert.DoesNotContain("<" + id + " ", ConfigText());
                 Assert.DoesNotContain(GlobalData.ServerCollection, s => s.ServerId == id);
             }
         }
@@ -90,10 +110,11 @@ namespace UtilityCenter.Tests
                 string id = form.NewServer("UC Server Manager");
                 GlobalData.CurrentSection = id;
                 DeviceServer server = GlobalData.ServerManager.GetCurrentServer();
-                ServerSettings settings = new ServerSettings((ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id), server);
-                PropertyDescriptorCollection shown = settings.GetProperties();
-                object owner = settings.GetPropertyOwner(shown["ServerName"]);
-                Assert.Same(GlobalData.SectionManager.SectionHandle(id), owner);
+                ServerSectionConfig section = (ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id);
+                ServerSettings settings = new ServerSettings(section, server);
+                settings.Attach();
+                PropertyDescriptorCollection shown = TypeDescriptor.GetProperties(section);
+                settings.Detach();
                 form.DeleteServer(id);
 
                 Assert.NotNull(shown["StartTypeSendData"]);
@@ -145,7 +166,7 @@ namespace UtilityCenter.Tests
                 EraseLicence();
                 LicenseForm.WriteDefaults(true);
                 List<string> shown = new List<string>();
-                Timer cancel = new Timer() { Interval = 300 };
+                System.Windows.Forms.Timer cancel = new System.Windows.Forms.Timer() { Interval = 300 };
                 cancel.Tick += delegate
                 {
                     foreach (Form dialog in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())

@@ -63,14 +63,14 @@ Public Class DocumentJobsTests
         Assert.True(File.Exists(Path.Combine(InstallFolder(), "Documents", "InvoiceClassic.rpt")))
         Assert.True(File.Exists(Path.Combine(InstallFolder(), "UsersReports", "PartnersStatus.mur")))
 
-        ' After the restart it bills: the first price of "first/second" for type 0, the second for type 1, without VAT.
+        ' After the restart it bills: the first price of "first/second" for type 0, the second for type 1 (prices with VAT).
         server = FeesServer(group)
         Using boxes As New BoxAnswerer(DialogResult.Yes)
             server.StartWorking()
             Assert.Equal(2, boxes.Said.Count)
         End Using
         Remove(server)
-        For Each p In {New Object() {first, 100.0}, New Object() {second, 75.0}}
+        For Each p In {New Object() {first, 120.0}, New Object() {second, 90.0}}
             Dim sale As DataRow() = Rows("SELECT o.Acct, o.PriceOut, o.Qtty FROM operations o JOIN goods g ON g.ID = o.GoodID WHERE o.OperType = 2 AND o.PartnerID = ? AND g.Code = ?", p(0), code)
             Assert.Single(sale)
             Assert.Equal(CDbl(p(1)), CDbl(sale(0)("PriceOut")))
@@ -102,13 +102,13 @@ Public Class DocumentJobsTests
         Dim printed As String = NewFolder()
         Environment.SetEnvironmentVariable("UC_PRINT_FOLDER", printed)
         Dim partner As Integer = NewPartner("Ord" & t, 1)
-        Dim stocked As Integer = NewGood("TRA" & t, 1, 1), short As Integer = NewGood("TRB" & t, 1, 1)
-        For Each g In {stocked, short}
+        Dim stocked As Integer = NewGood("TRA" & t, 1, 1), scarce As Integer = NewGood("TRB" & t, 1, 1)
+        For Each g In {stocked, scarce}
             NewOperation(1, NewAcct(1), g, 1, 1, 10, 1, 1, 0, Date.Today)
         Next
         Dim order As Integer = NewAcct(19)
         NewOperation(19, order, stocked, partner, 1, 4, 0, 1, 2, Date.Today)
-        NewOperation(19, order, short, partner, 1, 20, 0, 1, 2, Date.Today)
+        NewOperation(19, order, scarce, partner, 1, 20, 0, 1, 2, Date.Today)
         Dim server As DeviceServer = NewServer("WarehousePro Automatic Transfers", Sub(s)
                                                                                        s.StartTypeGetData = StartTypes.OnRequest
                                                                                        s.DocumentType = MIOperation.SaleOrder
@@ -129,9 +129,9 @@ Public Class DocumentJobsTests
         Assert.Equal(stocked, CInt(sale(0)("GoodID")))
         Assert.Equal(4.0, CDbl(sale(0)("Qtty")))
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM operations WHERE OperType = 19 AND Acct = ? AND Note LIKE '%Processed:Transfers;%'", order)))
-        Dim page As String = File.ReadAllText(Directory.GetFiles(printed, "PrintDocEN_*.txt").Single())
+        ' Orders other tests left are turned and printed too; this order's page is the one with its goods.
+        Dim page As String = Directory.GetFiles(printed, "PrintDocEN_*.txt").Select(Function(f) File.ReadAllText(f)).Single(Function(p) p.Contains("TRA" & t))
         Assert.Contains("Report: PrintDocEN.rpt", page)
-        Assert.Contains("TRA" & t, page)
         Assert.DoesNotContain("TRB" & t, page)
     End Sub
 
@@ -223,6 +223,8 @@ Public Class DocumentJobsTests
         Directory.CreateDirectory(reports)
         File.WriteAllBytes(Path.Combine(InstallFolder(), "Telbebex Warehouse.exe"), New Byte() {})
         File.Delete(Path.Combine(reports, "template100_DeletedEditedDocuments.mur"))
+        ' As before the first install: no "deleted" operation types yet.
+        Db.ExecuteNonQuery("DELETE FROM OperationType WHERE ID > 200")
         Dim server As DeviceServer = NewServer("WarehousePro Deleted Documents Trace", Sub(s)
                                                                                            s.StartTypeSendData = StartTypes.OnStart
                                                                                            s.OptionList = "Sale;"

@@ -33,11 +33,16 @@ Public Module Host
     ''' ServerManager does (AddServer); the test then starts its job itself, behind the licence check.
     ''' </summary>
     Public Function NewServer(type As String, settings As Action(Of ServerSectionConfig)) As DeviceServer
+        ' The program's window thread carries the culture GlobalData.Instance set; the test's thread takes it on.
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        Thread.CurrentThread.CurrentUICulture = New CultureInfo("en-US")
         Dim id As String = "S" & Guid.NewGuid().ToString("N")
         GlobalData.SectionManager.CreateSection(id, type)
         Dim ssc As ServerSectionConfig = CType(GlobalData.SectionManager.SectionHandle(id), ServerSectionConfig)
         ssc.ServerType = type
         ssc.AutoStart = False
+        ' The encoding as the settings window offers it: a key of GlobalData.EncodingDictionary.
+        ssc.ServerEncoding = GlobalData.EncodingDictionary.First(Function(e) e.Value = 1251).Key
         settings(ssc)
         GlobalData.SectionManager.UpdateInfo(id)
         Dim server As DeviceServer = GlobalData.ServerManager.AddServer(id)

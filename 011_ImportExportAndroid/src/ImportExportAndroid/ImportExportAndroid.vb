@@ -257,7 +257,7 @@ Namespace ImportExportAndroid
             mResponseStreamReader.Close()
             mResponse.Close()
 
-            Dim flist() As String = result.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+            Dim flist() As String = result.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             For Each str As String In flist
                 If Path.GetFileName(str) <> str OrElse str = "." OrElse str = ".." Then Continue For
                 ' setting the target file path and name

@@ -169,7 +169,7 @@ Namespace ImportExportTelbebexClub
 
                     Dim sendPartnersSalesToClubSystem As New SendPartnersSalesToClubSystem(dtPartners)
                     If sendPartnersSalesToClubSystem.InitTable = True Then
-                        If sendPartnersSalesToClubSystem.Send = True Then
+                        If sendPartnersSalesToClubSystem.SendPartnerSalesToClub = True Then
                             If sendPartnersSalesToClubSystem.OperationsSentToTelbebexClub = 1 Then
                                 ServerMessage = String.Format(strSentXOperationToTelbebexClub, CStr(sendPartnersSalesToClubSystem.OperationsSentToTelbebexClub))
                             Else

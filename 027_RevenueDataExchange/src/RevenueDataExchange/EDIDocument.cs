@@ -833,6 +833,8 @@ namespace RevenueDataExchange
       settings.Encoding = Encoding.UTF8;
       settings.Indent = true;
       settings.IndentChars = "\t";
+      // Windows line ends also under Mono: the sender drops the first 40 characters, the XML declaration and its CR LF.
+      settings.NewLineChars = "\r\n";
       // The file name combines the type, the local time stamp and the number. For example, type
       // "Invoice" and number 42 give "Invoice_2020_01_31_235959_42.xml", shown here with an
       // illustrative time. Two exports of the same number within one second would share a name.

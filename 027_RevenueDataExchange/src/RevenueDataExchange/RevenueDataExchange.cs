@@ -12,7 +12,6 @@ using System.Xml.Serialization;
 using Invoices;
 using System.Reflection;
 using WayBill;
-using DatabaseLibrary;
 using Ionic.Zip;
 namespace RevenueDataExchange
 {

@@ -1,0 +1,180 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Xml.Linq;
+using JalreTia;
+using Xunit;
+
+namespace Exchange.Tests
+{
+    /// <summary>016 getti Export, 017 EDI ZALVIVIA, 018 EDI Disco.</summary>
+    [Collection("Exchange")]
+    public class FileExchangeTests
+    {
+        private readonly ExchangeFixture fx;
+        public FileExchangeTests(ExchangeFixture fx) { this.fx = fx; }
+
+        private static string Uniq() { return Guid.NewGuid().ToString("N").Substring(0, 6); }
+
+        [Fact]
+        public void Getti_SendsThePurchaseListAndItsControlFileToTheService()
+        {
+            int port = fx.Web;
+            string card = "700665" + DateTime.Now.Ticks.ToString().Substring(8);
+            int acct = Data.Sale(Data.Partner("G" + Uniq(), card: card), 2, 5.5, 3, 1.8);
+            var server = ExchangeFixture.NewServer("getti Export", s =>
+            {
+                s.Interface = Interfaces.HTTP;
+                s.HTTPAddress = "http://127.0.0.1:" + port + "/getti/";
+                s.GlobalExchangeFolder = Path.Combine(fx.Work, "getti");
+                s.PartnerIDField = PartnerIDFields.CardNumber;
+                s.GoodsIDField = GoodIDFields.Code;
+                s.StringOption0 = "TECH7";
+                s.BoolOption0 = true;
+                s.StartTypeSendData = StartTypes.Automatic;
+                s.StartTypeGetData = StartTypes.Manual_Only;
+            });
+
+            ExchangeFixture.RunOnce(server);
+
+            string kept = Path.Combine(fx.Work, "web", "getti");
+            XDocument list = Directory.GetFiles(kept, "sendFile_*.xml").Select(XDocument.Load)
+                .Single(d => d.Descendants("GettiId").Any(g => g.Value == card));
+            XElement purchase = list.Descendants("GettiId").First(g => g.Value == card).Parent;
+            Assert.Equal(acct.ToString(), purchase.Element("ExternalId").Value);
+            Assert.Equal(new[] { "1001", "1002" }, purchase.Descendants("Item").Select(i => i.Element("ExternalId").Value));
+            Assert.Equal(new[] { "2", "3" }, purchase.Descendants("Qty").Select(q => q.Value.TrimEnd('0').TrimEnd('.')));
+            Assert.NotEmpty(Directory.GetFiles(kept, "sendControlFile_*.xml"));
+            Assert.StartsWith("ProcessedGetti", Data.Note(acct));
+            Assert.StartsWith("OK TECH7", server.ServerMessage);
+        }
+        [Fact]
+        public void Getti_OverSftp_PutsThePurchaseListOnTheServer()
+        {
+            int port = fx.Sftp;
+            string card = "700665" + DateTime.Now.Ticks.ToString().Substring(7);
+            int acct = Data.Sale(Data.Partner("S" + Uniq(), card: card), 1, 5.5, 4, 1.8);
+            var server = ExchangeFixture.NewServer("getti Export", s =>
+            {
+                s.Interface = Interfaces.FTP;
+                s.FTPServerAddress = "127.0.0.1";
+                s.FTPServerPort = port.ToString();
+                s.UserLogin = "ucsftp";
+                s.UserPassword = "ucsecret";
+                s.PartnerIDField = PartnerIDFields.CardNumber;
+                s.GoodsIDField = GoodIDFields.Code;
+                s.StartTypeSendData = StartTypes.Automatic;
+                s.StartTypeGetData = StartTypes.Manual_Only;
+            });
+
+            ExchangeFixture.RunOnce(server);
+
+            XDocument list = Directory.GetFiles("/home/ucsftp", "PurchaseList_*.xml").Select(XDocument.Load)
+                .Single(d => d.Descendants("GettiId").Any(g => g.Value == card));
+            XElement purchase = list.Descendants("GettiId").First(g => g.Value == card).Parent;
+            Assert.Equal(acct.ToString(), purchase.Element("ExternalId").Value);
+            Assert.Equal(new[] { "1001", "1002" }, purchase.Descendants("Item").Select(i => i.Element("ExternalId").Value));
+            Assert.StartsWith("ProcessedGetti", Data.Note(acct));
+        }
+
+        [Fact]
+        public void EdiZalvivia_MailsTheInvoicesAsItsSemicolonFile()
+        {
+            int port = fx.Smtp;
+            string code = "Z" + Uniq();
+            int partner = Data.Partner(code, bulstat: "204" + Uniq());
+            int acct1 = Data.Sale(partner, 2, 5.5, 3, 1.8), acct2 = Data.Sale(partner, 1, 6, 1, 2);
+            Data.Invoice(acct1, "91" + acct1);
+            Data.Invoice(acct2, "91" + acct2);
+            var server = ExchangeFixture.NewServer("Import/Export EDI ZALVIVIA", s =>
+            {
+                s.Interface = Interfaces.MailExchange;
+                s.GlobalExchangeFolder = Path.Combine(fx.Work, "zalvivia");
+                s.HTTPAddress = "127.0.0.1";
+                s.HTTPPort = port;
+                s.MailFrom = "uc@example.com";
+                s.MailTo = "edi@example.com";
+                s.StartTypeSendData = StartTypes.Now;
+                s.StartTypeGetData = StartTypes.NotStart;
+            });
+
+            ExchangeFixture.RunOnce(server);
+
+            string id = Path.GetFileNameWithoutExtension(Directory.GetFiles(Path.Combine(fx.Work, "zalvivia", "OUT"), "Invoice*.csv").Single()).Substring(7);
+            string mail = Directory.GetFiles(Path.Combine(fx.Work, "mail", "new")).Select(File.ReadAllText).Single(m => m.Contains("TO=ZALVIVIA DSN=INVOIC ID=" + id));
+            string[] lines = Mime.Attachment(mail, "Invoice" + id + ".csv").Split(new[] { "\r\n", "\n" }, StringSplitOptions.RemoveEmptyEntries);
+            Assert.StartsWith("CONTRL;" + id + ";SF;PL;INVOIC;", lines[0]);
+            Assert.StartsWith("TRAILR;" + id + ";", lines.Last());
+            int at = Array.FindIndex(lines, l => l.StartsWith("INVOIC;91" + acct1 + ";"));
+            Assert.Contains(";" + code + ";Shop " + code + ";", lines[at]);
+            Assert.StartsWith("LIN;1;1001;3800000000011;Coffee 250 g;pcs;2;5.50;", lines[at + 1]);
+            Assert.StartsWith("LIN;2;1002;3800000000028;Tea 100 g;pcs;3;1.80;", lines[at + 2]);
+            Assert.Equal("MOA;2;16.40;", lines[at + 3]);
+            Assert.Contains(lines, l => l.StartsWith("INVOIC;91" + acct2 + ";"));
+            Assert.StartsWith("INVOICED " + id + ";", Data.Note(acct1));
+            Assert.StartsWith("INVOICED " + id + ";", Data.Note(acct2));
+            Assert.True(File.Exists(Path.Combine(GlobalData.AppWorkingFolder, "XMLDatabaseZALVIVIA", "INVOICE" + id + ".csv")));
+        }
+
+        private DeviceServer Disco(string folder, bool send)
+        {
+            return ExchangeFixture.NewServer("Import/Export EDI Disco", s =>
+            {
+                s.Interface = Interfaces.Database;
+                s.GlobalExchangeFolder = folder;
+                s.GoodsIDField = GoodIDFields.Code;
+                s.PartnerIDField = PartnerIDFields.Code;
+                s.ServerObject = "Main store";
+                s.StartDate = DateTime.Today;
+                s.EndDate = DateTime.Today;
+                s.StartTypeSendData = send ? StartTypes.Immediately : StartTypes.Off;
+                s.StartTypeGetData = send ? StartTypes.Off : StartTypes.Immediately;
+            });
+        }
+
+        [Fact]
+        public void EdiDisco_WritesTheSalesAndStockFiles()
+        {
+            string code = "D" + Uniq(), folder = Path.Combine(fx.Work, "disco" + Uniq());
+            int acct = Data.Sale(Data.Partner(code), 2, 5.5, 3, 1.8);
+            Data.Invoice(acct, "77" + acct);
+            double stock = Convert.ToDouble(Data.WH.dbApp.ExecuteScalar("SELECT SUM(Qtty) FROM store WHERE GoodID = 1 AND ObjectID = 1"));
+
+            ExchangeFixture.RunOnce(Disco(folder, true));
+
+            XDocument sales = XDocument.Load(Directory.GetFiles(Path.Combine(folder, "OUT"), "Sales_*.xml").Single());
+            XElement doc = sales.Root.Elements("SalesDocument").Single(d => d.Element("InvoiceNumber").Value == "77" + acct);
+            Assert.Equal(code, doc.Element("CustomerCode").Value);
+            var lines = sales.Root.Elements("SalesDocumentLine").Where(l => l.Element("InvoiceNumber").Value == "77" + acct).ToList();
+            Assert.Equal(new[] { "1001", "1002" }, lines.Select(l => l.Element("DistributorItemCode").Value));
+            Assert.Equal(new[] { "2", "3" }, lines.Select(l => l.Element("DistributorQuantity").Value));
+            XDocument stockFile = XDocument.Load(Directory.GetFiles(Path.Combine(folder, "OUT"), "Stock_*.xml").Single());
+            Assert.Equal(stock.ToString(System.Globalization.CultureInfo.InvariantCulture),
+                         stockFile.Root.Elements("StockLine").Single(l => l.Element("ItemCode").Value == "1001").Element("Quantity").Value);
+            Assert.NotEmpty(Directory.GetFiles(Path.Combine(folder, "ARCHIVE", "OUT"), "*.zip"));
+        }
+
+        [Fact]
+        public void EdiDisco_TurnsTheOrdersFileIntoOrders()
+        {
+            string code = "O" + Uniq(), folder = Path.Combine(fx.Work, "disco" + Uniq()), name = "orders" + Uniq();
+            int partner = Data.Partner(code);
+            Directory.CreateDirectory(Path.Combine(folder, "IN"));
+            File.WriteAllText(Path.Combine(folder, "IN", name + ".xml"),
+                "<ReceiveOrders><Order><OrderNumber>PO-1</OrderNumber><CustomerCode>" + code + "</CustomerCode><OrderDate>2026-01-02</OrderDate></Order>" +
+                "<OrderLines><OrderNumber>PO-1</OrderNumber><OrderLineNumber>10</OrderLineNumber><SKUCode>1001</SKUCode><Quantity>4</Quantity><Promotion>0</Promotion></OrderLines>" +
+                "<OrderLines><OrderNumber>PO-1</OrderNumber><OrderLineNumber>20</OrderLineNumber><SKUCode>1002</SKUCode><Quantity>6</Quantity><Promotion>1</Promotion></OrderLines>" +
+                "</ReceiveOrders>");
+
+            ExchangeFixture.RunOnce(Disco(folder, false));
+
+            var rows = Data.WH.dbApp.ExecuteDataset("SELECT GoodID, Qtty, PartnerID FROM operations WHERE OperType = 19 AND Note = ? ORDER BY GoodID", name + "|PO-1").Tables[0];
+            Assert.Equal(2, rows.Rows.Count);
+            Assert.Equal(4.0, Convert.ToDouble(rows.Rows[0]["Qtty"]));
+            Assert.Equal(6.0, Convert.ToDouble(rows.Rows[1]["Qtty"]));
+            Assert.Equal(partner, Convert.ToInt32(rows.Rows[0]["PartnerID"]));
+            Assert.Empty(Directory.GetFiles(Path.Combine(folder, "IN")));
+            Assert.True(File.Exists(Path.Combine(GlobalData.AppWorkingFolder, "XMLDatabaseDisco", name + ".xml")));
+        }
+    }
+}

@@ -1,0 +1,107 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Xml.Linq;
+using JalreTia;
+using Xunit;
+
+namespace Exchange.Tests
+{
+    /// <summary>019: BeldaTix (Hellenic FTP) and IxtaRo (Hellenic, folders).</summary>
+    [Collection("Exchange")]
+    public class HellenicTests
+    {
+        private readonly ExchangeFixture fx;
+        public HellenicTests(ExchangeFixture fx) { this.fx = fx; }
+
+        private static string Uniq() { return Guid.NewGuid().ToString("N").Substring(0, 6); }
+
+        [Fact]
+        public void BeldaTix_UploadsTheSalesPayloadOverFtps()
+        {
+            int port = fx.Ftps;
+            string code = "H" + Uniq();
+            int acct = Data.Sale(Data.Partner(code), 2, 5.5, 3, 1.8);
+            var server = ExchangeFixture.NewServer("Import/Export ERP Hellenic FTP", s =>
+            {
+                s.Interface = Interfaces.FTP;
+                s.FTPServerAddress = "127.0.0.1";
+                s.FTPServerPort = port.ToString();
+                s.UserLogin = "ucftp";
+                s.UserPassword = "ucsecret";
+                s.StringOption0 = "hellenic";
+                s.PartnerIDField = PartnerIDFields.Code;
+                s.GoodsIDField = GoodIDFields.Code;
+                s.StartDate = DateTime.Today.AddDays(-1);
+                s.EndDate = DateTime.Today.AddDays(1);
+                s.StartTypeSendData = StartTypes.Operation;
+                s.StartTypeGetData = StartTypes.UtilityStart;
+            });
+
+            ExchangeFixture.RunOnce(server);
+
+            string remote = Path.Combine(fx.Work, "ftps", "home", "hellenic", "1");
+            XDocument payload = Directory.GetFiles(remote, "1_*.xml").Select(XDocument.Load)
+                .Single(d => d.Descendants("InvoiceNumber").Any(i => i.Value == acct.ToString()));
+            XElement sale = payload.Descendants("InvoiceNumber").Single(i => i.Value == acct.ToString()).Parent;
+            Assert.Equal(code, sale.Element("OutletNumber").Value);
+            Assert.Equal(new[] { "1001:2", "1002:3" }, sale.Elements("TransactionDetails").Select(d => d.Element("ProductNumber").Value + ":" + d.Element("Quantity").Value));
+            Assert.Contains(payload.Descendants("OutletEntry"), o => o.Element("DeliverTo").Element("OutletNumber").Value == code);
+            Assert.Equal("1", payload.Root.Attribute("WholesalerID").Value);
+            Assert.Empty(Directory.GetFiles(Path.Combine(GlobalData.AppWorkingFolder, "Exchange", "OUT"), "*.xml"));
+        }
+
+        private DeviceServer IxtaRo(string folder, bool send, string store = "")
+        {
+            return ExchangeFixture.NewServer("Import/Export ERP Hellenic", s =>
+            {
+                s.Interface = Interfaces.loServer;
+                s.GlobalExchangeFolder = folder;
+                s.PartnerIDField = PartnerIDFields.Code;
+                s.GoodsIDField = GoodIDFields.Code;
+                s.ServerObject = store;
+                s.StartTypeSendData = send ? StartTypes.sdtAppStart : StartTypes.sdtNever;
+                s.StartTypeGetData = send ? StartTypes.sdtNever : StartTypes.sdtAppStart;
+            });
+        }
+
+        [Fact]
+        public void IxtaRo_WritesSalesGoodsAndCustomersFiles()
+        {
+            string code = "X" + Uniq(), folder = Path.Combine(fx.Work, "ixtaro" + Uniq());
+            int store = Data.Object("ST" + Uniq() + "0000", "Store " + code);
+            int acct = Data.Sale(Data.Partner(code), 2, 5.5, 3, 1.8, store);
+            var server = IxtaRo(folder, true);
+
+            ExchangeFixture.RunOnce(server);
+
+            string sales = Directory.GetFiles(Path.Combine(folder, "OUT"), server.ServerName + "_SALES_*.xml").Single();
+            var entries = XDocument.Load(sales).Root.Elements("ENTRY").Where(e => e.Element("DOCUMENT_SEQUENCE").Value == acct.ToString()).ToList();
+            Assert.Equal(new[] { "1001", "1002" }, entries.Select(e => e.Element("WS_TRA_NUM").Value).OrderBy(c => c));
+            Assert.All(entries, e => Assert.Equal(code, e.Element("WS_OUTLET").Value));
+            Assert.Contains(code, File.ReadAllText(Directory.GetFiles(Path.Combine(folder, "OUT"), server.ServerName + "_CUSTOMERS_*.xml").Single()));
+            Assert.Contains("Coffee 250 g", File.ReadAllText(Directory.GetFiles(Path.Combine(folder, "OUT"), server.ServerName + "_PRODUCTS_*.xml").Single()));
+            Assert.StartsWith("ProcessedHellenic", Data.Note(acct));
+            Assert.True(File.Exists(Path.Combine(folder, "ARCHIVE", "OUT", Path.GetFileName(sales))));
+        }
+
+        [Fact]
+        public void IxtaRo_TurnsTheOrderFileIntoAnOrder()
+        {
+            string code = "Y" + Uniq(), folder = Path.Combine(fx.Work, "ixtaro" + Uniq()), order = "SO" + Uniq();
+            int partner = Data.Partner(code);
+            Directory.CreateDirectory(Path.Combine(folder, "IN"));
+            File.WriteAllText(Path.Combine(folder, "IN", "orders.xml"),
+                "<ORDERS><ORDER><TRANUM>" + order + "</TRANUM><DELDAT>2026-12-20</DELDAT><ACTGRINUM>1</ACTGRINUM><WS_OUTLET_NUMBER>" + code + "</WS_OUTLET_NUMBER></ORDER>" +
+                "<DETAIL><TRANUM>" + order + "</TRANUM><UNI>4</UNI><SUU>0</SUU><WS_ART_NUM>1001</WS_ART_NUM></DETAIL>" +
+                "<DETAIL><TRANUM>" + order + "</TRANUM><UNI>6</UNI><SUU>0</SUU><WS_ART_NUM>1002</WS_ART_NUM></DETAIL></ORDERS>");
+
+            ExchangeFixture.RunOnce(IxtaRo(folder, false, "Main store"));
+
+            var rows = Data.WH.dbApp.ExecuteDataset("SELECT GoodID, Qtty, PartnerID FROM operations WHERE OperType = 19 AND Note = ? ORDER BY GoodID", "Electronic Order " + order).Tables[0];
+            Assert.Equal(new[] { "1:4", "2:6" }, rows.Rows.Cast<System.Data.DataRow>().Select(r => r["GoodID"] + ":" + Convert.ToDouble(r["Qtty"])));
+            Assert.Equal(partner, Convert.ToInt32(rows.Rows[0]["PartnerID"]));
+            Assert.Empty(Directory.GetFiles(Path.Combine(folder, "IN")));
+        }
+    }
+}
