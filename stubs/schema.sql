@@ -430,3 +430,10 @@ INSERT INTO `Goods` (`ID`, `Code`, `BarCode1`, `BarCode2`, `BarCode3`, `Catalog1
   (2, '1002', '3800000000028', '', '', '', '', '', 'Tea 100 g', 'Tea 100 g', 'pcs', 'pcs', 1, 1.10, 1.80, 2.00, 0, 0, 0, 0, 0, 0,
    0, 0, 0, 0, '', 0, 0, 1, -1, 1, 0);
 INSERT INTO `Store` (`ObjectID`, `GoodID`, `Qtty`, `Price`, `Lot`, `LotID`, `LotOrder`) VALUES (1, 1, 100, 4.20, ' ', 1, 1), (1, 2, 100, 1.10, ' ', 1, 1);
+-- 035 (alcohol declarations): the outlets table its StartWorking creates on SQL Server when missing.
+CREATE TABLE `ObjectsAlko` (
+  `ID` INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  `ObjectID` INT NOT NULL,
+  `Address` VARCHAR(511) NOT NULL,
+  `KPP` VARCHAR(255) NOT NULL
+);

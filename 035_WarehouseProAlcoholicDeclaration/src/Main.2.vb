@@ -88,11 +88,12 @@ Partial Public Class Main
 
         ReadMyInfo()
 
-        ' The first installed printer is dropped from the list before a selection is made.
+        ' The first installed printer is dropped from the list before a selection is made; with no
+        ' printer left nothing is selected.
         If ComboPrinters.Items.Count > 0 Then
             ComboPrinters.Items.RemoveAt(0)
         End If
-        ComboPrinters.SelectedIndex = 0
+        If ComboPrinters.Items.Count > 0 Then ComboPrinters.SelectedIndex = 0
 
     End Sub
 

@@ -2,7 +2,6 @@ Imports VB = Microsoft.VisualBasic
 Imports System.Xml
 Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.Shared
-Imports CrystalDecisions
 Imports System.Data.OleDb
 Imports PlugIn
 Imports System.Threading

@@ -255,15 +255,15 @@ Public Class WarehouseProFileScheduler
     End Sub
 
     ''' <summary>
-    ''' Zips every file in the exchange folder that matches StringOption0 as given. This mask does
-    ''' not fall back to *.*. Only the top level is searched, so ARCHIVE contents are not included.
+    ''' Zips every file in the exchange folder that matches StringOption0, falling back to *.* as
+    ''' WorkWithFiles does. Only the top level is searched, so ARCHIVE contents are not included.
     ''' The archive is written into the exchange folder itself.
     ''' </summary>
     Private Sub MakeArchive(ByVal folderToArchive As String, Optional ByVal Download As String = "")
         Dim fn As String = ""
         Using zip1 As ZipFile = New ZipFile()
             AddHandler zip1.SaveProgress, AddressOf zip_SaveProgress
-            For Each file As String In Directory.GetFiles(GlobalExchangeFolder, StringOption0)
+            For Each file As String In Directory.GetFiles(GlobalExchangeFolder, If(Len(StringOption0) > 1, StringOption0, "*.*"))
                 fn = Path.GetFileName(file)
                 Dim e As ZipEntry = zip1.AddFile(GlobalExchangeFolder + "\" + fn)
                 ' Stores each entry at the root of the archive under its bare file name, without
@@ -297,8 +297,8 @@ Public Class WarehouseProFileScheduler
         ' a download the archive itself is moved to ARCHIVE.
         If Download = "" Then
             Dim f As String
-            For Each f In Directory.GetFiles(GlobalExchangeFolder, StringOption0)
-                File.Delete(f)
+            For Each f In Directory.GetFiles(GlobalExchangeFolder, If(Len(StringOption0) > 1, StringOption0, "*.*"))
+                If Path.GetFileName(f) <> Path.GetFileName(ZipFile) Then File.Delete(f)
             Next
         Else
             BackupFile(ZipFile)
@@ -343,7 +343,7 @@ Public Class WarehouseProFileScheduler
                 If f.Contains("status") Then
                 Else
                     Try
-                        File.Delete(GlobalExchangeFolder + "\" + f)
+                        File.Delete(f)
                     Catch
                     End Try
                 End If
@@ -362,6 +362,13 @@ Public Class WarehouseProFileScheduler
         Dim baseFull As String = Path.GetFullPath(GlobalExchangeFolder + "\")
         Dim candidateFull As String = Path.GetFullPath(candidate)
         Return candidateFull.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>
+    ''' The FTP address with FTPServerPort after it when that is set.
+    ''' </summary>
+    Private Function FtpHost() As String
+        Return FTPServerAddress + If(String.IsNullOrEmpty(FTPServerPort), "", ":" + FTPServerPort)
     End Function
 
     ''' <summary>
@@ -420,7 +427,7 @@ Public Class WarehouseProFileScheduler
                 Dim f As String
                 For Each f In filesList
                     Try
-                        System.IO.File.Delete(GlobalExchangeFolder + "\" + f)
+                        System.IO.File.Delete(f)
                     Catch
                     End Try
                 Next f
@@ -450,6 +457,8 @@ Public Class WarehouseProFileScheduler
                 myMail.From = New MailAddress(MailFrom)
                 myMail.To.Add(New MailAddress(MailTo))
                 myMail.Subject = "Send from file scheduler - " + Now.ToString("dd.MM.yyyy")
+                ' Mono's SmtpClient fails on a message whose Body is null; an empty body sends the same files.
+                myMail.Body = ""
                 For Each f As String In fileNames
                     ' Every attachment is declared as text/plain, whatever the file type.
                     Dim attachment As New System.Net.Mail.Attachment(f, "text/plain")
@@ -480,7 +489,7 @@ Public Class WarehouseProFileScheduler
                     If (OptionList = "Upload" + ";" Or OptionList = "" Or OptionList = " ") Then
                         For Each f As String In fileNames
                             'Запись в папку
-                            Dim request As FtpWebRequest = DirectCast(WebRequest.Create("ftp://" + FTPServerAddress + "/" + Path.GetFileName(f)), FtpWebRequest)
+                            Dim request As FtpWebRequest = DirectCast(WebRequest.Create("ftp://" + FtpHost() + "/" + Path.GetFileName(f)), FtpWebRequest)
                             request.Credentials = New NetworkCredential(UserLogin, UserPassword)
                             request.Method = WebRequestMethods.Ftp.UploadFile
                             ' BoolOption1 selects active mode, so True means UsePassive = False.
@@ -510,7 +519,7 @@ Public Class WarehouseProFileScheduler
                     ' is up to that server.
                     If (OptionList = "Download" + ";") Then
                         'Запрос списка файлов
-                        Dim requestDirectoryInfo As FtpWebRequest = DirectCast(WebRequest.Create("ftp://" + FTPServerAddress + "/" + Path.GetFileName(strMask)), FtpWebRequest)
+                        Dim requestDirectoryInfo As FtpWebRequest = DirectCast(WebRequest.Create("ftp://" + FtpHost() + "/" + Path.GetFileName(strMask)), FtpWebRequest)
                         requestDirectoryInfo.Method = WebRequestMethods.Ftp.ListDirectory
                         requestDirectoryInfo.Credentials = New NetworkCredential(UserLogin, UserPassword)
                         Dim responseDirectoryInfo As FtpWebResponse = DirectCast(requestDirectoryInfo.GetResponse(), FtpWebResponse)
@@ -539,7 +548,7 @@ Public Class WarehouseProFileScheduler
                             ' FileMode.Create replaces any local file of the same name.
                             Dim writer As FileStream = New FileStream(localPath, FileMode.Create)
 
-                            requestFile = DirectCast(FtpWebRequest.Create(New Uri("ftp://" + FTPServerAddress + "/" + f)), FtpWebRequest)
+                            requestFile = DirectCast(FtpWebRequest.Create(New Uri("ftp://" + FtpHost() + "/" + f)), FtpWebRequest)
                             requestFile.Method = WebRequestMethods.Ftp.DownloadFile
                             requestFile.UseBinary = True
                             requestFile.Credentials = New NetworkCredential(UserLogin, UserPassword)
@@ -570,7 +579,7 @@ Public Class WarehouseProFileScheduler
                             ' The server copy is deleted only after the local file has been fully
                             ' written and closed. A download that throws jumps to the catch and
                             ' leaves the remaining server files in place.
-                            requestFile = DirectCast(WebRequest.Create("ftp://" + FTPServerAddress + "/" + f), FtpWebRequest)
+                            requestFile = DirectCast(WebRequest.Create("ftp://" + FtpHost() + "/" + f), FtpWebRequest)
                             requestFile.Method = WebRequestMethods.Ftp.DeleteFile
                             requestFile.Credentials = New NetworkCredential(UserLogin, UserPassword)
 

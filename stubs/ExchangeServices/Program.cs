@@ -89,7 +89,9 @@ namespace ExchangeServices
                 case "update_ser_user": result = R(action, "true"); break;
                 case "chek_service_user": result = R(action, "true", "un_id", "101", "s_user_id", "201"); break;
                 case "chek": result = R(action, "true", "user_id", "201", "sua", "101"); break;
-                case "get_un_id_from_tin": result = R(action, (1000 + arg("tin").Length).ToString(), "name", "Partner " + arg("tin")); break;
+                case "get_un_id_from_tin": // the tin's digits stand for the taxpayer's number
+                    int un; int.TryParse(System.Text.RegularExpressions.Regex.Replace(arg("tin"), "\\D", ""), out un);
+                    result = R(action, un.ToString(), "name", "Partner " + arg("tin")); break;
                 case "get_ser_users":
                 case "get_ser_users_notes":
                     result = R(action, Table(), action == "get_ser_users" ? "user_id" : null, "201"); break;
@@ -101,17 +103,27 @@ namespace ExchangeServices
                     result = R(action, "true", "id", n.ToString()); break;
                 case "save_waybill":
                     Keep(action, n, arg("waybill"));
-                    result = R(action, "<RESULT><STATUS>0</STATUS><ID>" + n + "</ID></RESULT>"); break;
-                case "get_service_users": result = R(action, "<ServiceUsers><ServiceUser><USER_NAME>" + arg("user_name") + "</USER_NAME></ServiceUser></ServiceUsers>"); break;
+                    result = R(action, NoNs("<RESULT><STATUS>0</STATUS><ID>" + n + "</ID></RESULT>")); break;
+                case "get_service_users": result = R(action, NoNs("<ServiceUsers><ServiceUser><USER_NAME>" + arg("user_name") + "</USER_NAME></ServiceUser></ServiceUsers>")); break;
                 case "get_buyer_waybills":
-                    result = R(action, string.Concat(Buyer().Select(d => "<WAYBILL><ID>" + d["WAYBILL"]["ID"].InnerText + "</ID></WAYBILL>")));
+                    result = R(action, NoNs("<WAYBILL_LIST>" + string.Concat(Buyer().Select(d => "<WAYBILL><ID>" + d["x"]["WAYBILL"]["ID"].InnerText + "</ID></WAYBILL>")) + "</WAYBILL_LIST>"));
                     break;
                 case "get_waybill":
-                    result = R(action, Buyer().Where(d => d["WAYBILL"]["ID"].InnerText == arg("waybill_id")).Select(d => d.DocumentElement.InnerXml).FirstOrDefault() ?? "");
+                    result = R(action, Buyer().Where(d => d["x"]["WAYBILL"]["ID"].InnerText == arg("waybill_id")).Select(d => NoNs(d["x"].InnerXml)).FirstOrDefault() ?? "");
                     break;
                 default: Send(ctx, 500, "text/plain", "unknown action " + action); return;
             }
             Send(ctx, 200, "text/xml; charset=utf-8", "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"><soap:Body>" + result + "</soap:Body></soap:Envelope>");
+        }
+
+        // An XmlNode result's elements are in no namespace, as the services send them.
+        static string NoNs(string fragment)
+        {
+            var d = new XmlDocument();
+            d.LoadXml("<x>" + fragment + "</x>");
+            foreach (XmlNode e in d.DocumentElement.ChildNodes)
+                if (e is XmlElement) ((XmlElement)e).SetAttribute("xmlns", "");
+            return d.DocumentElement.InnerXml;
         }
 
         static void Keep(string action, int n, string xml)
@@ -136,9 +148,14 @@ namespace ExchangeServices
             t.Columns.Add("ID", typeof(int));
             t.Rows.Add(201);
             var sb = new StringBuilder();
-            using (var w = XmlWriter.Create(sb, new XmlWriterSettings { OmitXmlDeclaration = true, ConformanceLevel = ConformanceLevel.Fragment }))
+            using (var w = XmlWriter.Create(sb, new XmlWriterSettings { OmitXmlDeclaration = true }))
+            {
+                w.WriteStartElement("r");
                 ((System.Xml.Serialization.IXmlSerializable)t).WriteXml(w);
-            return sb.ToString();
+                w.WriteEndElement();
+            }
+            string r = sb.ToString();
+            return r.Substring(3, r.Length - 7);
         }
 
         static string R(string action, string result, params string[] outs)

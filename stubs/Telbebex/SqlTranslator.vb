@@ -41,6 +41,15 @@ Namespace Telbebex.Data
         Public Shared Function Translate(sql As String, ByRef paramCount As Integer) As String
             ' SQL Server's switches before an INSERT of explicit IDs (037): MariaDB needs neither.
             sql = Regex.Replace(sql, "\bALTER\s+TABLE\s+\S+\s+NOCHECK\s+CONSTRAINT\s+ALL\b|\bSET\s+IDENTITY_INSERT\s+\S+\s+(ON|OFF)\b", "", RegexOptions.IgnoreCase)
+            ' A batch that copies rows aside with SELECT * INTO (025 OpenCartImport), one statement a line:
+            ' the lines become ;-separated statements and SELECT * INTO t FROM -> CREATE TABLE t SELECT * FROM.
+            If Regex.IsMatch(sql, "\bSELECT\s+\*\s+INTO\s+\w+\s+FROM\b", RegexOptions.IgnoreCase) Then
+                Dim lines As New List(Of String)
+                For Each line As String In sql.Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+                    If line.Trim() <> "" Then lines.Add(line.Trim())
+                Next
+                sql = Regex.Replace(String.Join(";" & ControlChars.Lf, lines), "\bSELECT\s+\*\s+INTO\s+(\w+)\s+FROM\b", "CREATE TABLE $1 SELECT * FROM", RegexOptions.IgnoreCase)
+            End If
             ' A table made when missing (020): IF NOT EXISTS (SELECT .. sysobjects ..) CREATE TABLE .. [int] IDENTITY(1,1) ..
             ' PRIMARY KEY CLUSTERED (..) WITH (..) ON [PRIMARY]) ON [PRIMARY] -> CREATE TABLE IF NOT EXISTS .. int AUTO_INCREMENT ..
             If Regex.IsMatch(sql, "^\s*IF\s+NOT\s+EXISTS\s*\(\s*SELECT\s+\*\s+FROM\s+sysobjects\b[^)]*\)\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase) Then

@@ -21,6 +21,7 @@ import os
 import re
 import select
 import sys
+import time
 
 SOH, STX, ETX, EOT, ENQ, ETB, DLE = 1, 2, 3, 4, 5, 0x17, 0x10
 
@@ -40,7 +41,8 @@ class Register:
         for k, v in (("plu", {}), ("groups", []), ("sales", []), ("payments", {}), ("reports", []),
                      ("log", []), ("number", 1), ("date", "2026/12/15 12:00"), ("na", False)):
             self.st.setdefault(k, v)
-        self.stream = []          # frames still to send
+        self.units = []           # report frames still to send, then the closing EOTs
+        self.woken = False        # the first byte of units[0] is already sent
         self.await_hello = None   # report waiting for the second hello (RS)
 
     def save(self):
@@ -85,8 +87,7 @@ class Register:
                 return bytes([EOT])
             frames = self.report(cmd[:3])
             if self.st["na"]:
-                self.stream = frames
-                return self.stream.pop(0)
+                return self.start(frames)
             self.await_hello = frames
             return bytes([EOT])
         if text.startswith("M-M\x02"):
@@ -100,10 +101,21 @@ class Register:
                 self.st["log"].append({"record": rec})
         return bytes([EOT])
 
+    def start(self, frames):
+        self.units, self.woken = frames + [bytes([EOT, EOT])], False
+        return self.next_unit()
+
+    def next_unit(self):
+        if not self.units:
+            return bytes([EOT])
+        unit = self.units.pop(0)
+        unit, self.woken = (unit[1:] if self.woken else unit), False
+        return unit
+
     def hello(self, ident):
         if self.await_hello is not None:
-            self.stream, self.await_hello = self.await_hello, None
-            return self.stream.pop(0) if self.stream else bytes([EOT])
+            frames, self.await_hello = self.await_hello, None
+            return self.start(frames)
         self.st["log"].append({"hello": ident})
         return bytes([EOT])
 
@@ -118,12 +130,16 @@ def main():
             chunk = os.read(0, 4096)
             if not chunk:
                 break
+            if os.environ.get("UNIWELL_TRACE"):
+                with open(os.environ["UNIWELL_TRACE"], "a") as t:
+                    t.write("rx %r\n" % chunk)
             buf += chunk
         while buf:
-            out, b0 = None, buf[0]
+            out, b0, late = None, buf[0], False
             if b0 == EOT:
                 end = buf.find(bytes([ENQ]))
                 if end > 0:
+                    late = reg.await_hello is not None
                     out, buf = reg.hello(buf[1:end].decode("latin-1")), buf[end + 1:]
                 elif len(buf) > 1 or not ready:
                     buf = buf[1:]
@@ -138,17 +154,30 @@ def main():
                     break
                 end = min(ends)
                 out, buf = reg.packet(b0 == SOH, buf[1:end]), buf[end + 2:]
+                late = len(out) > 1
             elif b0 == DLE:
                 if len(buf) < 2:
                     break
                 buf = buf[2:]
-                out = reg.stream.pop(0) if reg.stream else bytes([EOT])
+                out = reg.next_unit()
+                late = True
             else:
                 buf = buf[1:]
                 out = b""
             reg.save()
             if out:
+                if os.environ.get("UNIWELL_TRACE"):
+                    with open(os.environ["UNIWELL_TRACE"], "a") as t:
+                        t.write("tx %r\n" % out)
                 os.write(1, out)
+                if late and reg.units:
+                    # After a report frame the plug-in reads once more; Mono's
+                    # SerialPort.ReadExisting then waits for a byte (where .NET's returns "") and
+                    # leaves it unread. The register therefore sends the first byte of what comes
+                    # next (the next frame's STX, or EOT) a moment later, unasked.
+                    time.sleep(0.15)
+                    os.write(1, reg.units[0][:1])
+                    reg.woken = True
 
 
 if __name__ == "__main__":

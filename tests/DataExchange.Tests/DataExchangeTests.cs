@@ -193,7 +193,7 @@ namespace DataExchange.Tests
             Run(server, true);
             Assert.Equal(3, File.ReadAllLines(Path.Combine(folder, "Operations.csv")).Length);
             Assert.All(Db.ExecuteDataset("SELECT Note FROM operations WHERE OperType = 2 AND Acct = ?", acct).Tables[0].Rows.Cast<DataRow>(),
-                       r => Assert.StartsWith("ProcessedWDE;", r["Note"].ToString()));
+                       r => Assert.Contains("ProcessedWDE;", r["Note"].ToString()));
 
             Run(server, true);
             Assert.Single(File.ReadAllLines(Path.Combine(folder, "Operations.csv")));

@@ -84,13 +84,15 @@ namespace Devices.Tests
         public static TestGoods NewGoods()
         {
             var g = new TestGoods();
-            lock (random) g.Stem = random.Next(100000, 999999).ToString();
+            // Every digit twice: the stem then leaves the XOR checksums of the frames that carry it
+            // (032) as they are, so a run never meets a checksum byte that is a control character.
+            lock (random) g.Stem = string.Concat(random.Next(1000, 9999).ToString().Select(c => new string(c, 2)));
             g.GroupCode = "DEV" + g.Stem;
             GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO goodsgroups (Code, Name) VALUES (?, ?)", g.GroupCode, g.GroupCode);
             g.GroupID = Convert.ToInt32(Query("SELECT ID FROM goodsgroups WHERE Code = ?", g.GroupCode).Rows[0][0]);
             for (int i = 0; i < 2; i++)
             {
-                string code = "46" + g.Stem + "0000" + (i + 1);
+                string code = "46" + g.Stem + "00" + (i + 1);
                 double price = i == 0 ? 12.5 : 3.2;
                 GlobalData.WHPro.dbApp.ExecuteNonQuery(
                     "INSERT INTO goods (Code, Name, Name2, BarCode1, BarCode2, BarCode3, GroupID, TaxGroup, PriceOut1, PriceOut2, Description, Measure1) VALUES (?,?,?,?,'','',?,1,?,?,?,'pcs')",
@@ -131,6 +133,7 @@ namespace Devices.Tests
     {
         private readonly Process socat, holder;
         private readonly string link;
+        private readonly Timer watchdog;
         public readonly string StateFile;
 
         public PtyDevice(string comName, string script, object state)
@@ -150,6 +153,17 @@ namespace Devices.Tests
             Assert.True(File.Exists(link), "socat made no " + comName);
             holder = Process.Start(new ProcessStartInfo("sh", "-c \"exec sleep 600 < '" + link + "'\"") { UseShellExecute = false });
             Thread.Sleep(300);
+            // Some of the plug-ins' port reads have no timeout: a register that falls silent is
+            // unplugged after two minutes, so that the read fails instead of hanging the run.
+            watchdog = new Timer(_ => Kill(), null, 120000, Timeout.Infinite);
+        }
+
+        private void Kill()
+        {
+            foreach (Process p in new[] { holder, socat })
+            {
+                try { if (!p.HasExited) p.Kill(); p.WaitForExit(3000); } catch (Exception) { }
+            }
         }
 
         public JObject State
@@ -166,10 +180,8 @@ namespace Devices.Tests
 
         public void Dispose()
         {
-            foreach (Process p in new[] { holder, socat })
-            {
-                try { if (!p.HasExited) p.Kill(); p.WaitForExit(3000); } catch (Exception) { }
-            }
+            watchdog.Dispose();
+            Kill();
             if (File.Exists(link)) File.Delete(link);
         }
     }

@@ -31,6 +31,13 @@ namespace Exchange.Tests
             GlobalData.UpdateProperty("Culture", "en-US");
         }
 
+        private Data.Good[] gettiGoods;
+        /// <summary>
+        /// The goods of the getti tests: made before the first getti job, because the plug-in reads the
+        /// goods' ID field once per process.
+        /// </summary>
+        public Data.Good[] GettiGoods { get { return gettiGoods ?? (gettiGoods = Data.Goods()); } }
+
         /// <summary>The web-service stand-in (stubs/ExchangeServices); its folder is Work/web.</summary>
         public int Web { get { return Start("web", p => Run("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ExchangeServices.exe") + " " + p + " " + Path.Combine(Work, "web"))); } }
         /// <summary>Debian's aiosmtpd, keeping mail in the maildir Work/mail.</summary>
@@ -126,6 +133,7 @@ namespace Exchange.Tests
         {
             foreach (var p in processes)
                 try { if (!p.HasExited) p.Kill(); } catch { }
+            try { Directory.Delete(Work, true); } catch { }
         }
     }
 

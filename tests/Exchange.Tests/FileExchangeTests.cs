@@ -19,9 +19,10 @@ namespace Exchange.Tests
         [Fact]
         public void Getti_SendsThePurchaseListAndItsControlFileToTheService()
         {
+            var g = fx.GettiGoods;
             int port = fx.Web;
             string card = "700665" + DateTime.Now.Ticks.ToString().Substring(8);
-            int acct = Data.Sale(Data.Partner("G" + Uniq(), card: card), 2, 5.5, 3, 1.8);
+            int acct = Data.Sale(Data.Partner("G" + Uniq(), card: card), g, 2, 5.5, 3, 1.8);
             var server = ExchangeFixture.NewServer("getti Export", s =>
             {
                 s.Interface = Interfaces.HTTP;
@@ -42,8 +43,8 @@ namespace Exchange.Tests
                 .Single(d => d.Descendants("GettiId").Any(g => g.Value == card));
             XElement purchase = list.Descendants("GettiId").First(g => g.Value == card).Parent;
             Assert.Equal(acct.ToString(), purchase.Element("ExternalId").Value);
-            Assert.Equal(new[] { "1001", "1002" }, purchase.Descendants("Item").Select(i => i.Element("ExternalId").Value));
-            Assert.Equal(new[] { "2", "3" }, purchase.Descendants("Qty").Select(q => q.Value.TrimEnd('0').TrimEnd('.')));
+            Assert.Equal(new[] { g[0].Code, g[1].Code }.OrderBy(x => x), purchase.Descendants("Item").Select(i => i.Element("ExternalId").Value).OrderBy(x => x));
+            Assert.Equal(new[] { "2", "3" }.OrderBy(x => x), purchase.Descendants("Qty").Select(q => q.Value.TrimEnd('0').TrimEnd('.')).OrderBy(x => x));
             Assert.NotEmpty(Directory.GetFiles(kept, "sendControlFile_*.xml"));
             Assert.StartsWith("ProcessedGetti", Data.Note(acct));
             Assert.StartsWith("OK TECH7", server.ServerMessage);
@@ -51,9 +52,10 @@ namespace Exchange.Tests
         [Fact]
         public void Getti_OverSftp_PutsThePurchaseListOnTheServer()
         {
+            var g = fx.GettiGoods;
             int port = fx.Sftp;
             string card = "700665" + DateTime.Now.Ticks.ToString().Substring(7);
-            int acct = Data.Sale(Data.Partner("S" + Uniq(), card: card), 1, 5.5, 4, 1.8);
+            int acct = Data.Sale(Data.Partner("S" + Uniq(), card: card), g, 1, 5.5, 4, 1.8);
             var server = ExchangeFixture.NewServer("getti Export", s =>
             {
                 s.Interface = Interfaces.FTP;
@@ -73,17 +75,18 @@ namespace Exchange.Tests
                 .Single(d => d.Descendants("GettiId").Any(g => g.Value == card));
             XElement purchase = list.Descendants("GettiId").First(g => g.Value == card).Parent;
             Assert.Equal(acct.ToString(), purchase.Element("ExternalId").Value);
-            Assert.Equal(new[] { "1001", "1002" }, purchase.Descendants("Item").Select(i => i.Element("ExternalId").Value));
+            Assert.Equal(new[] { g[0].Code, g[1].Code }.OrderBy(x => x), purchase.Descendants("Item").Select(i => i.Element("ExternalId").Value).OrderBy(x => x));
             Assert.StartsWith("ProcessedGetti", Data.Note(acct));
         }
 
         [Fact]
         public void EdiZalvivia_MailsTheInvoicesAsItsSemicolonFile()
         {
+            var g = Data.Goods();
             int port = fx.Smtp;
             string code = "Z" + Uniq();
             int partner = Data.Partner(code, bulstat: "204" + Uniq());
-            int acct1 = Data.Sale(partner, 2, 5.5, 3, 1.8), acct2 = Data.Sale(partner, 1, 6, 1, 2);
+            int acct1 = Data.Sale(partner, g, 2, 5.5, 3, 1.8), acct2 = Data.Sale(partner, g, 1, 6, 1, 2);
             Data.Invoice(acct1, "91" + acct1);
             Data.Invoice(acct2, "91" + acct2);
             var server = ExchangeFixture.NewServer("Import/Export EDI ZALVIVIA", s =>
@@ -107,8 +110,8 @@ namespace Exchange.Tests
             Assert.StartsWith("TRAILR;" + id + ";", lines.Last());
             int at = Array.FindIndex(lines, l => l.StartsWith("INVOIC;91" + acct1 + ";"));
             Assert.Contains(";" + code + ";Shop " + code + ";", lines[at]);
-            Assert.StartsWith("LIN;1;1001;3800000000011;Coffee 250 g;pcs;2;5.50;", lines[at + 1]);
-            Assert.StartsWith("LIN;2;1002;3800000000028;Tea 100 g;pcs;3;1.80;", lines[at + 2]);
+            Assert.StartsWith("LIN;1;" + g[0].Code + ";" + g[0].Bar + ";" + g[0].Name + ";pcs;2;5.50;", lines[at + 1]);
+            Assert.StartsWith("LIN;2;" + g[1].Code + ";" + g[1].Bar + ";" + g[1].Name + ";pcs;3;1.80;", lines[at + 2]);
             Assert.Equal("MOA;2;16.40;", lines[at + 3]);
             Assert.Contains(lines, l => l.StartsWith("INVOIC;91" + acct2 + ";"));
             Assert.StartsWith("INVOICED " + id + ";", Data.Note(acct1));
@@ -135,10 +138,11 @@ namespace Exchange.Tests
         [Fact]
         public void EdiDisco_WritesTheSalesAndStockFiles()
         {
+            var g = Data.Goods();
             string code = "D" + Uniq(), folder = Path.Combine(fx.Work, "disco" + Uniq());
-            int acct = Data.Sale(Data.Partner(code), 2, 5.5, 3, 1.8);
+            int acct = Data.Sale(Data.Partner(code), g, 2, 5.5, 3, 1.8);
             Data.Invoice(acct, "77" + acct);
-            double stock = Convert.ToDouble(Data.WH.dbApp.ExecuteScalar("SELECT SUM(Qtty) FROM store WHERE GoodID = 1 AND ObjectID = 1"));
+            double stock = Convert.ToDouble(Data.WH.dbApp.ExecuteScalar("SELECT COALESCE(SUM(Qtty), 0) FROM store WHERE GoodID = ? AND ObjectID = 1", g[0].ID));
 
             ExchangeFixture.RunOnce(Disco(folder, true));
 
@@ -146,24 +150,24 @@ namespace Exchange.Tests
             XElement doc = sales.Root.Elements("SalesDocument").Single(d => d.Element("InvoiceNumber").Value == "77" + acct);
             Assert.Equal(code, doc.Element("CustomerCode").Value);
             var lines = sales.Root.Elements("SalesDocumentLine").Where(l => l.Element("InvoiceNumber").Value == "77" + acct).ToList();
-            Assert.Equal(new[] { "1001", "1002" }, lines.Select(l => l.Element("DistributorItemCode").Value));
-            Assert.Equal(new[] { "2", "3" }, lines.Select(l => l.Element("DistributorQuantity").Value));
+            Assert.Equal(new[] { g[0].Code + ":2", g[1].Code + ":3" }.OrderBy(x => x), lines.Select(l => l.Element("DistributorItemCode").Value + ":" + l.Element("DistributorQuantity").Value).OrderBy(x => x));
             XDocument stockFile = XDocument.Load(Directory.GetFiles(Path.Combine(folder, "OUT"), "Stock_*.xml").Single());
             Assert.Equal(stock.ToString(System.Globalization.CultureInfo.InvariantCulture),
-                         stockFile.Root.Elements("StockLine").Single(l => l.Element("ItemCode").Value == "1001").Element("Quantity").Value);
+                         stockFile.Root.Elements("StockLine").Single(l => l.Element("ItemCode").Value == g[0].Code).Element("Quantity").Value);
             Assert.NotEmpty(Directory.GetFiles(Path.Combine(folder, "ARCHIVE", "OUT"), "*.zip"));
         }
 
         [Fact]
         public void EdiDisco_TurnsTheOrdersFileIntoOrders()
         {
+            var g = Data.Goods();
             string code = "O" + Uniq(), folder = Path.Combine(fx.Work, "disco" + Uniq()), name = "orders" + Uniq();
             int partner = Data.Partner(code);
             Directory.CreateDirectory(Path.Combine(folder, "IN"));
             File.WriteAllText(Path.Combine(folder, "IN", name + ".xml"),
                 "<ReceiveOrders><Order><OrderNumber>PO-1</OrderNumber><CustomerCode>" + code + "</CustomerCode><OrderDate>2026-01-02</OrderDate></Order>" +
-                "<OrderLines><OrderNumber>PO-1</OrderNumber><OrderLineNumber>10</OrderLineNumber><SKUCode>1001</SKUCode><Quantity>4</Quantity><Promotion>0</Promotion></OrderLines>" +
-                "<OrderLines><OrderNumber>PO-1</OrderNumber><OrderLineNumber>20</OrderLineNumber><SKUCode>1002</SKUCode><Quantity>6</Quantity><Promotion>1</Promotion></OrderLines>" +
+                "<OrderLines><OrderNumber>PO-1</OrderNumber><OrderLineNumber>10</OrderLineNumber><SKUCode>" + g[0].Code + "</SKUCode><Quantity>4</Quantity><Promotion>0</Promotion></OrderLines>" +
+                "<OrderLines><OrderNumber>PO-1</OrderNumber><OrderLineNumber>20</OrderLineNumber><SKUCode>" + g[1].Code + "</SKUCode><Quantity>6</Quantity><Promotion>1</Promotion></OrderLines>" +
                 "</ReceiveOrders>");
 
             ExchangeFixture.RunOnce(Disco(folder, false));

@@ -47,13 +47,13 @@ namespace RebuildStore.Tests
         private static Telbebex.Data.Database Db { get { return GlobalData.WHPro.dbApp; } }
 
         // The settings file as the settings window saves it: MySQL (2) on the test server, one object.
-        private static void Configure(int objectId, string databases)
+        private static void Configure(int objectId, string databases, int databaseType = 2)
         {
             File.WriteAllText(HostFixture.ConfigPath,
                 "<?xml version=\"1.0\" encoding=\"utf-8\"?>\n<configuration>\n  <appSettings>\n" +
                 "    <add key=\"Configured\" value=\"true\" />\n    <add key=\"ServerAddress\" value=\"127.0.0.1\" />\n" +
                 "    <add key=\"ServerUser\" value=\"whpro\" />\n    <add key=\"ServerPassword\" value=\"" + Crypto.EncryptText("whpro") + "\" />\n" +
-                "    <add key=\"DatabaseType\" value=\"2\" />\n    <add key=\"ObjectID\" value=\"" + objectId + "\" />\n" +
+                "    <add key=\"DatabaseType\" value=\"" + databaseType + "\" />\n    <add key=\"ObjectID\" value=\"" + objectId + "\" />\n" +
                 "    <add key=\"Databases\" value=\"" + databases + "\" />\n  </appSettings>\n</configuration>\n");
         }
 
@@ -155,6 +155,20 @@ namespace RebuildStore.Tests
             Assert.Equal(2.0, Convert.ToDouble(Qtty(obj, 1, "B")));
             Assert.Equal(4.5, Convert.ToDouble(Db.ExecuteScalar("SELECT Price FROM store WHERE ObjectID = ? AND Lot = 'B'", obj)));
             Assert.Null(Qtty(obj, 2, "C"));
+        }
+
+        [Fact]
+        public void SqlServerRoute_WithNoSqlServerHere_ReportsFailureAndLeavesTheStore()
+        {
+            int obj = NewObject();
+            Store(obj, 1, 999);
+            Operation(obj, 1, 5, 1);
+            Configure(obj, "warehousepro", 1);
+
+            DeviceServer server = Run();
+
+            Assert.Equal("Error qtty in stock recalculation failed!", server.ServerMessage);
+            Assert.Equal(999.0, Convert.ToDouble(Qtty(obj, 1)));
         }
 
         [Fact]

@@ -700,7 +700,7 @@ namespace RevenueDataExchange
         }
         private bool DeliveryExist(string id)
         {
-            var dataset = WHPro.dbApp.ExecuteDataset("SELECT a.Acct FROM operations a WHERE a.OperType = 2 AND a.Note LIKE '" + id.Replace("'", "''") + "%'", "operations");
+            var dataset = WHPro.dbApp.ExecuteDataset("SELECT a.Acct FROM operations a WHERE a.OperType = 1 AND a.Note LIKE '" + id.Replace("'", "''") + "%'", "operations");
             return (dataset.Tables[0].Rows.Count > 0);
         }
 

@@ -595,7 +595,7 @@ namespace ObviZa.SynchronizationService.Adapters {
             if (((contents & CatalogContents.AttributeIntervals) > CatalogContents.None)) {
                 request.AttributeIntervalSyncInfo = this.AttributeIntervalsStrategy.CreateSyncInfo(catalog);
             }
-            if (((contents & CatalogContents.ProductClassXAttribute) > CatalogContents.None)) {
+            if (((contents & CatalogContents.ProductClassXAttributes) > CatalogContents.None)) {
                 request.ProductClassXAttributeSyncInfo = this.ProductClassXAttributesStrategy.CreateSyncInfo(catalog);
             }
             if (((contents & CatalogContents.Products) > CatalogContents.None)) {
@@ -698,7 +698,7 @@ namespace ObviZa.SynchronizationService.Adapters {
             if (((contents & CatalogContents.AttributeIntervals) > CatalogContents.None)) {
                 request.AttributeIntervalOperation = this.AttributeIntervalsStrategy.CreateModifyOperations(catalog);
             }
-            if (((contents & CatalogContents.ProductClassXAttribute) > CatalogContents.None)) {
+            if (((contents & CatalogContents.ProductClassXAttributes) > CatalogContents.None)) {
                 request.ProductClassXAttributeOperation = this.ProductClassXAttributesStrategy.CreateModifyOperations(catalog);
             }
             if (((contents & CatalogContents.Products) > CatalogContents.None)) {

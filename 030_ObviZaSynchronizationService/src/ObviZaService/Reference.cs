@@ -3,7 +3,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
 
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.com/api/soap/v1/")]
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiCustomerGroupOperationResult : object, System.ComponentModel.INotifyPropertyChanged {
@@ -98,7 +98,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
 
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.com/api/soap/v1/")]
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiCustomerAddressOperationResult : object, System.ComponentModel.INotifyPropertyChanged {
@@ -193,7 +193,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
 
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.com/api/soap/v1/")]
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiCustomerOperationResult : object, System.ComponentModel.INotifyPropertyChanged {
@@ -288,7 +288,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
 
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.com/api/soap/v1/")]
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiOrderOperation : object, System.ComponentModel.INotifyPropertyChanged {
@@ -331,7 +331,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
 
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.com/api/soap/v1/")]
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiOrder : object, System.ComponentModel.INotifyPropertyChanged {
@@ -816,7 +816,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
 
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace = "http://schemas.obviza.com/api/soap/v1/")]
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiOrderAddress : object, System.ComponentModel.INotifyPropertyChanged {

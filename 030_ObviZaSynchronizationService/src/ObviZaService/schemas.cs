@@ -10,7 +10,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.shopvendor.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.obviza.com/api/soap/v1/")]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiAddSyncInfoRequest : object, System.ComponentModel.INotifyPropertyChanged {
         
@@ -324,7 +324,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.shopvendor.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.obviza.com/api/soap/v1/")]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiAddSyncInfoResponse : object, System.ComponentModel.INotifyPropertyChanged {
         private System.ComponentModel.PropertyChangedEventHandler propertyChanged;
@@ -353,10 +353,10 @@ namespace ObviZa.SynchronizationService.ObviZaService {
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "3.0.0.0")]
     public class addSyncInfoRequest {
         
-        [MessageHeader(Namespace="http://schemas.shopvendor.example/api/soap/v1/")]
+        [MessageHeader(Namespace="http://schemas.obviza.com/api/soap/v1/")]
         public scSoapApiRequestHeader scSoapApiRequestHeader;
         
-        [MessageBodyMember(Namespace="http://schemas.shopvendor.example/api/soap/v1/", Order=0)]
+        [MessageBodyMember(Namespace="http://schemas.obviza.com/api/soap/v1/", Order=0)]
         public scSoapApiAddSyncInfoRequest scSoapApiAddSyncInfoRequest;
         
         public addSyncInfoRequest() {
@@ -373,10 +373,10 @@ namespace ObviZa.SynchronizationService.ObviZaService {
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "3.0.0.0")]
     public class addSyncInfoResponse {
         
-        [MessageHeader(Namespace="http://schemas.shopvendor.example/api/soap/v1/")]
+        [MessageHeader(Namespace="http://schemas.obviza.com/api/soap/v1/")]
         public scSoapApiResponseHeader scSoapApiResponseHeader;
         
-        [MessageBodyMember(Namespace="http://schemas.shopvendor.example/api/soap/v1/", Order=0)]
+        [MessageBodyMember(Namespace="http://schemas.obviza.com/api/soap/v1/", Order=0)]
         public scSoapApiAddSyncInfoResponse scSoapApiAddSyncInfoResponse;
         
         public addSyncInfoResponse() {
@@ -391,7 +391,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.shopvendor.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.obviza.com/api/soap/v1/")]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiPerformSyncTransactionRequest : object, System.ComponentModel.INotifyPropertyChanged {
         
@@ -445,7 +445,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.shopvendor.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.obviza.com/api/soap/v1/")]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiPerformSyncTransactionResponse : object, System.ComponentModel.INotifyPropertyChanged {
         
@@ -488,10 +488,10 @@ namespace ObviZa.SynchronizationService.ObviZaService {
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "3.0.0.0")]
     public class performSyncTransactionRequest {
         
-        [MessageHeader(Namespace="http://schemas.shopvendor.example/api/soap/v1/")]
+        [MessageHeader(Namespace="http://schemas.obviza.com/api/soap/v1/")]
         public scSoapApiRequestHeader scSoapApiRequestHeader;
         
-        [MessageBodyMember(Namespace="http://schemas.shopvendor.example/api/soap/v1/", Order=0)]
+        [MessageBodyMember(Namespace="http://schemas.obviza.com/api/soap/v1/", Order=0)]
         public scSoapApiPerformSyncTransactionRequest scSoapApiPerformSyncTransactionRequest;
         
         public performSyncTransactionRequest() {
@@ -508,10 +508,10 @@ namespace ObviZa.SynchronizationService.ObviZaService {
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "3.0.0.0")]
     public class performSyncTransactionResponse {
         
-        [MessageHeader(Namespace="http://schemas.shopvendor.example/api/soap/v1/")]
+        [MessageHeader(Namespace="http://schemas.obviza.com/api/soap/v1/")]
         public scSoapApiResponseHeader scSoapApiResponseHeader;
         
-        [MessageBodyMember(Namespace="http://schemas.shopvendor.example/api/soap/v1/", Order=0)]
+        [MessageBodyMember(Namespace="http://schemas.obviza.com/api/soap/v1/", Order=0)]
         public scSoapApiPerformSyncTransactionResponse scSoapApiPerformSyncTransactionResponse;
         
         public performSyncTransactionResponse() {
@@ -526,7 +526,7 @@ namespace ObviZa.SynchronizationService.ObviZaService {
     [System.Diagnostics.DebuggerStepThroughAttribute()]
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "2.0.50727.4927")]
     [System.SerializableAttribute()]
-    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.shopvendor.example/api/soap/v1/")]
+    [System.Xml.Serialization.XmlTypeAttribute(AnonymousType=true, Namespace="http://schemas.obviza.com/api/soap/v1/")]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     public class scSoapApiGetSyncTransactionResultsRequest : object, System.ComponentModel.INotifyPropertyChanged {
         

@@ -108,7 +108,7 @@ namespace ObviZa.SynchronizationService.Strategies
 
             // Content fields go only with ADD and UPDATE. Other operations carry just the id and
             // sync info.
-            if (operationType == ObviZaService.scSoapApiOperationType.ADD ||
+            if (operationType == ObviZaService.scSoapApiOperationType.INSERT ||
                 operationType == ObviZaService.scSoapApiOperationType.UPDATE)
             {
                 result.Category.CategoryName = ConvertToMultilanguageText(category.Name);

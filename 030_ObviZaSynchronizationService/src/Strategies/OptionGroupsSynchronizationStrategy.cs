@@ -95,7 +95,7 @@ namespace ObviZa.SynchronizationService.Strategies
 
             // Name, kind and custom data travel only on create and update; any other operation
             // carries just the ids and the sync info.
-            if (operationType == scSoapApiOperationType.CREATE || operationType == scSoapApiOperationType.UPDATE)
+            if (operationType == scSoapApiOperationType.INSERT || operationType == scSoapApiOperationType.UPDATE)
             {
                 operation.OptionGroup.OptionGroupName = this.ConvertToMultilanguageText(optionGroup.Name);
 

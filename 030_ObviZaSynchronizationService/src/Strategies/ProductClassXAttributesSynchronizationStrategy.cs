@@ -1,5 +1,4 @@
 using ObviZa.SynchronizationService.Entities;
-using ObviZa.SynchronizationService.Extensions;
 using ObviZa.SynchronizationService.ObviZaService;
 using System.Collections.Generic;
 using System.Linq;
@@ -102,7 +101,7 @@ namespace ObviZa.SynchronizationService.Strategies
 
             // Both ends of the link, the product class and the attribute, are sent only for adds
             // and updates; a delete identifies the link by id and fingerprint alone.
-            if (operation == scSoapApiOperationType.ADD || operation == scSoapApiOperationType.UPDATE)
+            if (operation == scSoapApiOperationType.INSERT || operation == scSoapApiOperationType.UPDATE)
             {
                 result.ProductClassXAttribute.ProductClassKey = new scSoapApiProductClassKey()
                 {

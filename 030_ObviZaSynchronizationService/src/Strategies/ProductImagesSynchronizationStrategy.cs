@@ -1,5 +1,4 @@
 using ObviZa.SynchronizationService.Entities;
-using ObviZa.SynchronizationService.Extensions;
 using ObviZa.SynchronizationService.ObviZaService;
 using System.Collections.Generic;
 using System.Linq;
@@ -102,7 +101,7 @@ namespace ObviZa.SynchronizationService.Strategies
 
             // Deletes carry only the id and fingerprint. The product key, image, sort, default
             // flag and custom data go out only with adds and updates.
-            if (operation == scSoapApiOperationType.ADD || operation == scSoapApiOperationType.UPDATE)
+            if (operation == scSoapApiOperationType.INSERT || operation == scSoapApiOperationType.UPDATE)
             {
                 result.ProductImage.ProductKey = new scSoapApiProductKey()
                 {

@@ -100,7 +100,7 @@ Public Class WarehouseProMultilevelmarketing
 
         AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
 
-        FileTypes = New List(Of FileTypes) From {FileTypes.CSV}
+        FileTypes = New List(Of FileTypes) From {JalreTia.FileTypes.CSV}
 
     End Sub
 

@@ -10,7 +10,8 @@ using ObviZa.SynchronizationService.Entities;
 using System.Windows.Forms;
 using Telbebex.Common.CommonModule;
 using Telbebex.Common;
-using Operations;
+using JalreTia;
+using JalreTia.Operations;
 using Telbebex.Nomenclatures;
 using ObviZaOrder = ObviZa.SynchronizationService.Entities.Order;
 
@@ -62,7 +63,7 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters {
 
         public DbDataReader GetCustomerGroups() {
             string Query = "";
-            if (WHPro.config.DatabaseType == TDBAccessType.Access) {
+            if (WHPro.config.DatabaseType == TDBAccessType.ACCESS) {
                 Query = @"SELECT DISTINCT (PriceGroup + 11) AS Id, Switch(PriceGroup = 0 , 'Hа едрo...' , PriceGroup = 1 , 'Hа дребнo...' , PriceGroup = 2 , 'Ценова група 1' , PriceGroup = 3 , 'Ценова група 2' , PriceGroup = 4 , 'Ценова група 3' , PriceGroup = 5 , 'Ценова група 4'  , PriceGroup = 6 , 'Ценова група 5' , PriceGroup = 7 , 'Ценова група 6'  , PriceGroup = 8 , 'Ценова група 7'  , PriceGroup = 9 , 'Ценова група 8') AS Name, NULL AS SortIndex FROM partners";
             } else {
                 Query = @"SELECT DISTINCT (PriceGroup + 11) AS Id, (CASE PriceGroup WHEN 0 THEN 'Hа едрo...' WHEN 1 THEN 'Hа дребнo...' WHEN 2 THEN 'Ценова група 1' WHEN 3 THEN 'Ценова група 2' WHEN 4 THEN 'Ценова група 3' WHEN 5 THEN 'Ценова група 4'  WHEN 6 THEN 'Ценова група 5' WHEN 7 THEN 'Ценова група 6'  WHEN 8 THEN 'Ценова група 7'  WHEN 9 THEN 'Ценова група 8' END) AS Name, NULL AS SortIndex FROM partners";
@@ -242,7 +243,7 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters {
                   Program.parameters.Usability + @" AND goods.ID = store.GoodID AND lots.ID = store.LotID AND store.Qtty >= 0 AND store.ObjectID = " + WHPro.objects.Object.ID;
             }
 
-            if (WHPro.config.DatabaseType == TDBAccessType.Access) {
+            if (WHPro.config.DatabaseType == TDBAccessType.ACCESS) {
                 Query = "SELECT DISTINCT store.ID AS Id, goods.ID AS ProductID, (goods.Code +'-'+ CSTR(store.ID)) AS Code, " +
                   Program.parameters.SyncPriceOutField + @" AS Price, goods.Ratio AS Weight, (store.Qtty) AS Quantity, 0 AS IsDefault, NULL AS ImageUri, NULL AS ImageData, store.Lot, lots.SerialNo, lots.Location FROM Goods, Lots, Store " +
                   @"WHERE goods.Code NOT IN ('',' ') AND LEN(goods.Code)>0 AND goods.GroupID in " + Program.GroupFilter + " AND goods.Deleted = 0 AND goods.IsVeryUsed IN " +

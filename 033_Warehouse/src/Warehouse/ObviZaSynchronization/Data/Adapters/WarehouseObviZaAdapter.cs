@@ -3,11 +3,7 @@ using System.Xml.Serialization;
 using ObviZa.SynchronizationService;
 using ObviZa.SynchronizationService.Adapters;
 using ObviZa.SynchronizationService.Entities;
-using ObviZa.SynchronizationService.JournalEntities;
-using ObviZa.SynchronizationService.Journals;
-using ObviZa.SynchronizationService.Serializers;
 using ObviZa.SynchronizationService.ObviZaService;
-using ObviZa.SynchronizationService.Exceptions;
 
 namespace Warehouse.ObviZaSynchronization.Data.Adapters
 {
@@ -40,8 +36,8 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters
             {
                 foreach (var operation in request.ManufacturerOperation)
                 {
-                    if (operation.Operation == scSoapApiOperationType.Create
-                     || operation.Operation == scSoapApiOperationType.Change)
+                    if (operation.Operation == scSoapApiOperationType.INSERT
+                     || operation.Operation == scSoapApiOperationType.UPDATE)
                     {
                         // Manufacturer and category images are stripped from Create and Change
                         // operations, so they are not sent in the request at all.
@@ -54,8 +50,8 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters
             {
                 foreach (var operation in request.CategoryOperation)
                 {
-                    if (operation.Operation == scSoapApiOperationType.Create
-                     || operation.Operation == scSoapApiOperationType.Change)
+                    if (operation.Operation == scSoapApiOperationType.INSERT
+                     || operation.Operation == scSoapApiOperationType.UPDATE)
                     {
                         operation.Category.CategoryImage = null;
                     }
@@ -66,8 +62,8 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters
             {
                 foreach (var operation in request.ProductImageOperation)
                 {
-                    if (operation.Operation == scSoapApiOperationType.Create
-                    || operation.Operation == scSoapApiOperationType.Change)
+                    if (operation.Operation == scSoapApiOperationType.INSERT
+                    || operation.Operation == scSoapApiOperationType.UPDATE)
                     {
 
                         // The request carries only the sync id, so the catalogue entry is looked
@@ -99,8 +95,8 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters
             {
                 foreach (var operation in request.ProductVariantOperation)
                 {
-                    if (operation.Operation == scSoapApiOperationType.Create
-                    || operation.Operation == scSoapApiOperationType.Change)
+                    if (operation.Operation == scSoapApiOperationType.INSERT
+                    || operation.Operation == scSoapApiOperationType.UPDATE)
                     {
 
                         string productVariantSyncId = operation.ProductVariant.ProductVariantSyncInfo.ProductVariantSyncId;
@@ -143,8 +139,8 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters
                 // image is released whatever its individual result was.
                 foreach (var operation in request.ProductImageOperation)
                 {
-                    if (operation.Operation == scSoapApiOperationType.Create
-                    || operation.Operation == scSoapApiOperationType.Change)
+                    if (operation.Operation == scSoapApiOperationType.INSERT
+                    || operation.Operation == scSoapApiOperationType.UPDATE)
                     {
 
                         string productImageSyncId = operation.ProductImage.ProductImageSyncInfo.ProductImageSyncId;
@@ -160,8 +156,8 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters
             {
                 foreach (var operation in request.ProductVariantOperation)
                 {
-                    if (operation.Operation == scSoapApiOperationType.Create
-                    || operation.Operation == scSoapApiOperationType.Change)
+                    if (operation.Operation == scSoapApiOperationType.INSERT
+                    || operation.Operation == scSoapApiOperationType.UPDATE)
                     {
 
                         string productVariantSyncId = operation.ProductVariant.ProductVariantSyncInfo.ProductVariantSyncId;
