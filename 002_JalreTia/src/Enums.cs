@@ -18,7 +18,7 @@ namespace JalreTia
     public enum StartTypes
     {
         AtStart = WithServerStart,                  // 004
-        Manual = WithServerStart,                   // 008 031 048; MANUAL in 045
+        Manual = WithServerStart,                   // 008 031 034 048; MANUAL in 045 (024's Manual, "never", is DoNotStart there)
         OnlyOneTime = WithServerStart,              // 009
         Automatic = WithServerStart,                // 011 016
         OnRequest = WithServerStart,                // 012

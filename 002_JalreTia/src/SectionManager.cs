@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
+using System.Collections.Specialized;
 using System.Configuration;
+using System.Reflection;
 using System.Windows.Forms;
 
 using JalreTia.Properties;
@@ -134,8 +136,25 @@ namespace JalreTia
             
             // The removal is written to the file by UpdateInfo, which saves the whole
             // configuration, not just this section.
-            _config.Sections.Remove(sectionId);
+            RemoveSection(sectionId);
             UpdateInfo(sectionId);
+        }
+
+        // Mono's Sections.Remove drops only the loaded section object: its <section> declaration
+        // stays, Sections[name] still finds it (with default values) and a new Add of the name
+        // throws. There the declaration and the collection's cached entry are removed as well;
+        // where Remove works (.NET), Sections[name] is null afterwards and nothing more is done.
+        private void RemoveSection(string sectionId)
+        {
+            ConfigurationSectionCollection sections = _config.Sections;
+            sections.Remove(sectionId);
+            if (sections[sectionId] != null)
+            {
+                BindingFlags flags = BindingFlags.NonPublic | BindingFlags.Instance;
+                object group = typeof(ConfigurationSectionCollection).GetField("group", flags).GetValue(sections);
+                group.GetType().GetMethod("RemoveChild").Invoke(group, new object[] { sectionId });
+                typeof(NameObjectCollectionBase).GetMethod("BaseRemove", flags).Invoke(sections, new object[] { sectionId });
+            }
         }
 
         public ConfigurationSection SectionHandle(string sectionId)
@@ -168,14 +187,17 @@ namespace JalreTia
             // Section names are collected first and removed afterwards, because removing entries
             // while enumerating the same collection would break the enumeration.
             List<string> sectionsToRemove = new List<string>();
-            foreach (ConfigurationSection section in Sections())
+            // Walked by key: Mono leaves SectionInformation.Name empty for a section added by
+            // Sections.Add in this session.
+            foreach (string name in Sections().Keys)
             {
+                ConfigurationSection section = Sections()[name];
                 if (section.ElementInformation.Properties["ecrSerialNumber"] != null &&
                     section.ElementInformation.Properties["serverId"].Value.ToString() == GlobalData.CurrentSection)
                 {
                     try
                     {
-                        sectionsToRemove.Add(section.SectionInformation.Name);
+                        sectionsToRemove.Add(name);
                     }
                     catch (Exception Ex)
                     {
@@ -188,7 +210,7 @@ namespace JalreTia
             // CreateSection. With an empty client collection, nothing is saved by this method.
             foreach (string section in sectionsToRemove)
             {
-                _config.Sections.Remove(section);
+                RemoveSection(section);
                 
             }
 
@@ -206,14 +228,17 @@ namespace JalreTia
         public void RefreshConfig(ListBox.ObjectCollection items)
         {
             List<string> sectionsToRemove = new List<string>();
-            foreach (ConfigurationSection section in Sections())
+            // Walked by key: Mono leaves SectionInformation.Name empty for a section added by
+            // Sections.Add in this session.
+            foreach (string name in Sections().Keys)
             {
+                ConfigurationSection section = Sections()[name];
                 if (section.ElementInformation.Properties["ecrSerialNumber"] != null &&
                     section.ElementInformation.Properties["serverId"].Value.ToString() == GlobalData.CurrentSection)
                 {
                     try
                     {
-                        sectionsToRemove.Add(section.SectionInformation.Name);
+                        sectionsToRemove.Add(name);
                     }
                     catch (Exception Ex)
                     {
@@ -225,7 +250,7 @@ namespace JalreTia
             foreach (string section in sectionsToRemove)
             {
 
-                _config.Sections.Remove(section);
+                RemoveSection(section);
                 // Here the file is saved after every single removal, in Full mode, before any
                 // section is recreated.
                 _config.Save(ConfigurationSaveMode.Full);
@@ -268,14 +293,17 @@ namespace JalreTia
         public void ReorderSections(ListBox.ObjectCollection items)
         {
             List<string> sectionsToRemove = new List<string>();
-            foreach (ConfigurationSection section in Sections())
+            // Walked by key: Mono leaves SectionInformation.Name empty for a section added by
+            // Sections.Add in this session.
+            foreach (string name in Sections().Keys)
             {
+                ConfigurationSection section = Sections()[name];
                 if (section.ElementInformation.Properties["ecrSerialNumber"] != null &&
                     section.ElementInformation.Properties["serverId"].Value.ToString() == GlobalData.CurrentSection)
                 {
                     try
                     {
-                        sectionsToRemove.Add(section.SectionInformation.Name);
+                        sectionsToRemove.Add(name);
                     }
                     catch (Exception Ex)
                     {
@@ -286,7 +314,7 @@ namespace JalreTia
 
             foreach (string section in sectionsToRemove)
             {
-                _config.Sections.Remove(section);
+                RemoveSection(section);
             }
 
             // make a copy of the list

@@ -60,6 +60,14 @@ Namespace Telbebex.Data
             ' ORDER BY operations.Date); MariaDB takes only the bare column name there.
             If Regex.IsMatch(sql, "\bUNION\b", RegexOptions.IgnoreCase) Then
                 sql = Regex.Replace(sql, "(\bORDER\s+BY\s+)\w+\.(\[?\w+\]?)(?=[^()]*$)", "$1$2", RegexOptions.IgnoreCase)
+                ' An expression there (035: ORDER BY SUBSTRING(g.Catalog3,166,15)) becomes the name it is selected as.
+                Dim last As Match = Regex.Match(sql, "\bORDER\s+BY\s+(\w+\s*\([^()]*\))\s*$", RegexOptions.IgnoreCase)
+                For Each col As Match In Regex.Matches(sql, "(\w+\s*\([^()]*\))\s+AS\s+(\[?\w+\]?)", RegexOptions.IgnoreCase)
+                    If last.Success AndAlso String.Equals(Regex.Replace(col.Groups(1).Value, "\s", ""), Regex.Replace(last.Groups(1).Value, "\s", ""), StringComparison.OrdinalIgnoreCase) Then
+                        sql = sql.Substring(0, last.Groups(1).Index) & col.Groups(2).Value
+                        Exit For
+                    End If
+                Next
             End If
             Dim tr As New SqlTranslator(sql)
             Dim result As String = Join(tr.Seq(Nothing))

@@ -10,6 +10,8 @@ asks for the sales report and "Z02" for the payments report; the register then s
 STX records ETB xor frames, each acknowledged by DLE '1', and ends with EOT. RS registers
 (drivers 1,3,5,7: "na": false) first want EOT and a second hello before streaming.
 
+UNIWELL_TRACE=FILE appends every byte received and sent to FILE.
+
 STATE.json is the register's memory: "id", "na", "number" (next Z report number), "date",
 "plu" (PLU table it was sent: PLU -> record), "groups" (group records it was sent),
 "sales" (lines sold since the last report: {"plu", "qty"[, "amount"]}, amount in units, taken
@@ -63,13 +65,15 @@ class Register:
             for s in self.st["sales"]:
                 qty = float(s["qty"])
                 amount = s.get("amount", round(qty * self.price(str(s["plu"])), 2))
-                a, q = "%d" % round(amount * 100), ("%g" % qty)
+                # NA-720 counts quantities in thousandths.
+                a, q = "%d" % round(amount * 100), ("%d" % round(qty * 1000) if self.st["na"] else "%g" % qty)
                 recs.append("10%s/%s/%s/%s/%s/%s/%s" % (str(s["plu"]).rjust(14, "0"), a, q, a, q, a, q))
             self.st["reports"].append({"Z41": recs})
             self.st["number"] += 1
             self.st["sales"] = []
         else:
-            recs = ["%s/0/1/%d" % (k, round(float(v) * 100)) for k, v in sorted(self.st["payments"].items())]
+            form = "%s/%d" if self.st["na"] else "%s/0/1/%d"   # the sum: NA field 1, RS field 3
+            recs = [form % (k, round(float(v) * 100)) for k, v in sorted(self.st["payments"].items())]
             self.st["reports"].append({"Z02": recs})
             self.st["payments"] = {}
         frames = []
@@ -170,15 +174,15 @@ def main():
                     with open(os.environ["UNIWELL_TRACE"], "a") as t:
                         t.write("tx %r\n" % out)
                 os.write(1, out)
-                if late and reg.units:
+                if late:
                     # After a report frame the plug-in reads once more; Mono's
                     # SerialPort.ReadExisting then waits for a byte (where .NET's returns "") and
                     # leaves it unread. The register therefore sends the first byte of what comes
-                    # next (the next frame's STX, or EOT) a moment later, unasked.
+                    # next (the next frame's STX, or EOT) a moment later, unasked, and a NUL after
+                    # the last (left unread, it is read as noise before the next hello's answer).
                     time.sleep(0.15)
-                    os.write(1, reg.units[0][:1])
-                    reg.woken = True
-
+                    os.write(1, reg.units[0][:1] if reg.units else b"\x00")
+                    reg.woken = bool(reg.units)
 
 if __name__ == "__main__":
     main()

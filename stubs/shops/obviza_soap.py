@@ -11,7 +11,7 @@ It answers, in SOAP 1.1 as the WCF client of 030 (ObviZaSynchronization.exe) spe
   modify                     applies the operations: keeps each entity's XML under its sync id with a shop id and
                              the hash, removes deleted ones, answers SUCCESS per operation;
   getOperationsLog           an INSERT entry for each order it holds that is not marked synced;
-  get                        orders by id, customers by e-mail or id, customer addresses by id;
+  get                        orders by id, customers by e-mail or id, customer addresses by id (with their shop ids);
   markOperationsLogSynced    marks the orders' log entries synced.
 Orders come from <folder>/orders.xml (root <Orders>, one scSoapApiOrder element <Order> each, with <OrderId>).
 What it holds is written to <folder>/state.json after each call, every call to <folder>/calls.log.
@@ -210,6 +210,20 @@ def get_operations_log(req):
     return '<scSoapApiGetOperationsLogResponse xmlns="%s">%s</scSoapApiGetOperationsLogResponse>' % (NS, body)
 
 
+def with_id(kind, entity):
+    """A held entity's XML as the shop gives it out: with its shop id first, an address's customer by shop id."""
+    x = ET.fromstring(entity['xml'])
+    customer = x.find('CustomerKey/CustomerSyncId')
+    if customer is not None and customer.text in state['catalog']['Customer']:
+        customer.tag, customer.text = 'CustomerId', str(state['catalog']['Customer'][customer.text]['id'])
+    for old in x.findall(idname(kind)):
+        x.remove(old)
+    shop_id = ET.Element(idname(kind))
+    shop_id.text = str(entity['id'])
+    x.insert(0, shop_id)
+    return ET.tostring(x, encoding='unicode')
+
+
 def get(req):
     wanted = [int(e.text) for e in req.findall(q('OrderSelector'))]
     body = ''.join(order_xml(o) for o in orders() if int(o.findtext('OrderId')) in wanted)
@@ -220,11 +234,11 @@ def get(req):
         for entity in state['catalog']['Customer'].values():
             x = ET.fromstring(entity['xml'])
             if text(x, 'CustomerEmail') in emails or entity['id'] in ids:
-                body += entity['xml']
+                body += with_id('Customer', entity)
     selector = req.find(q('CustomerAddressSelector'))
     if selector is not None:
         ids = [int(e.text) for e in selector.findall(q('CustomerAddressId'))]
-        body += ''.join(e['xml'] for e in state['catalog']['CustomerAddress'].values() if e['id'] in ids)
+        body += ''.join(with_id('CustomerAddress', e) for e in state['catalog']['CustomerAddress'].values() if e['id'] in ids)
     return '<scSoapApiGetResponse xmlns="%s">%s</scSoapApiGetResponse>' % (NS, body)
 
 

@@ -1,5 +1,8 @@
 using System;
 using System.Data;
+using System.Diagnostics;
+using System.Net.Sockets;
+using System.Threading;
 using System.IO;
 using System.Linq;
 using JalreTia;
@@ -15,13 +18,13 @@ namespace Devices.Tests
     {
         private const string Type = "Uniwell ECR";
 
-        private static DeviceServer NewUniwell(TestGoods g, StartTypes send, StartTypes get, int driver)
+        private static DeviceServer NewUniwell(TestGoods g, StartTypes send, StartTypes get, int driver, string ecr = "32")
         {
             return NewServer(Type, s =>
             {
                 s.PortNumber = 9; s.StartTypeSendData = send; s.StartTypeGetData = get;
                 ChooseGroup(s, g);
-            }, NewClient("32", driver));
+            }, NewClient(ecr, driver));
         }
 
         private static void Run(DeviceServer server)
@@ -53,14 +56,17 @@ namespace Devices.Tests
             }
         }
 
-        [Fact]
-        public void GetSchedule_ReadsZ41AndZ02_IntoTheExchangeFiles_AndBooksSaleAndRefundWithPayments()
+        [Theory]
+        [InlineData(1, false)]   // NX-5400-01: RS framing
+        [InlineData(2, true)]    // NX-5400-01 & NA-720: NA framing, quantities in thousandths
+        public void GetSchedule_ReadsZ41AndZ02_IntoTheExchangeFiles_AndBooksSaleAndRefundWithPayments(int driver, bool na)
         {
             TestGoods g = NewGoods();
             int number = new Random().Next(10, 99) * 101;   // "aabb": leaves the frame checksums as they are
             var register = new
             {
                 id = "32",
+                na,
                 number,
                 date = "2026/12/15 09:30",
                 sales = new object[]
@@ -73,14 +79,14 @@ namespace Devices.Tests
             };
             using (var ecr = new PtyDevice("COM9", "uniwell.py", register))
             {
-                Run(NewUniwell(g, StartTypes.DoNotStart, StartTypes.StartNow, 1));
+                Run(NewUniwell(g, StartTypes.DoNotStart, StartTypes.StartNow, driver));
 
                 string folder = Path.Combine(GlobalData.AppWorkingFolder, "Exchange", "Uniwell");
                 string sales = Path.Combine(folder, "0032_" + number.ToString("00000") + "_2026_12_15 09_30.txt");
                 Assert.True(File.Exists(sales), sales);
                 JArray lines = JArray.Parse(File.ReadAllText(sales));
                 Assert.Equal(3, lines.Count);
-                Assert.Equal(-1.0, (double)lines[2]["qtty21"]);
+                Assert.Equal(na ? -1000.0 : -1.0, (double)lines[2]["qtty21"]);
                 JArray pays = JArray.Parse(File.ReadAllText(sales.Replace(".txt", "_p.txt")));
                 Assert.Equal(new[] { 111, 115 }, pays.Select(p => (int)p["paymentType"]).OrderBy(t => t));
 
@@ -91,11 +97,64 @@ namespace Devices.Tests
                 Assert.Equal(new[] { g.IDs[0], g.IDs[1] }, sale.Rows.Cast<DataRow>().Select(r => Convert.ToInt32(r["GoodID"])));
                 Assert.Equal(new[] { 2.0, 1.0 }, sale.Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r["Qtty"])));
                 Assert.Equal(12.5, Convert.ToDouble(sale.Rows[0]["PriceOut"]), 2);
-                Assert.Equal(new[] { 8.2, 20.0 }, Query("SELECT Qtty FROM payments WHERE OperType = 2 AND Acct = ? ORDER BY Qtty", receipts.Rows[0]["Acct"]).Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r[0])));
+                Assert.Equal(new[] { 8.2, 20.0 }, Query("SELECT Qtty FROM payments WHERE OperType = 2 AND Acct = ? AND Mode = 1 ORDER BY Qtty", receipts.Rows[0]["Acct"]).Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r[0])));
                 DataTable refund = Query("SELECT GoodID, Qtty FROM operations WHERE OperType = 34 AND Acct = ?", receipts.Rows[1]["Acct"]);
                 Assert.Single(refund.Rows);
                 Assert.Equal(1.0, Convert.ToDouble(refund.Rows[0]["Qtty"]));
                 Assert.Empty((JArray)ecr.State["sales"]);
+            }
+        }
+
+        /// <summary>
+        /// Driver 10: the DX terminal is an FTP server at the client's address, port 21 (Debian's
+        /// pyftpdlib on 127.0.0.32, so as not to meet other tests' servers), holding its Z42 sales and
+        /// Z02 payments files.
+        /// </summary>
+        [Fact]
+        public void GetSchedule_ByFtp_DownloadsTheDxFiles_AndBooksTheSale()
+        {
+            TestGoods g = NewGoods();
+            string home = Path.Combine(Path.GetTempPath(), "uc-dx-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(home);
+            File.WriteAllText(Path.Combine(home, "Z42_0001.TXT"),
+                "\u0002E1,0001\r01," + g.Codes[0] + ",2,25.00\r01," + g.Codes[1] + ",1,3.20\r\u0003");
+            File.WriteAllText(Path.Combine(home, "Z02_0001.TXT"), "\u00024B,8,1,28.20\r\u0003");
+            int lastID = Convert.ToInt32(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT COALESCE(MAX(ID), 0) FROM ecrreceipts"));
+            Process ftp = Process.Start(new ProcessStartInfo("/usr/bin/python3",
+                "-m pyftpdlib -i 127.0.0.32 -p 21 -w -u A0001001 -P \" \" -d " + home) { UseShellExecute = false, RedirectStandardError = true });
+            try
+            {
+                ftp.BeginErrorReadLine();
+                Assert.True(PumpUntil(() => { try { using (new TcpClient("127.0.0.32", 21)) return true; } catch (SocketException) { return false; } }, 10));
+                Run(NewUniwell(g, StartTypes.DoNotStart, StartTypes.StartNow, 10, "127.0.0.32"));
+            }
+            finally
+            {
+                ftp.Kill();
+                ftp.WaitForExit(3000);
+                foreach (string f in new[] { "Z42_0001.TXT", "Z02_0001.TXT" }) File.Delete(f);
+            }
+
+            DataTable receipts = Query("SELECT Acct, ReceiptType, Total FROM ecrreceipts WHERE ECRID = '32##' AND ID > ? ORDER BY ID", lastID);
+            Assert.Equal(1, receipts.Rows.Count);   // the sale; the refund with no lines is not saved
+            Assert.Equal(28.2, Convert.ToDouble(receipts.Rows[0]["Total"]), 2);
+            DataTable sale = Query("SELECT GoodID, Qtty, PriceOut FROM operations WHERE OperType = 2 AND Acct = ? ORDER BY GoodID", receipts.Rows[0]["Acct"]);
+            Assert.Equal(new[] { g.IDs[0], g.IDs[1] }, sale.Rows.Cast<DataRow>().Select(r => Convert.ToInt32(r["GoodID"])));
+            Assert.Equal(new[] { 2.0, 1.0 }, sale.Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r["Qtty"])));
+            Assert.Equal(new[] { 28.2 }, Query("SELECT Qtty FROM payments WHERE OperType = 2 AND Acct = ? AND Mode = 1", receipts.Rows[0]["Acct"]).Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r[0])));
+        }
+
+        [Fact]
+        public void AClientWithoutARegisterId_IsSkipped()
+        {
+            // An ECRSerialNumber shorter than 2 characters counts as not set up: the register on
+            // COM9 is never called, and the schedules finish.
+            TestGoods g = NewGoods();
+            using (var ecr = new PtyDevice("COM9", "uniwell.py", new { id = "3" }))
+            {
+                Run(NewUniwell(g, StartTypes.StartNow, StartTypes.StartNow, 1, "3"));
+                Assert.Empty(ecr.State["log"]);
+                Assert.Empty(ecr.State["plu"]);
             }
         }
     }

@@ -28,7 +28,7 @@ namespace Shops.Tests
             return sale.DocNumber;
         }
 
-        /// <summary>Sets the server up as a user does, starts it and runs its send job; the file it wrote.</summary>
+        /// <summary>Sets the server up as a user does and starts it; its send schedule (Now) runs the job once. The file it wrote.</summary>
         private static XDocument Export(DateTime from, DateTime to, string documentTypes)
         {
             // The rules file ships with the part and belongs in the program's Exchange folder.
@@ -44,13 +44,15 @@ namespace Shops.Tests
                 s.StartDate = from;
                 s.EndDate = to;
                 s.DocumentTypesList = documentTypes;
-                s.StartTypeSendData = StartTypes.Manual;
-                s.StartTypeGetData = StartTypes.Manual;
+                s.StartTypeSendData = StartTypes.Now;
+                s.StartTypeGetData = StartTypes.DoNotStart;
             });
             GlobalData.ServerManager.StartServer(server.ServerId);
             Assert.True(server.Started);
-            Host.Run(server, "SendDataToERP");
-            GlobalData.ServerManager.StopServer(server.ServerId);
+            // Now sends once about a second after the start; the watchdog then stops the server.
+            for (DateTime end = DateTime.Now.AddSeconds(60); server.Started && DateTime.Now < end; System.Threading.Thread.Sleep(20))
+                System.Windows.Forms.Application.DoEvents();
+            Assert.False(server.Started, "the Now schedule did not run");
             return XDocument.Load(Directory.GetFiles(folder, "TelbebexUCTo1C8_2_UKR_*.xml").Single());
         }
 

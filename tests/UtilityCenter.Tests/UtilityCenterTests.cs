@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Configuration;
 using System.Globalization;
 using System.IO;
 using System.Linq;
@@ -96,9 +97,39 @@ namespace UtilityCenter.Tests
                 Assert.True(GlobalData.ServerManager.GetServer(id) is DeviceServer);
 
                 form.DeleteServer(id);
-                // Mono's Configuration keeps the <section name=...> declaration; the server's element goes.
                 Assert.DoesNotContain("<" + id + " ", ConfigText());
+                Assert.DoesNotContain("\"" + id + "\"", ConfigText());
                 Assert.DoesNotContain(GlobalData.ServerCollection, s => s.ServerId == id);
+            }
+        }
+
+        /// <summary>
+        /// The Clients collection edited as the collection editor leaves it: one client changed, the
+        /// other removed; the .config read again from disk holds just the changed one.
+        /// </summary>
+        [Fact]
+        public void EditedClientsAreRewrittenAndRemovedOneGoes()
+        {
+            using (MainForm form = new MainForm())
+            {
+                string id = form.NewServer("UC Server Manager");
+                GlobalData.CurrentSection = id;
+                GlobalData.CurrentClientCollection = new List<Client> { new Client { ECRSerialNumber = "A" }, new Client { ECRSerialNumber = "B" } };
+                GlobalData.SectionManager.RefreshConfig();
+                string removed = GlobalData.CurrentClientCollection[0].RecordId;
+                GlobalData.CurrentClientCollection.RemoveAt(0);
+                GlobalData.CurrentClientCollection[0].Liter = "edited";
+                GlobalData.SectionManager.RefreshConfig();
+
+                Configuration fresh = ConfigurationManager.OpenMappedExeConfiguration(
+                    new ExeConfigurationFileMap { ExeConfigFilename = GlobalData.Config.FilePath }, ConfigurationUserLevel.None);
+                List<ClientConf> clients = fresh.Sections.Cast<ConfigurationSection>().OfType<ClientConf>().Where(c => c.ServerId == id).ToList();
+                GlobalData.CurrentClientCollection.Clear();
+                GlobalData.SectionManager.RefreshConfig();
+                form.DeleteServer(id);
+
+                Assert.Equal(new[] { "B edited" }, clients.Select(c => c.ECRSerialNumber + " " + c.Liter));
+                Assert.Null(fresh.Sections[removed]);
             }
         }
 

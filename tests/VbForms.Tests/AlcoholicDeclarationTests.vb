@@ -129,4 +129,38 @@ Public Class AlcoholicDeclarationTests
             CleanUp(server)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub Print_Form11_PrintsThePagesWithTheQuartersTurnoverPerProductCode()
+        Dim tag As String = Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "uc035_" & tag)
+        Directory.CreateDirectory(folder)
+        Dim server As DeviceServer = Nothing
+        Try
+            Dim main As Form = Arrange(folder, tag, server)
+            ' The layouts (the plug-in's blank placeholders) in Documents under the current folder.
+            Dim resources As Type = main.GetType().Assembly.GetType("WarehouseProAlcoholicDeclarations.My.Resources.Resources")
+            Directory.CreateDirectory(Path.Combine(Environment.CurrentDirectory, "Documents"))
+            For Each page In {"1", "11", "2", "3"}
+                File.WriteAllBytes(Path.Combine(Environment.CurrentDirectory, "Documents", "Declar11Page" & page & ".rpt"),
+                                   CType(resources.GetProperty("RptDeclar11Page" & page, BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), Byte()))
+            Next
+            Environment.SetEnvironmentVariable("UC_PRINT_FOLDER", folder)
+
+            ' ButtOK with "Print" runs ExportDekl; called directly, as ButtOK's error box would wait for a click.
+            CType(Member(main, "CheckXMlExport"), CheckBox).Checked = False
+            CType(Member(main, "CheckPrint"), CheckBox).Checked = True
+            Invoke(main, "ExportDekl")
+
+            Dim printed As String() = Directory.GetFiles(folder, "Declar11Page*.txt")
+            Assert.Equal(4, printed.Length)
+            Dim page2 As String() = File.ReadAllLines(printed.Single(Function(f) Path.GetFileName(f).StartsWith("Declar11Page2_")))
+            ' Product code: name, decalitres bought and sold (20 and 6 x 0.5 of vodka, 4 x 0.75 of wine); no beer.
+            Dim rows = page2.Skip(4).Select(Function(l) l.Split(ControlChars.Tab)).Select(Function(c) c(6).Trim() & ":" & c(5) & ":" & c(7) & ":" & c(8)).ToList()
+            Assert.Equal(New List(Of String) From {"200:Водка:1:0.3", "400:Вина натуральные:0:0.3"}, rows)
+        Finally
+            Environment.SetEnvironmentVariable("UC_PRINT_FOLDER", Nothing)
+            CleanUp(server)
+        End Try
+    End Sub
 End Class

@@ -432,7 +432,7 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters {
             if (WHPro.config.DatabaseType == TDBAccessType.MySql) {
                 o = WHPro.dbApp.ExecuteScalar("SELECT ID FROM partners WHERE eMail = '" + EscapeSql(customer.Email) + "' LIMIT 1");
             }
-            Int32 partner = (o == null) ? 1 : Convert.ToInt32(o);
+            Int32 partner = (o == null) ? 0 : Convert.ToInt32(o);
             if (WHPro.partners.Find(partner) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.Successful) {
                 TPartner NewPartner = new TPartner();
                 NewPartner.Code = customer.Id;

@@ -101,9 +101,7 @@ namespace Warehouse.ObviZaSynchronization.Data.Adapters
 
                         string productVariantSyncId = operation.ProductVariant.ProductVariantSyncInfo.ProductVariantSyncId;
                         ProductVariant productVariant = catalog.ProductVariants.FindById(productVariantSyncId);
-                        // Unlike the product image branch, a variant missing from the catalogue or
-                        // having no OriginalImage leads to a NullReferenceException here.
-                        if (!String.IsNullOrEmpty(productVariant.OriginalImage.ImageUri) && productVariant.OriginalImage.ImageData == null)
+                        if (productVariant != null && productVariant.OriginalImage != null && !String.IsNullOrEmpty(productVariant.OriginalImage.ImageUri) && productVariant.OriginalImage.ImageData == null)
                         {
                             WarehouseDataAdapter.UpdateProductVariantImageData(productVariant);
                             if (productVariant.OriginalImage.ImageData != null)
