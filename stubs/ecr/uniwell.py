@@ -1,6 +1,7 @@
 #!/usr/bin/python3
 """Stand-in for a Uniwell cash register (NX-5400 / LX-EX, optionally with an NA-720) in the RS and
-NA framings that 032_UniwellECR speaks over RS-232 (drivers 1-8). Run it behind a pseudo-terminal:
+NA framings (drivers 1-8) and the DX framing (driver 9) that 032_UniwellECR speaks over RS-232.
+Run it behind a pseudo-terminal:
 
     socat pty,raw,echo=0,link=COM9 EXEC:"python3 stubs/ecr/uniwell.py STATE.json"
 
@@ -9,6 +10,10 @@ Frames (from the plug-in's code): hello EOT+id+ENQ, answered by EOT; data packet
 asks for the sales report and "Z02" for the payments report; the register then streams
 STX records ETB xor frames, each acknowledged by DLE '1', and ends with EOT. RS registers
 (drivers 1,3,5,7: "na": false) first want EOT and a second hello before streaming.
+DX terminals (driver 9, "dx": true): hello ENQ+id+EOT+xor, answered STX ACK ETX xor; packets
+(SOH|STX) data ETX xor answered 02 '0' '1' ACK ETX xor; "P-L" STX programs PLUs, a packet
+"NN" EOT ends it; "L-R" STX "01Z41" / "01Z02" asks for a report, streamed after a second hello
+and acknowledged frame by frame with 02 '0' '1' ACK ETX 06.
 
 UNIWELL_TRACE=FILE appends every byte received and sent to FILE.
 
@@ -25,7 +30,7 @@ import select
 import sys
 import time
 
-SOH, STX, ETX, EOT, ENQ, ETB, DLE = 1, 2, 3, 4, 5, 0x17, 0x10
+SOH, STX, ETX, EOT, ENQ, ACK, ETB, DLE = 1, 2, 3, 4, 5, 6, 0x17, 0x10
 
 
 def xor(data):
@@ -41,10 +46,11 @@ class Register:
         with open(path) as f:
             self.st = json.load(f)
         for k, v in (("plu", {}), ("groups", []), ("sales", []), ("payments", {}), ("reports", []),
-                     ("log", []), ("number", 1), ("date", "2026/12/15 12:00"), ("na", False)):
+                     ("log", []), ("number", 1), ("date", "2026/12/15 12:00"), ("na", False), ("dx", False)):
             self.st.setdefault(k, v)
         self.units = []           # report frames still to send, then the closing EOTs
         self.woken = False        # the first byte of units[0] is already sent
+        self.sent_unit = False    # the last answer was a report frame (or its closing EOTs)
         self.await_hello = None   # report waiting for the second hello (RS)
 
     def save(self):
@@ -59,7 +65,13 @@ class Register:
         return int(m.group(1)) / 100 if m else 0.0
 
     def report(self, name):
-        if name == "Z41":
+        if name == "Z41" and self.st["dx"]:
+            recs = ["E1,%04d" % self.st["number"]] + ["01,%s,%g,%.2f" % (str(s["plu"]).rjust(16, "0"), float(s["qty"]), s["amount"])
+                                                    for s in self.st["sales"]]
+            self.st["reports"].append({"Z41": recs})
+            self.st["number"] += 1
+            self.st["sales"] = []
+        elif name == "Z41":
             recs = ["E12 %04d" % self.st["number"], "E31 %s" % self.st["id"].upper().rjust(4, "0")[-4:],
                     "E51 %s" % self.st["date"]]
             for s in self.st["sales"]:
@@ -74,6 +86,8 @@ class Register:
         else:
             form = "%s/%d" if self.st["na"] else "%s/0/1/%d"   # the sum: NA field 1, RS field 3
             recs = [form % (k, round(float(v) * 100)) for k, v in sorted(self.st["payments"].items())]
+            if self.st["dx"]:
+                recs = ["4B,%s,1,%.2f" % (k, float(v)) for k, v in sorted(self.st["payments"].items())]
             self.st["reports"].append({"Z02": recs})
             self.st["payments"] = {}
         frames = []
@@ -84,6 +98,8 @@ class Register:
 
     def packet(self, first, data):
         text = data.decode("latin-1")
+        if self.st["dx"]:
+            return self.packet_dx(text)
         if text.startswith("R-N\x02"):
             cmd = text[4:].strip("\r")
             self.st["log"].append({"command": cmd})
@@ -105,6 +121,34 @@ class Register:
                 self.st["log"].append({"record": rec})
         return bytes([EOT])
 
+    DX_ACK = bytes([STX]) + b"01" + bytes([ACK, ETX, 0x06])
+
+    def packet_dx(self, text):
+        if text == "01\x06" and self.units:          # the PC acknowledges a report frame
+            return self.next_unit()
+        if text in ("01\x06", "02\x06", "01\x04"):    # the PC's acknowledgements closing a report
+            return b""
+        if text.startswith("L-R\x02"):
+            cmd = text[6:].strip("\r")
+            self.st["log"].append({"command": cmd})
+            self.await_hello = self.report(cmd[:3])
+            return self.DX_ACK
+        if text.endswith("\x04") and len(text) == 3 and text[:2] != "01":   # "NN" EOT: end of a block
+            self.st["log"].append({"end": True})
+            return b""
+        if text.startswith("P-L\x02"):
+            text = text[4:]
+        elif len(text) < 3 or text[0] == "\x10":
+            return b""                                  # the PC's count request and closing frames
+        for rec in filter(lambda r: r.strip("\x04\x06"), text[2:].split("\r\n")):
+            if rec.startswith("122,"):
+                self.st["plu"][rec.split(",")[1]] = rec
+            elif rec[:4] in ("120,", "121,"):
+                self.st["groups"].append(rec)
+            else:
+                self.st["log"].append({"record": rec})
+        return self.DX_ACK
+
     def start(self, frames):
         self.units, self.woken = frames + [bytes([EOT, EOT])], False
         return self.next_unit()
@@ -114,6 +158,7 @@ class Register:
             return bytes([EOT])
         unit = self.units.pop(0)
         unit, self.woken = (unit[1:] if self.woken else unit), False
+        self.sent_unit = True
         return unit
 
     def hello(self, ident):
@@ -143,7 +188,6 @@ def main():
             if b0 == EOT:
                 end = buf.find(bytes([ENQ]))
                 if end > 0:
-                    late = reg.await_hello is not None
                     out, buf = reg.hello(buf[1:end].decode("latin-1")), buf[end + 1:]
                 elif len(buf) > 1 or not ready:
                     buf = buf[1:]
@@ -152,22 +196,28 @@ def main():
                     out = b""
                 else:
                     break
+            elif b0 == ENQ:                              # DX hello: ENQ id EOT xor
+                end = buf.find(bytes([EOT]))
+                if end < 0 or len(buf) < end + 2:
+                    break
+                out, buf = reg.hello(buf[1:end].decode("latin-1")), buf[end + 2:]
+                if out == bytes([EOT]):
+                    out = bytes([STX, ACK, ETX, STX ^ ACK ^ ETX])
             elif b0 in (SOH, STX):
                 ends = [i for i in (buf.find(bytes([ETB]), 1), buf.find(bytes([ETX]), 1)) if i > 0]
                 if not ends or len(buf) < min(ends) + 2:
                     break
                 end = min(ends)
                 out, buf = reg.packet(b0 == SOH, buf[1:end]), buf[end + 2:]
-                late = len(out) > 1
             elif b0 == DLE:
                 if len(buf) < 2:
                     break
                 buf = buf[2:]
                 out = reg.next_unit()
-                late = True
             else:
                 buf = buf[1:]
                 out = b""
+            late, reg.sent_unit = reg.sent_unit, False
             reg.save()
             if out:
                 if os.environ.get("UNIWELL_TRACE"):

@@ -157,5 +157,37 @@ namespace Devices.Tests
                 Assert.Empty(ecr.State["plu"]);
             }
         }
+
+        [Fact]
+        public void DxTerminal_OverSerial_GetsItsPlus_AndItsZ41IsBooked()
+        {
+            // Driver 9: the DX framing (ENQ id EOT hello, "P-L" and "L-R" packets).
+            TestGoods g = NewGoods();
+            int number = new Random().Next(10, 99) * 101;
+            var register = new
+            {
+                id = "32",
+                dx = true,
+                number,
+                // in this order the frames' checksum bytes are no control characters
+                sales = new object[] { new { plu = g.Codes[1], qty = 1, amount = 3.2 }, new { plu = g.Codes[0], qty = 2, amount = 25.0 } },
+                payments = new JObject { ["8"] = 28.2 }
+            };
+            using (var ecr = new PtyDevice("COM9", "uniwell.py", register))
+            {
+                Run(NewUniwell(g, StartTypes.StartNow, StartTypes.StartNow, 9));
+
+                JObject plu = (JObject)ecr.State["plu"];
+                Assert.Equal(g.Codes.Select(c => c.PadLeft(16, '0')), plu.Properties().Select(p => p.Name).OrderBy(n => n));
+                Assert.Contains(",0001250,", (string)plu[g.Codes[0].PadLeft(16, '0')]);
+
+                DataTable receipts = Query("SELECT Acct FROM ecrreceipts WHERE ECRID = '32##' AND ReceiptID = ? ORDER BY ID", number);
+                Assert.NotEmpty(receipts.Rows);
+                DataTable sale = Query("SELECT GoodID, Qtty FROM operations WHERE OperType = 2 AND Acct = ? ORDER BY GoodID", receipts.Rows[0]["Acct"]);
+                Assert.Equal(new[] { g.IDs[0], g.IDs[1] }, sale.Rows.Cast<DataRow>().Select(r => Convert.ToInt32(r["GoodID"])));
+                Assert.Equal(new[] { 2.0, 1.0 }, sale.Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r["Qtty"])));
+                Assert.Equal(new[] { 28.2 }, Query("SELECT Qtty FROM payments WHERE OperType = 2 AND Acct = ? AND Mode = 1", receipts.Rows[0]["Acct"]).Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r[0])));
+            }
+        }
     }
 }
