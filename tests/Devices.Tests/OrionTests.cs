@@ -1,9 +1,6 @@
 using System;
 using System.Data;
-using System.IO.Ports;
 using System.Linq;
-using System.Reflection;
-using System.Threading;
 using JalreTia;
 using Newtonsoft.Json.Linq;
 using Xunit;
@@ -28,32 +25,10 @@ namespace Devices.Tests
             return new { liter = 10, serial = 12, decimals = 2, encoding = "cp1251", todo };
         }
 
-        /// <summary>
-        /// Runs the server the way the program does. The plug-in answers from its port's DataReceived
-        /// event, which Mono's SerialPort never raises: a thread here raises it (through the port's
-        /// own OnDataReceived) whenever bytes wait, as the Windows serial driver's event thread does.
-        /// </summary>
+        /// <summary>Runs the server the way the program does.</summary>
         private static void Run(DeviceServer server, Func<bool> done)
         {
             server.StartWorking();
-            bool running = true;
-            var raise = typeof(SerialPort).GetMethod("OnDataReceived", BindingFlags.Instance | BindingFlags.NonPublic, null, new[] { typeof(SerialDataReceivedEventArgs) }, null);
-            var args = (SerialDataReceivedEventArgs)Activator.CreateInstance(typeof(SerialDataReceivedEventArgs),
-                BindingFlags.Instance | BindingFlags.NonPublic, null, new object[] { SerialData.Chars }, null);
-            var events = new Thread(() =>
-            {
-                while (running)
-                {
-                    var port = (SerialPort)server.GetType().GetField("_port", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(server);
-                    try
-                    {
-                        if (port != null && port.IsOpen && port.BytesToRead > 0) raise.Invoke(port, new object[] { args });
-                    }
-                    catch (Exception) { }
-                    Thread.Sleep(5);
-                }
-            });
-            events.Start();
             try
             {
                 Assert.True(server.Started, "the port did not open");
@@ -61,8 +36,6 @@ namespace Devices.Tests
             }
             finally
             {
-                running = false;
-                events.Join();
                 server.StopWorking();
             }
         }
