@@ -1,30 +1,24 @@
 using System;
 using System.Data;
-using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Threading;
 using System.Xml.Linq;
 using JalreTia;
 using JalreTia.Operations;
+using Shared;
 using Xunit;
 
 namespace DataExchange.Tests
 {
     /// <summary>
     /// Starts the host once, as UtilityCenter.exe does (the tests run from bin/, so the plug-ins load from
-    /// bin/DeviceDrivers), and connects to the Warehouse Pro database.
+    /// bin/DeviceDrivers), and connects to the Warehouse Pro database (tests/Shared/Host.cs).
     /// </summary>
-    public class HostFixture
+    public class HostFixture : HostStart
     {
         public HostFixture()
         {
-            Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
-            if (GlobalData.ServerManager == null)
-            {
-                GlobalData.Instance(new string[0]);
-                GlobalData.UpdateProperty("Culture", "en-US");
-            }
             GlobalData.WHProInit(false);
         }
     }
@@ -48,22 +42,19 @@ namespace DataExchange.Tests
 
         private static DeviceServer NewServer(FileTypes fileType, DateTime date, string folder, bool alternative = false)
         {
-            string id = "S" + Guid.NewGuid().ToString("N");
-            GlobalData.SectionManager.CreateSection(id, "WDE " + id.Substring(1, 6));
-            ServerSectionConfig ssc = (ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id);
-            ssc.ServerType = Type;
-            ssc.AutoStart = false;
-            ssc.FileType = fileType;
-            ssc.GlobalExchangeFolderOut = folder;
-            ssc.GlobalExchangeFolderIn = folder;
-            ssc.DocumentTypesList = "2";
-            ssc.StartDate = date;
-            ssc.EndDate = date.AddDays(1).AddSeconds(-1);
-            ssc.AlternativeUnload = alternative;
-            ssc.StartTypeSendData = StartTypes.Manual;
-            ssc.StartTypeGetData = StartTypes.Disabled;
-            GlobalData.SectionManager.UpdateInfo(id);
-            DeviceServer server = GlobalData.ServerManager.AddServer(id);
+            DeviceServer server = HostStart.NewServer(Type, id => "WDE " + id.Substring(1, 6), ssc =>
+            {
+                ssc.AutoStart = false;
+                ssc.FileType = fileType;
+                ssc.GlobalExchangeFolderOut = folder;
+                ssc.GlobalExchangeFolderIn = folder;
+                ssc.DocumentTypesList = "2";
+                ssc.StartDate = date;
+                ssc.EndDate = date.AddDays(1).AddSeconds(-1);
+                ssc.AlternativeUnload = alternative;
+                ssc.StartTypeSendData = StartTypes.Manual;
+                ssc.StartTypeGetData = StartTypes.Disabled;
+            });
             Assert.NotNull(server);
             return server;
         }
@@ -76,12 +67,7 @@ namespace DataExchange.Tests
             server.StartTypeGetData = send ? StartTypes.Disabled : StartTypes.Manual;
             server.StartWorking();
             Assert.True(server.Started, "the server did not start");
-            DateTime end = DateTime.Now.AddSeconds(120);
-            while (server.Started && DateTime.Now < end)
-            {
-                System.Windows.Forms.Application.DoEvents();
-                Thread.Sleep(20);
-            }
+            HostStart.PumpUntil(() => !server.Started, 120);
             Assert.False(server.Started, "the run did not end");
             Assert.DoesNotContain("xception", server.ServerMessage ?? "");
         }

@@ -2,13 +2,13 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Diagnostics;
-using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Threading;
 using JalreTia;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
+using Shared;
 using Xunit;
 
 namespace Devices.Tests
@@ -16,44 +16,26 @@ namespace Devices.Tests
     /// <summary>
     /// Starts the host once, as UtilityCenter.exe does (the tests run from bin/, so the plug-ins load
     /// from bin/DeviceDrivers), and offers what the device tests share: servers made from .config
-    /// sections, test goods in MariaDB, the message loop, and register stand-ins on a pty.
+    /// sections, test goods in MariaDB, the message loop, and register stand-ins on a pty (the start,
+    /// the servers and the loop are in tests/Shared/Host.cs).
     /// </summary>
-    public class DeviceFixture
+    public class DeviceFixture : HostStart
     {
         public DeviceFixture()
         {
-            Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
-            GlobalData.Instance(new string[0]);
-            GlobalData.UpdateProperty("Culture", "en-US");
             GlobalData.WHProInit(false);
         }
 
-        public static bool PumpUntil(Func<bool> condition, int seconds)
+        /// <summary>HostStart's, named here for the tests' "using static DeviceFixture".</summary>
+        public static new bool PumpUntil(Func<bool> condition, int seconds)
         {
-            DateTime end = DateTime.Now.AddSeconds(seconds);
-            while (!condition() && DateTime.Now < end)
-            {
-                System.Windows.Forms.Application.DoEvents();
-                Thread.Sleep(20);
-            }
-            return condition();
+            return HostStart.PumpUntil(condition, seconds);
         }
 
         /// <summary>A server section as the settings window writes it, and its server as ServerManager builds it.</summary>
         public static DeviceServer NewServer(string type, Action<ServerSectionConfig> settings, params Client[] clients)
         {
-            string id = "S" + Guid.NewGuid().ToString("N");
-            GlobalData.SectionManager.CreateSection(id, type + " " + id.Substring(1, 6));
-            ServerSectionConfig ssc = (ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id);
-            ssc.ServerType = type;
-            settings(ssc);
-            GlobalData.SectionManager.UpdateInfo(id);
-            foreach (Client c in clients)
-            {
-                c.ServerId = id;
-                GlobalData.SectionManager.CreateSection(c);
-            }
-            return GlobalData.ServerManager.AddServer(id);
+            return HostStart.NewServer(type, id => type + " " + id.Substring(1, 6), settings, clients);
         }
 
         /// <summary>

@@ -1,13 +1,13 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
-using System.Globalization;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
 using System.Threading;
 using JalreTia;
+using Shared;
 using Xunit;
 
 namespace Exchange.Tests
@@ -15,9 +15,10 @@ namespace Exchange.Tests
     /// <summary>
     /// Starts the host once, as UtilityCenter.exe does (the tests run from bin/, so the plug-ins
     /// load from bin/DeviceDrivers), and the stand-in servers the exchanges talk to, each on a free
-    /// 127.0.0.1 port, stopped again at the end.
+    /// 127.0.0.1 port, stopped again at the end. The start, PumpUntil and the servers are in
+    /// tests/Shared/Host.cs.
     /// </summary>
-    public class ExchangeFixture : IDisposable
+    public class ExchangeFixture : HostStart, IDisposable
     {
         public readonly string Work = Path.Combine(Path.GetTempPath(), "ucexchange" + Guid.NewGuid().ToString("N").Substring(0, 8));
         private readonly List<Process> processes = new List<Process>();
@@ -25,10 +26,7 @@ namespace Exchange.Tests
 
         public ExchangeFixture()
         {
-            Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
             Directory.CreateDirectory(Work);
-            GlobalData.Instance(new string[0]);
-            GlobalData.UpdateProperty("Culture", "en-US");
         }
 
         private Data.Good[] gettiGoods;
@@ -87,13 +85,7 @@ namespace Exchange.Tests
         /// <summary>Creates a server of the type from a new server section, as ServerManager does.</summary>
         public static DeviceServer NewServer(string type, Action<ServerSectionConfig> settings)
         {
-            string id = "S" + Guid.NewGuid().ToString("N");
-            GlobalData.SectionManager.CreateSection(id, "T" + id.Substring(1, 8));
-            ServerSectionConfig ssc = (ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id);
-            ssc.ServerType = type;
-            settings(ssc);
-            GlobalData.SectionManager.UpdateInfo(id);
-            return GlobalData.ServerManager.AddServer(id);
+            return HostStart.NewServer(type, id => "T" + id.Substring(1, 8), settings);
         }
 
         /// <summary>
@@ -106,17 +98,6 @@ namespace Exchange.Tests
             Assert.True(server.Started, "the server did not start");
             PumpUntil(() => !server.Started, seconds);
             if (server.Started) server.StopWorking();
-        }
-
-        public static bool PumpUntil(Func<bool> condition, int seconds)
-        {
-            DateTime end = DateTime.Now.AddSeconds(seconds);
-            while (!condition() && DateTime.Now < end)
-            {
-                System.Windows.Forms.Application.DoEvents();
-                Thread.Sleep(20);
-            }
-            return condition();
         }
 
         /// <summary>Calls a private job method of the plug-in (its timers call the same).</summary>

@@ -3,6 +3,7 @@ using System.Globalization;
 using System.IO;
 using System.Threading;
 using JalreTia;
+using Shared;
 using Telbebex.Common;
 using Xunit;
 
@@ -10,22 +11,16 @@ namespace RebuildStore.Tests
 {
     /// <summary>
     /// Starts the host once, as UtilityCenter.exe does (the tests run from bin/, so the plug-ins load from
-    /// bin/DeviceDrivers), and keeps the plug-in's settings file to put it back at the end.
+    /// bin/DeviceDrivers; tests/Shared/Host.cs), and keeps the plug-in's settings file to put it back at the end.
     /// </summary>
-    public class HostFixture : IDisposable
+    public class HostFixture : HostStart, IDisposable
     {
         public static readonly string ConfigPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DeviceDrivers", "WarehouseProRebuildStore.config");
         private readonly string shipped;
 
         public HostFixture()
         {
-            Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
             Thread.CurrentThread.CurrentUICulture = new CultureInfo("en-US");
-            if (GlobalData.ServerManager == null)
-            {
-                GlobalData.Instance(new string[0]);
-                GlobalData.UpdateProperty("Culture", "en-US");
-            }
             GlobalData.WHProInit(false);
             shipped = File.ReadAllText(ConfigPath);
         }
@@ -62,25 +57,17 @@ namespace RebuildStore.Tests
         private static DeviceServer Run()
         {
             Thread.CurrentThread.CurrentUICulture = new CultureInfo("en-US");
-            string id = "S" + Guid.NewGuid().ToString("N");
-            GlobalData.SectionManager.CreateSection(id, "Rebuild " + id.Substring(1, 6));
-            ServerSectionConfig ssc = (ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id);
-            ssc.ServerType = Type;
-            ssc.AutoStart = false;
-            ssc.StartTypeSendData = StartTypes.Manual;
-            ssc.StartTypeGetData = StartTypes.Disabled;
-            GlobalData.SectionManager.UpdateInfo(id);
-            DeviceServer server = GlobalData.ServerManager.AddServer(id);
+            DeviceServer server = HostStart.NewServer(Type, id => "Rebuild " + id.Substring(1, 6), ssc =>
+            {
+                ssc.AutoStart = false;
+                ssc.StartTypeSendData = StartTypes.Manual;
+                ssc.StartTypeGetData = StartTypes.Disabled;
+            });
             Assert.NotNull(server);
 
             server.StartWorking();
             Assert.True(server.Started);
-            DateTime end = DateTime.Now.AddSeconds(60);
-            while (server.Started && DateTime.Now < end)
-            {
-                System.Windows.Forms.Application.DoEvents();
-                Thread.Sleep(20);
-            }
+            HostStart.PumpUntil(() => !server.Started, 60);
             Assert.False(server.Started);
             return server;
         }

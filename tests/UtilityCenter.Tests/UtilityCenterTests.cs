@@ -2,13 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Configuration;
-using System.Globalization;
 using System.IO;
 using System.Linq;
-using System.Threading;
 using System.Windows.Forms;
 using JalreTia;
 using Microsoft.Win32;
+using Shared;
 using UtilityCenter;
 using Xunit;
 
@@ -43,16 +42,10 @@ namespace UtilityCenter.Tests
 
     /// <summary>
     /// Starts the host once, as UtilityCenter.exe does (the tests run from bin/, so the plug-ins of
-    /// bin/DeviceDrivers are loaded), as tests/Core.Tests does.
+    /// bin/DeviceDrivers are loaded), as tests/Core.Tests does (tests/Shared/Host.cs).
     /// </summary>
-    public class StartFixture
+    public class StartFixture : HostStart
     {
-        public StartFixture()
-        {
-            Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
-            GlobalData.Instance(new string[0]);
-            GlobalData.UpdateProperty("Culture", "en-US");
-        }
     }
 
     public class UtilityCenterTests : IClassFixture<StartFixture>, IDisposable

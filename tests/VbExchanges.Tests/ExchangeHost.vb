@@ -12,6 +12,7 @@ Imports Xunit
 ''' bin/DeviceDrivers), and the stand-in servers the exchanges talk to, each on a free 127.0.0.1 port:
 ''' the phone app's FTP server (Debian's pyftpdlib, stubs/servers/ftpnlst.py) and the club's SOAP service
 ''' (stubs/club/telbebexclub.py). They are stopped at the end.
+''' The helpers the Visual Basic tests share are in tests/Shared/VbHost.vb.
 ''' </summary>
 Public Class ExchangesFixture
     Implements IDisposable
@@ -24,12 +25,8 @@ Public Class ExchangesFixture
     Private ReadOnly processes As New List(Of Process)
 
     Public Sub New()
-        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
         Thread.CurrentThread.CurrentUICulture = New CultureInfo("en-US")
-        If GlobalData.ServerManager Is Nothing Then
-            GlobalData.Instance(New String() {})
-            GlobalData.UpdateProperty("Culture", "en-US")
-        End If
+        StartHost()
         GlobalData.WHProInit(False)
         Directory.CreateDirectory(FtpHome)
         Directory.CreateDirectory(ClubFolder)
@@ -82,66 +79,23 @@ Public Class VbExchangesCollection
     Implements ICollectionFixture(Of ExchangesFixture)
 End Class
 
-Public Module Host
+Partial Public Module Host
 
-    ''' <summary>
-    ''' Writes a server section of the type, as the settings window does, and makes the server from it as
-    ''' ServerManager does (AddServer); the test then starts its job itself, behind the licence check.
-    ''' </summary>
-    Public Function NewServer(type As String, settings As Action(Of ServerSectionConfig)) As DeviceServer
+    ''' <summary>What each new section of these tests holds before the test's own settings.</summary>
+    Private Sub NewSection(ssc As ServerSectionConfig)
         ' The jobs run on this thread, in the program's language (its "Culture" setting).
         Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
         Thread.CurrentThread.CurrentUICulture = New CultureInfo("en-US")
-        Dim id As String = "S" & Guid.NewGuid().ToString("N")
-        GlobalData.SectionManager.CreateSection(id, type)
-        Dim ssc As ServerSectionConfig = CType(GlobalData.SectionManager.SectionHandle(id), ServerSectionConfig)
-        ssc.ServerType = type
-        ssc.AutoStart = False
-        settings(ssc)
-        GlobalData.SectionManager.UpdateInfo(id)
-        Dim server As DeviceServer = GlobalData.ServerManager.AddServer(id)
-        Assert.NotNull(server)
-        Return server
-    End Function
-
-    Public Sub Remove(server As DeviceServer)
-        server.StopWorking()
-        GlobalData.ServerManager.RemoveServer(server.ServerId)
-        GlobalData.SectionManager.DeleteSection(server.ServerId)
     End Sub
-
-    Public Function Db() As Telbebex.Data.Database
-        Return GlobalData.WHPro.dbApp
-    End Function
-
-    Public Function Rows(sql As String, ParamArray args() As Object) As DataRow()
-        Return Db.ExecuteDataset(sql, args).Tables(0).Rows.Cast(Of DataRow)().ToArray()
-    End Function
-
-    Public Function Scalar(sql As String, ParamArray args() As Object) As Object
-        Return Db.ExecuteScalar(sql, args)
-    End Function
-
-    ''' <summary>Runs an INSERT and returns the ID of the row it added.</summary>
-    Public Function Insert(table As String, columns As String, ParamArray values() As Object) As Integer
-        Db.ExecuteNonQuery("INSERT INTO " & table & " (" & columns & ") VALUES (" & String.Join(",", values.Select(Function(v) "?")) & ")", values)
-        Return CInt(Db.ExecuteScalar("SELECT MAX(ID) FROM " & table))
-    End Function
 
     Public Function NewGood(code As String, priceIn As Double) As Integer
         Return Insert("goods", "Code,BarCode1,BarCode2,BarCode3,Catalog1,Catalog2,Catalog3,Name,Name2,Measure1,Measure2,Ratio,PriceIn,PriceOut1,PriceOut2,Type,IsRecipe,TaxGroup,IsVeryUsed,GroupID,Deleted",
                       code, " ", "", "", "", "", "", "Good " & code, "Good " & code, "pcs", "pcs", 1, priceIn, priceIn * 2, priceIn * 2, 0, 0, 1, -1, 1, 0)
     End Function
 
-    Public Function Tag() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8).ToUpperInvariant()
-    End Function
-
     ''' <summary>A new empty folder under the system's temporary folder (no "_" in its path: 011 splits file names there).</summary>
     Public Function NewFolder() As String
-        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "vbexchanges" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(path)
-        Return path
+        Return NewFolder("vbexchanges")
     End Function
 
 End Module

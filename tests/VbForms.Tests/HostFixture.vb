@@ -1,38 +1,23 @@
 Imports System.Diagnostics
-Imports System.Globalization
 Imports System.IO
-Imports System.Threading
 Imports JalreTia
 Imports Xunit
 
 ''' <summary>
 ''' Starts the host once, as UtilityCenter.exe does (the tests run from bin/, beside bin/DeviceDrivers),
-''' and creates servers from server sections as a user does in the main window.
+''' and creates servers from server sections as a user does in the main window (tests/Shared/VbHost.vb).
 ''' </summary>
 Public Class HostFixture
     Public Sub New()
-        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
-        GlobalData.Instance(New String() {})
-        GlobalData.UpdateProperty("Culture", "en-US")
+        StartHost()
     End Sub
 
     Public Shared Function NewServer(name As String, type As String, settings As Action(Of ServerSectionConfig)) As DeviceServer
-        Dim id As String = "S" & Guid.NewGuid().ToString("N")
-        GlobalData.SectionManager.CreateSection(id, name)
-        Dim ssc As ServerSectionConfig = CType(GlobalData.SectionManager.SectionHandle(id), ServerSectionConfig)
-        ssc.ServerType = type
-        settings(ssc)
-        GlobalData.SectionManager.UpdateInfo(id)
-        Return GlobalData.ServerManager.AddServer(id)
+        Return Host.NewServer(name, type, settings)
     End Function
 
     Public Shared Function WaitUntil(condition As Func(Of Boolean), seconds As Integer) As Boolean
-        Dim [end] As DateTime = DateTime.Now.AddSeconds(seconds)
-        While Not condition() AndAlso DateTime.Now < [end]
-            System.Windows.Forms.Application.DoEvents()
-            Thread.Sleep(20)
-        End While
-        Return condition()
+        Return Host.PumpUntil(condition, seconds)
     End Function
 
     ''' <summary>
