@@ -26,13 +26,19 @@ namespace UtilityCenter
         private readonly ToolStripMenuItem mnuRestartAll = new ToolStripMenuItem();
         private readonly ToolStripMenuItem mnuSettings = new ToolStripMenuItem();
         private readonly ToolStripMenuItem mnuLogs = new ToolStripMenuItem();
+        private readonly ToolStripMenuItem mnuGetInfo = new ToolStripMenuItem();
         private readonly ToolStripMenuItem mnuExit = new ToolStripMenuItem();
         private readonly ToolStripMenuItem mnuLanguage = new ToolStripMenuItem();
         private readonly ToolStripMenuItem mnuLicensing = new ToolStripMenuItem();
         private readonly ToolStripMenuItem mnuLicenseForm = new ToolStripMenuItem();
         private readonly ToolStripMenuItem mnuRemoveLicense = new ToolStripMenuItem();
         private readonly ToolStripMenuItem mnuHelp = new ToolStripMenuItem();
+        private readonly ToolStripMenuItem mnuNewVersion = new ToolStripMenuItem();
         private readonly ToolStripMenuItem mnuAbout = new ToolStripMenuItem();
+        private readonly NotifyIcon tray = new NotifyIcon() { Icon = SystemIcons.Application, Text = Application.ProductName, ContextMenuStrip = new ContextMenuStrip() };
+        private readonly ToolStripMenuItem mnuManage = new ToolStripMenuItem();
+        private readonly ToolStripMenuItem mnuHide = new ToolStripMenuItem();
+        private readonly ToolStripMenuItem mnuTrayExit = new ToolStripMenuItem();
         private readonly ListView lvServers = new ListView();
         private readonly Label lblServers = new Label();
         private readonly Label lblProperties = new Label();
@@ -49,13 +55,15 @@ namespace UtilityCenter
             Size = new Size(1000, 600);
 
             mnuActions.DropDownItems.AddRange(new ToolStripItem[] { mnuNew, mnuDelete, new ToolStripSeparator(), mnuStart, mnuStop,
-                mnuStartAll, mnuStopAll, mnuRestartAll, new ToolStripSeparator(), mnuSettings, mnuLogs, new ToolStripSeparator(), mnuExit });
+                mnuStartAll, mnuStopAll, mnuRestartAll, new ToolStripSeparator(), mnuSettings, mnuLogs, mnuGetInfo, new ToolStripSeparator(), mnuExit });
             foreach (string typeName in GlobalData.ServerDictionary.Keys)
                 mnuNew.DropDownItems.Add(new ToolStripMenuItem(typeName, null, (s, e) => NewServer(((ToolStripItem)s).Text)));
             foreach (string language in Languages)
                 mnuLanguage.DropDownItems.Add(new ToolStripMenuItem(new CultureInfo(language).NativeName, null, (s, e) => SetLanguage(language)));
             mnuLicensing.DropDownItems.AddRange(new ToolStripItem[] { mnuLicenseForm, mnuRemoveLicense });
-            mnuHelp.DropDownItems.Add(mnuAbout);
+            mnuHelp.DropDownItems.AddRange(new ToolStripItem[] { mnuNewVersion, mnuAbout });
+            tray.ContextMenuStrip.Items.AddRange(new ToolStripItem[] { mnuManage, mnuHide, mnuTrayExit });
+            tray.Visible = true;
             menu.Items.AddRange(new ToolStripItem[] { mnuActions, mnuLanguage, mnuLicensing, mnuHelp });
 
             mnuDelete.Click += (s, e) => DeleteSelected();
@@ -66,9 +74,15 @@ namespace UtilityCenter
             mnuRestartAll.Click += (s, e) => { GlobalData.ServerManager.RestartServers(); RefreshList(); };
             mnuSettings.Click += (s, e) => DriverSettings();
             mnuLogs.Click += (s, e) => ShowLog();
+            mnuGetInfo.Click += (s, e) => ShowInfo();
             mnuExit.Click += (s, e) => Close();
             mnuLicenseForm.Click += (s, e) => ShowLicenseForm();
             mnuRemoveLicense.Click += (s, e) => RemoveLicense();
+            mnuNewVersion.Click += (s, e) => MessageBox.Show(GlobalData.NewVersionInfo, T("NewVersion"));
+            mnuManage.Click += (s, e) => { Show(); WindowState = FormWindowState.Normal; Activate(); };
+            mnuHide.Click += (s, e) => Hide();
+            mnuTrayExit.Click += (s, e) => Close();
+            FormClosed += (s, e) => tray.Dispose();
             mnuAbout.Click += (s, e) => MessageBox.Show(Application.ProductName + " " + Application.ProductVersion, T("About"));
 
             lvServers.View = View.Details;
@@ -130,13 +144,18 @@ namespace UtilityCenter
             mnuRestartAll.Text = T("RestartAll");
             mnuSettings.Text = T("Settings");
             mnuLogs.Text = T("Logs");
+            mnuGetInfo.Text = T("GetInfo");
             mnuExit.Text = T("Exit");
             mnuLanguage.Text = T("Language");
             mnuLicensing.Text = T("Licensing");
             mnuLicenseForm.Text = T("Licensing");
             mnuRemoveLicense.Text = T("RemoveLicense");
             mnuHelp.Text = T("Help");
+            mnuNewVersion.Text = T("NewVersion");
             mnuAbout.Text = T("About");
+            mnuManage.Text = T("Manage");
+            mnuHide.Text = T("Hide");
+            mnuTrayExit.Text = T("Exit");
             lblServers.Text = T("DeviceCollection");
             lblProperties.Text = T("DeviceProperties");
             // State and message have no key of their own: the DeviceServer property's caption serves.
@@ -295,6 +314,17 @@ namespace UtilityCenter
             Form log = new Form() { Text = T("Logs") + " - " + server.ServerName, Size = new Size(700, 450) };
             log.Controls.Add(new TextBox() { Multiline = true, ReadOnly = true, ScrollBars = ScrollBars.Both, Dock = DockStyle.Fill, Text = server.ReportLog() });
             log.Show(this);
+        }
+
+        /// <summary>
+        /// The selected server's name, type, description, version and last logged message.
+        /// </summary>
+        private void ShowInfo()
+        {
+            DeviceServer server = SelectedServer;
+            if (server != null)
+                MessageBox.Show(string.Join(Environment.NewLine, server.ServerName, server.ToString(), server.ServerDescription,
+                    server.AssemblyVersion, server.LastMessage), T("DeviceInfo"));
         }
 
         /// <summary>
