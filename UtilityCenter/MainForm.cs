@@ -3,6 +3,8 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.Globalization;
+using System.IO;
+using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 using JalreTia;
@@ -215,6 +217,9 @@ namespace UtilityCenter
             foreach (ListViewItem item in lvServers.Items)
                 if (item.Tag == sender)
                     FillRow(item);
+            // The grid's Started row is the server's own state.
+            if (sender == SelectedServer)
+                pgSettings.Refresh();
         }
 
         /// <summary>
@@ -259,11 +264,16 @@ namespace UtilityCenter
 
         /// <summary>
         /// A new server of the chosen type: its section first, then the server, which is not started.
+        /// Its name is the type's, with the characters a file name can't hold replaced: the log's
+        /// folder and some plug-ins' files are named after it.
         /// </summary>
         internal string NewServer(string typeName)
         {
             string id = "S" + Guid.NewGuid().ToString("N");
-            GlobalData.SectionManager.CreateSection(id, typeName);
+            string name = typeName;
+            foreach (char c in Path.GetInvalidFileNameChars().Concat(new[] { '\\' }))
+                name = name.Replace(c, '-');
+            GlobalData.SectionManager.CreateSection(id, name);
             ((ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id)).ServerType = typeName;
             GlobalData.SectionManager.UpdateInfo(id);
             DeviceServer server = GlobalData.ServerManager.AddServer(id);
@@ -312,9 +322,31 @@ namespace UtilityCenter
             if (server == null)
                 return;
             Form log = new Form() { Text = T("Logs") + " - " + server.ServerName, Size = new Size(700, 450) };
-            log.Controls.Add(new TextBox() { Multiline = true, ReadOnly = true, ScrollBars = ScrollBars.Both, Dock = DockStyle.Fill, Text = server.ReportLog() });
+            TextBox text = new TextBox() { Multiline = true, ReadOnly = true, ScrollBars = ScrollBars.Both, Dock = DockStyle.Fill, Text = ServerLog(server) };
+            log.Controls.Add(text);
+            log.Shown += (s, e) => { text.SelectionStart = text.TextLength; text.ScrollToCaret(); };
             log.Show(this);
         }
+
+        /// <summary>
+        /// The server's own report where its plug-in gives one, else the log that Logger writes for
+        /// it, one file an hour in Logs/&lt;ServerName&gt; of the working folder: its newest entries,
+        /// the last LogLength characters of its newest files, oldest first.
+        /// </summary>
+        internal static string ServerLog(DeviceServer server)
+        {
+            string report = server.ReportLog();
+            string folder = Path.Combine(GlobalData.AppWorkingFolder + "Logs", server.ServerName);
+            if (report != "" || !Directory.Exists(folder))
+                return report;
+            string[] files = Directory.GetFiles(folder, "*.log");
+            Array.Sort(files, StringComparer.Ordinal);
+            for (int i = files.Length - 1; i >= 0 && report.Length < LogLength; i--)
+                report = File.ReadAllText(files[i]) + report;
+            return report.Length > LogLength ? report.Substring(report.Length - LogLength) : report;
+        }
+
+        private const int LogLength = 100000;
 
         /// <summary>
         /// The selected server's name, type, description, version and last logged message.
@@ -345,7 +377,7 @@ namespace UtilityCenter
                 LicenseForm.WriteDefaults(true);
         }
 
-        private void SetLanguage(string language)
+        internal void SetLanguage(string language)
         {
             GlobalData.UpdateProperty("Culture", language);
             Thread.CurrentThread.CurrentUICulture = new CultureInfo(language);

@@ -37,5 +37,5 @@ GRANT ALL PRIVILEGES ON warehousepro.* TO 'whpro'@'127.0.0.1';
 GRANT ALL PRIVILEGES ON warehousepro.* TO 'whpro'@'localhost';
 FLUSH PRIVILEGES;
 SQL
-sql warehousepro < "$here/schema.sql"
+sql --default-character-set=utf8mb4 warehousepro < "$here/schema.sql"
 echo "MariaDB ready on 127.0.0.1:3306, database warehousepro (user whpro/whpro), data in $D"

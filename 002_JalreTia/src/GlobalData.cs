@@ -126,7 +126,18 @@ namespace JalreTia
             else
                 Config.AppSettings.Settings[propertyName].Value = propertyValue;
             // Saves on every update, so each call writes the file.
+            KeepSettings();
             Config.Save(ConfigurationSaveMode.Minimal);
+        }
+
+        /// <summary>
+        /// Mono's Minimal save writes only the settings changed since the last save and drops the
+        /// others from the file: each is set again before a save, so that all of them stay.
+        /// </summary>
+        internal static void KeepSettings()
+        {
+            foreach (KeyValueConfigurationElement setting in Config.AppSettings.Settings)
+                setting.Value = setting.Value;
         }
 
         public GlobalData()

@@ -167,6 +167,7 @@ namespace JalreTia
         {
             // Minimal mode writes only changed values. The sections created here depend on
             // ForceSave to be written at all.
+            GlobalData.KeepSettings();
             _config.Save(ConfigurationSaveMode.Minimal);
             ConfigurationManager.RefreshSection(sectionId);
             

@@ -406,10 +406,10 @@ namespace JalreTia
         public bool BoolOption9 { get { return (bool)this["boolOption9"]; } set { this["boolOption9"] = value; } }
 
         /// <summary>
-        /// The running state is not kept in the file, so a server always loads as stopped and
-        /// StartWorking is not skipped by a stale value.
+        /// The running state is not kept in the file: it is the loaded server's own, so a server
+        /// always loads as stopped and StartWorking is not skipped by a stale value.
         /// </summary>
-        public bool Started { get { return false; } set { } }
+        public bool Started { get { return GlobalData.ServerManager != null && GlobalData.ServerManager.IsServerStarted(ServerId); } set { } }
 
         /// <summary>
         /// The clients of this server, read from the client sections whose serverId is this

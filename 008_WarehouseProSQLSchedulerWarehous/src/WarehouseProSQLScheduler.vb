@@ -385,7 +385,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
 
 
             'формируем название файла
-            Dim FileName As String = GlobalExchangeFolder + "\" + FromQuery.ToString + "_" + Today.ToShortDateString + ".csv"
+            Dim FileName As String = GlobalExchangeFolder + "\" + FromQuery.ToString + "_" + Today.ToString("dd.MM.yyyy") + ".csv"
             If Query.ToLower.Contains("file:") Then
                 'обрабатываем название файла
                 'custom_file
@@ -402,7 +402,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
                 Dim filestartindex As Integer = Query.ToLower.IndexOf("<<filed:") + 8
                 Dim fileendindex As Integer = Query.ToLower.IndexOf(">>", filestartindex)
                 Dim newFileName As String = Query.Substring(filestartindex, fileendindex - filestartindex).Trim
-                FileName = GlobalExchangeFolder + "\" + newFileName.Trim + "_" + Today.ToShortDateString + ".csv"
+                FileName = GlobalExchangeFolder + "\" + newFileName.Trim + "_" + Today.ToString("dd.MM.yyyy") + ".csv"
                 'обрезаем запрос
                 Query = Query.Remove(filestartindex - 8, fileendindex + 10 - filestartindex).Trim
             End If
@@ -412,9 +412,8 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
                 Dim filestartindex As Integer = Query.ToLower.IndexOf("<<filedt:") + 9
                 Dim fileendindex As Integer = Query.ToLower.IndexOf(">>", filestartindex)
                 Dim newFileName As String = Query.Substring(filestartindex, fileendindex - filestartindex).Trim
-                ' Example: a name "stock" with a time of 14:30 gives "stock_<short
-                ' date>_14_30.csv".
-                FileName = GlobalExchangeFolder + "\" + newFileName.Trim + "_" + Today.ToShortDateString + "_" + Replace(DateTime.Now.ToShortTimeString, ":", "_") + ".csv"
+                ' Example: a name "stock" with a time of 14:30 gives "stock_<dd.MM.yyyy>_14_30.csv".
+                FileName = GlobalExchangeFolder + "\" + newFileName.Trim + "_" + Today.ToString("dd.MM.yyyy") + "_" + Replace(DateTime.Now.ToShortTimeString, ":", "_") + ".csv"
                 'обрезаем запрос
                 Query = Query.Remove(filestartindex - 9, fileendindex + 11 - filestartindex).Trim
             End If

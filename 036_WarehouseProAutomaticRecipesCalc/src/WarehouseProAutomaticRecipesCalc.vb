@@ -206,9 +206,10 @@ Public Class WarehouseProAutomaticRecipesCalc
 
                         If Not pricein = CDbl(dt.Rows(i)("gpricein")) Then
                             ' The product price and the stock price change only when the
-                            ' summed stock quantity is exactly zero, so stock still on hand
-                            ' keeps its valuation.
-                            If GlobalData.WHPro.dbApp.ExecuteScalar("select sum(qtty) from store where goodid=" & CStr(dt.Rows(i)("goodid")) & "") = 0 Then
+                            ' summed stock quantity is exactly zero or the good has no store
+                            ' row (the sum is NULL), so stock still on hand keeps its valuation.
+                            Dim stock As Object = GlobalData.WHPro.dbApp.ExecuteScalar("select sum(qtty) from store where goodid=" & CStr(dt.Rows(i)("goodid")) & "")
+                            If IsDBNull(stock) OrElse stock = 0 Then
                                 CorrectRecipePrice(pricein, dt.Rows(i)("goodid"), dt.Rows(i)("id"))
                             End If
                         End If

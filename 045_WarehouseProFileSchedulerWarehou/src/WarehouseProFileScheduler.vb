@@ -529,9 +529,9 @@ Public Class WarehouseProFileScheduler
                         readerDirectoryInfo.Close()
                         responseDirectoryInfo.Close()
 
-                        ' Splits on Environment.NewLine, which is CRLF on Windows, and drops empty
+                        ' Splits on CRLF, which ends each line of the FTP listing, and drops empty
                         ' lines.
-                        Dim arrFiles As String() = nameList.Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+                        Dim arrFiles As String() = nameList.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
                         For Each f As String In arrFiles
 
                             'Загрузка файла

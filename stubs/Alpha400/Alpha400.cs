@@ -1,11 +1,17 @@
 // Stand-in for the alpha-400 ECR library (namespace Multisoft.alpha400Net), which no registry
-// serves. It holds only the members that 023_MultisoftAlphaECROffline calls. The register itself
-// is an in-memory device (EcrMemory): the PLU table it was sent and the journal of its receipts,
-// kept for the life of the process. EcrExplorer.Connected lists the registers "plugged in".
+// serves. It holds only the members that 023_MultisoftAlphaECROffline calls. The registers
+// "plugged in" are those of a state file named by the environment variable ALPHA400_STATE: a JSON
+// array of registers, each with its serial number, password, PLU table and journal of receipts
+// (see README). The library keeps there what a register is sent (its PLU table) and what it was
+// told (its "Log"), rewriting the file after each command.
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using Multisoft.alpha400Net.Journal;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Converters;
+using Newtonsoft.Json.Linq;
 
 namespace Multisoft.alpha400Net
 {
@@ -73,17 +79,77 @@ namespace Multisoft.alpha400Net
         }
     }
 
-    /// <summary>The register's own memory: serial number, password, PLU table and journal.</summary>
+    /// <summary>The register's own memory: serial number, password, PLU table and journal, and what it was told.</summary>
     public class EcrMemory
     {
         public string SerialNum;
         public string Password = "000400";
         public List<PluRecord> Plu = new List<PluRecord>();
         public List<Receipt> Receipts = new List<Receipt>();
+        public List<string> Log = new List<string>();
 
         public EcrMemory(string serialNum)
         {
             SerialNum = serialNum;
+        }
+
+        private static readonly JsonSerializerSettings Format = new JsonSerializerSettings
+        {
+            Converters = { new StringEnumConverter(), new ItemConverter() },
+            Formatting = Formatting.Indented
+        };
+
+        /// <summary>The registers of the state file named by ALPHA400_STATE; none without one.</summary>
+        public static List<EcrMemory> Load()
+        {
+            string path = Environment.GetEnvironmentVariable("ALPHA400_STATE");
+            if (string.IsNullOrEmpty(path) || !File.Exists(path))
+                return new List<EcrMemory>();
+            lock (Format)
+                return JsonConvert.DeserializeObject<List<EcrMemory>>(File.ReadAllText(path), Format) ?? new List<EcrMemory>();
+        }
+
+        /// <summary>Notes what the register was told and writes it back over its entry of the state file.</summary>
+        public void Save(string told)
+        {
+            Log.Add(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + " " + told);
+            string path = Environment.GetEnvironmentVariable("ALPHA400_STATE");
+            if (string.IsNullOrEmpty(path))
+                return;
+            lock (Format)
+            {
+                List<EcrMemory> all = File.Exists(path) ? JsonConvert.DeserializeObject<List<EcrMemory>>(File.ReadAllText(path), Format) : new List<EcrMemory>();
+                int i = all.FindIndex(m => m.SerialNum == SerialNum);
+                if (i < 0)
+                    all.Add(this);
+                else
+                    all[i] = this;
+                File.WriteAllText(path, JsonConvert.SerializeObject(all, Format));
+            }
+        }
+
+        /// <summary>A journal line with a PLU record is a PLU sale (with its count); any other is a plain item.</summary>
+        private class ItemConverter : JsonConverter
+        {
+            public override bool CanWrite { get { return false; } }
+
+            public override bool CanConvert(Type objectType)
+            {
+                return objectType == typeof(ReceiptItem);
+            }
+
+            public override object ReadJson(JsonReader reader, Type objectType, object existingValue, JsonSerializer serializer)
+            {
+                JObject item = JObject.Load(reader);
+                ReceiptItem result = item["PluRec"] != null ? new ReceiptItemSellPluCount() : new ReceiptItem();
+                serializer.Populate(item.CreateReader(), result);
+                return result;
+            }
+
+            public override void WriteJson(JsonWriter writer, object value, JsonSerializer serializer)
+            {
+                throw new NotSupportedException();
+            }
         }
     }
 
@@ -94,13 +160,9 @@ namespace Multisoft.alpha400Net
 
     public class EcrExplorer
     {
-        /// <summary>Registers connected to this PC (stand-in state).</summary>
-        public static readonly List<EcrMemory> Connected = new List<EcrMemory>();
-
         public List<DeviceInfo> GetDevices()
         {
-            lock (Connected)
-                return Connected.Select(m => new DeviceInfo { Memory = m }).ToList();
+            return EcrMemory.Load().Select(m => new DeviceInfo { Memory = m }).ToList();
         }
 
         public EcrDevice CreateInstance(DeviceInfo deviceInfo)
@@ -132,7 +194,10 @@ namespace Multisoft.alpha400Net
         public void Open()
         {
             if (Password != memory.Password)
+            {
+                memory.Save("open refused: wrong password");
                 throw new UnauthorizedAccessException("ECR " + memory.SerialNum + ": wrong password");
+            }
             open = true;
         }
 
@@ -165,14 +230,20 @@ namespace Multisoft.alpha400Net
         {
             CheckOpen();
             lock (memory)
+            {
                 memory.Plu = EcrPLU.Select(p => p.Copy()).ToList();
+                memory.Save("PLU table written: " + memory.Plu.Count + " records");
+            }
         }
 
         public void ReadJournal()
         {
             CheckOpen();
             lock (memory)
+            {
                 EcrJournal = new EcrJournal { Receipts = memory.Receipts.ToList() };
+                memory.Save("journal read: " + memory.Receipts.Count + " receipts");
+            }
         }
     }
 }

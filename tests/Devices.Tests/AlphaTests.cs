@@ -1,9 +1,13 @@
 using System;
 using System.Data;
+using System.IO;
 using System.Linq;
 using JalreTia;
 using Multisoft.alpha400Net;
 using Multisoft.alpha400Net.Journal;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Converters;
+using Newtonsoft.Json.Linq;
 using Xunit;
 using static Devices.Tests.DeviceFixture;
 
@@ -11,7 +15,7 @@ namespace Devices.Tests
 {
     /// <summary>
     /// 023_MultisoftAlphaECROffline: PLUs to an alpha-400 register and its journal into Warehouse Pro,
-    /// through the alpha-400 library stand-in (stubs/Alpha400) and its in-memory register.
+    /// through the alpha-400 library stand-in (stubs/Alpha400) and a register in its state file.
     /// </summary>
     [Collection("Devices")]
     public class AlphaTests
@@ -38,18 +42,26 @@ namespace Devices.Tests
             return ecr;
         }
 
-        private static void Run(EcrMemory ecr, TestGoods g, StartTypes send, StartTypes get)
+        /// <summary>
+        /// The register plugged in as a user plugs one in: written to a state file that ALPHA400_STATE
+        /// names. After the run, the register as the file then holds it.
+        /// </summary>
+        private static JObject Run(EcrMemory ecr, TestGoods g, StartTypes send, StartTypes get)
         {
             DeviceServer server = NewServer(Type, s => { s.StartTypeSendData = send; s.StartTypeGetData = get; ChooseGroup(s, g); }, NewClient(ecr.SerialNum));
-            lock (EcrExplorer.Connected) EcrExplorer.Connected.Add(ecr);
+            string state = Path.Combine(Path.GetTempPath(), "uc-alpha400-" + Guid.NewGuid().ToString("N") + ".json");
+            File.WriteAllText(state, JsonConvert.SerializeObject(new[] { ecr }, new StringEnumConverter()));
+            Environment.SetEnvironmentVariable("ALPHA400_STATE", state);
             try
             {
                 server.StartWorking();
                 Assert.True(PumpUntil(() => !server.Started, 60), "the schedules did not finish");
+                return (JObject)JArray.Parse(File.ReadAllText(state))[0];
             }
             finally
             {
-                lock (EcrExplorer.Connected) EcrExplorer.Connected.Remove(ecr);
+                Environment.SetEnvironmentVariable("ALPHA400_STATE", null);
+                File.Delete(state);
             }
         }
 
@@ -60,11 +72,13 @@ namespace Devices.Tests
             TestGoods g = NewGoods();
             EcrMemory ecr = NewRegister(g, 11);
 
-            Run(ecr, g, StartTypes.OneTime, StartTypes.OneTime);
+            JObject register = Run(ecr, g, StartTypes.OneTime, StartTypes.OneTime);
 
-            Assert.Equal(g.Codes, ecr.Plu.Select(p => p.BarCode).OrderBy(c => c));
-            Assert.Equal(g.Names, ecr.Plu.OrderBy(p => p.BarCode).Select(p => p.Name));
-            Assert.Equal(new[] { g.GroupID, g.GroupID }, ecr.Plu.Select(p => p.Dept));
+            JToken[] plu = register["Plu"].OrderBy(p => (string)p["BarCode"]).ToArray();
+            Assert.Equal(g.Codes, plu.Select(p => (string)p["BarCode"]));
+            Assert.Equal(g.Names, plu.Select(p => (string)p["Name"]));
+            Assert.Equal(new[] { g.GroupID, g.GroupID }, plu.Select(p => (int)p["Dept"]));
+            Assert.Contains(register["Log"], l => ((string)l).EndsWith("PLU table written: 2 records"));
 
             DataTable receipts = Query("SELECT OperType, Acct, ReceiptID, ReceiptType, Total FROM ecrreceipts WHERE ECRID = ? ORDER BY ReceiptID", ecr.SerialNum);
             Assert.Equal(new[] { 11, 12 }, receipts.Rows.Cast<DataRow>().Select(r => Convert.ToInt32(r["ReceiptID"])));
@@ -87,10 +101,10 @@ namespace Devices.Tests
             EcrMemory ecr = NewRegister(g, 21);
 
             Run(ecr, g, StartTypes.Disabled, StartTypes.OneTime);
-            Run(ecr, g, StartTypes.Disabled, StartTypes.OneTime);
+            JObject register = Run(ecr, g, StartTypes.Disabled, StartTypes.OneTime);
 
             Assert.Equal(2, Convert.ToInt32(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT COUNT(*) FROM ecrreceipts WHERE ECRID = ?", ecr.SerialNum)));
-            Assert.Empty(ecr.Plu);
+            Assert.Empty(register["Plu"]);
         }
 
         [Fact]

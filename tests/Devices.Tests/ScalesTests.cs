@@ -9,7 +9,7 @@ namespace Devices.Tests
 {
     /// <summary>
     /// 028_ScalesModule: goods and prices to the scales through the vendor's uploader
-    /// (stubs/ScaleUploader, put where the module looks for it; it keeps the scale's PLU memory).
+    /// (stubs/ScaleUploader, which stubs/install.sh puts where the module looks for it; it keeps the scale's PLU memory).
     /// </summary>
     [Collection("Devices")]
     public class ScalesTests
@@ -17,10 +17,9 @@ namespace Devices.Tests
         private const string Type = "Device Manager Scales";
         private static readonly string Tool = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Telbebex", "Device Test Tool");
 
-        private static void InstallUploader()
+        /// <summary>The scale's memory and the uploader's records of earlier tests are cleared.</summary>
+        private static void ClearUploader()
         {
-            Directory.CreateDirectory(Tool);
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ScaleUploader.exe"), Path.Combine(Tool, "ScaleUploader.exe"), true);
             foreach (string f in new[] { "items.csv", "scale-plu.csv", "uploads.log" })
                 File.Delete(Path.Combine(Tool, f));
         }
@@ -49,7 +48,7 @@ namespace Devices.Tests
         {
             Assert.True(GlobalData.ServerDictionary.ContainsKey(Type));
             TestGoods g = NewGoods();
-            InstallUploader();
+            ClearUploader();
             DeviceServer server = NewScales(s => { ChooseGroup(s, g); s.BoolOption0 = true; s.GoodsIDField = GoodIDFields.Description; });
 
             Run(server);
@@ -67,7 +66,7 @@ namespace Devices.Tests
         public void WithoutBoolOption0_TheDescriptionStaysEmpty()
         {
             TestGoods g = NewGoods();
-            InstallUploader();
+            ClearUploader();
             Run(NewScales(s => { ChooseGroup(s, g); s.GoodsIDField = GoodIDFields.Description; }));
 
             Assert.All(File.ReadAllLines(Path.Combine(Tool, "scale-plu.csv")), l => Assert.EndsWith(";;", l));
@@ -78,7 +77,7 @@ namespace Devices.Tests
         {
             var g = new TestGoods { GroupCode = "EMPTY" + Guid.NewGuid().ToString("N").Substring(0, 8) };
             GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO goodsgroups (Code, Name) VALUES (?, ?)", g.GroupCode, g.GroupCode);
-            InstallUploader();
+            ClearUploader();
             Run(NewScales(s => ChooseGroup(s, g)));
 
             Assert.False(File.Exists(Path.Combine(Tool, "uploads.log")));

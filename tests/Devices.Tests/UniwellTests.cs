@@ -62,7 +62,8 @@ namespace Devices.Tests
         public void GetSchedule_ReadsZ41AndZ02_IntoTheExchangeFiles_AndBooksSaleAndRefundWithPayments(int driver, bool na)
         {
             TestGoods g = NewGoods();
-            int number = new Random().Next(10, 99) * 101;   // "aabb": leaves the frame checksums as they are
+            // "aabb": leaves the frame checksums as they are; each framing has its own range, so the two runs' receipts differ.
+            int number = new Random().Next(na ? 55 : 10, na ? 99 : 55) * 101;
             var register = new
             {
                 id = "32",

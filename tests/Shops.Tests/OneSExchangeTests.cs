@@ -1,8 +1,12 @@
 using System;
+using System.ComponentModel;
 using System.IO;
 using System.Linq;
+using System.Windows.Forms;
+using System.Windows.Forms.Design;
 using System.Xml.Linq;
 using JalreTia;
+using JalreTia.PropertyGridExt;
 using JalreTia.Operations;
 using Xunit;
 
@@ -31,11 +35,6 @@ namespace Shops.Tests
         /// <summary>Sets the server up as a user does and starts it; its send schedule (Now) runs the job once. The file it wrote.</summary>
         private static XDocument Export(DateTime from, DateTime to, string documentTypes)
         {
-            // The rules file ships with the part and belongs in the program's Exchange folder.
-            string exchange = GlobalData.AppWorkingFolder + "Exchange";
-            Directory.CreateDirectory(exchange);
-            File.Copy(Path.Combine(Host.Root, "bin", "DeviceDrivers", "Exchange", "ExchangeRules8.2.xml"), Path.Combine(exchange, "ExchangeRules8.2.xml"), true);
-
             string folder = Host.NewFolder();
             DeviceServer server = Host.NewServer(Type, s =>
             {
@@ -99,12 +98,57 @@ namespace Shops.Tests
             Assert.Equal("16.40", Property(sale, "СуммаДокумента"));
         }
 
+        /// <summary>
+        /// The settings grid's drop-down for DocumentTypesList (DocumentTypesEditor), as a user ticks
+        /// only the given types in it: what it offered, and the value it gives back.
+        /// </summary>
+        private class DropDown : ITypeDescriptorContext, IWindowsFormsEditorService
+        {
+            public string[] Offered;
+            private readonly string[] tick;
+
+            public DropDown(params string[] tick)
+            {
+                this.tick = tick;
+                ServerSectionConfig section = new ServerSectionConfig();
+                section.ServerType = Type;
+                Instance = section;
+            }
+
+            public string Choose()
+            {
+                return (string)new DocumentTypesEditor().EditValue(this, this, "");
+            }
+
+            public object Instance { get; private set; }
+            public IContainer Container { get { return null; } }
+            public PropertyDescriptor PropertyDescriptor { get { return null; } }
+            public bool OnComponentChanging() { return true; }
+            public void OnComponentChanged() { }
+            public object GetService(System.Type serviceType) { return this; }
+            public void CloseDropDown() { }
+            public DialogResult ShowDialog(Form dialog) { return DialogResult.Cancel; }
+
+            public void DropDownControl(Control control)
+            {
+                ListView list = (ListView)control;
+                Offered = list.Items.Cast<ListViewItem>().Select(i => i.Text).ToArray();
+                foreach (ListViewItem item in list.Items)
+                    item.Checked = tick.Contains(item.Text);
+            }
+        }
+
         [Fact]
         public void DocumentTypesList_LeavesOutTheTypesNotChosen()
         {
             int acct = NewSale();
+            string purchase = GlobalData.TranslateManager.Localize("Purchase");
+            DropDown grid = new DropDown(purchase);
+            string chosen = grid.Choose();
+            Assert.Contains(GlobalData.TranslateManager.Localize("Sale"), grid.Offered);
+            Assert.Equal(purchase + ";", chosen);
 
-            XDocument file = Export(DateTime.Today, DateTime.Today, GlobalData.TranslateManager.Localize("Purchase"));
+            XDocument file = Export(DateTime.Today, DateTime.Today, chosen);
 
             Assert.DoesNotContain(acct.ToString(), Objects(file, "ДокументСсылка.РеализацияТоваровУслуг").Select(o => Property(o.Element("Ссылка"), "Номер")));
             Assert.NotEmpty(Objects(file, "СправочникСсылка.Номенклатура"));

@@ -41,6 +41,30 @@ namespace UtilityCenter.Tests
     }
 
     /// <summary>
+    /// A plug-in known only to these tests, its type's name holding a "/" as some real ones do: it
+    /// runs until it is stopped.
+    /// </summary>
+    public class Probe : DeviceServer
+    {
+        public const string SERVER_TYPE_NAME = "Import/Export Probe";
+
+        public Probe()
+        {
+            WarehouseRequired = false;
+        }
+
+        public override void StartWorking()
+        {
+            Started = true;
+        }
+
+        public override string ToString()
+        {
+            return SERVER_TYPE_NAME;
+        }
+    }
+
+    /// <summary>
     /// Starts the host once, as UtilityCenter.exe does (the tests run from bin/, so the plug-ins of
     /// bin/DeviceDrivers are loaded), as tests/Core.Tests does (tests/Shared/Host.cs).
     /// </summary>
@@ -146,6 +170,51 @@ namespace UtilityCenter.Tests
                 Assert.Null(shown["BoolOption0"]);
                 Assert.Null(shown["IPAddress"]);
                 Assert.True(shown["ServerId"].IsReadOnly);
+            }
+        }
+
+        /// <summary>
+        /// Actions > New names the server for its files; Actions > Log shows what Logger wrote for it;
+        /// the grid's Started row follows the running server.
+        /// </summary>
+        [Fact]
+        public void NewServerIsNamedForItsFiles_ItsLogIsShown_AndTheGridFollowsItsStart()
+        {
+            GlobalData.ServerDictionary[Probe.SERVER_TYPE_NAME] = typeof(Probe);
+            using (MainForm form = new MainForm())
+            {
+                string id = form.NewServer(Probe.SERVER_TYPE_NAME);
+                DeviceServer server = GlobalData.ServerManager.GetServer(id);
+                ServerSectionConfig section = (ServerSectionConfig)GlobalData.SectionManager.SectionHandle(id);
+                string message = "Probe " + id;
+                JalreTia.Managers.Logger.RegisterMessage(server, message, true);
+                string log = MainForm.ServerLog(server);
+                bool before = section.Started;
+                GlobalData.ServerManager.StartServer(id);
+                bool running = section.Started;
+                form.DeleteServer(id);
+
+                Assert.Equal("Import-Export Probe", server.ServerName);
+                Assert.True(Directory.Exists(Path.Combine(GlobalData.AppWorkingFolder + "Logs", "Import-Export Probe")));
+                Assert.Contains("Message: " + message, log);
+                Assert.False(before);
+                Assert.True(running);
+            }
+        }
+
+        /// <summary>Language > Русский is still the setting after a server's section is saved.</summary>
+        [Fact]
+        public void LanguageChoiceOutlivesASettingsSave()
+        {
+            using (MainForm form = new MainForm())
+            {
+                form.SetLanguage("ru-RU");
+                form.DeleteServer(form.NewServer("UC Server Manager"));
+                Configuration fresh = ConfigurationManager.OpenMappedExeConfiguration(
+                    new ExeConfigurationFileMap { ExeConfigFilename = GlobalData.Config.FilePath }, ConfigurationUserLevel.None);
+                form.SetLanguage("en-US");
+
+                Assert.Equal("ru-RU", fresh.AppSettings.Settings["Culture"]?.Value);
             }
         }
 

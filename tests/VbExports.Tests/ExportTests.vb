@@ -60,15 +60,17 @@ Public Class ExportTests
     <Fact>
     Public Sub Tempo_WritesOnePipeLinePerSalesInvoice()
         Dim data As New Sample(), folder As String = NewFolder()
+        ' A Cyrillic name, written in the machine's default encoding (UTF-8 under en_US.UTF-8).
+        Scalar("UPDATE partners SET Code = ?, Company2 = ? WHERE ID = ?", "Бета" & data.T, "Бета" & data.T, data.Partner2)
         Run("WarehousePro Export To Tempo", Sub(s)
                                                 Range(s, data, folder)
                                                 s.PartnerIDField = PartnerIDFields.Code
                                             End Sub)
 
         Dim file As String = Path.Combine(folder, "ExportTempo_" & data.Day1.ToString("dd.MM.yyyy") & " - " & data.Day2.ToString("dd.MM.yyyy") & ".txt")
-        Dim lines As String() = IO.File.ReadAllLines(file, Encoding.Default)
+        Dim lines As String() = IO.File.ReadAllLines(file, Encoding.UTF8)
         Assert.Equal({data.N1 & "|" & data.Day1.ToString("dd.MM.yyyy") & "|25|5|Alpha" & data.T & "|111" & data.T.Substring(0, 6) & "|BG111" & data.T.Substring(0, 6) & "|1|Alpha" & data.T & "|1|",
-                      data.N2 & "|" & data.Day2.ToString("dd.MM.yyyy") & "|15|3|Beta" & data.T & "|222" & data.T.Substring(0, 6) & "|BG222" & data.T.Substring(0, 6) & "|1|Beta" & data.T & "|2|"}, lines)
+                      data.N2 & "|" & data.Day2.ToString("dd.MM.yyyy") & "|15|3|Бета" & data.T & "|222" & data.T.Substring(0, 6) & "|BG222" & data.T.Substring(0, 6) & "|1|Бета" & data.T & "|2|"}, lines)
     End Sub
 
     <Fact>

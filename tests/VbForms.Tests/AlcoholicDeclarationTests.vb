@@ -137,14 +137,8 @@ Public Class AlcoholicDeclarationTests
         Directory.CreateDirectory(folder)
         Dim server As DeviceServer = Nothing
         Try
+            ' The layouts are those the build put in bin/Documents, the tests' current folder.
             Dim main As Form = Arrange(folder, tag, server)
-            ' The layouts (the plug-in's blank placeholders) in Documents under the current folder.
-            Dim resources As Type = main.GetType().Assembly.GetType("WarehouseProAlcoholicDeclarations.My.Resources.Resources")
-            Directory.CreateDirectory(Path.Combine(Environment.CurrentDirectory, "Documents"))
-            For Each page In {"1", "11", "2", "3"}
-                File.WriteAllBytes(Path.Combine(Environment.CurrentDirectory, "Documents", "Declar11Page" & page & ".rpt"),
-                                   CType(resources.GetProperty("RptDeclar11Page" & page, BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), Byte()))
-            Next
             Environment.SetEnvironmentVariable("UC_PRINT_FOLDER", folder)
 
             ' ButtOK with "Print" runs ExportDekl; called directly, as ButtOK's error box would wait for a click.

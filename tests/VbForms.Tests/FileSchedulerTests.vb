@@ -116,6 +116,41 @@ Public Class FileSchedulerTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Download: the files the FTP listing names (its lines end in CRLF) are fetched under those names and deleted on
+    ''' the server, then archived together into ARCHIVE.
+    ''' </summary>
+    <Fact>
+    Public Sub Ftp_DownloadsTheListedFilesUnderTheirNamesAndArchivesThem()
+        Dim work As String = NewFolder()
+        Dim folder As String = Path.Combine(work, "in")
+        Directory.CreateDirectory(folder)
+        Dim home As String = Path.Combine(work, "ftp")
+        Directory.CreateDirectory(home)
+        File.WriteAllText(Path.Combine(home, "orders1.csv"), "1;bread;2")
+        File.WriteAllText(Path.Combine(home, "orders2.csv"), "2;milk;3")
+        Dim port As Integer = FreePort()
+        Dim ftp As Process = Run(FtpServer(port, home), port)
+        Try
+            RunOnce(Sub(s)
+                        s.Interface = Interfaces.FTP
+                        s.FTPServerAddress = "127.0.0.1"
+                        s.FTPServerPort = port.ToString()
+                        s.UserLogin = "ucftp"
+                        s.UserPassword = "ucsecret"
+                        s.StringOption0 = "*.csv"
+                        s.OptionList = "Download;"
+                    End Sub, folder)
+
+            Assert.Empty(Directory.GetFiles(home))
+            Assert.Equal(New String() {"orders1.csv", "orders2.csv"}, Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+            Dim zip As String = Directory.GetFiles(Path.Combine(folder, "ARCHIVE"), "Download_*.zip").Single()
+            Assert.Equal(New String() {"1;bread;2", "2;milk;3"}, Entries(File.ReadAllBytes(zip)))
+        Finally
+            ftp.Kill()
+        End Try
+    End Sub
+
     Private Shared Sub RunOnce(settings As Action(Of ServerSectionConfig), folder As String)
         Dim server As DeviceServer = HostFixture.NewServer("Files", TypeName,
             Sub(s)

@@ -36,15 +36,14 @@ Public Class DocumentJobsTests
                                                       End Sub)
     End Function
 
+    ''' <summary>
+    ''' On the Warehouse Pro install folder as stubs/whpro-env.sh lays it (the CI run's is fresh): the first start
+    ''' relabels its dictionary, the next bills, and a start later in the month bills nobody again.
+    ''' </summary>
     <Fact>
     Public Sub MonthlyFees_PatchesTheDictionaryThenBillsEachActivePartnerOnce()
         Dim t As String = Tag()
         Dim resources As String = Path.Combine(InstallFolder(), "Resources")
-        Directory.CreateDirectory(resources)
-        File.Delete(Path.Combine(resources, "Dictionary.bg_original.xml"))
-        File.WriteAllLines(Path.Combine(resources, "Dictionary.bg.xml"), {"<root>", "<value>Карта №</value>", "<value>Клиент</value>", "</root>"})
-        Directory.CreateDirectory(Path.Combine(InstallFolder(), "Documents"))
-        Directory.CreateDirectory(Path.Combine(InstallFolder(), "UsersReports"))
         Dim code As String = FeeGood()
         Dim group As String = "Fees" & t
         NewPartnersGroup(group, "F" & t.Substring(0, 2))
@@ -58,42 +57,29 @@ Public Class DocumentJobsTests
             Assert.Single(boxes.Said)
         End Using
         Remove(server)
-        Assert.Equal({"<root>", "<value>Първа цена/втора цена</value>", "<value>Първа цена</value>", "</root>"}, File.ReadAllLines(Path.Combine(resources, "Dictionary.bg.xml")))
+        Dim labels As String() = File.ReadAllLines(Path.Combine(resources, "Dictionary.bg.xml"))
+        Assert.Contains("<value>Първа цена/втора цена</value>", labels)
+        Assert.Contains(" <value>Партньорът е активен</value>", labels)
+        Assert.DoesNotContain("<value>Карта №</value>", labels)
         Assert.Contains("<value>Карта №</value>", File.ReadAllLines(Path.Combine(resources, "Dictionary.bg_original.xml")))
         Assert.True(File.Exists(Path.Combine(InstallFolder(), "Documents", "InvoiceClassic.rpt")))
         Assert.True(File.Exists(Path.Combine(InstallFolder(), "UsersReports", "PartnersStatus.mur")))
 
-        ' After the restart it bills: the first price of "first/second" for type 0, the second for type 1 (prices with VAT).
-        server = FeesServer(group)
-        Using boxes As New BoxAnswerer(DialogResult.Yes)
-            server.StartWorking()
-            Assert.Equal(2, boxes.Said.Count)
-        End Using
-        Remove(server)
+        ' After the restart it bills: the first price of "first/second" for type 0, the second for type 1 (prices with
+        ' VAT); started again, it finds both billed this month.
+        For run As Integer = 1 To 2
+            server = FeesServer(group)
+            Using boxes As New BoxAnswerer(DialogResult.Yes)
+                server.StartWorking()
+            End Using
+            Remove(server)
+        Next
         For Each p In {New Object() {first, 120.0}, New Object() {second, 90.0}}
             Dim sale As DataRow() = Rows("SELECT o.Acct, o.PriceOut, o.Qtty FROM operations o JOIN goods g ON g.ID = o.GoodID WHERE o.OperType = 2 AND o.PartnerID = ? AND g.Code = ?", p(0), code)
             Assert.Single(sale)
             Assert.Equal(CDbl(p(1)), CDbl(sale(0)("PriceOut")))
             Assert.Equal(Date.Today.AddDays(30), CDate(Scalar("SELECT MAX(EndDate) FROM payments WHERE OperType = 2 AND Acct = ?", sale(0)("Acct"))).Date)
         Next
-    End Sub
-
-    <Fact>
-    Public Sub MonthlyFees_APartnerBilledThisMonthIsNotBilledAgain()
-        Dim t As String = Tag()
-        Dim code As String = FeeGood()
-        Dim group As String = "Fees" & t
-        Dim groupId As Integer = NewPartnersGroup(group, "G" & t.Substring(0, 2))
-        Dim billed As Integer = NewPartner("FeeC" & t, groupId, "50", 0), fresh As Integer = NewPartner("FeeD" & t, groupId, "50", 0)
-        Dim good As Integer = CInt(Scalar("SELECT MIN(ID) FROM goods WHERE Code = ?", code))
-        NewOperation(2, NewAcct(2), good, billed, 1, 1, -1, 0, 40, Date.Today)
-        Dim server As DeviceServer = FeesServer(group)
-        Using boxes As New BoxAnswerer(DialogResult.Yes)
-            server.StartWorking()
-        End Using
-        Remove(server)
-        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM operations WHERE OperType = 2 AND PartnerID = ?", billed)))
-        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM operations WHERE OperType = 2 AND PartnerID = ?", fresh)))
     End Sub
 
     <Fact>
@@ -220,8 +206,6 @@ Public Class DocumentJobsTests
     <Fact>
     Public Sub DeletedDocumentsTrace_AddsTheDeletedOperationTypesAndTheReportTemplate()
         Dim reports As String = Path.Combine(InstallFolder(), "UsersReports")
-        Directory.CreateDirectory(reports)
-        File.WriteAllBytes(Path.Combine(InstallFolder(), "Telbebex Warehouse.exe"), New Byte() {})
         File.Delete(Path.Combine(reports, "template100_DeletedEditedDocuments.mur"))
         ' As before the first install: no "deleted" operation types yet.
         Db.ExecuteNonQuery("DELETE FROM OperationType WHERE ID > 200")

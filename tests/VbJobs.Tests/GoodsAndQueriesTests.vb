@@ -102,6 +102,30 @@ Public Class GoodsAndQueriesTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A timed start runs the statements on the timer's thread, in the machine's culture (en-US here): the file of a
+    ''' SELECT is still named with the day as dd.MM.yyyy.
+    ''' </summary>
+    <Fact>
+    Public Sub SqlScheduler_OnItsTimeNamesTheFileWithTheDay()
+        Dim t As String = Tag()
+        Dim folder As String = NewFolder()
+        NewGood("SqlT" & t, 1, 1)
+        Dim server As DeviceServer = NewServer("WarehousePro SQL Scheduler", Sub(s)
+                                                                                 s.StartTypeSendData = StartTypes.Time_ToDay
+                                                                                 s.TimeToSendData = Date.Now.AddSeconds(2)
+                                                                                 s.GlobalExchangeFolder = folder
+                                                                                 s.StringOption0 = "SELECT Code FROM goods WHERE Code = 'SqlT" & t & "'"
+                                                                             End Sub)
+        Try
+            server.StartWorking()
+            Dim file As String = Path.Combine(folder, "Query1_" & Date.Today.ToString("dd.MM.yyyy") & ".csv")
+            Assert.True(PumpUntil(Function() IO.File.Exists(file), 15), "no " & file)
+        Finally
+            Remove(server)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub BarcodeGenerator_FillsTheGroupsEmptyBarcodesWithFollowingEan13Codes()
         Dim t As String = Tag()
@@ -178,4 +202,26 @@ Public Class GoodsAndQueriesTests
         End Try
     End Sub
 
+    ''' <summary>A recipe whose good has no store row has no stock either: its price follows its ingredients.</summary>
+    <Fact>
+    Public Sub RecipesCalc_ARecipeWithNoStoreRowIsRevalued()
+        Dim t As String = Tag()
+        Dim salt As Integer = NewGood("RCPE" & t, 1, 3)
+        Dim soup As Integer = NewGood("RCPF" & t, 1, 1, isRecipe:=-1)
+        Dim acct As Integer = NewAcct(20)
+        NewOperation(20, acct, salt, 0, 1, 2, -1, 0, 0, Date.Today)
+        NewOperation(21, acct, soup, 0, 1, 1, 1, 0, 0, Date.Today)
+        Dim server As DeviceServer = NewServer("WarehousePro Automatic Recipes Calculation", Sub(s)
+                                                                                                 s.StartTypeGetData = StartTypes.OnlyStart
+                                                                                                 s.AlternativeUnload = True
+                                                                                             End Sub)
+        Try
+            server.StartWorking()
+
+            Assert.Equal(6.0, CDbl(Scalar("SELECT PriceIn FROM goods WHERE ID = ?", soup)))
+            Assert.Equal("Recalculated recipes", server.ServerMessage)
+        Finally
+            Remove(server)
+        End Try
+    End Sub
 End Class

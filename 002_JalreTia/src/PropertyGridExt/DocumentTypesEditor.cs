@@ -92,6 +92,7 @@ namespace JalreTia.PropertyGridExt
                             control.Items.Add(LocaleString("ReceivedInvoices"));
                             control.Items.Add(LocaleString("IssuedInvoices"));
                         } break;
+                    case "1C v8.2(1.2) Data Exchange Ukraine":
                     case "1C v8.2(2.0) Data Exchange Ukraine":
                         {
                             control.Items.Add(LocaleString("Purchase"));
