@@ -62,11 +62,7 @@ Public Class FileSchedulerTests
         Dim ftp As Process = Run(FtpServer(port, home), port)
         Try
             RunOnce(Sub(s)
-                        s.Interface = Interfaces.FTP
-                        s.FTPServerAddress = "127.0.0.1"
-                        s.FTPServerPort = port.ToString()
-                        s.UserLogin = "ucftp"
-                        s.UserPassword = "ucsecret"
+                        UseFtpStandIn(s, port)
                         s.StringOption0 = "*.csv"
                         s.OptionList = "Upload;"
                     End Sub, folder)
@@ -96,11 +92,7 @@ Public Class FileSchedulerTests
         Dim ftp As Process = Run(FtpServer(port, home), port)
         Try
             RunOnce(Sub(s)
-                        s.Interface = Interfaces.FTP
-                        s.FTPServerAddress = "127.0.0.1"
-                        s.FTPServerPort = port.ToString()
-                        s.UserLogin = "ucftp"
-                        s.UserPassword = "ucsecret"
+                        UseFtpStandIn(s, port)
                         s.StringOption0 = ""
                         s.BoolOption0 = True
                         s.OptionList = "Upload;"
@@ -133,11 +125,7 @@ Public Class FileSchedulerTests
         Dim ftp As Process = Run(FtpServer(port, home), port)
         Try
             RunOnce(Sub(s)
-                        s.Interface = Interfaces.FTP
-                        s.FTPServerAddress = "127.0.0.1"
-                        s.FTPServerPort = port.ToString()
-                        s.UserLogin = "ucftp"
-                        s.UserPassword = "ucsecret"
+                        UseFtpStandIn(s, port)
                         s.StringOption0 = "*.csv"
                         s.OptionList = "Download;"
                     End Sub, folder)
@@ -175,6 +163,15 @@ Public Class FileSchedulerTests
         l.Stop()
         Return port
     End Function
+
+    ''' <summary>The settings that send to the FTP stand-in on the port.</summary>
+    Private Shared Sub UseFtpStandIn(s As ServerSectionConfig, port As Integer)
+        s.Interface = Interfaces.FTP
+        s.FTPServerAddress = "127.0.0.1"
+        s.FTPServerPort = port.ToString()
+        s.UserLogin = "ucftp"
+        s.UserPassword = "ucsecret"
+    End Sub
 
     Private Shared Function FtpServer(port As Integer, home As String) As String
         Dim repo As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."))

@@ -182,6 +182,10 @@ Public Class GoodsAndQueriesTests
         Dim cakeRow As Integer = NewOperation(21, acct, cake, 0, 1, 1, 1, 0, 0, Date.Today)
         NewOperation(20, acct + 1, sugar, 0, 1, 4, -1, 0, 0, Date.Today)
         Dim pieRow As Integer = NewOperation(21, acct + 1, pie, 0, 1, 1, 1, 0, 0, Date.Today)
+        ' A recipe whose good has no store row has no stock either.
+        Dim soup As Integer = NewGood("RCPF" & t, 1, 1, isRecipe:=-1)
+        NewOperation(20, acct + 2, flour, 0, 1, 3, -1, 0, 0, Date.Today)
+        NewOperation(21, acct + 2, soup, 0, 1, 1, 1, 0, 0, Date.Today)
         Dim server As DeviceServer = NewServer("WarehousePro Automatic Recipes Calculation", Sub(s)
                                                                                                  s.StartTypeGetData = StartTypes.OnlyStart
                                                                                                  s.AlternativeUnload = True
@@ -191,37 +195,16 @@ Public Class GoodsAndQueriesTests
 
             Assert.Equal(7.0, CDbl(Scalar("SELECT PriceIn FROM operations WHERE ID = ?", cakeRow)))
             Assert.Equal(12.0, CDbl(Scalar("SELECT PriceIn FROM operations WHERE ID = ?", pieRow)))
-            ' Without stock the recipe's own price and its store price follow; with stock they stay.
+            ' Without stock (or without a store row) the recipe's own price and its store price follow; with stock they stay.
             Assert.Equal(7.0, CDbl(Scalar("SELECT PriceIn FROM goods WHERE ID = ?", cake)))
             Assert.Equal(7.0, CDbl(Scalar("SELECT Price FROM store WHERE GoodID = ?", cake)))
             Assert.Equal(1.0, CDbl(Scalar("SELECT PriceIn FROM goods WHERE ID = ?", pie)))
             Assert.Equal(1.0, CDbl(Scalar("SELECT Price FROM store WHERE GoodID = ?", pie)))
-            Assert.Equal("Recalculated recipes", server.ServerMessage)
-        Finally
-            Remove(server)
-        End Try
-    End Sub
-
-    ''' <summary>A recipe whose good has no store row has no stock either: its price follows its ingredients.</summary>
-    <Fact>
-    Public Sub RecipesCalc_ARecipeWithNoStoreRowIsRevalued()
-        Dim t As String = Tag()
-        Dim salt As Integer = NewGood("RCPE" & t, 1, 3)
-        Dim soup As Integer = NewGood("RCPF" & t, 1, 1, isRecipe:=-1)
-        Dim acct As Integer = NewAcct(20)
-        NewOperation(20, acct, salt, 0, 1, 2, -1, 0, 0, Date.Today)
-        NewOperation(21, acct, soup, 0, 1, 1, 1, 0, 0, Date.Today)
-        Dim server As DeviceServer = NewServer("WarehousePro Automatic Recipes Calculation", Sub(s)
-                                                                                                 s.StartTypeGetData = StartTypes.OnlyStart
-                                                                                                 s.AlternativeUnload = True
-                                                                                             End Sub)
-        Try
-            server.StartWorking()
-
             Assert.Equal(6.0, CDbl(Scalar("SELECT PriceIn FROM goods WHERE ID = ?", soup)))
             Assert.Equal("Recalculated recipes", server.ServerMessage)
         Finally
             Remove(server)
         End Try
     End Sub
+
 End Class
