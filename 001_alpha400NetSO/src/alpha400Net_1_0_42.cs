@@ -70,6 +70,12 @@ namespace alpha400NetSO
 			public SYSTEM_OPTIONS_1_0_42(SYSTEM_OPTIONS system_options)
 			{
 				value = system_options.GetValue();
+				if (system_options is SYSTEM_OPTIONS_1_0_42)
+				{
+					if (!Enum.IsDefined(typeof(SCALES_PROTOCOL), ScalesProtocol))
+						ScalesProtocol = SCALES_PROTOCOL.ScalesVoid;
+					return;
+				}
 
 				BeepFunctionKeys = true;
 				BeepNumericKeys = false;
