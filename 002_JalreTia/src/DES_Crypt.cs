@@ -49,10 +49,7 @@ namespace JalreTia
             // Create the final Byte array and perform the encryption of the original data
             Byte[] cipheredBytes = enctransformer.TransformFinalBlock(originalStringAsBytes, 0, originalStringAsBytes.Length);
 
-            //Convert cipherBytes into Hex string
-            string cipherHex = strtools.byteToString(cipheredBytes);
-
-            return strtools.base64encode(cipherHex, false);
+            return Convert.ToBase64String(cipheredBytes);
         }
 
 
@@ -66,11 +63,11 @@ namespace JalreTia
 
             string s = Crypt_Base64;
 
-            byte[] conv = strtools.stringToByte(strtools.base64decode(s, false));
+            byte[] conv = Convert.FromBase64String(s);
             ICryptoTransform dectransformer = des_tool.CreateDecryptor(des_tool.Key, des_tool.IV);
             byte[] decrypted = dectransformer.TransformFinalBlock(conv, 0, conv.Length);
 
-            return strtools.byteToString(decrypted);
+            return strtools.byteToString(decrypted).TrimEnd('\0');
         }
 
         public string get_cipher()
@@ -84,13 +81,13 @@ namespace JalreTia
         /// <returns></returns>
         public String get_iv_tobase64()
         {
-            return strtools.base64encode(strtools.byteToString(des_tool.IV), false);
+            return Convert.ToBase64String(des_tool.IV);
             
         }
 
         public String get_key_tobase64()
         {
-            return strtools.base64encode(strtools.byteToString(des_tool.Key), false);
+            return Convert.ToBase64String(des_tool.Key);
         }
         /// <summary>
         /// DES mode getter
@@ -116,12 +113,12 @@ namespace JalreTia
         public void setIVFromBase64(string IV_Base64)
         {
            
-            des_tool.IV = strtools.stringToByte(strtools.base64decode(IV_Base64, false));
+            des_tool.IV = Convert.FromBase64String(IV_Base64);
         }
 
         public void setKeyFromBase64(string Key_Base64)
         { 
-            des_tool.Key = strtools.stringToByte(strtools.base64decode(Key_Base64, false));
+            des_tool.Key = Convert.FromBase64String(Key_Base64);
         }
 
         /// <summary>
