@@ -313,6 +313,8 @@ namespace JalreTia
             }
             InitializeSettings();
             Logger.Instance();
+            if (TranslateManager == null)
+                TranslateManager = new DictionaryResource();
             WHProInit(true);
             return m_DATA;
         }
