@@ -54,6 +54,7 @@ namespace JalreTia.Operations
             partner = Partner;
             obj = Obj;
             whPro.sale.ClearOperation();
+            paymentAmount = 0;
             whPro.sale.OperatorID = whPro.activeUser.ID;
             whPro.sale.PartnerID = partner.ID;
             whPro.sale.ObjectID = obj.ID;
@@ -394,9 +395,9 @@ namespace JalreTia.Operations
                             whPro.sale.Payment.PaymentTable.Rows[lastPaymentIndex]["Qtty"] = whPro.sale.SumToPay;
                             whPro.sale.Payment.PaymentTable.Rows[lastPaymentIndex]["Type"] = (int)TPaymentType.Cash;
                         }
-                        else if (paymentAmount < whPro.sale.TotalSum)
+                        else if (paymentAmount < whPro.sale.SumToPay)
                         {
-                            Payment(TPaymentType.Cash, whPro.sale.TotalSum - paymentAmount);
+                            Payment(TPaymentType.Cash, whPro.sale.SumToPay - paymentAmount);
                         }              
                     }
                     // EditMode is cleared before the store save runs, so it is reset even when
@@ -441,7 +442,7 @@ namespace JalreTia.Operations
                 whPro.sale.DocNumber = supposedNextAcct;
 
             int lastPaymentIndex;
-            if (whPro.sale.Payment == null)
+            if (whPro.sale.Payment == null || whPro.sale.Payment.PaymentTable.Rows.Count == 0)
             {
                 // The first payment creates the table through InitPayment and fills the row it
                 // leaves last, instead of adding a row of its own.
@@ -461,7 +462,7 @@ namespace JalreTia.Operations
 
             whPro.sale.Payment.PaymentTable.Rows[lastPaymentIndex]["Qtty"] = value;
             whPro.sale.Payment.PaymentTable.Rows[lastPaymentIndex]["Type"] = paymentType;
-            // This running total is what Save compares with TotalSum to decide how much cash to
+            // This running total is what Save compares with SumToPay to decide how much cash to
             // add. It is not reduced by anything shown here.
             paymentAmount += value;
             return true;
@@ -518,6 +519,7 @@ namespace JalreTia.Operations
         public override void Clear()
         {
             whPro.sale.ClearOperation();
+            paymentAmount = 0;
         }
     }
     
