@@ -16,7 +16,7 @@ namespace JalreTia.Operations
         private TPartner partner;
         private TObject obj;
         /// <summary>
-        /// Running total of payments added through Payment since the last successful save; Save
+        /// Running total of payments added through Payment since the last successful save or clear; Save
         /// tops the cash payment up to TotalSum from this figure and resets it to 0 on success.
         /// </summary>
         private double paymentAmount = 0;
@@ -74,6 +74,7 @@ namespace JalreTia.Operations
             // Clearing first drops lines and payments from an earlier document before the new
             // operator, partner and object are set.
             this.whPro.delivery.ClearOperation();
+            paymentAmount = 0;
             this.whPro.delivery.OperatorID = this.whPro.activeUser.ID;
             this.whPro.delivery.PartnerID = this.partner.ID;
             this.whPro.delivery.ObjectID = this.obj.ID;
@@ -195,7 +196,7 @@ namespace JalreTia.Operations
 
             int PayNr;
 
-            if (this.whPro.delivery.Payment == null)
+            if (this.whPro.delivery.Payment == null || this.whPro.delivery.Payment.PaymentTable.Rows.Count == 0)
             {                
                 // The row created by InitPayment is reused for this first payment instead of
                 // adding another.
@@ -228,6 +229,7 @@ namespace JalreTia.Operations
         public override void Clear()
         {
             this.whPro.delivery.ClearOperation();
+            paymentAmount = 0;
         }
 
         protected override void AddRow(TGood item, double qtty, double price, string option1, string option2, string option3)
