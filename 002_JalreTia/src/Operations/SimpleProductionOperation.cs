@@ -39,7 +39,7 @@ namespace JalreTia.Operations
         {
             get
             {
-                return whPro.transfer;
+                return whPro.production;
 
                 
             }
@@ -62,7 +62,7 @@ namespace JalreTia.Operations
 
         public bool Init(TObject ObjSrc, TObject ObjDest)
         {
-            if (whPro.transfer == null) return false;
+            if (whPro.production == null) return false;
             objSrc = ObjSrc;
             objDest = ObjDest;
 
