@@ -7,8 +7,7 @@ namespace JalreTia.PropertyGridExt
     {
         public override object ConvertFrom(ITypeDescriptorContext context, System.Globalization.CultureInfo culture, object value)
         {
-            string[] ss = value.ToString().Split(new char[] { ';' });
-            return (ss.Length - 1).ToString("0");
+            return base.ConvertFrom(context, culture, value);
         }
 
         public override object ConvertTo(ITypeDescriptorContext context, System.Globalization.CultureInfo culture, object value, Type destinationType)
