@@ -41,7 +41,7 @@ namespace JalreTia.PropertyGridExt
 
                 foreach (ListViewItem lvItem in lv.Items)
                 {
-                    if (value.ToString().Contains(lvItem.Text)) lvItem.Checked = true;
+                    if (Array.IndexOf(value.ToString().Split(';'), lvItem.Text) >= 0) lvItem.Checked = true;
                     if (string.IsNullOrEmpty(value.ToString())) lvItem.Checked = true;
                 }
 
