@@ -47,7 +47,7 @@ namespace JalreTia.PropertyGridExt
                 //if value exists in options list - mark it checked
                 foreach (ListViewItem lvItem in lv.Items)
                 {
-                    if (value.ToString().Contains(lvItem.Text)) lvItem.Checked = true;
+                    lvItem.Checked = Array.IndexOf(value.ToString().Split(';'), lvItem.Text) >= 0;
                 }
 
                 edSvc.DropDownControl(lv);
