@@ -29,9 +29,7 @@ namespace JalreTia
         /// <returns>decrypted data</returns>
         public string decryp_data_frombase64(string data, bool use_priv_key)
         {
-            // Base64 text becomes bytes through the current encoding of strtools. Both sides must
-            // use the same encoding for the ciphertext bytes to come back unchanged.
-            byte[] ch5 = strtools.stringToByte(strtools.base64decode(data, false));
+            byte[] ch5 = Convert.FromBase64String(data);
             // Uses PKCS#1 v1.5 padding, not OAEP, so the encrypting side must do the same.
             // Decrypting needs the private key, so passing false makes the call return null.
             byte[] ch6 = RSADecrypt(ch5, use_priv_key, false);
@@ -50,7 +48,7 @@ namespace JalreTia
             // PKCS#1 v1.5 limits the input to the key size in bytes minus 11. For example, a
             // 2048-bit key takes at most 256 - 11 = 245 bytes of encoded text.
             byte[] ch2 = RSAEncrypt(ch1, use_priv_key, false);
-            return strtools.base64encode(strtools.byteToString(ch2), false);
+            return Convert.ToBase64String(ch2);
         } 
 
         /// <summary>
