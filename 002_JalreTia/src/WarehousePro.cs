@@ -321,7 +321,7 @@ namespace JalreTia
                     objectID = 1;
                 }
                 this.config.SetObjectID(objectID);
-				this.goods.Load(1, showAll);
+				this.goods.Load(objectID, showAll);
                 return true;
             }
             catch
@@ -340,7 +340,7 @@ namespace JalreTia
                     objectID = 1;
                 }
                 this.config.SetObjectID(objectID);
-                this.goods.Load(1, true);
+                this.goods.Load(objectID, true);
                 return true;
             }
             catch
@@ -621,7 +621,8 @@ namespace JalreTia
                 sql += " AND ObjectID = " + this.objects.Object.ID.ToString();
             }
 
-            int acct = (int)this.dbApp.ExecuteScalar(sql);
+            object maxAcct = this.dbApp.ExecuteScalar(sql);
+            int acct = (maxAcct == null || maxAcct is DBNull) ? 1 : (int)maxAcct;
 
             if (this.config.DocsByObjects && acct < folderThreshold)
             {
