@@ -83,6 +83,8 @@ namespace JalreTia
         }
         public void load_string_xml(string xml_string)
         {
+            elements.Clear();
+            elements_distincts.Clear();
             xml_string_byte = strtools.stringToByte(xml_string);
             MemoryStream memoryStream = new MemoryStream(xml_string_byte);
             xml_reader = new XmlTextReader(memoryStream);
