@@ -251,12 +251,14 @@ namespace gettiExport
 						}
 					case StartTypes.Once:
 						{
-							// Once fires only when the full date and minute match. If that minute
-							// is missed, the timer is not restarted and never fires again.
+							// Once fires only when the full date and minute match. Until then the
+							// timer is restarted so it checks again on the next tick.
 							if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm")) {
 								SendDataToERP();
 								SendDataTimer.Tag = true;
 							}
+							else
+								SendDataTimer.Start();
 							break;
 						}
 				}
@@ -305,6 +307,8 @@ namespace gettiExport
 								GetDataFromERP();
 								GetDataTimer.Tag = true;
 							}
+							else
+								GetDataTimer.Start();
 							break;
 						}
 				}
