@@ -60,7 +60,10 @@ namespace gettiExport
             {
                 // Hashes the file after text decoding and re-encoding in defaultEncoding, so the
                 // result can differ from a hash of the raw bytes taken by FormattedMD5.
-                byte[] hash = md5.ComputeHash(defaultEncoding.GetBytes(new StreamReader(filePath).ReadToEnd()));
+                string content;
+                using (StreamReader sr = new StreamReader(filePath))
+                    content = sr.ReadToEnd();
+                byte[] hash = md5.ComputeHash(defaultEncoding.GetBytes(content));
                 foreach (byte b in hash)
                 {
                     result += b.ToString();
@@ -148,7 +151,7 @@ namespace gettiExport
                 WaitForZip();
                 if (deleteAfterOperation)
                 {
-                    Files = System.IO.Directory.GetFiles(GlobalExchangeFolder + @"\" + folderToArchive);
+                    Files = Array.FindAll(System.IO.Directory.GetFiles(GlobalExchangeFolder + @"\" + folderToArchive), delegate(string f) { return Array.IndexOf(Files, f) >= 0; });
                     foreach (string file in Files)
                     {
                         System.IO.File.Delete(file);
