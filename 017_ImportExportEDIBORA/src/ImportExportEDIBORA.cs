@@ -228,12 +228,12 @@ namespace ImportExportEDIBORA
                         break;
                     case StartTypes.DateTime:
                         // The full date must match. After a run the timer is left stopped and
-                        // tagged done, but if the minute is missed it stays stopped without being
-                        // tagged.
+                        // tagged done; otherwise it restarts to check again on the next tick.
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP(); SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -272,6 +272,7 @@ namespace ImportExportEDIBORA
                         {
                             GetDataFromERP(); GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -468,7 +469,7 @@ namespace ImportExportEDIBORA
             {
                 Application.DoEvents();
                 // invoicesCount is not reset between runs, only in StartWorking. The TRAILR count
-                // therefore holds the running total since start.
+                // uses the number of documents selected for this file instead.
                 invoicesCount++;
                 var ed = new EDIDocument("Invoice");
                 ed.mainOperationNumber = Convert.ToInt32(row["Acct"]);
@@ -485,7 +486,7 @@ namespace ImportExportEDIBORA
             // Reopened with append=true so the header and document lines already written stay in
             // place.
             writer = new StreamWriter(filePath, true);
-            writer.WriteLine(String.Format("{0};{1};{2};", "TRAILR", ID, invoicesCount));
+            writer.WriteLine(String.Format("{0};{1};{2};", "TRAILR", ID, OperationsSet.Tables[0].Rows.Count));
             writer.Flush();
             writer.Close();
             writer.Dispose();
