@@ -31,6 +31,7 @@ namespace ImportExportEDIDisco
         // inner
         private string folderToWrite;
         private string folderToWatch;
+        private List<string> importedFiles;
 
         private Timer SendDataTimer;
         private Timer GetDataTimer;
@@ -325,12 +326,13 @@ namespace ImportExportEDIDisco
                         break;
                     case StartTypes.TimeSet:
                         // TimeSet runs once at the exact date and minute. Tag = true marks the job
-                        // done. If that minute is missed, the job never runs and Tag stays false.
+                        // done; until that minute the timer is restarted.
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                 }
                 // After an exception deviceBusy is not reset here. StopWorking clears it.
@@ -372,6 +374,7 @@ namespace ImportExportEDIDisco
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -442,15 +445,16 @@ namespace ImportExportEDIDisco
             }
             WaitForZip();
 
-            // The files are listed again before deleting. Any file that arrived after zipping
-            // started is deleted without having been archived.
+            // The files are listed again before deleting. Only files that were imported are
+            // deleted, so a file that arrived later stays for the next run.
             if (deleteAfterOperation)
             {
                 files = Directory.GetFiles(GlobalExchangeFolder + "\\" + folderToArchive);
                 for (int i = 0; i < files.Length; i++)
                 {
                     file = files[i];
-                    File.Delete(file);
+                    if (importedFiles.Contains(file))
+                        File.Delete(file);
                 }
             }
         }
@@ -550,7 +554,7 @@ namespace ImportExportEDIDisco
                 dsDetails = GlobalData.WHPro.dbApp.ExecuteDataset(
                     "SELECT documents.ID, documents.Acct, documents.OperType, Operations.Date, documents.InvoiceNumber, documents.InvoiceDate, operations.PartnerID, operations.Note,operations.GoodID, operations.PriceIn, operations.PriceOut, operations.Qtty AS Quantity, operations.VATIn, operations.VATOut, operations.Discount FROM documents, operations WHERE operations.OperType = 2 AND operations.Date >= '" + startDate + "' " +
                     "AND operations.Acct = documents.Acct AND operations.OperType = documents.OperType AND operations.[GoodID] IN (SELECT [ID] FROM goods WHERE ([GroupID] IN (" + goodgroups + ")))  " + ObjID + " " +
-                    "UNION " +
+                    "UNION ALL " +
                     "SELECT -1 as ID, operations.Acct, operations.OperType, Operations.Date, cast(operations.Acct AS float) AS InvoiceNumber, operations.Date AS InvoiceDate,operations.PartnerID, operations.Note,operations.GoodID, operations.PriceIn, operations.PriceOut, operations.Qtty AS Quantity, operations.VATIn, operations.VATOut, operations.Discount FROM operations WHERE operations.OperType = 2 AND operations.Date >= '" + startDate + "' " +
                     "AND operations.Acct NOT IN(SELECT documents.Acct FROM documents WHERE documents.OperType = 2) AND operations.[GoodID] IN (SELECT [ID] FROM goods WHERE ([GroupID] IN (" + goodgroups + "))) " + ObjID + " " +
                     " ORDER BY operations.Date Asc", "operations");
@@ -569,7 +573,7 @@ namespace ImportExportEDIDisco
                 dsDetails = GlobalData.WHPro.dbApp.ExecuteDataset(
                     "SELECT  documents.ID, documents.Acct, documents.OperType, Operations.Date, documents.InvoiceNumber, documents.InvoiceDate, operations.PartnerID, operations.Note, operations.GoodID, operations.PriceIn, operations.PriceOut, operations.Qtty AS Quantity, operations.VATIn, operations.VATOut, operations.Discount FROM documents, operations WHERE operations.OperType = 2 AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd") + "' AND '" + endDate + "' " +
                     "AND operations.Acct = documents.Acct AND operations.OperType = documents.OperType AND operations.[GoodID] IN (SELECT [ID] FROM goods WHERE ([GroupID] IN (" + goodgroups + ")))  " + ObjID + " " +
-                    "UNION " +
+                    "UNION ALL " +
                     "SELECT -1 as ID, operations.Acct, operations.OperType, Operations.Date, cast(operations.Acct AS float) AS InvoiceNumber, operations.Date AS InvoiceDate,operations.PartnerID, operations.Note, operations.GoodID, operations.PriceIn, operations.PriceOut, operations.Qtty AS Quantity, operations.VATIn, operations.VATOut, operations.Discount FROM operations WHERE operations.OperType = 2 AND operations.Date BETWEEN '" + StartDate.ToString("yyyy-MM-dd") + "' AND '" + endDate + "' " +
                     "AND operations.Acct NOT IN(SELECT documents.Acct FROM documents WHERE documents.OperType = 2) AND operations.[GoodID] IN (SELECT [ID] FROM goods WHERE ([GroupID] IN (" + goodgroups + "))) " + ObjID + " " +
                     "  ORDER BY operations.Date Asc", "operations");
@@ -585,6 +589,7 @@ namespace ImportExportEDIDisco
                 docAll.PartnerIDField = PartnerIDField.ToString();
                 EDIDocumentDisco mainDoc = new EDIDocumentDisco("Invoice");
                 docAll.mainOperationType = MIOperation.SaleOperation;
+                Dictionary<string, EDIDocumentDisco> groupDocs = new Dictionary<string, EDIDocumentDisco>();
 
                 foreach (System.Data.DataRow dr in ds.Tables[0].Rows)
                 {
@@ -653,19 +658,27 @@ namespace ImportExportEDIDisco
                     }
                     if (AlternativeUnload)
                     {
-                        // When splitting by partner group, each invoice with a named group gets
-                        // its own file under OUT\<group>\<doc type>. Invoices whose partner has an
+                        // When splitting by partner group, the invoices with a named group go into
+                        // that group's file under OUT\<group>\<doc type>. Invoices whose partner has an
                         // empty group name go into the combined file. A partner with no group row
-                        // makes ExecuteScalar return null, and calling ToString on it throws.
-                        partner = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT a.Name FROM partnersgroups a, partners b WHERE a.ID = b.GroupID AND b.ID = " + dr["PartnerID"].ToString()).ToString();
+                        // is treated like one with an empty group name.
+                        partner = Convert.ToString(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT a.Name FROM partnersgroups a, partners b WHERE a.ID = b.GroupID AND b.ID = " + dr["PartnerID"].ToString()));
                         if (!string.IsNullOrEmpty(partner))
                         {
                             goodGroup = Path.Combine(folderToWrite, partner + "\\" + mainDoc.mainDocType);
                             if (!Directory.Exists(goodGroup))
                                 Directory.CreateDirectory(goodGroup);
-                            // Every invoice in the same group uses the same filenameFull, so each
-                            // WriteDocumentToXml writes to the same path in that folder.
-                            mainDoc.WriteDocumentToXml(System.IO.Path.Combine(goodGroup, filenameFull));
+                            EDIDocumentDisco groupDoc;
+                            if (!groupDocs.TryGetValue(goodGroup, out groupDoc))
+                            {
+                                groupDoc = new EDIDocumentDisco("Invoice");
+                                groupDoc.GoodIDField = GoodsIDField.ToString();
+                                groupDoc.PartnerIDField = PartnerIDField.ToString();
+                                groupDoc.mainOperationType = MIOperation.SaleOperation;
+                                groupDocs.Add(goodGroup, groupDoc);
+                            }
+                            groupDoc.SendSales.SalesDocument.AddRange(mainDoc.SendSales.SalesDocument);
+                            groupDoc.SendSales.SalesDocumentLine.AddRange(mainDoc.SendSales.SalesDocumentLine);
                         }
                         else
                         {
@@ -681,6 +694,8 @@ namespace ImportExportEDIDisco
                     name = mainDoc.XmlFileName;
                 }
 
+                foreach (KeyValuePair<string, EDIDocumentDisco> groupFile in groupDocs)
+                    groupFile.Value.WriteDocumentToXml(Path.Combine(groupFile.Key, filenameFull));
                 // The combined file is written even when every invoice went to a group folder. In
                 // that case it holds no sales documents.
                 docAll.WriteDocumentToXml(Path.Combine(folderToWrite, filenameFull));
@@ -720,6 +735,7 @@ namespace ImportExportEDIDisco
 
         private void GetDataFromERP()
         {
+            importedFiles = new List<string>();
             if (Directory.Exists(folderToWatch))
             {
                 string[] files = Directory.GetFiles(folderToWatch, "*.xml");
@@ -736,6 +752,7 @@ namespace ImportExportEDIDisco
                     xmlDoc.ServerObject = ServerObject;
                     xmlDoc.alterNative = BoolOption0;
                     xmlDoc.CreateOperation();
+                    importedFiles.Add(file);
                     // The count builds up across runs and is reset only in StartWorking.
                     ordersCount += xmlDoc.ReceiveOrders.Order.Count;
 
