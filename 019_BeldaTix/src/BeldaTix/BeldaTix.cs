@@ -381,7 +381,7 @@ namespace BeldaTix
                 if (deviceBusy) return;
 				deviceBusy = true;
                 // The timer is stopped while working so ticks cannot pile up during a long export.
-                // Only the Interval and Schedule cases restart it.
+                // The Interval and Schedule cases restart it, and FixedTime does until its minute is reached.
                 SendDataTimer.Stop();
                 switch (StartTypeSendData)
                 {
@@ -412,6 +412,7 @@ namespace BeldaTix
 							SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                 }
 				deviceBusy = false;
@@ -455,6 +456,7 @@ namespace BeldaTix
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
 
@@ -802,14 +804,14 @@ namespace BeldaTix
 					}
 				}
                 if (currentDayTransaction != null) periodSales.Transaction.Add(currentDayTransaction);
+                // In automatic mode the marker is advanced to endDate, which is today, once the
+                // rows above have been read without error. The next run then begins after today.
+                if (BoolOption1) GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE Configuration SET [Value] = '" + endDate + "' WHERE [Key] = 'UCHellenic'");
             }
             catch (Exception ex)
             {
                 Logger.RegisterMessage(this, ex);
             }
-			// In automatic mode the marker is advanced to endDate, which is today, even when the
-			// select above failed and was only logged. The next run then begins after today.
-			if (BoolOption1) GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE Configuration SET [Value] = '" + endDate + "' WHERE [Key] = 'UCHellenic'");
             return periodSales;
         }
 
