@@ -43,6 +43,7 @@ namespace IxtaRo
 		private OrderOperation Operation;
 		private string folderToWrite;
 		private string folderToWatch;
+		private List<string> importedFiles;
 		private string sequenceNumber;
 		private List<Client> actualClients;
 		private Timer SendDataTimer;
@@ -352,6 +353,10 @@ namespace IxtaRo
 							SendDataToERP();
 							SendDataTimer.Tag = true;
 						}
+						else
+						{
+							SendDataTimer.Start();
+						}
 						break;
 				}
 				deviceBusy = false;
@@ -393,6 +398,10 @@ namespace IxtaRo
 						{
 							GetDataFromERP();
 							GetDataTimer.Tag = true;
+						}
+						else
+						{
+							GetDataTimer.Start();
 						}
 						break;
 				}
@@ -458,7 +467,8 @@ namespace IxtaRo
                     files = Directory.GetFiles(GlobalExchangeFolder + "\\" + folderToArchive);
                     foreach (string file in files)
                     {
-                        File.Delete(file);
+                        if (importedFiles.Contains(file))
+                            File.Delete(file);
                     }
                 }
             }
@@ -863,7 +873,7 @@ namespace IxtaRo
 			{
 				FieldInfo field = obj.GetType().GetFields()[i];
                 _xmlWriter.WriteRaw("<" + field.Name + ">");
-                _xmlWriter.WriteRaw(field.GetValue(obj) == null ? "" : field.GetValue(obj).ToString());
+                _xmlWriter.WriteString(field.GetValue(obj) == null ? "" : field.GetValue(obj).ToString());
                 _xmlWriter.WriteRaw("</" + field.Name + ">");
 			}
 
@@ -889,6 +899,7 @@ namespace IxtaRo
 		{
 			GlobalData.WHProInit(true);          
                                                                                                            
+            importedFiles = new List<string>();
             if (Directory.Exists(folderToWatch))
             {
                 string[] layers = Directory.GetFiles(folderToWatch, "*.xml");
@@ -908,6 +919,7 @@ namespace IxtaRo
                     }
                     xmlDocument = null;
                     ProcessOrders();
+                    importedFiles.Add(layer);
                 }
             }	
             MakeArchive("IN", true);
@@ -1016,6 +1028,8 @@ namespace IxtaRo
 
         private void ProcessOrders()
         {
+            if (orders == null) return;
+            if (ordersDetails == null) ordersDetails = new List<OrderDetailRecord>();
             foreach (OrderHeaderRecord orderHeader in orders)
             {
                 ordersCount++;
@@ -1026,7 +1040,7 @@ namespace IxtaRo
                     Telbebex.Nomenclatures.INomenclature.SearchResultsType.srtExistingObject) continue;
                 if (GlobalData.WHPro.objects.Find(orderHeader.DepotID) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.srtExistingObject && string.IsNullOrEmpty(ServerObject))
                     continue;
-                if (GlobalData.WHPro.objects.Find(ServerObject) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.srtExistingObject)
+                if (!string.IsNullOrEmpty(ServerObject) && GlobalData.WHPro.objects.Find(ServerObject) != Telbebex.Nomenclatures.INomenclature.SearchResultsType.srtExistingObject)
                     continue;
 
                 Operation = new OrderOperation(GlobalData.WHPro);
