@@ -133,9 +133,8 @@ public class EDIDocument
             this.Header.InvoicePaymentDueDate = DateTime.Parse(row["TaxDate"].ToString()).ToString("yyyy-MM-dd");
         }
         // The payment terms are the whole days between the sales date and the due date. Example:
-        // sold on the 1st and due on the 31st gives "30". The due date is converted to UTC first,
-        // so the local offset can shift the count.
-        this.Header.InvoicePaymentTerms = (DateTime.Parse(Header.InvoicePaymentDueDate).ToUniversalTime().Subtract(DateTime.Parse(Header.SalesDate))).Days.ToString();
+        // sold on the 1st and due on the 31st gives "30".
+        this.Header.InvoicePaymentTerms = (DateTime.Parse(Header.InvoicePaymentDueDate).Subtract(DateTime.Parse(Header.SalesDate))).Days.ToString();
         // PaymentType 1 is sent as code "10"; every other payment type is sent as "42".
         this.Header.InvoicePaymentType = Convert.ToInt32(row["PaymentType"]) == 1 ? "10" : "42";
         this.Header.DocumentFunctionCode = "O";
@@ -1845,7 +1844,9 @@ public class EDIDocument
         }
         // Only the digits are kept and padded to 10, e.g. "INV-123" gives "0000000123". The lookup
         // above must run before this, because it uses the original number.
-        this.Header.DocumentNumber = Convert.ToInt32(System.Text.RegularExpressions.Regex.Replace(Header.DocumentNumber,"[^\\d]+","")).ToString("0000000000");
+        long documentNumber;
+        long.TryParse(System.Text.RegularExpressions.Regex.Replace(Header.DocumentNumber,"[^\\d]+",""), out documentNumber);
+        this.Header.DocumentNumber = documentNumber.ToString("0000000000");
         GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO documents(Acct, InvoiceNumber, OperType, InvoiceDate, DocumentType, ExternalInvoiceDate, ExternalInvoiceNumber, PaymentType, Recipient, EGN, Provider, TaxDate, Reason, Description, Place) VALUES(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)", 
         acct, this.Header.DocumentNumber, operType, Convert.ToDateTime(this.Header.DocumentDate), 0, Convert.ToDateTime(this.Header.DocumentDate), this.Header.DocumentNumber, 1, Parties.Seller.Name, " ", Parties.Seller.Name, Convert.ToDateTime(this.Header.DocumentDate), " ", " ", " ");
     }
