@@ -259,12 +259,13 @@ namespace MelbeRio
                         break;
                     case StartTypes.TimerOnce:
                         // A one-shot run fires only in the exact matching minute. After that Tag
-                        // is set so the watchdog can stop the server.
+                        // is set so the watchdog can stop the server; until then the timer is restarted.
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                 }
                 // deviceBusy is cleared only on the normal path. On an exception the server is
@@ -305,6 +306,7 @@ namespace MelbeRio
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -487,7 +489,7 @@ namespace MelbeRio
                 invDoc.FillOperation();
                 if (AlternativeUnload)
                 {
-                    ps = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT a.Name FROM partnersgroups a, partners b WHERE a.ID = b.GroupID AND b.ID = " + drOpers["PartnerID"]).ToString();
+                    ps = Convert.ToString(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT a.Name FROM partnersgroups a, partners b WHERE a.ID = b.GroupID AND b.ID = " + drOpers["PartnerID"]));
                     if (!String.IsNullOrEmpty(ps))
                     {
                         ps = Path.Combine(folderToWrite, ps + "\\" + invDoc.mainDocType);
@@ -503,11 +505,7 @@ namespace MelbeRio
                 {
                     invDoc.WriteDocumentToXml(folderToWrite);
                 }
-                // The Note is rewritten to start with "ProcessedIR" plus the tick value, and the
-                // old Note is kept after a semicolon. The selection query skips notes containing
-                // ProcessedIR, so this update is what stops the same invoice from being exported
-                // again on the next run.
-                GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE operations SET operations.Note = 'ProcessedIR" + tick + ";" + drOpers["Note"].ToString().Replace("'", "''") + "' WHERE operations.OperType = 2 AND operations.Acct = " + drOper["Acct"].ToString() + "");
+                bool hasErrorCode = false;
                 // The copy is made before the upload, so the XML database keeps the invoice even
                 // when the upload fails or the outgoing file is later deleted.
                 File.Copy(invDoc.XmlFileName, XmlDatabaseFolder + "\\INVOICE" + tick + ".xml", true);
@@ -526,7 +524,6 @@ namespace MelbeRio
                     w.set_method("POST");
                     w.add_post_data("content", xmlStr);
                     string buffer = w.send_request();
-                    bool hasErrorCode = false;
                     // The loop does not stop at the first match, so a response holding several
                     // listed codes is logged once per matching code.
                     for (int i = 0; i < errorCodes.Count; i++)
@@ -546,6 +543,11 @@ namespace MelbeRio
                         File.Delete("temp.xml");
                     }
                 }
+                // The Note is rewritten to start with "ProcessedIR" plus the tick value, and the
+                // old Note is kept after a semicolon. The selection query skips notes containing
+                // ProcessedIR, so this update is what stops the same invoice from being exported
+                // again on the next run. It runs only when the upload reported no error code.
+                if (!hasErrorCode) GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE operations SET operations.Note = 'ProcessedIR" + tick + ";" + drOpers["Note"].ToString().Replace("'", "''") + "' WHERE operations.OperType = 2 AND operations.Acct = " + drOper["Acct"].ToString() + "");
             }
         }
 
@@ -614,11 +616,11 @@ namespace MelbeRio
                         }
                     }
                 }
+                // The saved period is the current date in dd-MM-yyyy form, the same shape as the
+                // default value. It is written only when the response was non-empty and held no
+                // error code, so the next download asks only for invoices added after today.
+                GlobalData.UpdateProperty("ValroRexPeriod", DateTime.Now.ToString("dd-MM-yyyy"));
             }
-            // The saved period is the current date in dd-MM-yyyy form, the same shape as the
-            // default value. It is written even when the response held an error code or was empty,
-            // so the next download asks only for invoices added after today.
-            GlobalData.UpdateProperty("ValroRexPeriod", DateTime.Now.ToString("dd-MM-yyyy"));
         }
 
         public override string ToString()
