@@ -645,7 +645,7 @@ namespace Kasbi_02MF_Online
                     _decodedRequest.CommandCode = bufferDataByte[3];
 
                     _item.Section = bufferDataByte[4];
-                    _item.Qtty = (this.FromBinary(bufferDataByte.GetRange(5, 4)) / 1000);
+                    _item.Qtty = (this.FromBinary(bufferDataByte.GetRange(5, 4)) / 1000.0);
                     // With DecimalPlaces = 2, raw 1999 becomes 19.99.
                     _item.Price = (this.FromBinary(bufferDataByte.GetRange(9, 4)) / Math.Pow(10, DecimalPlaces));
                     _item.Discount = (this.FromBinary(bufferDataByte.GetRange(13, 2)) / Math.Pow(10, 2));
@@ -800,7 +800,7 @@ namespace Kasbi_02MF_Online
 
                     }
                 }
-                switch ((ECROperType)_decodedRequest.CommandCode)
+                switch ((byte)commandCode == 33 ? (ECROperType)0 : (ECROperType)_decodedRequest.CommandCode)
                 {
                     case ECROperType.ReceiptDiscount:
                         //SaleDiscount
@@ -1000,6 +1000,7 @@ namespace Kasbi_02MF_Online
                                     _item = new ItemStruct();
                                     ResetParms();
                                     Operation0.Clear();
+                                    ECRLastOperation0.Remove(ECR[ECRCurrentIndex]);
                                 }
                             }
                             catch (Exception e)
@@ -1596,7 +1597,7 @@ namespace Kasbi_02MF_Online
         }
 
         /// <summary>
-        /// Big-endian binary of value * 10^power, with fractions truncated. 12.5 at power 2 in 4
+        /// Big-endian binary of value * 10^power, rounded to a whole number. 12.5 at power 2 in 4
         /// bytes gives 1250, which is 00 00 04 E2. Only the first 2 * qbytes hex digits are taken,
         /// so the value must fit.
         /// </summary>
@@ -1605,7 +1606,7 @@ namespace Kasbi_02MF_Online
 
             byte[] data = new byte[qbytes];
             string format = "{0:X" + (qbytes * 2) + "}";
-            string binary = string.Format(format, (long)(value * Math.Pow(10, power)));
+            string binary = string.Format(format, (long)Math.Round(value * Math.Pow(10, power)));
             for (int i = 0; i < qbytes; i++)
             {
                 data[i] = Convert.ToByte(binary.Substring(i * 2, 2), 16);
@@ -1922,7 +1923,8 @@ namespace Kasbi_02MF_Online
                     }
                 }
 
-                list.RemoveRange(text.Length, list.Count - text.Length);
+                if (list.Count > text.Length)
+                    list.RemoveRange(text.Length, list.Count - text.Length);
                 
                 list.AddRange(new byte[oldlength - list.Count]);
                 return list.ToArray();
@@ -1948,11 +1950,11 @@ namespace Kasbi_02MF_Online
                 {
                     if (i == first)
                     {
-                        position = text[i + 1] == ' ' ? Position.Indep : Position.First;
+                        position = (i == last || text[i + 1] == ' ') ? Position.Indep : Position.First;
                     }
                     else if (i == last)
                     {
-                        position = text[i - 1] == ' ' ? Position.Indep : Position.Last;
+                        position = (text[i - 1] == ' ' || IsGhost(text[i - 1])) ? Position.Indep : Position.Last;
                     }
                     else
                     {
@@ -2041,7 +2043,7 @@ namespace Kasbi_02MF_Online
     }
     private bool IsGhost(char c)
     {
-        return "د ذ ر ز و ؤ آ أ إ ا".Contains(c+"");
+        return "د ذ ر ز و ؤ آ أ إ ا |".Contains(c+"");
     }
 }
 
