@@ -197,7 +197,7 @@ namespace MultisoftAlphaECROffline
                 ServerActiveState = ServerActiveState.Ready;
                 deviceBusy = true;
                 // The timer is stopped during the work so the interval counts from the end of the
-                // previous run; for OneTime and SpecifiedTime it is not restarted.
+                // previous run; for OneTime and SpecifiedTime it is not restarted after the run.
                 SendDataTimer.Stop();
                 switch (StartTypeSendData)
                 {
@@ -221,6 +221,7 @@ namespace MultisoftAlphaECROffline
                             SendItems();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                 }
             }
@@ -259,6 +260,7 @@ namespace MultisoftAlphaECROffline
                             GetOperations();
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
             }
@@ -636,7 +638,7 @@ namespace MultisoftAlphaECROffline
                                             discount = 0;
                                             qty = 1;
                                             receiptSumTotal += (double)((ReceiptItemSellPlu)receiptItem).Cost;
-                                            continue;
+                                            break;
                                         }
                                         // The PLU barcode is parsed as Int64 to drop leading
                                         // zeros, e.g. "0000000000042" becomes "42", so it can also
@@ -715,10 +717,10 @@ namespace MultisoftAlphaECROffline
                                     default: break;
                                 }
 
-                                // Only items that matched a good, with a positive quantity and a
-                                // barcode, are added; values are made positive because refund
-                                // lines may carry negative amounts.
-                                if (goodsFindByBarcode && qty > 0 && !string.IsNullOrEmpty(barcode))
+                                // Open-price items with a positive quantity, and items that matched
+                                // a good with a positive quantity and a barcode, are added; values
+                                // are made positive because refund lines may carry negative amounts.
+                                if ((isPLU && qty > 0) || (goodsFindByBarcode && qty > 0 && !string.IsNullOrEmpty(barcode)))
                                 {
                                     if (isPLU)
                                     {
