@@ -387,7 +387,7 @@ namespace OneSDataExchange82UKR
          o.WriteProperty("ПометкаУдаления", "Булево", firm.Deleted);
          o.WriteObjectEndElement();
 
-         DictFirm.Add(firm.Code, "<Ссылка Нпп=\"" + LinkNumber.ToString() + "\"><Свойство Имя=\"Наименование\" Тип=\"Строка\"><Значение>" + firm.Name + "</Значение></Свойство></Ссылка>");
+         DictFirm.Add(firm.Code, "<Ссылка Нпп=\"" + LinkNumber.ToString() + "\"><Свойство Имя=\"Наименование\" Тип=\"Строка\"><Значение>" + System.Security.SecurityElement.Escape(firm.Name) + "</Значение></Свойство></Ссылка>");
       }
       #endregion
 
