@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using JalreTia;
 using JalreTia.Managers;
 
@@ -513,7 +514,7 @@ namespace OneSDataExchange82UKR
                             // ContAccount was set from the paired surplus row in the header step.
                             // It is negated and formatted with four decimals, for example 2.5
                             // becomes -2.5000.
-                            xmlObject.WriteProperty("КоличествоУчет", "Число", (Convert.ToDouble(docItem.ContAccount) * -1d).ToString("0.0000"));
+                            xmlObject.WriteProperty("КоличествоУчет", "Число", (Convert.ToDouble(docItem.ContAccount, CultureInfo.InvariantCulture) * -1d).ToString("0.0000", CultureInfo.InvariantCulture));
                             xmlObject.WriteProperty("Количество", "Число", docItem.Qtty);
                             xmlObject.WriteProperty("Цена", "Число", docItem.PriceIn);
                             xmlObject.WriteRecordEndElement();
