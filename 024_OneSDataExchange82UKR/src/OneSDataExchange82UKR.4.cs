@@ -110,16 +110,18 @@ namespace OneSDataExchange82UKR
             // key is "1000004203". The leading 1 keeps the digit count fixed, and Substring(1)
             // later drops it so the exported code is "000004203". When the code is not numeric,
             // TryParse leaves nextID at 0 and the key becomes 1000000000 + operation, so every
-            // non-numeric counterparty with the same operation shares one key.
+            // non-numeric counterparty with the same operation shares one code, and the cache key
+            // then also carries the counterparty so each one keeps its own contract.
             code = int.TryParse(code1.Trim(), out nextID) ? (nextID + 10000000).ToString("00000000") + ((int)operType).ToString("00") : (nextID + 1000000000 + (int)operType).ToString("0000000000");
+            string contractKey = int.TryParse(code1.Trim(), out nextID) ? code : code + " " + contrAgent;
             string res = "";
                 string name2 = "";
                 try
                 {
-                    // A contract is emitted in full only the first time its code is seen. Later
+                    // A contract is emitted in full only the first time its key is seen. Later
                     // calls return the same cached reference text, so each contract keeps a single
                     // ordinal in the file.
-                    if (!DictContracts.TryGetValue(code, out res))
+                    if (!DictContracts.TryGetValue(contractKey, out res))
                     {
                         // Ordinals are shared with the other references in the file, so LinkNumber
                         // must be incremented before it is used, which keeps every number unique.
@@ -141,7 +143,7 @@ namespace OneSDataExchange82UKR
                          @"<Свойство Имя=""ВедениеВзаиморасчетов"" Тип=""ПеречислениеСсылка.ВедениеВзаиморасчетовПоДоговорам""><Значение>ПоДоговоруВЦелом</Значение></Свойство>" +
                             @"<Свойство Имя=""ВедениеВзаиморасчетовНУ"" Тип=""ПеречислениеСсылка.ВедениеВзаиморасчетовПоДоговорам""><Значение>ПоДоговоруВЦелом</Значение></Свойство>" +
                          @"</Ссылка>";
-                        DictContracts.Add(code, res);
+                        DictContracts.Add(contractKey, res);
                     }
                 }
                 catch (Exception ex)
