@@ -840,6 +840,8 @@ namespace OneSDataExchange82UKR
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                     default:
                         break;
@@ -891,6 +893,8 @@ namespace OneSDataExchange82UKR
                             GetDataTimer.Tag = true;
 
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                     default:
                         break;
