@@ -70,7 +70,7 @@ namespace OpenCartDataExchange
                 Category_Description cd = catalog.category_descriptions.Find(delegate(Category_Description cdItem) { return cdItem.category_id == c.category_id; });
                 if (dt.Rows.Count > 0)
                 {
-                    query = OCQuery(string.Format("UPDATE " + StringOption0 + "category SET parent_id = {2}, date_modified = '{8}'  WHERE category_id = {0}", 
+                    query = OCQuery(string.Format("UPDATE " + StringOption0 + "category SET parent_id = {2}, status = {6}, date_modified = '{8}'  WHERE category_id = {0}", 
                                         c.category_id, c.image, c.parent_id, c.top, c.column, c.sort_order, c.status, c.date_added.ToString("yyyy-MM-dd HH:mm:ss"), c.date_modified.ToString("yyyy-MM-dd HH:mm:ss")
                                         ));
                     for (int l = 1; l < langList.Count; l++)
