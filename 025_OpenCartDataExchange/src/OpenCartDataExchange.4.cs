@@ -443,9 +443,9 @@ namespace OpenCartDataExchange
                 {
                     Order_Option optionItem =new Order_Option();
                     
-                        // Order options are matched by product_id against order_product_id, and
-                        // only the first match per line is used.
-                        optionItem = catalog.order_options.Find(delegate(Order_Option s) { return order.order_id == s.order_id && item.product_id == s.order_product_id; });
+                        // Order options are matched by the order line id against order_product_id,
+                        // and only the first match per line is used.
+                        optionItem = catalog.order_options.Find(delegate(Order_Option s) { return order.order_id == s.order_id && item.order_product_id == s.order_product_id; });
                     
                     
                     int goodID = item.product_id;
@@ -528,7 +528,7 @@ namespace OpenCartDataExchange
                                     option2 = "";
                                     option3 = "";
                                     if (this.WHPro.config.WorkMethod == Telbebex.Setup.Configuration.TWorkMethod.PriceNotFixedValue) option1 = "NA";
-                                    this.operation.AddByID(goodID, quantity, orderComputedTotal, option1, option2, option3);
+                                    if (!this.operation.AddByID(goodID, quantity, orderComputedTotal, option1, option2, option3)) this.operation.AddByID(1, quantity, orderComputedTotal, option1, option2, option3);
                             }
                             break;
                         default:
@@ -548,7 +548,7 @@ namespace OpenCartDataExchange
                             option2 = "";
                             option3 = "";
                             if (this.WHPro.config.WorkMethod == Telbebex.Setup.Configuration.TWorkMethod.PriceNotFixedValue) option1 = "NA";
-                            this.operation.AddByID(goodID, quantity, orderComputedTotal, option1, option2, option3);
+                            if (!this.operation.AddByID(goodID, quantity, orderComputedTotal, option1, option2, option3)) this.operation.AddByID(1, quantity, orderComputedTotal, option1, option2, option3);
 
                             break;
                     }
@@ -590,7 +590,7 @@ namespace OpenCartDataExchange
                 List<Order_Product> items = catalog.order_products.FindAll(delegate(Order_Product p) { return (p.order_id == order.order_id); });
                 foreach (Order_Product item in items)
                 {
-                    Order_Option optionItem = catalog.order_options.Find(delegate(Order_Option s) { return order.order_id == s.order_id && item.product_id == s.order_product_id ; });
+                    Order_Option optionItem = catalog.order_options.Find(delegate(Order_Option s) { return order.order_id == s.order_id && item.order_product_id == s.order_product_id ; });
                     
                     int goodID = item.product_id;
                     this.WHPro.goods.Find(goodID) ;
@@ -660,7 +660,7 @@ namespace OpenCartDataExchange
                                 quantity = 1;
                                 // The order branch adds shipping and other totals without options,
                                 // unlike the sale branch.
-                                this.operation.AddByID(goodID, quantity, orderComputedTotal);
+                                if (!this.operation.AddByID(goodID, quantity, orderComputedTotal)) this.operation.AddByID(1, quantity, orderComputedTotal);
                             }
                             break;
                         default:
@@ -674,7 +674,7 @@ namespace OpenCartDataExchange
                             }
                             orderComputedTotal = total.value;
                             quantity = 1;
-                            this.operation.AddByID(goodID, quantity, orderComputedTotal);
+                            if (!this.operation.AddByID(goodID, quantity, orderComputedTotal)) this.operation.AddByID(1, quantity, orderComputedTotal);
                             break;
                     }
                 }
