@@ -411,8 +411,8 @@ namespace OpenCartDataExchange
             outputString = outputString.Replace("Ҩ", "O");
             outputString = outputString.Replace("П", "P");
             outputString = outputString.Replace("Ҧ", "PF");
-            outputString = outputString.Replace("Р", "P");
-            outputString = outputString.Replace("Ҏ", "P");
+            outputString = outputString.Replace("Р", "R");
+            outputString = outputString.Replace("Ҏ", "R");
             outputString = outputString.Replace("С", "S");
             outputString = outputString.Replace("Ҫ", "S");
             outputString = outputString.Replace("Т", "T");
@@ -514,8 +514,8 @@ namespace OpenCartDataExchange
             outputString = outputString.Replace("ҩ", "o");
             outputString = outputString.Replace("п", "p");
             outputString = outputString.Replace("ҧ", "pf");
-            outputString = outputString.Replace("р", "p");
-            outputString = outputString.Replace("ҏ", "p");
+            outputString = outputString.Replace("р", "r");
+            outputString = outputString.Replace("ҏ", "r");
             outputString = outputString.Replace("с", "s");
             outputString = outputString.Replace("ҫ", "s");
             outputString = outputString.Replace("т", "t");
