@@ -428,7 +428,7 @@ namespace OpenCartDataExchange
                                     this.GetType().GetField(fi.Name).SetValue(this, Convert.ToInt32(row[fi.Name]));
                                     break;
                                 case "String":
-                                    this.GetType().GetField(fi.Name).SetValue(this, OpenCartImport.Escape(row[fi.Name].ToString()));
+                                    this.GetType().GetField(fi.Name).SetValue(this, row[fi.Name].ToString());
                                     break;
                                 case "DateTime":
                                     break;
@@ -1149,6 +1149,8 @@ namespace OpenCartDataExchange
                             SendDataToERP(); //SendData method.
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
 
@@ -1201,6 +1203,8 @@ namespace OpenCartDataExchange
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
 
@@ -1613,9 +1617,9 @@ namespace OpenCartDataExchange
                 catch (Exception )
                 {
                     Logger.RegisterMessage(this, "No description for language_id " + langID.ToString("0") + "!");
-                    // Falls back to the first description in any language. This throws if the
-                    // category has no descriptions at all.
-                    WHPro.dbApp.ExecuteNonQuery("SET IDENTITY_INSERT GoodsGroups ON\r\n insert into goodsgroups(id,name,code) values(?,?,?)\r\n SET IDENTITY_INSERT GoodsGroups OFF", category.category_id, descriptions[0].name, category.code);
+                    // Falls back to the first description in any language, or to the category id
+                    // if the category has no descriptions at all.
+                    WHPro.dbApp.ExecuteNonQuery("SET IDENTITY_INSERT GoodsGroups ON\r\n insert into goodsgroups(id,name,code) values(?,?,?)\r\n SET IDENTITY_INSERT GoodsGroups OFF", category.category_id, descriptions.Count > 0 ? descriptions[0].name : category.category_id.ToString("0"), category.code);
                 }
             }
         }
@@ -1624,7 +1628,7 @@ namespace OpenCartDataExchange
 
         private void ConnectToHost()
         {
-            if (!HTTPAddress.StartsWith("http://")) HTTPAddress = "http://" + HTTPAddress;
+            if (!HTTPAddress.StartsWith("http://") && !HTTPAddress.StartsWith("https://")) HTTPAddress = "http://" + HTTPAddress;
             if (OCDbSrv == null)
             {
                 OCDbSrv = new dbServices(HTTPAddress);
@@ -1772,6 +1776,7 @@ namespace OpenCartDataExchange
         private void GetDataFromERP()
         {
             OCDbSrv = null;
+            catalog = new Catalog();
             if (BoolOption3) {
                 // With BoolOption3, the existing IDs are loaded so that the steps below can skip
                 // rows that are already present.
