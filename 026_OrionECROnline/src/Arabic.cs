@@ -164,9 +164,10 @@ namespace OrionECROnline
                     }
                 }
                 // Drops the extra trailing separator so the result is as long as the trimmed text.
-                // Each word adds at most one byte per character, plus one space per word, so the
-                // list is never shorter than that.
-                result.RemoveRange(text.Length, result.Count - text.Length);
+                // A lam-alef ligature takes one byte for two characters, so the list can be
+                // shorter, and then nothing is removed.
+                if (result.Count > text.Length)
+                    result.RemoveRange(text.Length, result.Count - text.Length);
                 // Pads with zero bytes to the untrimmed length. For example, an input of 40
                 // characters that trims to 35 ends with 5 zero bytes.
                 result.AddRange(new byte[len - result.Count]);
@@ -203,7 +204,7 @@ namespace OrionECROnline
                     else if (i == last)
                     {
                         // The final character ends a joined run unless a space comes before it.
-                        position = (text[i - 1] == ' ') ? Position.Indep : Position.Last;
+                        position = (text[i - 1] == ' ' || IsGhost(text[i - 1])) ? Position.Indep : Position.Last;
                     }
                     else
                     {
@@ -304,7 +305,7 @@ namespace OrionECROnline
             /// </summary>
             private bool IsGhost(char c)
             {
-                return ("د ذ ر ز و ؤ آ أ إ ا".Contains(c));
+                return ("د ذ ر ز و ؤ آ أ إ ا |".Contains(c));
             }
 
             private enum Position
