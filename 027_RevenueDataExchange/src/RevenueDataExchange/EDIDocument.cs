@@ -425,10 +425,9 @@ namespace RevenueDataExchange
         Header.InvoicePaymentDueDate = DateTime.Parse(doc["TaxDate"].ToString()).ToString("yyyy-MM-dd");
       }
 
-      // The payment terms are the whole days between the due date, converted to UTC, and the sales
-      // date. For example, due 2 weeks after the sale gives "14", or one less when the local
-      // offset to UTC is positive.
-      Header.InvoicePaymentTerms = (Convert.ToDateTime(Header.InvoicePaymentDueDate).ToUniversalTime().Subtract(Convert.ToDateTime(Header.SalesDate))).Days.ToString();
+      // The payment terms are the whole days between the due date and the sales date. For example,
+      // due 2 weeks after the sale gives "14".
+      Header.InvoicePaymentTerms = (Convert.ToDateTime(Header.InvoicePaymentDueDate).Subtract(Convert.ToDateTime(Header.SalesDate))).Days.ToString();
       // A payment type of 1 maps to code "10". Every other value maps to "42".
       Header.InvoicePaymentType = (Convert.ToInt32(doc["PaymentType"]) == 1)?("10"):("42");
       Header.DocumentFunctionCode = "O";
@@ -591,7 +590,7 @@ namespace RevenueDataExchange
             case false:
             default:
               lineItem.Line_Charge.Percentage = (-1 * Discount).ToString("0.00");
-              lineItem.Line_Charge.ChargeAmount = ((-1) * Convert.ToDouble(lineItem.Line_Item.GrossAmount) - Convert.ToDouble(lineItem.Line_Item.NetAmount)).ToString("0.00");
+              lineItem.Line_Charge.ChargeAmount = ((-1) * (Convert.ToDouble(lineItem.Line_Item.GrossAmount) - Convert.ToDouble(lineItem.Line_Item.NetAmount))).ToString("0.00");
               lineItem.Line_Charge.OriginalAmount = Convert.ToDouble(lineItem.Line_Item.GrossAmount).ToString("0.00"); 
               break;
           }
@@ -657,7 +656,7 @@ namespace RevenueDataExchange
         Header.InvoicePaymentDueDate = Header.EstimatedDeliveryDate;
       }
 
-      Header.InvoicePaymentTerms = (Convert.ToDateTime(Header.InvoicePaymentDueDate).ToUniversalTime().Subtract(Convert.ToDateTime(Header.SalesDate))).Days.ToString();
+      Header.InvoicePaymentTerms = (Convert.ToDateTime(Header.InvoicePaymentDueDate).Subtract(Convert.ToDateTime(Header.DocumentDate))).Days.ToString();
       Header.DocumentFunctionCode = "O";
       JalreTia.GlobalData.WHPro.partners.Find(weightOperation.baseOperation.PartnerID);
       //parties details
@@ -776,7 +775,7 @@ namespace RevenueDataExchange
             case false:
             default:
               lineItem.Line_Charge.Percentage = (-1 * Discount).ToString("0.00");
-              lineItem.Line_Charge.ChargeAmount = ((-1) * Convert.ToDouble(lineItem.Line_Item.GrossAmount) - Convert.ToDouble(lineItem.Line_Item.NetAmount)).ToString("0.00");
+              lineItem.Line_Charge.ChargeAmount = ((-1) * (Convert.ToDouble(lineItem.Line_Item.GrossAmount) - Convert.ToDouble(lineItem.Line_Item.NetAmount))).ToString("0.00");
               lineItem.Line_Charge.OriginalAmount = Convert.ToDouble(lineItem.Line_Item.GrossAmount).ToString("0.00"); 
               break;
           }
@@ -1894,7 +1893,7 @@ _xmlObj.WriteElementString("TYPE", "3");
       {
         int goodID = GetGoodID(item.Line_Item.EAN);
         double qtty = 0.0;
-        if (item.Line_Item.PackageType == "TU" && Convert.ToDouble(item.Line_Item.OrderedUnitPacksize) > 1)
+        if (item.Line_Item.PackageType == "TU" && Convert.ToDouble(item.Line_Item.UnitPackSize) > 1)
         {
           // Despatched trade units are multiplied out by UnitPackSize. For example, 4 despatched
           // at a pack size of 6 gives 24.
@@ -2036,6 +2035,7 @@ _xmlObj.WriteElementString("TYPE", "3");
       // 1 is the fallback ID for "not found" and for a null ID. Callers compare against 1 or test
       // "> 1".
       int retValue = 1;
+      if (string.IsNullOrEmpty(parameter)) return retValue;
       // Barcode3 is matched as a substring, so it can hold several codes. The first row returned
       // wins when more than one good matches.
       DataSet dt = JalreTia.GlobalData.WHPro.dbApp.ExecuteDataset("SELECT goods.ID as ID FROM goods WHERE Barcode1 = ? OR  Barcode2 = ? OR Barcode3 LIKE ? ", new object[] { parameter ?? string.Empty, parameter ?? string.Empty, "%" + parameter + "%" });
