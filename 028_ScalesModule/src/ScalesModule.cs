@@ -273,24 +273,26 @@ namespace ScalesModule
                         SendDataTimer.Start();
                         break;
                     // One-shot schedule. Tag is set to true only when the date and minute match.
-                    // The timer is not restarted in any case, so if the first tick misses the
-                    // minute, this schedule never runs.
+                    // Until then the timer is restarted, and after that run it is not.
                     case StartTypes.DateAndTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == this.TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
-                // The flag is cleared only on the normal path. After an exception it stays true,
-                // but StopWorking runs anyway and discards the timers.
+                // The flag is cleared on the normal path, and also after an exception, before
+                // StopWorking discards the timers.
                 deviceBusy = false;
 
             }
             catch (Exception ex)
             {
 
+                deviceBusy = false;
                 Logger.RegisterMessage(this, ex);
                 this.StopWorking();
             }
@@ -326,6 +328,8 @@ namespace ScalesModule
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
@@ -334,6 +338,7 @@ namespace ScalesModule
             catch (Exception ex)
             {
 
+                deviceBusy = false;
                 Logger.RegisterMessage(this, ex);
                 this.StopWorking();
             }
