@@ -220,10 +220,11 @@ namespace Warehouse.ObviZaDataExchange
 
                 // Needs ObviZa.catalog with its categories already filled. A product whose
                 // group has a code of 2 characters or less has no category, so Find returns null
-                // and the next line throws, which aborts the whole send.
+                // and the product keeps the group ID loaded by base(row) with no category element.
                 Category = ObviZa.catalog.Categories.Find(item => item.CategoryID == row["CategoryId"].ToString());
                 
-                CategoryID = Category.CategoryID;
+                if (Category != null)
+                    CategoryID = Category.CategoryID;
 
                 ProductVariants = new _ProductVariants();
                 ProductVariants.Fill(ProductID);
@@ -266,6 +267,7 @@ namespace Warehouse.ObviZaDataExchange
                 if (ProductQuantity == "0" && IsRecipe != "0")
                 {
                     int min = 0;
+                    bool minSet = false;
                     string query = "SELECT TOP 1 Acct FROM Operations WHERE GoodID = " + ProductID + " AND OperType = 21";
                     DataSet ds = db.ExecuteDataset(query);
                     if (ds.Tables[0].Rows.Count > 0)
@@ -290,8 +292,9 @@ namespace Warehouse.ObviZaDataExchange
                                     foreach(DataRow dd in drs)
                                     {
                                         // Convert.ToInt32 on a fractional stock value rounds it,
-                                        // and a NULL stock would throw.
-                                        qty += Convert.ToInt32(dd["ProductQuantity"]);
+                                        // and a NULL stock is skipped.
+                                        if (!(dd["ProductQuantity"] is DBNull))
+                                            qty += Convert.ToInt32(dd["ProductQuantity"]);
                                     }
                                 }
                                 // Integer division, so partial units are dropped. Example:
@@ -299,10 +302,12 @@ namespace Warehouse.ObviZaDataExchange
                                 // min(3, 3) = 3. Ingredients with quantity 0 are skipped.
                                 if (qtty != 0)
                                 {
-                                    // 0 also stands for "not set", so a later ingredient can raise
-                                    // min above an earlier ingredient that gave 0.
-                                    if (min == 0)
+                                    // The first ingredient sets min; later ones can only lower it.
+                                    if (!minSet)
+                                    {
                                         min = qty / qtty;
+                                        minSet = true;
+                                    }
 
                                     if (min > qty / qtty)
                                         min = qty / qtty;
@@ -397,7 +402,8 @@ namespace Warehouse.ObviZaDataExchange
                     tmp += ProductVariants.ToString();
                 }
 
-                tmp += Category.ToString();
+                if (Category != null)
+                    tmp += Category.ToString();
 
                 tmp += "</Product>";
 
@@ -1195,12 +1201,12 @@ namespace Warehouse.ObviZaDataExchange
             {
                 // The parent is the group whose code has the last three characters removed. Groups
                 // with codes of two characters or less are left out. Any product with Catalog2 =
-                // 'top' marks its group with [top]; if more than one such product exists the
-                // subquery returns several rows and the query fails.
+                // 'top' marks its group with [top]; TOP 1 keeps the subquery to one row when more
+                // than one such product exists.
                 string q = "SELECT b.ID AS CategoryID, " +
                     "(SELECT a.ID FROM GoodsGroups a WHERE a.Code = Left(b.Code, LEN(b.Code) - 3) AND a.Code <> b.Code and LEN(b.Code) > 2) AS CategoryParentID, " +
                     "b.Name AS name, " +
-                    "(SELECT '1' FROM goods WHERE b.Id = goods.GroupId  AND Catalog2 = 'top') AS [top] " +
+                    "(SELECT TOP 1 '1' FROM goods WHERE b.Id = goods.GroupId  AND Catalog2 = 'top') AS [top] " +
                     "FROM GoodsGroups b " +
                     "WHERE LEN(b.Code)> 2  AND b.ID in " + ObviZa.GroupFilter;
 
