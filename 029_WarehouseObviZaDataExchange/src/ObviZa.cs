@@ -346,8 +346,8 @@ namespace Warehouse.ObviZaDataExchange
                 if (deviceBusy)
                     return;
                 deviceBusy = true;
-                // The timer is stopped while work runs and restarted only by the repeating modes,
-                // so a slow exchange cannot pile up ticks.
+                // The timer is stopped while work runs and restarted by the repeating modes, and by
+                // OnlyDateTime until its minute matches, so a slow exchange cannot pile up ticks.
                 SendDataTimer.Stop();
 
                 switch (StartTypeSendData)
@@ -368,14 +368,16 @@ namespace Warehouse.ObviZaDataExchange
                             SendDataToERP();
                         SendDataTimer.Start();
                         break;
-                    // One-shot at an exact date and minute. No restart follows, so if that minute
-                    // is missed the timer stays stopped and Tag stays false.
+                    // One-shot at an exact date and minute. The timer is restarted until that
+                    // minute matches; after the send it stays stopped and Tag becomes true.
                     case StartTypes.OnlyDateTime:
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else
+                            SendDataTimer.Start();
                         break;
                 }
                 // This is skipped when an exception is thrown, but StopWorking in the catch clears
@@ -421,6 +423,8 @@ namespace Warehouse.ObviZaDataExchange
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else
+                            GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
