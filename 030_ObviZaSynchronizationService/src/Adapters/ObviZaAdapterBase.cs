@@ -528,15 +528,16 @@ namespace ObviZa.SynchronizationService.Adapters {
             obviZaService.performSyncTransaction(requestHeader, performSyncRequest, out performSyncResponse);
             // The number of result pages is the ceiling of OperationsCount divided by
             // GetSyncChunkSize. For example, 230 operations with a chunk size of 100 give 3 pages:
-            // 100, 100 and 30. With 0 operations the loop below never runs.
-            int chunskGet = ((int)(Math.Ceiling(((double)(performSyncResponse.OperationsCount) / ((double)(this.GetSyncChunkSize))))));
+            // 100, 100 and 30. With 0 operations the loop below never runs. With a chunk size of 0
+            // all operations are fetched as a single page.
+            int chunskGet = ((this.GetSyncChunkSize == 0) ? ((performSyncResponse.OperationsCount > 0) ? 1 : 0) : ((int)(Math.Ceiling(((double)(performSyncResponse.OperationsCount) / ((double)(this.GetSyncChunkSize)))))));
             ObviZaAdapterBase.Log.Debug("Applying sync results to catalog...");
             int chunkGet = 1;
             // Pages are numbered from 1, matching the PageNumber the shop expects here.
             for (; (chunkGet <= chunskGet); chunkGet = (chunkGet + 1)) {
                 ObviZa.SynchronizationService.ObviZaService.scSoapApiGetSyncTransactionResultsRequest transactionResultsRequest = new ObviZa.SynchronizationService.ObviZaService.scSoapApiGetSyncTransactionResultsRequest();
                 transactionResultsRequest.SyncTransactionId = syncTransactionId;
-                transactionResultsRequest.OperationsPerPage = this.GetSyncChunkSize;
+                transactionResultsRequest.OperationsPerPage = ((this.GetSyncChunkSize == 0) ? performSyncResponse.OperationsCount : this.GetSyncChunkSize);
                 transactionResultsRequest.PageNumber = chunkGet;
                 this.TraceObject(transactionResultsRequest, string.Format("getSyncTransactionResults() request {0} of {1}: ", chunkGet, chunskGet));
                 ObviZa.SynchronizationService.ObviZaService.scSoapApiGetSyncTransactionResultsResponse transactionResultsResponse;
