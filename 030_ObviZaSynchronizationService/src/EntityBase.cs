@@ -97,7 +97,7 @@ namespace ObviZa.SynchronizationService
             // CustomData and Timestamp are always appended, so a change to either changes the
             // fingerprint. Example: "C1", "A7", 3 with CustomData "x" and Timestamp "t1" give
             // "C1|A7|3|x|t1".
-            IEnumerable<object> hashComponents = values.Union(new object[] { this.CustomData, this.Timestamp });
+            IEnumerable<object> hashComponents = values.Concat(new object[] { this.CustomData, this.Timestamp });
             return string.Join(hashSeparator, hashComponents.Select(v =>
                 {
                 if (v == null)
