@@ -340,8 +340,9 @@ namespace UniwellECR
                 }
                 // Cuts the output back to the trimmed text length, which removes the trailing
                 // space. If the ligature "|" substitution makes the output shorter than that
-                // length, RemoveRange throws.
-                bts.RemoveRange(text.Length, bts.Count - text.Length);
+                // length, nothing is cut.
+                if (bts.Count > text.Length)
+                    bts.RemoveRange(text.Length, bts.Count - text.Length);
                 bts.AddRange(new byte[len - bts.Count]);
                 return bts.ToArray();
             }
@@ -377,12 +378,12 @@ namespace UniwellECR
                     if (j == st)
                     {
                         // Positions are judged only by the neighbouring chars. A single-character
-                        // word makes text[j + 1] go out of range.
-                        position = (text[j + 1] == ' ') ? Position.Indep : Position.First;
+                        // word takes the independent form.
+                        position = (j == e || text[j + 1] == ' ') ? Position.Indep : Position.First;
                     }
                     else if (j == e)
                     {
-                        position = (text[j - 1] == ' ') ? Position.Indep : Position.Last;
+                        position = (text[j - 1] == ' ' || IsGhost(text[j - 1])) ? Position.Indep : Position.Last;
                     }
                     else
                     {
@@ -485,7 +486,7 @@ namespace UniwellECR
             /// <returns>true if char isn't arabic</returns>
             private bool IsGhost(char c)
             {
-                return "د ذ ر ز و ؤ آ أ إ ا".Contains(c.ToString());
+                return "د ذ ر ز و ؤ آ أ إ ا |".Contains(c.ToString());
             }
 
             /// <summary>
