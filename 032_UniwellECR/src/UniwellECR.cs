@@ -163,14 +163,14 @@ namespace UniwellECR
                         break;
 
                     case StartTypes.OneTimeOnly:
-                        // The date and time must both match to the minute. If the moment is
-                        // missed, this branch never sends and Tag stays false, so the server never
-                        // stops by itself.
+                        // The date and time must both match to the minute; until then the timer
+                        // is restarted.
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == this.TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             SendData();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                 }
 
@@ -220,6 +220,7 @@ namespace UniwellECR
                             GetData();
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
 
@@ -448,6 +449,7 @@ namespace UniwellECR
             GlobalData.WHPro.LoadGoods();
             for (int i = 0; i < clients.Count; i++)
             {
+                if (!this.Started) break;
                 Client client = clients[i];
                 ECRID = client.ECRSerialNumber;
                 this.ServerObject = client.Object;
@@ -526,6 +528,7 @@ namespace UniwellECR
         /// </summary>
         private void SendGoodsRS()
         {
+            if (!this.Started) return;
             Items items = new Items();
             // GoodsGroupsIDList is expected to be wrapped in one character on each side, for
             // example "[1,2]". A string shorter than 2 characters makes Substring throw.
@@ -826,6 +829,7 @@ namespace UniwellECR
         /// </summary>
         private void SendGoodsNA()
         {
+            if (!this.Started) return;
             Items items = new Items();
             string groups = SanitizeIDList(this.GoodsGroupsIDList.Substring(1, this.GoodsGroupsIDList.Length - 2));
             DataSet dataset = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID FROM goods WHERE GroupID IN (" + groups + ")", "goods");
@@ -970,7 +974,7 @@ namespace UniwellECR
 
             byte[] recieveBuffer = new byte[2];
             string hello = '\x4' + this.ECRID + '\x5';
-            // Unlike the goods senders, this has no 2 s pause and no handshake timeout.
+            // Unlike the goods senders, this has no 2 s pause before the handshake.
             if (_port != null && !_port.IsOpen)
             {
                 _port.Open();
@@ -981,6 +985,7 @@ namespace UniwellECR
                 _port.Write(hello);
             }
             string incoming = "";
+            int timeout = 0;
             while (incoming.Length < 2)
             {
                 if (_port != null && _port.IsOpen) incoming += _port.ReadExisting();
@@ -990,6 +995,13 @@ namespace UniwellECR
                 }
                 System.Threading.Thread.Sleep(50);
                 Application.DoEvents();
+
+                if (++timeout > 20)
+                {
+                    StopWorking();
+                    this.ServerMessage = "ECR timeout";
+                    return;
+                }
             }
 
             for (int item = 0; item < groups.Count; item++)
@@ -1201,6 +1213,7 @@ namespace UniwellECR
                 _port.Write(hello);
             }
             string incoming = "";
+            int timeout = 0;
             while (incoming.Length < 2)
             {
                 if (_port != null && _port.IsOpen) incoming += _port.ReadExisting();
@@ -1210,6 +1223,13 @@ namespace UniwellECR
                 }
                 System.Threading.Thread.Sleep(50);
                 Application.DoEvents();
+
+                if (++timeout > 20)
+                {
+                    StopWorking();
+                    this.ServerMessage = "ECR timeout";
+                    return;
+                }
             }
 
             var clearPacket = new Packet("R-N" + '\x2' + "S90", 0x03)
@@ -2083,7 +2103,7 @@ namespace UniwellECR
             int k;
             foreach (string record in records)
             {
-                switch (driverID)
+                switch (this.DriverID)
                 {
                     case 1:
                     case 2:
@@ -2335,7 +2355,7 @@ namespace UniwellECR
             int k;
             foreach (string record in records)
             {
-                switch (driverID)
+                switch (this.DriverID)
                 {
                     case 1:
                     case 2:
@@ -2388,7 +2408,7 @@ namespace UniwellECR
             // hundredths, so 1250 becomes 12.50.
             for (int item = 0; item < j.Count; item++)
             {
-                if (driverID == 9 | driverID == 10)
+                if (this.DriverID == 9 | this.DriverID == 10)
                     j.totalSum += j[item].amount21;
                 else
                 {
