@@ -83,6 +83,10 @@ namespace WarehouseDataExchange
                     {
                         alternativeCondition = " AND x.Note NOT LIKE '%ProcessedWDE%' ";
                     }
+                    else
+                    {
+                        alternativeCondition = "";
+                    }
 
                     SQLString = "SELECT DISTINCT x.ID,x.OperType,x.Acct,PartnerID,ObjectID,OperatorID,Date,x.GoodID,Qtty,Sign,x.PriceIn,x.PriceOut,x.VATIn*Qtty AS VATIn,x.VATOut*Qtty AS VATOut,x.Discount,x.CurrencyID,x.CurrencyRate,x.Lot,x.LotID, e.Code AS Good_Code, Note,SrcDocID,x.UserID,Date AS UserRealTime, a.Code AS Partner_Code, b.Code AS Object_Code, c.Code AS Operator_Code, c.Name AS Operator_Name, d.Code AS User_Code, d.Name AS User_Name, " +
                                "(SELECT " + Culture + " FROM OperationType WHERE OperationType.ID = x.OperType) AS OperTypeDescription " +
@@ -355,7 +359,7 @@ namespace WarehouseDataExchange
                     "1, " +
                     "1, " +
                     whpro.config.ActiveUserID + ", " +
-                    row["Qtty"] + ", " +
+                    Convert.ToDouble(row["Qtty"]).ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " +
                     "0, " +
                     Price + ", " +
                     PriceIn + ", " +
@@ -1857,6 +1861,7 @@ namespace WarehouseDataExchange
                 dataTable.DefaultView.RowFilter = "Convert(Acct, System.Int32) > 0 AND " +
                                                   "Convert(OperType, System.Int32) > 0 And " +
                                                   "Len(Good_Code) > 0";
+                dataTable = dataTable.DefaultView.ToTable();
 
                 for (int i = 0; i < dataTable.Rows.Count; i++)
                 {
@@ -2247,6 +2252,7 @@ namespace WarehouseDataExchange
                                                   "Convert(OperType, System.Int32) > 0 And " +
                                                   "Len(Good_Code) > 0 AND " +
                                                   "Convert(Qtty, System.Double) <> 0";
+                dataTable = dataTable.DefaultView.ToTable();
                 DataTable tempTable = dataTable.Copy();                
                 tempTable.Clear();
 
@@ -2286,14 +2292,12 @@ namespace WarehouseDataExchange
                             break;
                         case MIOperation.GoodsProduction:
                             row["OperType"] = 21;
-                            if (NewReceipt == 0) NewReceipt = NextSimpleReceipt();
                             break;
                         case MIOperation.RecieptInitialMaterials:
                             row["OperType"] = 22;                            
                             break;
                         case MIOperation.GoodsReceipt:
                             row["OperType"] = 23;
-                            if (NewReceipt == 0) NewReceipt = NextReceipt();
                             break;
                     }
 
@@ -2307,7 +2311,7 @@ namespace WarehouseDataExchange
                             NewReceipt = 0;
 
                             tempTable.Clear();
-                            Note = " ";
+                            Note = row["Note"].ToString();
                         }
 
                         oldAcct = acct;
@@ -2348,6 +2352,9 @@ namespace WarehouseDataExchange
                             tempTable.Rows.Add(row.ItemArray);
                         }
                     }
+
+                    if (operType == MIOperation.GoodsProduction && NewReceipt == 0) NewReceipt = NextSimpleReceipt();
+                    if (operType == MIOperation.GoodsReceipt && NewReceipt == 0) NewReceipt = NextReceipt();
 
                     if (i == dataTable.Rows.Count - 1)
                     {
