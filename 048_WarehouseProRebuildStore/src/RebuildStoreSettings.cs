@@ -205,10 +205,9 @@ namespace WarehouseProRebuildStore
                             {
                                 dbList.SetItemChecked(i, true);
                             }
-                            // Saved selections are checked again only when more than one name was
-                            // stored. A single stored name is handled through activeDatabase
-                            // above.
-                            if ((selectedDatabases.Length > 1) && multyDatbases)
+                            // Saved selections are checked again in multi mode whenever at least
+                            // one name was stored.
+                            if ((selectedDatabases.Length > 0) && multyDatbases)
                             {
                                 foreach (string db in selectedDatabases)
                                 {
@@ -321,7 +320,7 @@ namespace WarehouseProRebuildStore
                             {
                                 dbList.SetItemChecked(i, true);
                             }
-                            if ((selectedDatabases.Length > 1) && multyDatbases)
+                            if ((selectedDatabases.Length > 0) && multyDatbases)
                             {
                                 foreach (string db in selectedDatabases)
                                 {
@@ -379,6 +378,10 @@ namespace WarehouseProRebuildStore
                     // Must run before the Databases key is written, because it fills
                     // activeDatabase or activeDatabases.
                     this.GetSelectedDatabases();
+                    if (dataBaseType != 0 && multyDatbases && dbList.CheckedItems.Count == 0)
+                    {
+                        return;
+                    }
                     configuration.AppSettings.Settings["Databases"].Value = dataBaseType == 0 ? activeDatabase : this.activeDatabases;
 
                     configuration.AppSettings.Settings["DatabaseType"].Value = dataBaseType.ToString();
