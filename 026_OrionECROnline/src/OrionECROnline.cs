@@ -362,10 +362,9 @@ namespace OrionECROnline
         {
             byte[] result = new byte[qbytes];
             string format = "{0:X" + (qbytes * 2).ToString() + "}";
-            // The cast truncates rather than rounds, so a price that is slightly under in binary
-            // floating point can lose one unit. A value needing more than qbytes*2 hex digits
-            // makes the substring offsets wrong and throws.
-            string hexValue = String.Format(format, (long)(value * Math.Pow(10, power)));
+            // The value is rounded to a whole number of units. A value needing more than qbytes*2
+            // hex digits makes the substring offsets wrong and throws.
+            string hexValue = String.Format(format, (long)Math.Round(value * Math.Pow(10, power)));
             for (int i = 0; i < qbytes; i++)
             {
                 result[i] = Convert.ToByte(hexValue.Substring((qbytes - i - 1) * 2, 2), 16);
