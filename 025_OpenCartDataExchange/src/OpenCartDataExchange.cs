@@ -323,8 +323,8 @@ namespace OpenCartDataExchange
 				// simply skips.
 				if (this.deviceBusy) return;
 				this.deviceBusy = true;
-				// The timer is stopped while work runs so ticks do not pile up. Only the interval
-				// and every-day modes restart it.
+				// The timer is stopped while work runs so ticks do not pile up. The interval and
+				// every-day modes restart it, and stOnce until its minute matches.
 				this.SendDataTimer.Stop();
 				switch (base.StartTypeSendData)
 				{
@@ -347,13 +347,14 @@ namespace OpenCartDataExchange
 						break;
 					case StartTypes.stOnce:
 						// This comparison includes the date, so the run happens on that one minute
-						// only. The timer is not restarted, so once the run is done no further
-						// ticks come.
+						// only. The timer is not restarted after the run, so no further ticks come.
 						if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
 						{
 							this.SendDataToERP();
 							this.SendDataTimer.Tag = true;
 						}
+						else
+							this.SendDataTimer.Start();
 						break;
 				}
 				this.deviceBusy = false;
@@ -371,8 +372,8 @@ namespace OpenCartDataExchange
 			{
 				if (this.deviceBusy) return;
 				this.deviceBusy = true;
-				// The timer is stopped while work runs so ticks do not pile up. Only the interval
-				// and every-day modes restart it.
+				// The timer is stopped while work runs so ticks do not pile up. The interval and
+				// every-day modes restart it, and stOnce until its minute matches.
 				this.GetDataTimer.Stop();
 				switch (base.StartTypeGetData)
 				{
@@ -393,13 +394,14 @@ namespace OpenCartDataExchange
 						break;
 					case StartTypes.stOnce:
 						// This comparison includes the date, so the run happens on that one minute
-						// only. The timer is not restarted, so once the run is done no further
-						// ticks come.
+						// only. The timer is not restarted after the run, so no further ticks come.
 						if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == base.TimeToGetData.ToString("dd/MM/yyyy HH:mm"))
 						{
 							this.GetDataFromERP();
 							this.GetDataTimer.Tag = true;
 						}
+						else
+							this.GetDataTimer.Start();
 						break;
 				}
 				this.deviceBusy = false;
