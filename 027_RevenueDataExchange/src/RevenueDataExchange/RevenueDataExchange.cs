@@ -225,6 +225,7 @@ namespace RevenueDataExchange
                             SendDataToERP();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
 
                 }
@@ -263,6 +264,7 @@ namespace RevenueDataExchange
                             GetDataFromERP();
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
                 deviceBusy = false;
