@@ -230,13 +230,14 @@ namespace WarehouseProRebuildStore
                         break;
 
                     case StartTypes.ExactDateTime:
-                        // ExactDateTime fires once, at an exact date and minute. The timer is not
-                        // restarted afterwards.
+                        // ExactDateTime fires once, at an exact date and minute. The timer is
+                        // restarted until then, not afterwards.
                         if (DateTime.Now.ToString("dd/MM/yyyy HH:mm") == TimeToSendData.ToString("dd/MM/yyyy HH:mm"))
                         {
                             StartRebuidStore();
                             SendDataTimer.Tag = true;
                         }
+                        else SendDataTimer.Start();
                         break;
                 }
             }
@@ -269,6 +270,7 @@ namespace WarehouseProRebuildStore
                         {
                             GetDataTimer.Tag = true;
                         }
+                        else GetDataTimer.Start();
                         break;
                 }
             }
