@@ -48,7 +48,7 @@ namespace Devices.Tests
                 new { @do = "code", code = g.Codes[0], qty = 2 }, new { @do = "sale" },
                 new { @do = "barcode", code = g.Codes[1], qty = 1 }, new { @do = "sale" },
                 new { @do = "close", number = saleNo },
-                new { @do = "code", code = g.Codes[0], qty = 1 }, new { @do = "refund" },
+                new { @do = "code", code = g.Codes[0], qty = 1.5 }, new { @do = "refund" },
                 new { @do = "close", number = refundNo })))
             {
                 Run(NewKasbi(7), ecr, 8);
@@ -73,6 +73,8 @@ namespace Devices.Tests
                 DataTable refund = Query("SELECT GoodID, Qtty FROM operations WHERE OperType = 34 AND Acct = ?", receipts.Rows[1]["Acct"]);
                 Assert.Single(refund.Rows);
                 Assert.Equal(g.IDs[0], Convert.ToInt32(refund.Rows[0]["GoodID"]));
+                // A weighed quantity keeps its fraction.
+                Assert.Equal(1.5, Convert.ToDouble(refund.Rows[0]["Qtty"]));
             }
         }
 

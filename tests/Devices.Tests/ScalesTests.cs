@@ -73,6 +73,22 @@ namespace Devices.Tests
         }
 
         [Fact]
+        public void AfterASendThatFailed_TheNextStartSendsAgain()
+        {
+            TestGoods g = NewGoods();
+            ClearUploader();
+            DeviceServer server = NewScales(s => ChooseGroup(s, g));
+            // A good without a price stops the send with an error.
+            GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE goods SET PriceOut2 = NULL WHERE ID = ?", g.IDs[0]);
+            Run(server);
+            Assert.False(File.Exists(Path.Combine(Tool, "scale-plu.csv")));
+
+            GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE goods SET PriceOut2 = 12.5 WHERE ID = ?", g.IDs[0]);
+            Run(server);
+            Assert.Equal(2, File.ReadAllLines(Path.Combine(Tool, "scale-plu.csv")).Length);
+        }
+
+        [Fact]
         public void AGroupWithNoGoods_RunsNoUpload()
         {
             var g = new TestGoods { GroupCode = "EMPTY" + Guid.NewGuid().ToString("N").Substring(0, 8) };

@@ -140,8 +140,9 @@ namespace Exchange.Tests
         {
             var g = Data.Goods();
             string code = "D" + Uniq(), folder = Path.Combine(fx.Work, "disco" + Uniq());
-            int acct = Data.Sale(Data.Partner(code), g, 2, 5.5, 3, 1.8);
+            int partner = Data.Partner(code), acct = Data.Sale(partner, g, 2, 5.5, 3, 1.8), twice = Data.Sale(partner, new[] { g[0], g[0] }, 2, 5.5, 2, 5.5);
             Data.Invoice(acct, "77" + acct);
+            Data.Invoice(twice, "77" + twice);
             double stock = Convert.ToDouble(Data.WH.dbApp.ExecuteScalar("SELECT COALESCE(SUM(Qtty), 0) FROM store WHERE GoodID = ? AND ObjectID = 1", g[0].ID));
 
             ExchangeFixture.RunOnce(Disco(folder, true));
@@ -151,6 +152,8 @@ namespace Exchange.Tests
             Assert.Equal(code, doc.Element("CustomerCode").Value);
             var lines = sales.Root.Elements("SalesDocumentLine").Where(l => l.Element("InvoiceNumber").Value == "77" + acct).ToList();
             Assert.Equal(new[] { g[0].Code + ":2", g[1].Code + ":3" }.OrderBy(x => x), lines.Select(l => l.Element("DistributorItemCode").Value + ":" + l.Element("DistributorQuantity").Value).OrderBy(x => x));
+            // The same good twice at the same price stays two lines of the invoice.
+            Assert.Equal(2, sales.Root.Elements("SalesDocumentLine").Count(l => l.Element("InvoiceNumber").Value == "77" + twice));
             XDocument stockFile = XDocument.Load(Directory.GetFiles(Path.Combine(folder, "OUT"), "Stock_*.xml").Single());
             Assert.Equal(stock.ToString(System.Globalization.CultureInfo.InvariantCulture),
                          stockFile.Root.Elements("StockLine").Single(l => l.Element("ItemCode").Value == g[0].Code).Element("Quantity").Value);

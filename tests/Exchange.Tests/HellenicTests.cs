@@ -70,7 +70,8 @@ namespace Exchange.Tests
         public void IxtaRo_WritesSalesGoodsAndCustomersFiles()
         {
             var g = Data.Goods();
-            string code = "X" + Uniq(), folder = Path.Combine(fx.Work, "ixtaro" + Uniq());
+            // A customer code with "&" is written as XML text.
+            string code = "X&" + Uniq(), folder = Path.Combine(fx.Work, "ixtaro" + Uniq());
             int store = Data.Object("ST" + Uniq() + "0000", "Store " + code);
             int acct = Data.Sale(Data.Partner(code), g, 2, 5.5, 3, 1.8, store);
             var server = IxtaRo(folder, true);
@@ -81,7 +82,7 @@ namespace Exchange.Tests
             var entries = XDocument.Load(sales).Root.Elements("ENTRY").Where(e => e.Element("DOCUMENT_SEQUENCE").Value == acct.ToString()).ToList();
             Assert.Equal(new[] { g[0].Code, g[1].Code }.OrderBy(c => c), entries.Select(e => e.Element("WS_TRA_NUM").Value).OrderBy(c => c));
             Assert.All(entries, e => Assert.Equal(code, e.Element("WS_OUTLET").Value));
-            Assert.Contains(code, File.ReadAllText(Directory.GetFiles(Path.Combine(folder, "OUT"), server.ServerName + "_CUSTOMERS_*.xml").Single()));
+            Assert.Contains(code, XDocument.Load(Directory.GetFiles(Path.Combine(folder, "OUT"), server.ServerName + "_CUSTOMERS_*.xml").Single()).Root.Value);
             Assert.Contains(g[0].Name, File.ReadAllText(Directory.GetFiles(Path.Combine(folder, "OUT"), server.ServerName + "_PRODUCTS_*.xml").Single()));
             Assert.StartsWith("ProcessedHellenic", Data.Note(acct));
             Assert.True(File.Exists(Path.Combine(folder, "ARCHIVE", "OUT", Path.GetFileName(sales))));

@@ -16,9 +16,9 @@ namespace Exchange.Tests
 
         private static string Uniq() { return Guid.NewGuid().ToString("N").Substring(0, 6); }
 
-        private DeviceServer ValroRex(bool send)
+        private DeviceServer ValroRex(bool send, int port = 0)
         {
-            int port = fx.Web;
+            if (port == 0) port = fx.Web;
             return ExchangeFixture.NewServer("ValroRex Electronic Invoices", s =>
             {
                 s.Interface = Interfaces.INET;
@@ -47,6 +47,12 @@ namespace Exchange.Tests
             Assert.Equal(new[] { g[0].Code + ":2.000", g[1].Code + ":3.000" }.OrderBy(x => x), invoice.Element("body").Elements("row").Select(r => r.Element("codeprod").Value + ":" + r.Element("quantity").Value).OrderBy(x => x));
             Assert.Equal("16.40", invoice.Element("footer").Element("totalinvoice").Value);
             Assert.StartsWith("ProcessedIR", Data.Note(acct));
+
+            // An upload that fails (no portal on the port) leaves the invoice to be sent again.
+            int failed = Data.Sale(Data.Partner(code, bulstat: "1" + DateTime.Now.Ticks % 100000000), g, 1, 5.5, 1, 1.8);
+            Data.Invoice(failed, "55" + failed);
+            ExchangeFixture.RunOnce(ValroRex(true, 1));
+            Assert.DoesNotContain("ProcessedIR", Data.Note(failed));
         }
         [Fact]
         public void ValroRex_DownloadsTheSuppliersInvoicesAsDeliveries()

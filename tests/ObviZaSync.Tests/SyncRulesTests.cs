@@ -47,6 +47,14 @@ namespace ObviZaSync.Tests
             Assert.Equal(scSoapApiOperationType.UPDATE, sent.Operation);
             Assert.Equal(7, sent.Product.ProductId);
             Assert.Equal(now[1].HashCode, sent.Product.ProductSyncInfo.HashCode);
+
+            // Each hashed value keeps its place: a stock of 5 that falls to 1, beside a price of 5 and a weight of 1,
+            // is a change too.
+            Catalog stock5 = Goods(5m), stock1 = Goods(5m);
+            stock5.Products[1].Weight = stock1.Products[1].Weight = 1m;
+            stock5.Products[1].Quantity = 5m;
+            stock1.Products[1].Quantity = 1m;
+            Assert.NotEqual(strategy.CreateSyncInfo(stock5)[1].HashCode, strategy.CreateSyncInfo(stock1)[1].HashCode);
         }
 
         /// <summary>

@@ -52,22 +52,23 @@ namespace RebuildStore.Tests
                 "    <add key=\"Databases\" value=\"" + databases + "\" />\n  </appSettings>\n</configuration>\n");
         }
 
-        // Creates the server from a new section, as ServerManager does, and runs its Manual send schedule
-        // behind the licence check until it has stopped itself.
-        private static DeviceServer Run()
+        // Creates the server from a new section, as ServerManager does, and runs its send schedule (Manual, or
+        // ExactDateTime at the time given) behind the licence check until it has stopped itself.
+        private static DeviceServer Run(StartTypes send = StartTypes.Manual, DateTime time = default(DateTime))
         {
             Thread.CurrentThread.CurrentUICulture = new CultureInfo("en-US");
             DeviceServer server = HostStart.NewServer(Type, id => "Rebuild " + id.Substring(1, 6), ssc =>
             {
                 ssc.AutoStart = false;
-                ssc.StartTypeSendData = StartTypes.Manual;
+                ssc.StartTypeSendData = send;
+                ssc.TimeToSendData = time;
                 ssc.StartTypeGetData = StartTypes.Disabled;
             });
             Assert.NotNull(server);
 
             server.StartWorking();
             Assert.True(server.Started);
-            HostStart.PumpUntil(() => !server.Started, 60);
+            HostStart.PumpUntil(() => !server.Started, send == StartTypes.Manual ? 60 : 200);
             Assert.False(server.Started);
             return server;
         }
@@ -114,6 +115,21 @@ namespace RebuildStore.Tests
             Assert.Equal(3.0, Convert.ToDouble(Qtty(obj, 1)));
             Assert.Equal(4.0, Convert.ToDouble(Qtty(obj, 2)));
             Assert.Equal(999.0, Convert.ToDouble(Qtty(other, 1)));
+        }
+
+        [Fact]
+        public void ExactDateTime_RebuildsInItsMinuteThoughTheFirstTickComesEarlier()
+        {
+            int obj = NewObject();
+            Store(obj, 1, 999);
+            Operation(obj, 1, 5, 1);
+            Configure(obj, "warehousepro");
+            // The timer ticks each minute from the start: the first tick falls a minute before the one set.
+            while (DateTime.Now.Second > 45) Thread.Sleep(1000);
+
+            Run(StartTypes.ExactDateTime, DateTime.Now.AddMinutes(2));
+
+            Assert.Equal(5.0, Convert.ToDouble(Qtty(obj, 1)));
         }
 
         [Fact]

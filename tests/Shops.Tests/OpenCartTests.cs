@@ -130,7 +130,7 @@ namespace Shops.Tests
                     "INSERT INTO oc_category(category_id, parent_id) VALUES (" + category + ", 0)",
                     "INSERT INTO oc_category_description(category_id, language_id, name) VALUES (" + category + ", 1, 'Imported " + category + "')",
                     "INSERT INTO oc_product(product_id, model, ean, price, manufacturer_id, minimum) VALUES (" + product + ", 'IMP" + product + "', '4000000000001', 9.9, 7, 1), (" + (product + 1) + ", 'IMQ" + product + "', '', 4.5, 0, 1)",
-                    "INSERT INTO oc_product_description(product_id, language_id, name) VALUES (" + product + ", 1, 'Rooibos'), (" + (product + 1) + ", 1, 'Mate')",
+                    "INSERT INTO oc_product_description(product_id, language_id, name) VALUES (" + product + ", 1, 'Rooibos'), (" + (product + 1) + ", 1, 'Mate d''Or')",
                     "INSERT INTO oc_product_to_category(product_id, category_id) VALUES (" + product + ", " + category + "), (" + (product + 1) + ", " + category + ")"));
                 DeviceServer server = Host.NewServer("OpenCart Import (MSSQL)", s =>
                 {
@@ -148,7 +148,7 @@ namespace Shops.Tests
 
                 DataTable goods = WhPro("SELECT ID, Code, Name, PriceOut1, BarCode1, Catalog1, GroupID, Description FROM goods WHERE ID IN (?, ?) ORDER BY ID", product, product + 1);
                 Assert.Equal(new[] { "IMP" + product, "IMQ" + product }, goods.Rows.Cast<DataRow>().Select(r => r["Code"].ToString()));
-                Assert.Equal(new[] { "Rooibos", "Mate" }, goods.Rows.Cast<DataRow>().Select(r => r["Name"].ToString()));
+                Assert.Equal(new[] { "Rooibos", "Mate d'Or" }, goods.Rows.Cast<DataRow>().Select(r => r["Name"].ToString()));
                 Assert.Equal(new[] { 9.9, 4.5 }, goods.Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r["PriceOut1"])));
                 Assert.Equal(new[] { "Acme", " " }, goods.Rows.Cast<DataRow>().Select(r => r["Catalog1"].ToString()));
                 Assert.Equal("4000000000001", goods.Rows[0]["BarCode1"]);
