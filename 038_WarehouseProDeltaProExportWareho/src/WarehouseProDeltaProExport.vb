@@ -530,27 +530,26 @@ Public Class WarehouseProDeltaProExport
                 End If
 
                 If is_agregat Then
-                    Dim sumno As Double = 0
-                    Dim vatno As Double = 0
-                    Dim Shtno As Double = 0
-                    Dim roo As Double = 0
-                    ' sumno collects the debit total, vatno the amount in the document currency
-                    ' and Shtno the VAT. roo sums the rounded net of every row except the last, so
-                    ' that the last row can absorb the rounding difference.
+                    Dim debitTotal As Double = 0
+                    Dim currencyTotal As Double = 0
+                    Dim vatTotal As Double = 0
+                    Dim roundedNetsBeforeLast As Double = 0
+                    ' roundedNetsBeforeLast leaves out the last row, so that the last row can
+                    ' absorb the rounding difference.
                     For k As Integer = 0 To dttotal.Rows.Count - 1
 
                         If vies Then
 
-                            sumno = sumno + dttotal.Rows(k).Item("SumOutWithVat")
-                            If Not k = dttotal.Rows.Count - 1 Then roo = roo + Math.Round(dttotal.Rows(k).Item("SumOut"), 2, MidpointRounding.AwayFromZero)
-                            vatno = vatno + dttotal.Rows(k).Item("CurrencyValueOutWithVat")
-                            Shtno = Shtno + dttotal.Rows(k).Item("VatOut")
+                            debitTotal = debitTotal + dttotal.Rows(k).Item("SumOutWithVat")
+                            If Not k = dttotal.Rows.Count - 1 Then roundedNetsBeforeLast = roundedNetsBeforeLast + Math.Round(dttotal.Rows(k).Item("SumOut"), 2, MidpointRounding.AwayFromZero)
+                            currencyTotal = currencyTotal + dttotal.Rows(k).Item("CurrencyValueOutWithVat")
+                            vatTotal = vatTotal + dttotal.Rows(k).Item("VatOut")
                         Else
 
-                            sumno = sumno + dttotal.Rows(k).Item("SumOut")
-                            If Not k = dttotal.Rows.Count - 1 Then roo = roo + Math.Round(dttotal.Rows(k).Item("SumOut"), 2, MidpointRounding.AwayFromZero)
-                            vatno = vatno + dttotal.Rows(k).Item("CurrencyValueOut")
-                            Shtno = Shtno + dttotal.Rows(k).Item("VatOut")
+                            debitTotal = debitTotal + dttotal.Rows(k).Item("SumOut")
+                            If Not k = dttotal.Rows.Count - 1 Then roundedNetsBeforeLast = roundedNetsBeforeLast + Math.Round(dttotal.Rows(k).Item("SumOut"), 2, MidpointRounding.AwayFromZero)
+                            currencyTotal = currencyTotal + dttotal.Rows(k).Item("CurrencyValueOut")
+                            vatTotal = vatTotal + dttotal.Rows(k).Item("VatOut")
                         End If
                     Next
                     ' This balances the rounding. The last row's net becomes rounded total minus
@@ -561,7 +560,7 @@ Public Class WarehouseProDeltaProExport
                     ' last net becomes 10.01, and 10.00 + 10.01 + 4.00 = 24.01. The adjusted value
                     ' is only read back when vies is True; otherwise the credit lines print
                     ' SumOutWithVat.
-                    If dttotal.Rows.Count > 0 Then dttotal.Rows(dttotal.Rows.Count - 1).Item("SumOut") = Math.Round(sumno, 2, MidpointRounding.AwayFromZero) - Math.Round(Shtno, 2, MidpointRounding.AwayFromZero) - Math.Round(roo, 2, MidpointRounding.AwayFromZero)
+                    If dttotal.Rows.Count > 0 Then dttotal.Rows(dttotal.Rows.Count - 1).Item("SumOut") = Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero) - Math.Round(vatTotal, 2, MidpointRounding.AwayFromZero) - Math.Round(roundedNetsBeforeLast, 2, MidpointRounding.AwayFromZero)
 
 
                     writer.WriteStartElement("AccountingDetail")
@@ -577,7 +576,7 @@ Public Class WarehouseProDeltaProExport
                     End Select
 
 
-                    Me.AddElement("Amount", Format(Math.Round(sumno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                    Me.AddElement("Amount", Format(Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                     Me.AddElement("Direction", "Debit", writer)
                     ' Lines in a foreign currency also carry the rate and the amount in that
                     ' currency. BGN lines do not.
@@ -585,7 +584,7 @@ Public Class WarehouseProDeltaProExport
                         writer.WriteStartElement("AccountingCurrencyDetail")
                         Me.AddElement("Currency", ds_out_g.Tables(0).Rows(i).Item("Currency"), writer)
                         Me.AddElement("ExchangeRate", ds_out_g.Tables(0).Rows(i).Item("CurrencyRate"), writer)
-                        Me.AddElement("CurrencyAmount", vatno, writer)
+                        Me.AddElement("CurrencyAmount", currencyTotal, writer)
 
                         writer.WriteEndElement() 'AccountingCurrencyDetail
                     End If
@@ -623,7 +622,7 @@ Public Class WarehouseProDeltaProExport
                     If vies Then
                         writer.WriteStartElement("AccountingDetail")
                         Me.AddElement("AccountNumber", StringOption9, writer)
-                        Me.AddElement("Amount", Format(Math.Round(Shtno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                        Me.AddElement("Amount", Format(Math.Round(vatTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                         Me.AddElement("Direction", "Credit", writer)
                         writer.WriteEndElement() 'AccountingDetail
                     End If
@@ -661,14 +660,14 @@ Public Class WarehouseProDeltaProExport
                         writer.WriteStartElement("AccountingDetails")
                         writer.WriteStartElement("AccountingDetail")
                         Me.AddElement("AccountNumber", "501", writer)
-                        Me.AddElement("Amount", Format(sumno, "0.00"), writer)
+                        Me.AddElement("Amount", Format(debitTotal, "0.00"), writer)
                         Me.AddElement("Direction", "Debit", writer)
 
                         If Not ds_out_g.Tables(0).Rows(i).Item("Currency") = "BGN" Then
                             writer.WriteStartElement("AccountingCurrencyDetail")
                             Me.AddElement("Currency", ds_out_g.Tables(0).Rows(i).Item("Currency"), writer)
                             Me.AddElement("ExchangeRate", ds_out_g.Tables(0).Rows(i).Item("CurrencyRate"), writer)
-                            Me.AddElement("CurrencyAmount", vatno, writer)
+                            Me.AddElement("CurrencyAmount", currencyTotal, writer)
                             writer.WriteEndElement() 'AccountingCurrencyDetail
                         End If
                         writer.WriteEndElement() 'AccountingDetail
@@ -686,14 +685,14 @@ Public Class WarehouseProDeltaProExport
                                         Me.AddElement("AccountNumber", "411/3", writer)
                                 End Select
                         End Select
-                        Me.AddElement("Amount", Format(sumno, "0.00"), writer)
+                        Me.AddElement("Amount", Format(debitTotal, "0.00"), writer)
                         Me.AddElement("Direction", "Credit", writer)
 
                         If Not ds_out_g.Tables(0).Rows(i).Item("Currency") = "BGN" Then
                             writer.WriteStartElement("AccountingCurrencyDetail")
                             Me.AddElement("Currency", ds_out_g.Tables(0).Rows(i).Item("Currency"), writer)
                             Me.AddElement("ExchangeRate", ds_out_g.Tables(0).Rows(i).Item("CurrencyRate"), writer)
-                            Me.AddElement("CurrencyAmount", vatno, writer)
+                            Me.AddElement("CurrencyAmount", currencyTotal, writer)
                             writer.WriteEndElement() 'AccountingCurrencyDetail
                         End If
                         writer.WriteEndElement() 'AccountingDetail
@@ -1359,42 +1358,42 @@ Public Class WarehouseProDeltaProExport
                 End If
 
                 If is_agregat Then
-                    Dim sumno As Double = 0
-                    Dim vatno As Double = 0
-                    Dim Shtno As Double = 0
-                    Dim roo As Double = 0
+                    Dim debitTotal As Double = 0
+                    Dim currencyTotal As Double = 0
+                    Dim vatTotal As Double = 0
+                    Dim roundedNetsBeforeLast As Double = 0
                     For k As Integer = 0 To dttotal.Rows.Count - 1
 
                         If vies Then
 
-                            sumno = sumno + dttotal.Rows(k).Item("SumOutWithVat")
-                            If Not k = dttotal.Rows.Count - 1 Then roo = roo + Math.Round(dttotal.Rows(k).Item("SumOut"), 2, MidpointRounding.AwayFromZero)
-                            vatno = vatno + dttotal.Rows(k).Item("CurrencyValueOutWithVat")
-                            Shtno = Shtno + dttotal.Rows(k).Item("VatOut")
+                            debitTotal = debitTotal + dttotal.Rows(k).Item("SumOutWithVat")
+                            If Not k = dttotal.Rows.Count - 1 Then roundedNetsBeforeLast = roundedNetsBeforeLast + Math.Round(dttotal.Rows(k).Item("SumOut"), 2, MidpointRounding.AwayFromZero)
+                            currencyTotal = currencyTotal + dttotal.Rows(k).Item("CurrencyValueOutWithVat")
+                            vatTotal = vatTotal + dttotal.Rows(k).Item("VatOut")
                         Else
 
-                            sumno = sumno + dttotal.Rows(k).Item("SumOut")
-                            If Not k = dttotal.Rows.Count - 1 Then roo = roo + Math.Round(dttotal.Rows(k).Item("SumOut"), 2, MidpointRounding.AwayFromZero)
-                            vatno = vatno + dttotal.Rows(k).Item("CurrencyValueOut")
-                            Shtno = Shtno + dttotal.Rows(k).Item("VatOut")
+                            debitTotal = debitTotal + dttotal.Rows(k).Item("SumOut")
+                            If Not k = dttotal.Rows.Count - 1 Then roundedNetsBeforeLast = roundedNetsBeforeLast + Math.Round(dttotal.Rows(k).Item("SumOut"), 2, MidpointRounding.AwayFromZero)
+                            currencyTotal = currencyTotal + dttotal.Rows(k).Item("CurrencyValueOut")
+                            vatTotal = vatTotal + dttotal.Rows(k).Item("VatOut")
                         End If
                     Next
                     ' This is the same rounding balance as in AlternativeExport: the last row's
                     ' net absorbs the difference so that the lines add up to the rounded debit.
-                    If dttotal.Rows.Count > 0 Then dttotal.Rows(dttotal.Rows.Count - 1).Item("SumOut") = Math.Round(sumno, 2, MidpointRounding.AwayFromZero) - Math.Round(Shtno, 2, MidpointRounding.AwayFromZero) - Math.Round(roo, 2, MidpointRounding.AwayFromZero)
+                    If dttotal.Rows.Count > 0 Then dttotal.Rows(dttotal.Rows.Count - 1).Item("SumOut") = Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero) - Math.Round(vatTotal, 2, MidpointRounding.AwayFromZero) - Math.Round(roundedNetsBeforeLast, 2, MidpointRounding.AwayFromZero)
 
 
                     writer.WriteStartElement("AccountingDetail")
                     ' The customer account comes from StringOption1, with empty sub-accounts
                     ' filled by AddSubAccounts.
                     Me.AddElement("AccountNumber", Me.AddSubAccounts(StringOption1), writer)
-                    Me.AddElement("Amount", Format(Math.Round(sumno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                    Me.AddElement("Amount", Format(Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                     Me.AddElement("Direction", "Debit", writer)
                     If Not ds_out.Tables(0).Rows(i).Item("Currency") = "BGN" Then
                         writer.WriteStartElement("AccountingCurrencyDetail")
                         Me.AddElement("Currency", ds_out.Tables(0).Rows(i).Item("Currency"), writer)
                         Me.AddElement("ExchangeRate", ds_out.Tables(0).Rows(i).Item("CurrencyRate"), writer)
-                        Me.AddElement("CurrencyAmount", vatno, writer)
+                        Me.AddElement("CurrencyAmount", currencyTotal, writer)
 
                         writer.WriteEndElement() 'AccountingCurrencyDetail
                     End If
@@ -1429,7 +1428,7 @@ Public Class WarehouseProDeltaProExport
                     If vies Then
                         writer.WriteStartElement("AccountingDetail")
                         Me.AddElement("AccountNumber", StringOption9, writer)
-                        Me.AddElement("Amount", Format(Math.Round(Shtno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                        Me.AddElement("Amount", Format(Math.Round(vatTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                         Me.AddElement("Direction", "Credit", writer)
                         writer.WriteEndElement() 'AccountingDetail
                     End If
@@ -1466,14 +1465,14 @@ Public Class WarehouseProDeltaProExport
                         writer.WriteStartElement("AccountingDetails")
                         writer.WriteStartElement("AccountingDetail")
                         Me.AddElement("AccountNumber", Me.AddSubAccounts(StringOption3), writer)
-                        Me.AddElement("Amount", Format(Math.Round(sumno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                        Me.AddElement("Amount", Format(Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                         Me.AddElement("Direction", "Debit", writer)
 
                         If Not ds_out.Tables(0).Rows(i).Item("Currency") = "BGN" Then
                             writer.WriteStartElement("AccountingCurrencyDetail")
                             Me.AddElement("Currency", ds_out.Tables(0).Rows(i).Item("Currency"), writer)
                             Me.AddElement("ExchangeRate", ds_out.Tables(0).Rows(i).Item("CurrencyRate"), writer)
-                            Me.AddElement("CurrencyAmount", vatno, writer)
+                            Me.AddElement("CurrencyAmount", currencyTotal, writer)
                             writer.WriteEndElement()
                         End If
                         writer.WriteEndElement() 'AccountingDetail
@@ -1484,14 +1483,14 @@ Public Class WarehouseProDeltaProExport
                             Case 1
                                 Me.AddElement("AccountNumber", Me.AddSubAccounts(StringOption1), writer)
                         End Select
-                        Me.AddElement("Amount", Format(Math.Round(sumno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                        Me.AddElement("Amount", Format(Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                         Me.AddElement("Direction", "Credit", writer)
 
                         If Not ds_out.Tables(0).Rows(i).Item("Currency") = "BGN" Then
                             writer.WriteStartElement("AccountingCurrencyDetail")
                             Me.AddElement("Currency", ds_out.Tables(0).Rows(i).Item("Currency"), writer)
                             Me.AddElement("ExchangeRate", ds_out.Tables(0).Rows(i).Item("CurrencyRate"), writer)
-                            Me.AddElement("CurrencyAmount", vatno, writer)
+                            Me.AddElement("CurrencyAmount", currencyTotal, writer)
                             writer.WriteEndElement() 'AccountingCurrencyDetail
                         End If
                         writer.WriteEndElement() 'AccountingDetail
@@ -1725,24 +1724,24 @@ Public Class WarehouseProDeltaProExport
                 End If
 
                 If is_agregat Then
-                    Dim sumno As Double = 0
-                    Dim vatno As Double = 0
-                    Dim Shtno As Double = 0
-                    Dim roo As Double = 0
+                    Dim debitTotal As Double = 0
+                    Dim currencyTotal As Double = 0
+                    Dim vatTotal As Double = 0
+                    Dim roundedNetsBeforeLast As Double = 0
                     For k As Integer = 0 To dttotal.Rows.Count - 1
 
                         If vies Then
 
-                            sumno = sumno + dttotal.Rows(k).Item("SumInWithVat")
-                            If Not k = dttotal.Rows.Count - 1 Then roo = roo + Math.Round(dttotal.Rows(k).Item("SumIn"), 2, MidpointRounding.AwayFromZero)
-                            vatno = vatno + dttotal.Rows(k).Item("CurrencyValueInWithVat")
-                            Shtno = Shtno + dttotal.Rows(k).Item("Vatin")
+                            debitTotal = debitTotal + dttotal.Rows(k).Item("SumInWithVat")
+                            If Not k = dttotal.Rows.Count - 1 Then roundedNetsBeforeLast = roundedNetsBeforeLast + Math.Round(dttotal.Rows(k).Item("SumIn"), 2, MidpointRounding.AwayFromZero)
+                            currencyTotal = currencyTotal + dttotal.Rows(k).Item("CurrencyValueInWithVat")
+                            vatTotal = vatTotal + dttotal.Rows(k).Item("Vatin")
                         Else
 
-                            sumno = sumno + dttotal.Rows(k).Item("SumIn")
-                            If Not k = dttotal.Rows.Count - 1 Then roo = roo + Math.Round(dttotal.Rows(k).Item("SumIn"), 2, MidpointRounding.AwayFromZero)
-                            vatno = vatno + dttotal.Rows(k).Item("CurrencyValueIn")
-                            Shtno = Shtno + dttotal.Rows(k).Item("VatIn")
+                            debitTotal = debitTotal + dttotal.Rows(k).Item("SumIn")
+                            If Not k = dttotal.Rows.Count - 1 Then roundedNetsBeforeLast = roundedNetsBeforeLast + Math.Round(dttotal.Rows(k).Item("SumIn"), 2, MidpointRounding.AwayFromZero)
+                            currencyTotal = currencyTotal + dttotal.Rows(k).Item("CurrencyValueIn")
+                            vatTotal = vatTotal + dttotal.Rows(k).Item("VatIn")
                         End If
                     Next
                     ' This is the same balancing for purchases. The last row's SumIn is set so
@@ -1750,7 +1749,7 @@ Public Class WarehouseProDeltaProExport
                     ' credit on the supplier account. With two lines of SumInWithVat 12.004 and
                     ' SumIn 10.003, the nets come out as 10.00 and 10.01 with 4.00 VAT, against
                     ' 24.01.
-                    If dttotal.Rows.Count > 0 Then dttotal.Rows(dttotal.Rows.Count - 1).Item("SumIn") = Math.Round(sumno, 2, MidpointRounding.AwayFromZero) - Math.Round(Shtno, 2, MidpointRounding.AwayFromZero) - Math.Round(roo, 2, MidpointRounding.AwayFromZero)
+                    If dttotal.Rows.Count > 0 Then dttotal.Rows(dttotal.Rows.Count - 1).Item("SumIn") = Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero) - Math.Round(vatTotal, 2, MidpointRounding.AwayFromZero) - Math.Round(roundedNetsBeforeLast, 2, MidpointRounding.AwayFromZero)
 
 
                     writer.WriteStartElement("AccountingDetail")
@@ -1758,13 +1757,13 @@ Public Class WarehouseProDeltaProExport
                     ' rounded group total.
                     Me.AddElement("AccountNumber", Me.AddSubAccounts(StringOption0), writer)
 
-                    Me.AddElement("Amount", Format(Math.Round(sumno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                    Me.AddElement("Amount", Format(Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                     Me.AddElement("Direction", "Credit", writer)
                     If Not dsortg.Tables(0).Rows(i).Item("Currency") = "BGN" Then
                         writer.WriteStartElement("AccountingCurrencyDetail")
                         Me.AddElement("Currency", dsortg.Tables(0).Rows(i).Item("Currency"), writer)
                         Me.AddElement("ExchangeRate", dsortg.Tables(0).Rows(i).Item("CurrencyRate"), writer)
-                        Me.AddElement("CurrencyAmount", vatno, writer)
+                        Me.AddElement("CurrencyAmount", currencyTotal, writer)
 
                         writer.WriteEndElement() 'AccountingCurrencyDetail
                     End If
@@ -1797,7 +1796,7 @@ Public Class WarehouseProDeltaProExport
                     If vies Then
                         writer.WriteStartElement("AccountingDetail")
                         Me.AddElement("AccountNumber", StringOption8, writer)
-                        Me.AddElement("Amount", Format(Math.Round(Shtno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                        Me.AddElement("Amount", Format(Math.Round(vatTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                         Me.AddElement("Direction", "Debit", writer)
                         writer.WriteEndElement() 'AccountingDetail
                     End If
@@ -1834,13 +1833,13 @@ Public Class WarehouseProDeltaProExport
                         writer.WriteStartElement("AccountingDetails")
                         writer.WriteStartElement("AccountingDetail")
                         Me.AddElement("AccountNumber", Me.AddSubAccounts(StringOption3), writer)
-                        Me.AddElement("Amount", Format(Math.Round(sumno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                        Me.AddElement("Amount", Format(Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                         Me.AddElement("Direction", "Credit", writer)
                         If Not dsortg.Tables(0).Rows(i).Item("Currency") = "BGN" Then
                             writer.WriteStartElement("AccountingCurrencyDetail")
                             Me.AddElement("Currency", dsortg.Tables(0).Rows(i).Item("Currency"), writer)
                             Me.AddElement("ExchangeRate", dsortg.Tables(0).Rows(i).Item("CurrencyRate"), writer)
-                            Me.AddElement("CurrencyAmount", vatno, writer)
+                            Me.AddElement("CurrencyAmount", currencyTotal, writer)
                             writer.WriteEndElement()
                         End If
                         writer.WriteEndElement() 'AccountingDetail
@@ -1852,13 +1851,13 @@ Public Class WarehouseProDeltaProExport
                             Case 1
                                 Me.AddElement("AccountNumber", Me.AddSubAccounts(StringOption0), writer)
                         End Select
-                        Me.AddElement("Amount", Format(Math.Round(sumno, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
+                        Me.AddElement("Amount", Format(Math.Round(debitTotal, 2, MidpointRounding.AwayFromZero), "0.00"), writer)
                         Me.AddElement("Direction", "Debit", writer)
                         If Not dsortg.Tables(0).Rows(i).Item("Currency") = "BGN" Then
                             writer.WriteStartElement("AccountingCurrencyDetail")
                             Me.AddElement("Currency", dsortg.Tables(0).Rows(i).Item("Currency"), writer)
                             Me.AddElement("ExchangeRate", dsortg.Tables(0).Rows(i).Item("CurrencyRate"), writer)
-                            Me.AddElement("CurrencyAmount", vatno, writer)
+                            Me.AddElement("CurrencyAmount", currencyTotal, writer)
                             writer.WriteEndElement() 'AccountingCurrencyDetail
                         End If
                         writer.WriteEndElement() 'AccountingDetail
