@@ -92,13 +92,13 @@ Public Class SendPartnersSalesToClubSystem
 
     Private Function PrepareDataAndSendToClubSystem(ByVal CardNumber As String, ByVal Acct As Integer, ByVal Opertype As Integer, ByVal VatPrice As Boolean) As Boolean
         Dim ord As Operations = New Operations
-        Dim curr As Integer = 0
-        ' curr is a 0/1 multiplier on VATOut in the price and rowSum formulas. Example: PriceOut
+        Dim vatFactor As Integer = 0
+        ' vatFactor is a 0/1 multiplier on VATOut in the price and rowSum formulas. Example: PriceOut
         ' 10 and VATOut 2 give 10 when VATPrice is set, and 12 otherwise.
         If VatPrice Then
-            curr = 0
+            vatFactor = 0
         Else
-            curr = 1
+            vatFactor = 1
         End If
         With ord
             .companyName = RegistrationCompany
@@ -107,7 +107,7 @@ Public Class SendPartnersSalesToClubSystem
             Try
                 ' -o.sign flips the stored sign, so sign -1 with qtty 3 gives quantity 3.
                 ' sumdiscount starts as 0.00 to give a column that is filled in below.
-                Dim dtOperations As DataTable = WHPRO.dbApp.ExecuteDataset("Select g.name2 as goodName,g.Measure1 as measureName,-o.sign*o.qtty as quantity,-o.sign*(o.PriceOut+(" & curr & "*o.VATOut)) as price,o.Discount as discount,0.00 as sumdiscount,-(o.PriceOut+(" & curr & "*o.VATOut))*o.qtty*o.sign as rowSum, u.name,ob.Name2 as objectName,o.userrealtime as dateCreated,curr.Currency as currencyName from ((((Operations o left join goods g on o.goodid=g.id) left join Objects ob on o.ObjectID=ob.id) left join Users u on o.OperatorID=u.id) left join Currencies curr on o.CurrencyID=curr.id) where o.OperType=? and o.Acct=?", Opertype, Acct).Tables(0)
+                Dim dtOperations As DataTable = WHPRO.dbApp.ExecuteDataset("Select g.name2 as goodName,g.Measure1 as measureName,-o.sign*o.qtty as quantity,-o.sign*(o.PriceOut+(" & vatFactor & "*o.VATOut)) as price,o.Discount as discount,0.00 as sumdiscount,-(o.PriceOut+(" & vatFactor & "*o.VATOut))*o.qtty*o.sign as rowSum, u.name,ob.Name2 as objectName,o.userrealtime as dateCreated,curr.Currency as currencyName from ((((Operations o left join goods g on o.goodid=g.id) left join Objects ob on o.ObjectID=ob.id) left join Users u on o.OperatorID=u.id) left join Currencies curr on o.CurrencyID=curr.id) where o.OperType=? and o.Acct=?", Opertype, Acct).Tables(0)
                 If dtOperations.Rows.Count > 0 Then
                     .currencyName = dtOperations.Rows(0)("currencyName")
                     .objectName = dtOperations.Rows(0)("objectName")
