@@ -28,7 +28,7 @@ Partial Public Class Main
 
         ' This is the quarter number 1 to 4 written into the Kvartal column. With no period
         ' selected it is 0.
-        Dim godtta As Integer = ComboPeriod.SelectedIndex + 1
+        Dim quarter As Integer = ComboPeriod.SelectedIndex + 1
 
         ' Index 0 to 8 maps to 2014 to 2022. Any other index leaves godina, a field, at its
         ' earlier value. The period strings below, which are also fields, likewise keep their
@@ -152,7 +152,7 @@ Partial Public Class Main
                 End If
                 ' Columns 5, 6 and 9 are Kvartal, God and Type from the query. The query sets them
                 ' to 0 or '' as placeholders so that they can be filled here.
-                ds1.Tables(0).Rows(0)(5) = godtta
+                ds1.Tables(0).Rows(0)(5) = quarter
                 ds1.Tables(0).Rows(0)(6) = godina
                 ' Type is the heading followed by three '^'-separated fields. These are the
                 ' first-declaration flag, the corrective flag and the correction box text. Exactly
@@ -395,7 +395,7 @@ Partial Public Class Main
                 End If
                 ' Like the spirits header, this sets Kvartal and God and encodes the first,
                 ' corrective and correction-number fields in Type.
-                ds1.Tables(0).Rows(0)(5) = godtta
+                ds1.Tables(0).Rows(0)(5) = quarter
                 ds1.Tables(0).Rows(0)(6) = godina
                 ds1.Tables(0).Rows(0)(9) = "об объеме розничной продажи пива и пивных напитков ^ " + s1.ToString() + " ^ " + s11.ToString + " ^ " + s2.ToString + ""
 
