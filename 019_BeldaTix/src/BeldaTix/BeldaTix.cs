@@ -56,7 +56,7 @@ namespace BeldaTix
         private bool deviceBusy;
         private string ArchiveDirectory = "ARCHIVE";
 
-		private WinSCP.Session sshCp;
+		private WinSCP.Session ftpsSession;
         private bool zipIsWorking = false;
 
 		private XmlWriter xmlWriter;
@@ -301,10 +301,10 @@ namespace BeldaTix
 
 					// The WinSCP session is disposed only when it is open, so a created but
 					// unopened session is kept.
-					if (sshCp != null && sshCp.Opened)
+					if (ftpsSession != null && ftpsSession.Opened)
 					{
-						sshCp.Dispose();
-						sshCp = null;
+						ftpsSession.Dispose();
+						ftpsSession = null;
 					}
 
                     ThreadTimer.Stop();
@@ -528,16 +528,16 @@ namespace BeldaTix
 				};
 				// The session is created once and reused across runs. It is reopened only when it
 				// is not already open.
-				if (sshCp == null)
+				if (ftpsSession == null)
 				{
-					sshCp = new WinSCP.Session();
-					sshCp.ExecutablePath = WinSCPPath;
-					sshCp.DisableVersionCheck = true;
+					ftpsSession = new WinSCP.Session();
+					ftpsSession.ExecutablePath = WinSCPPath;
+					ftpsSession.DisableVersionCheck = true;
 				}
-				if (!sshCp.Opened)
-					sshCp.Open(sessionOptions);
+				if (!ftpsSession.Opened)
+					ftpsSession.Open(sessionOptions);
 				Logger.RegisterMessage(this, FTPServerAddress + " connected");
-				return sshCp.Opened;      
+				return ftpsSession.Opened;      
 			}
 			catch (Exception E)
 			{
@@ -563,7 +563,7 @@ namespace BeldaTix
 					transferOptions.TransferMode = TransferMode.Binary;
 
 					TransferOperationResult transferResult;
-					transferResult = sshCp.PutFiles(file, "/" + StringOption0 + "/" + nameOfFirma + "/" + Path.GetFileName(file), false, transferOptions);
+					transferResult = ftpsSession.PutFiles(file, "/" + StringOption0 + "/" + nameOfFirma + "/" + Path.GetFileName(file), false, transferOptions);
 					transferResult.Check();
 
 					foreach (TransferEventArgs transfer in transferResult.Transfers)
