@@ -210,13 +210,13 @@ Public Class FileProceed
 
                 ' A non-zero search result makes ID 1 the current record instead. The same
                 ' fallback applies to partner and user below.
-                If WHPro.objects.Find(dsOperations.Tables(i).Rows(0)("ObjectID")) <> CType(0, Telbebex.Nomenclatures.INomenclature.SearchResultsType) Then
+                If WHPro.objects.Find(dsOperations.Tables(i).Rows(0)("ObjectID")) <> Telbebex.Nomenclatures.INomenclature.SearchResultsType.OK Then
                     WHPro.objects.Find(1)
                 End If
-                If WHPro.partners.Find(dsOperations.Tables(i).Rows(0)("PartnerID")) <> CType(0, Telbebex.Nomenclatures.INomenclature.SearchResultsType) Then
+                If WHPro.partners.Find(dsOperations.Tables(i).Rows(0)("PartnerID")) <> Telbebex.Nomenclatures.INomenclature.SearchResultsType.OK Then
                     WHPro.partners.Find(1)
                 End If
-                If WHPro.users.Find(dsOperations.Tables(i).Rows(0)("UserID")) <> CType(0, Telbebex.Nomenclatures.INomenclature.SearchResultsType) Then
+                If WHPro.users.Find(dsOperations.Tables(i).Rows(0)("UserID")) <> Telbebex.Nomenclatures.INomenclature.SearchResultsType.OK Then
                     WHPro.users.Find(1)
                 End If
 
