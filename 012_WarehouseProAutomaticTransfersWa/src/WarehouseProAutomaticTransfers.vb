@@ -299,34 +299,34 @@ Public Class WarehouseProAutomaticTransfers
         If Culture = "BG" Then
             ' 12 and 19 are the OperType codes of purchase and sale orders in the operations
             ' table, as set in DocType below.
-            If DocumentType = 12 Then
+            If DocumentType = JalreTia.MIOperation.PurchaseOrder Then
                 StrOpertype = " заявка "
             End If
-            If DocumentType = 19 Then
+            If DocumentType = JalreTia.MIOperation.SaleOrder Then
                 StrOpertype = " поръчка "
             End If
         End If
         If Culture = "EN" Then
-            If DocumentType = 12 Then
+            If DocumentType = JalreTia.MIOperation.PurchaseOrder Then
                 StrOpertype = " request "
             End If
-            If DocumentType = 19 Then
+            If DocumentType = JalreTia.MIOperation.SaleOrder Then
                 StrOpertype = " order "
             End If
         End If
         If Culture = "RU" Then
-            If DocumentType = 12 Then
+            If DocumentType = JalreTia.MIOperation.PurchaseOrder Then
                 StrOpertype = " заказ поставщику "
             End If
-            If DocumentType = 19 Then
+            If DocumentType = JalreTia.MIOperation.SaleOrder Then
                 StrOpertype = " клиентский заказ "
             End If
         End If
         If Culture = "RO" Then
-            If DocumentType = 12 Then
+            If DocumentType = JalreTia.MIOperation.PurchaseOrder Then
                 StrOpertype = " request "
             End If
-            If DocumentType = 19 Then
+            If DocumentType = JalreTia.MIOperation.SaleOrder Then
                 StrOpertype = " order "
             End If
         End If
