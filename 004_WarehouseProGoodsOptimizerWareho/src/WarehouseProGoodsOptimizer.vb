@@ -428,7 +428,7 @@ ReproduceAgain:
         End If
 
         Me.myTimer.Start()
-        ServerActiveState = 0
+        ServerActiveState = ServerActiveState.Idle
     End Sub
 
     Private Sub OpenSettings()
@@ -607,7 +607,7 @@ ReproduceAgain:
 
                 MyBase.StopWorking()
                 Logger.RegisterMessage(Me, "Stopped")
-                ServerActiveState = 10
+                ServerActiveState = ServerActiveState.Stopped
             End If
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)
