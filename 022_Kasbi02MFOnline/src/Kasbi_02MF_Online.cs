@@ -775,7 +775,7 @@ namespace Kasbi_02MF_Online
                 // A receipt is opened on the first event from a register that has none pending. A
                 // close frame (0x21 = 33) never opens one. When TryGetValue misses, Operation0 is
                 // set to null.
-                if (!(ECRLastOperation0.TryGetValue(ECR[ECRCurrentIndex], out Operation0) || commandCode == 33))
+                if (!(ECRLastOperation0.TryGetValue(ECR[ECRCurrentIndex], out Operation0) || commandCode == (byte)OperationCode.CloseReceipt))
 
                 {
                     Logger.RegisterMessage(this, "OpenReceipt", true);
@@ -800,7 +800,7 @@ namespace Kasbi_02MF_Online
 
                     }
                 }
-                switch ((byte)commandCode == 33 ? (ECROperType)0 : (ECROperType)_decodedRequest.CommandCode)
+                switch (commandCode == (byte)OperationCode.CloseReceipt ? (ECROperType)0 : (ECROperType)_decodedRequest.CommandCode)
                 {
                     case ECROperType.ReceiptDiscount:
                         //SaleDiscount
@@ -939,7 +939,7 @@ namespace Kasbi_02MF_Online
                 // is still there when DecodeRequest checks it.
                 _item = new ItemStruct();
 
-                if ((byte)commandCode == 33)
+                if (commandCode == (byte)OperationCode.CloseReceipt)
                 {
                     Logger.RegisterMessage(this, OperationCode.CloseReceipt.ToString());
                     _op[ECRCurrentIndex].total = _decodedRequest.PaymentSum;
