@@ -97,8 +97,7 @@ namespace OpenCartDataExchange
             // Throws FormatException when the input is not valid Base64. The bytes are read back
             // as UTF-8, the same encoding EncodeTo64 uses.
             byte[] bytes = Convert.FromBase64String(encodedData);
-            string returnValue = Encoding.UTF8.GetString(bytes);
-            return returnValue;
+            return Encoding.UTF8.GetString(bytes);
         }
 
         /// <summary>
@@ -109,8 +108,7 @@ namespace OpenCartDataExchange
         public static string EncodeTo64(string toEncode)
         {
             byte[] toEncodeAsBytes = Encoding.UTF8.GetBytes(toEncode);
-            string returnValue = Convert.ToBase64String(toEncodeAsBytes);
-            return returnValue;
+            return Convert.ToBase64String(toEncodeAsBytes);
         }
         #endregion
 

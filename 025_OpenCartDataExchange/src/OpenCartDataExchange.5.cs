@@ -306,8 +306,7 @@ namespace OpenCartDataExchange
 
         private static string Escape(string text)
         {
-            string result = SecurityElement.Escape(text);
-            return result;
+            return SecurityElement.Escape(text);
         }
 
         /// <summary>
@@ -316,8 +315,7 @@ namespace OpenCartDataExchange
         /// </summary>
         private static string UnEscape(string text)
         {
-            string result = text.Replace("&amp;", "&").Replace("&quot;", "\"");
-            return result;
+            return text.Replace("&amp;", "&").Replace("&quot;", "\"");
         }
 
         #endregion

@@ -1745,16 +1745,13 @@ namespace OpenCartDataExchange
         public static string DecodeFrom64(string encodedData)
         {
             byte[] encodedDataAsBytes = System.Convert.FromBase64String(encodedData);
-            string returnValue =
-               System.Text.Encoding.UTF8.GetString(encodedDataAsBytes);
-            return returnValue;
+            return System.Text.Encoding.UTF8.GetString(encodedDataAsBytes);
         }
 
         public static string EncodeTo64(string toEncode)
         {
             byte[] toEncodeAsBytes = System.Text.Encoding.UTF8.GetBytes(toEncode);
-            string returnValue = System.Convert.ToBase64String(toEncodeAsBytes);
-            return returnValue;
+            return System.Convert.ToBase64String(toEncodeAsBytes);
         }
 
         #endregion
@@ -1931,8 +1928,7 @@ namespace OpenCartDataExchange
         /// </summary>
         private static string Escape(string text)
         {
-            string result = text.Replace("'", @"\'").Replace('"', '"');
-            return result;
+            return text.Replace("'", @"\'").Replace('"', '"');
 
         }
         DataTable goodsGroups;

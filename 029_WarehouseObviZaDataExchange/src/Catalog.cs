@@ -1298,8 +1298,7 @@ namespace Warehouse.ObviZaDataExchange
         {
             // The second Replace swaps the double-quote character for itself and has no effect.
             // Only single quotes are changed.
-            string tmp = text.Replace("'", "\\'").Replace('"', '"');
-                return tmp;
+            return text.Replace("'", "\\'").Replace('"', '"');
         }
 
         /// <summary>

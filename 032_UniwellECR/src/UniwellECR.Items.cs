@@ -145,8 +145,7 @@ namespace UniwellECR
                 if (driverID == 9 || driverID == 10)
                 {
                     var strForDX = VATString + ",00,00," + HALO.Substring(1, 2) + weightForDX + ",0000,000,0000,00,00,00,00,00,00,00,00,00,000000000,00000000,0000";
-                    string s = String.Format("122,{0},{1},{2},{3},{4},{5},{6},{7},{8},{9},{10},{11},{12}\r\n", PLU, descriptor, linkGroup, price11, price12, price13, price21, price22, price23, price31, price32, price33, strForDX);
-                    return s;
+                    return String.Format("122,{0},{1},{2},{3},{4},{5},{6},{7},{8},{9},{10},{11},{12}\r\n", PLU, descriptor, linkGroup, price11, price12, price13, price21, price22, price23, price31, price32, price33, strForDX);
                 }
                 return String.Format("91{0}{1}{2}{3}{4}{5}{6}{7}\r", PLU, PLUCodeSet, linkGroup, linkSupplementMessage, Function, HALO, descriptor, price);
             }

@@ -241,8 +241,7 @@ namespace ObviZa.SynchronizationService.Strategies
 			log.Clear();
 			log.AddRange(list);
 			int[] orderSelector = list.Select(e => e.OrderId).ToArray();
-			scSoapApiGetRequest scRequest = new scSoapApiGetRequest { OrderSelector = orderSelector };
-			return scRequest;
+			return new scSoapApiGetRequest { OrderSelector = orderSelector };
 		}
 
 		#endregion
