@@ -46,10 +46,9 @@ namespace JalreTia
                     GlobalData.ServerDictionary.TryGetValue(cSection.ElementInformation.Properties["serverType"].Value.ToString(), out Type ttc))
                 {
 
-                    Type[] types = new Type[0];
                     // The registered type needs a public parameterless constructor. Otherwise
                     // GetConstructor returns null and the Invoke below throws.
-                    ConstructorInfo con = ttc.GetConstructor(types);
+                    ConstructorInfo con = ttc.GetConstructor(Type.EmptyTypes);
 
                     DeviceServer server = (DeviceServer)con.Invoke(null);
 
@@ -142,8 +141,7 @@ namespace JalreTia
                 GlobalData.ServerDictionary.TryGetValue(ssc.ElementInformation.Properties["serverType"].Value.ToString(), out Type ttc))
             {
 
-                Type[] types = new Type[0];
-                ConstructorInfo con = ttc.GetConstructor(types);
+                ConstructorInfo con = ttc.GetConstructor(Type.EmptyTypes);
 
                 DeviceServer server = (DeviceServer)con.Invoke(null);
 
