@@ -1126,8 +1126,7 @@ Public Class WarehouseProDeltaProExport
         Dim ServerObjSql As String = ServerObj.Replace("'", "''")
         Dim myoptionlist As String = Me.OptionList
 
-        Dim delimcbplans() As Char = {CChar(";")}
-        Dim itemsno() As String = myoptionlist.Split(delimcbplans)
+        Dim itemsno() As String = myoptionlist.Split(";"c)
         Dim j As Integer
 
         ' OptionList is the ';'-joined text of the items checked in Initialize, compared exactly,
@@ -2046,11 +2045,10 @@ Public Class WarehouseProDeltaProExport
             ' it.
             Me.ExportPartners()
 
-            Dim delimcbplans() As Char = {CChar(";")}
             ' Each checked variant writes its own file: "Стандартен" runs MSTExport and "Вариант
             ' 1" runs AlternativeExport. Both can run in one pass, in list order. The texts must
             ' match the items of ListViewOption1 exactly.
-            Dim itemsno() As String = OptionList1.Split(delimcbplans)
+            Dim itemsno() As String = OptionList1.Split(";"c)
             Dim k As Integer
             For k = 0 To itemsno.Length - 1
 
