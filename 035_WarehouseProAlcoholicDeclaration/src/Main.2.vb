@@ -234,9 +234,9 @@ Partial Public Class Main
             ' mol holds "manager^accountant". Without a '^', index 1 fails and control passes to
             ' the Catch below.
             Dim molArray() As String = vmol.Split("^"c)
-            MOL = molArray(0).ToString
-            LblMol.Text = "Руководитель: " + molArray(0).ToString
-            Accountant = molArray(1).ToString
+            MOL = molArray(0)
+            LblMol.Text = "Руководитель: " + molArray(0)
+            Accountant = molArray(1)
             City = ds.Tables(0).Rows(0)(2).ToString
             ' The address holds 10 '^'-separated parts: country code, postcode, region code,
             ' district, locality, street, number, building, flat, letter. For example,

@@ -1133,13 +1133,13 @@ Public Class WarehouseProDeltaProExport
         ' trailing spaces included. When several are checked the last match wins. When none
         ' matches, Opertype keeps its value from the previous run (-1 at first, meaning both).
         For j = 0 To itemsno.Length - 1
-            If itemsno(j).ToString = "Доставки " Then
+            If itemsno(j) = "Доставки " Then
                 Me.Opertype = 1
             End If
-            If itemsno(j).ToString = "Продажби " Then
+            If itemsno(j) = "Продажби " Then
                 Me.Opertype = 2
             End If
-            If itemsno(j).ToString = "Продажби+доставки" Then
+            If itemsno(j) = "Продажби+доставки" Then
                 Me.Opertype = -1
             End If
         Next
@@ -2052,10 +2052,10 @@ Public Class WarehouseProDeltaProExport
             Dim k As Integer
             For k = 0 To itemsno.Length - 1
 
-                If itemsno(k).ToString = "Стандартен" Then
+                If itemsno(k) = "Стандартен" Then
                     Me.MSTExport()
                 End If
-                If itemsno(k).ToString = "Вариант 1" Then
+                If itemsno(k) = "Вариант 1" Then
                     Me.AlternativeExport()
                 End If
             Next
