@@ -281,7 +281,7 @@ Public Class WarehouseProAutomaticTransfers
         Dim DB As Integer
         Dim d As New DataSet
         Dim d1 As New DataSet
-        Dim rd0 As DataSet
+        Dim orderLines As DataSet
         Dim dr As DataRow
         Dim val As Object
         Dim ToObjectName As String
@@ -354,7 +354,7 @@ Public Class WarehouseProAutomaticTransfers
             GC.Collect()
             Exit Sub
         End If
-        Dim FFLL As String = ""
+        Dim printTemplate As String = ""
         If DocumentType = JalreTia.MIOperation.PurchaseOrder Then
             DocType = 12
         End If
@@ -363,16 +363,16 @@ Public Class WarehouseProAutomaticTransfers
         End If
         ' The template is chosen to match the UI language set in Initialize.
         If Culture = "BG" Then
-            FFLL = "\Documents\PrintDocBG.rpt"
+            printTemplate = "\Documents\PrintDocBG.rpt"
         End If
         If Culture = "EN" Then
-            FFLL = "\Documents\PrintDocEN.rpt"
+            printTemplate = "\Documents\PrintDocEN.rpt"
         End If
         If Culture = "RU" Then
-            FFLL = "\Documents\PrintDocRU.rpt"
+            printTemplate = "\Documents\PrintDocRU.rpt"
         End If
         If Culture = "RO" Then
-            FFLL = "\Documents\PrintDocRO.rpt"
+            printTemplate = "\Documents\PrintDocRO.rpt"
         End If
 
         ' The ";" separators are removed so that a single chosen label compares equal. Any other
@@ -415,15 +415,15 @@ Public Class WarehouseProAutomaticTransfers
             ' Number keeps the order number for the note and for marking the order afterwards.
             For Each dr In d.Tables(0).Rows
                 Number = dr(0).ToString
-                rd0 = New DataSet
+                orderLines = New DataSet
                 ' Columns are read by position below: 0 good id, 1 ordered quantity, 2 partner
                 ' company, 3 source object, 4 stock of that good at the target object(s), which is
                 ' 0 when there is none.
                 If DB = 1 Then
-                    rd0 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT operations.goodid AS [GoodId], operations.Qtty AS [Qtty],partners.Company AS [PartnerCompany],objects.Name AS [Object],ISNULL((select sum(o.qtty*o.sign) from operations o left join objects ob on o.objectid=ob.id where o.goodid=operations.goodid and ob.name like '" & ToObjectName.Replace("'", "''") & "'),0) as [Nali4novobekta] FROM ((operations LEFT JOIN goods ON operations.GoodID=goods.ID) LEFT JOIN partners ON operations.PartnerID=partners.ID) LEFT JOIN objects ON operations.ObjectID=objects.ID  WHERE operations.PartnerID <> 0 AND operations.acct = '" & dr(0).ToString.Replace("'", "''") & "' AND operations.OperType = " & DocType.ToString & "  ORDER BY operations.id")
+                    orderLines = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT operations.goodid AS [GoodId], operations.Qtty AS [Qtty],partners.Company AS [PartnerCompany],objects.Name AS [Object],ISNULL((select sum(o.qtty*o.sign) from operations o left join objects ob on o.objectid=ob.id where o.goodid=operations.goodid and ob.name like '" & ToObjectName.Replace("'", "''") & "'),0) as [Nali4novobekta] FROM ((operations LEFT JOIN goods ON operations.GoodID=goods.ID) LEFT JOIN partners ON operations.PartnerID=partners.ID) LEFT JOIN objects ON operations.ObjectID=objects.ID  WHERE operations.PartnerID <> 0 AND operations.acct = '" & dr(0).ToString.Replace("'", "''") & "' AND operations.OperType = " & DocType.ToString & "  ORDER BY operations.id")
                 End If
                 If DB = 2 Then
-                    rd0 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT operations.goodid AS `GoodID`, operations.Qtty AS `Qtty`,partners.Company AS `PartnerCompany`,objects.Name AS `Object`,IFNULL((select sum(o.qtty*o.sign) from operations o left join objects ob on o.objectid=ob.id where o.goodid=operations.goodid and ob.name like '" & ToObjectName.Replace("'", "''") & "'),0) as `Nali4novobekta` FROM ((operations LEFT JOIN goods ON operations.GoodID=goods.ID) LEFT JOIN partners ON operations.PartnerID=partners.ID) LEFT JOIN objects ON operations.ObjectID=objects.ID  WHERE operations.PartnerID <> 0 AND operations.acct = '" & dr(0).ToString.Replace("'", "''") & "' AND operations.OperType = " & DocType.ToString & "  ORDER BY operations.id")
+                    orderLines = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT operations.goodid AS `GoodID`, operations.Qtty AS `Qtty`,partners.Company AS `PartnerCompany`,objects.Name AS `Object`,IFNULL((select sum(o.qtty*o.sign) from operations o left join objects ob on o.objectid=ob.id where o.goodid=operations.goodid and ob.name like '" & ToObjectName.Replace("'", "''") & "'),0) as `Nali4novobekta` FROM ((operations LEFT JOIN goods ON operations.GoodID=goods.ID) LEFT JOIN partners ON operations.PartnerID=partners.ID) LEFT JOIN objects ON operations.ObjectID=objects.ID  WHERE operations.PartnerID <> 0 AND operations.acct = '" & dr(0).ToString.Replace("'", "''") & "' AND operations.OperType = " & DocType.ToString & "  ORDER BY operations.id")
                 End If
                 val = New Object
                 ' val is late-bound. OperType is always 2 or 8 here, because any other choice
@@ -437,7 +437,7 @@ Public Class WarehouseProAutomaticTransfers
 
                 ' Row 0 always exists, because the header row came from a line with this Acct that
                 ' meets the same filters.
-                InObjectName = rd0.Tables(0).Rows(0).Item(3).ToString
+                InObjectName = orderLines.Tables(0).Rows(0).Item(3).ToString
 
                 If Not GlobalData.WHPro.objects.Find(InObjectName) = False Then
                     GlobalData.WHPro.objects.Find(1)
@@ -451,7 +451,7 @@ Public Class WarehouseProAutomaticTransfers
                     GlobalData.WHPro.objects.Find(1)
                 End If
 
-                If Not GlobalData.WHPro.partners.Find(rd0.Tables(0).Rows(0).Item(2).ToString) = False Then
+                If Not GlobalData.WHPro.partners.Find(orderLines.Tables(0).Rows(0).Item(2).ToString) = False Then
                     GlobalData.WHPro.partners.Find(1)
                 End If
 
@@ -469,15 +469,15 @@ Public Class WarehouseProAutomaticTransfers
                     val.Init(Partner, InObject)
                 End If
 
-                Dim iii As Integer = 0
+                Dim linesRead As Integer = 0
 
                 ' A transfer to its own source ends the whole loop. Later orders wait for the next
                 ' run, and this order stays unmarked.
                 If ToObject.Name = InObject.Name And OperType = 8 Then
                     Exit For
                 Else
-                    ' iii counts lines read, whether or not they were added.
-                    For Each dr0 In rd0.Tables(0).Rows
+                    ' linesRead counts every line, whether or not it was added.
+                    For Each dr0 In orderLines.Tables(0).Rows
                         ' With AlternativeUnload set, a line is added only when stock at the
                         ' target exceeds the ordered quantity. Stock 10 against quantity 4 is
                         ' added; stock 4 against quantity 4 is not.
@@ -488,12 +488,12 @@ Public Class WarehouseProAutomaticTransfers
                         Else
                             val.AddByID(dr0(0), dr0(1))
                         End If
-                        iii = iii + 1
+                        linesRead = linesRead + 1
                     Next
 
                     ' An order with no lines is skipped without being marked, so it is read again
                     ' on every run.
-                    If iii = 0 Then
+                    If linesRead = 0 Then
                         Continue For
                     End If
                     val.DocDate() = Date.Today
@@ -528,7 +528,7 @@ Public Class WarehouseProAutomaticTransfers
                         End If
                         ' The viewer is never shown. PrintToPrinter(1, True, 0, 0) prints one
                         ' collated copy of all pages.
-                        strInPath = Environment.CurrentDirectory & FFLL
+                        strInPath = Environment.CurrentDirectory & printTemplate
                         CrystalReport = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                         CrystalReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
                         CrystalReport.Load(strInPath)
