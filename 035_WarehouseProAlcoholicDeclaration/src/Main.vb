@@ -62,11 +62,11 @@ Partial Public Class Main
     ''' </summary>
     Public DatabaseType As Integer
     ''' <summary>
-    ''' Starts at 0, and datata starts at "", so code reading them must cope with no year or date
+    ''' Starts at 0, and quarterEnd starts at "", so code reading them must cope with no year or date
     ''' having been set yet.
     ''' </summary>
     Public godina As Integer = 0
-    Public datata As String = ""
+    Public quarterEnd As String = ""
     Public PreviousDate As String = ""
     Public PreviuosPurchPeriod As String = ""
     Public PreviuosPurchPeriod1 As String = ""
