@@ -125,7 +125,7 @@ Partial Public Class Main
         Next
         ds = Nothing
         Dim j As Integer
-        Dim punkt As String
+        Dim reportPath As String
         If CheckPrint.Checked = True Then
 
             If CbDeclarationType.SelectedIndex = 0 Then
@@ -134,7 +134,7 @@ Partial Public Class Main
                 ds1 = GlobalData.WHPro.dbApp.ExecuteDataset("select company as Company,Mol as Mol,City as City,Phone as Phone,eMail as Email,0 as Kvartal,0 as God,bulstat as INN,Taxno as KPP,'' as Type,Address as Address from Registration where code like '999' ")
                 ' Report files are found under the process working directory, not under the
                 ' executable's folder.
-                punkt = System.Environment.CurrentDirectory + "\Documents\Declar11Page1.rpt"
+                reportPath = System.Environment.CurrentDirectory + "\Documents\Declar11Page1.rpt"
                 crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                 oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
                 s1 = "0"
@@ -161,7 +161,7 @@ Partial Public Class Main
                 ds1.Tables(0).Rows(0)(9) = "об объеме розничной продажи алкогольной (за исключением пива и пивных напитков) и спиртосодержащей продукции ^ " + s1.ToString() + " ^ " + s11.ToString + " ^ " + s2.ToString + ""
 
 
-                crpt.Load(punkt)
+                crpt.Load(reportPath)
                 crpt.SetDataSource(ds1.Tables(0))
                 oReportViewer.ReportSource = crpt
 
@@ -177,11 +177,11 @@ Partial Public Class Main
                 ' The cross join gives one row per ObjectsAlko entry, each repeating the company
                 ' INN, KPP and both licences. With no ObjectsAlko rows the page prints empty.
                 ds1 = GlobalData.WHPro.dbApp.ExecuteDataset("select r.bulstat as INN,r.Taxno as KPP,r.note1 as License1,r.note2 as License2,oa.KPP as KPPObject,oa.Address as AddressKPP from Registration r cross join ObjectsAlko oa where r.code like '999' ")
-                punkt = System.Environment.CurrentDirectory + "\Documents\Declar11Page11.rpt"
+                reportPath = System.Environment.CurrentDirectory + "\Documents\Declar11Page11.rpt"
                 crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                 oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
-                crpt.Load(punkt)
+                crpt.Load(reportPath)
                 crpt.SetDataSource(ds1.Tables(0))
                 oReportViewer.ReportSource = crpt
 
@@ -216,7 +216,7 @@ Partial Public Class Main
                          " and o.LotID not in (select oo.lotid from Operations oo left join goods gg on oo.goodid=gg.id where LEFT(OO.Note,1)<>'Б' AND oo.opertype in (1,2,16,3,11,4,34,39,4) and rtrim(ltrim(SUBSTRING(gg.Catalog3,136,15))) like '1' " + PreviuosPurchPeriod1 + " and YEAR(oo.Date) =  " + godina.ToString + " AND oo.Date <= '" + quarterEnd + "' and (SUBSTRING(gg.Catalog3, 166,15) not like '%500%' and SUBSTRING(gg.Catalog3, 166,15) not like '%510%' and SUBSTRING(gg.Catalog3, 166,15) not like '%520%')) " + _
                          "GROUP by SUBSTRING(g.Catalog3,166,15),o.LotID,ob.ID,ob.Name,o.ObjectID,p.Company2,p.Bulstat,p.TaxNo order by SUBSTRING(g.Catalog3,166,15)")
 
-                    punkt = System.Environment.CurrentDirectory + "\Documents\Declar11Page2.rpt"
+                    reportPath = System.Environment.CurrentDirectory + "\Documents\Declar11Page2.rpt"
                     crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                     oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
@@ -234,7 +234,7 @@ Partial Public Class Main
                         Exit Sub
                     End Try
 
-                    crpt.Load(punkt)
+                    crpt.Load(reportPath)
                     crpt.SetDataSource(ds1.Tables(0))
                     oReportViewer.ReportSource = crpt
 
@@ -259,7 +259,7 @@ Partial Public Class Main
                             " and o.LotID not in (select oo.lotid from Operations oo left join goods gg on oo.goodid=gg.id where oo.opertype in (1,2,16,3,11,4,34,39,4) and rtrim(ltrim(SUBSTRING(gg.Catalog3,136,15))) like '1' " + PreviuosPurchPeriod1 + " and YEAR(oo.Date) =  " + godina.ToString + " AND oo.Date <= '" + quarterEnd + "' and (SUBSTRING(gg.Catalog3, 166,15) not like '%500%' and SUBSTRING(gg.Catalog3, 166,15) not like '%510%' and SUBSTRING(gg.Catalog3, 166,15) not like '%520%')) " + _
                             "GROUP by SUBSTRING(g.Catalog3,166,15),o.LotID,ob.ID,ob.Name,o.ObjectID,p.Company2,p.Bulstat,p.TaxNo order by SUBSTRING(g.Catalog3,166,15)")
 
-                    punkt = System.Environment.CurrentDirectory + "\Documents\Declar11Page2.rpt"
+                    reportPath = System.Environment.CurrentDirectory + "\Documents\Declar11Page2.rpt"
                     crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                     oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
@@ -273,7 +273,7 @@ Partial Public Class Main
                         MsgBox("Товар, определенный в базе как алкоголь, не правильно заполнен!", MsgBoxStyle.Critical, "Aлкогольная декларация")
                         Exit Sub
                     End Try
-                    crpt.Load(punkt)
+                    crpt.Load(reportPath)
                     crpt.SetDataSource(ds1.Tables(0))
                     oReportViewer.ReportSource = crpt
 
@@ -294,7 +294,7 @@ Partial Public Class Main
                   " where LEFT(O.Note,1)<>'Б' AND o.opertype=1 and rtrim(ltrim(SUBSTRING(g.Catalog3,136,15))) like '1' " + PreviuosPurchPeriod + " and YEAR(o.Date) =  " + godina.ToString + " AND o.Date <= '" + quarterEnd.ToString + "' and (SUBSTRING(g.Catalog3, 166,15) not like '%500%' and SUBSTRING(g.Catalog3, 166,15) not like '%510%' and SUBSTRING(g.Catalog3, 166,15) not like '%520%') " + _
                   " GROUP by l.location,SUBSTRING(g.Catalog3,166,15),p.Company2,p.Bulstat,p.TaxNo,pp.Company2,pp.Bulstat,pp.TaxNo,o.date,o.note,ob.ID,ob.Name,o.ObjectID,o.PartnerID,p.BankVATName order by o.date")
 
-                    punkt = System.Environment.CurrentDirectory + "\Documents\Declar11Page3.rpt"
+                    reportPath = System.Environment.CurrentDirectory + "\Documents\Declar11Page3.rpt"
                     crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                     oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
@@ -326,7 +326,7 @@ Partial Public Class Main
                         Next
                     Next
 
-                    crpt.Load(punkt)
+                    crpt.Load(reportPath)
                     crpt.SetDataSource(ds1.Tables(0))
                     oReportViewer.ReportSource = crpt
 
@@ -344,7 +344,7 @@ Partial Public Class Main
                                  " where o.opertype=1 and rtrim(ltrim(SUBSTRING(g.Catalog3,136,15))) like '1' " + PreviuosPurchPeriod + " and YEAR(o.Date) =  " + godina.ToString + " AND o.Date <= '" + quarterEnd.ToString + "' and (SUBSTRING(g.Catalog3, 166,15) not like '%500%' and SUBSTRING(g.Catalog3, 166,15) not like '%510%' and SUBSTRING(g.Catalog3, 166,15) not like '%520%') " + _
                                  " GROUP by l.location,SUBSTRING(g.Catalog3,166,15),p.Company2,p.Bulstat,p.TaxNo,pp.Company2,pp.Bulstat,pp.TaxNo,o.date,ob.ID,ob.Name,o.ObjectID,o.PartnerID,p.BankVATName order by o.date")
 
-                    punkt = System.Environment.CurrentDirectory + "\Documents\Declar11Page3.rpt"
+                    reportPath = System.Environment.CurrentDirectory + "\Documents\Declar11Page3.rpt"
                     crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                     oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
@@ -364,7 +364,7 @@ Partial Public Class Main
                         Next
 
                     Next
-                    crpt.Load(punkt)
+                    crpt.Load(reportPath)
                     crpt.SetDataSource(ds1.Tables(0))
                     oReportViewer.ReportSource = crpt
 
@@ -377,7 +377,7 @@ Partial Public Class Main
             ElseIf CbDeclarationType.SelectedIndex = 1 Then
 
                 ds1 = GlobalData.WHPro.dbApp.ExecuteDataset("select company as Company,Mol as Mol,City as City,Phone as Phone,eMail as Email,0 as Kvartal,0 as God,bulstat as INN,Taxno as KPP,'' as Type,Address as Address from Registration where code like '999' ")
-                punkt = System.Environment.CurrentDirectory + "\Documents\Declar12Page1.rpt"
+                reportPath = System.Environment.CurrentDirectory + "\Documents\Declar12Page1.rpt"
                 crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                 oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
                 s1 = "0"
@@ -400,7 +400,7 @@ Partial Public Class Main
                 ds1.Tables(0).Rows(0)(9) = "об объеме розничной продажи пива и пивных напитков ^ " + s1.ToString() + " ^ " + s11.ToString + " ^ " + s2.ToString + ""
 
 
-                crpt.Load(punkt)
+                crpt.Load(reportPath)
                 crpt.SetDataSource(ds1.Tables(0))
                 oReportViewer.ReportSource = crpt
 
@@ -412,11 +412,11 @@ Partial Public Class Main
 
 
                 ds1 = GlobalData.WHPro.dbApp.ExecuteDataset("select r.bulstat as INN,r.Taxno as KPP,r.note1 as License1,r.note2 as License2,oa.KPP as KPPObject,oa.Address as AddressKPP from Registration r cross join ObjectsAlko oa where r.code like '999' ")
-                punkt = System.Environment.CurrentDirectory + "\Documents\Declar12Page11.rpt"
+                reportPath = System.Environment.CurrentDirectory + "\Documents\Declar12Page11.rpt"
                 crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                 oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
-                crpt.Load(punkt)
+                crpt.Load(reportPath)
                 crpt.SetDataSource(ds1.Tables(0))
                 oReportViewer.ReportSource = crpt
 
@@ -458,7 +458,7 @@ Partial Public Class Main
 
                 End If
 
-                punkt = System.Environment.CurrentDirectory + "\Documents\Declar12Page2.rpt"
+                reportPath = System.Environment.CurrentDirectory + "\Documents\Declar12Page2.rpt"
                 crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                 oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
@@ -475,7 +475,7 @@ Partial Public Class Main
                     MsgBox("Товар, определенный в базе как алкоголь, не правильно заполнен!", MsgBoxStyle.Critical, "Aлкогольные декларации")
                     Exit Sub
                 End Try
-                crpt.Load(punkt)
+                crpt.Load(reportPath)
                 crpt.SetDataSource(ds1.Tables(0))
                 oReportViewer.ReportSource = crpt
 
@@ -500,7 +500,7 @@ Partial Public Class Main
 
                 End If
 
-                punkt = System.Environment.CurrentDirectory + "\Documents\Declar12Page3.rpt"
+                reportPath = System.Environment.CurrentDirectory + "\Documents\Declar12Page3.rpt"
                 crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                 oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
@@ -523,7 +523,7 @@ Partial Public Class Main
                     Next
                 Next
 
-                crpt.Load(punkt)
+                crpt.Load(reportPath)
                 crpt.SetDataSource(ds1.Tables(0))
                 oReportViewer.ReportSource = crpt
 
@@ -544,7 +544,7 @@ Partial Public Class Main
                     ' other types.
                     ds1 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT '" + dtpDateStart.Text + "' StartDate, '" + dtpDateEnd.Text + "' EndDate, Ob.Name ObName, CASE WHEN O.OperType=1 THEN '' END NClassDel, SUBSTRING(G.Catalog3, 178, 3) CodeClass, P.Company2 PName, P.Bulstat PINN, CASE WHEN convert(varchar, SUBSTRING(O.Note,0,CHARINDEX('/',o.Note)),104)='' THEN convert(varchar, O.Date, 104) ELSE SUBSTRING(O.Note,0,CHARINDEX('/',O.Note)) END DateTTN, SUBSTRING(O.Note,CHARINDEX('/',O.Note)+1,LEN(O.Note)) NumberTTN, ISNULL(CASE WHEN O.OperType=1 THEN CAST(LTRIM(RTRIM(SUBSTRING(G.Catalog3, 162, 5))) AS FLOAT) END,0) TaraDel, CASE WHEN O.OperType=1 THEN O.Qtty ELSE ' ' END QttyDel, OT.RU OTName, CASE WHEN O.OperType IN (2,3,8,11) THEN '' END NClassSale, ISNULL(CASE WHEN O.OperType IN (2,3,8,11) THEN CAST(LTRIM(RTRIM(SUBSTRING(G.Catalog3, 162, 5))) AS FLOAT) END,0) TaraSale, CASE WHEN O.OperType IN (2,3,8,11) THEN O.Qtty END QttySale, ' (' + G.Name2 + ')' GName2 FROM Operations O, Goods G, Partners P, Objects Ob, OperationType OT WHERE LEFT(O.Note,1)<>'Б' AND O.GoodID=G.ID AND O.PartnerID=P.ID AND O.OperType=OT.ID AND O.OperType IN (1,2,3,8,11) AND O.ObjectID=Ob.ID AND O.Date >= '" + dtpDateStart.Text + "' AND O.Date <= '" + dtpDateEnd.Text + "' AND Ob.ID = '" + cbSelectObject.SelectedValue.ToString + "' AND SUBSTRING(G.Catalog3, 178, 3)<>'' ORDER BY O.ID")
 
-                    punkt = System.Environment.CurrentDirectory + "\Documents\DeclarJournal.rpt"
+                    reportPath = System.Environment.CurrentDirectory + "\Documents\DeclarJournal.rpt"
                     crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                     oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
@@ -556,7 +556,7 @@ Partial Public Class Main
                         ds1.Tables(0).Rows(n).Item(3) = CheckAlkCode(j)
                         ds1.Tables(0).Rows(n).Item(12) = CheckAlkCode(j)
                     Next
-                    crpt.Load(punkt)
+                    crpt.Load(reportPath)
                     crpt.SetDataSource(ds1.Tables(0))
                     oReportViewer.ReportSource = crpt
 
@@ -569,7 +569,7 @@ Partial Public Class Main
                     ' 7, and HAVING drops sums that truncate to 0 or below.
                     ds1 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT '" + dtpDateStart.Text + "' StartDate, '" + dtpDateEnd.Text + "' EndDate, Ob.Name ObName, CASE WHEN O.OperType=1 THEN '' END NClassDel, SUBSTRING(G.Catalog3, 178, 3) CodeClass, P.Company2 PName, P.Bulstat PINN, CASE WHEN convert(varchar, SUBSTRING(O.Note,0,CHARINDEX('/',o.Note)),104)='' THEN convert(varchar, O.Date, 104) ELSE SUBSTRING(O.Note,0,CHARINDEX('/',O.Note)) END DateTTN, SUBSTRING(O.Note,CHARINDEX('/',O.Note)+1,LEN(O.Note)) NumberTTN, ISNULL(CASE WHEN O.OperType=1 THEN CAST(LTRIM(RTRIM(SUBSTRING(G.Catalog3, 162, 5))) AS FLOAT) END,0) TaraDel, CASE WHEN O.OperType=1 THEN O.Qtty ELSE ' ' END QttyDel, OT.RU OTName, '' NClassSale, '' TaraSale, '' QttySale, ' (' + G.Name2 + ')' GName2 FROM Operations O, Goods G, Partners P, Objects Ob, OperationType OT WHERE LEFT(O.Note,1)<>'Б' AND O.GoodID=G.ID AND O.PartnerID=P.ID AND O.OperType=OT.ID AND O.OperType=1 AND O.ObjectID=Ob.ID AND O.Date >= '" + dtpDateStart.Text + "' AND O.Date <= '" + dtpDateEnd.Text + "' AND SUBSTRING(G.Catalog3, 178, 3)<>'' AND O.ObjectID = '" + cbSelectObject.SelectedValue.ToString + "' UNION ALL SELECT '', '', '', '', SUBSTRING(G.Catalog3, 178, 3) CodeClass, '', '', '', '', '', '', QGR.NOP OTName, '' NClassSale, CAST(LTRIM(RTRIM(SUBSTRING(G.Catalog3, 162, 5))) AS FLOAT) TaraSale, ROUND(QGR.OQ,0,1) QttySale, ' (' + G.Name2 + ')' GName2 FROM Operations O LEFT JOIN Goods G ON G.ID = O.GoodID LEFT JOIN (SELECT SUM(O.Qtty) OQ, O.OperType, O.GoodID GID, OT.RU NOP FROM Operations O LEFT JOIN OperationType OT ON OT.ID = O.OperType LEFT JOIN Goods G ON G.ID = O.GoodID WHERE O.OperType IN (2, 3, 5, 8, 11) AND SUBSTRING(G.Catalog3, 178, 3)<>'' AND O.Date >= '" + dtpDateStart.Text + "' AND O.Date <= '" + dtpDateEnd.Text + "' AND O.ObjectID = '" + cbSelectObject.SelectedValue.ToString + "' GROUP BY O.OperType, O.GoodID, OT.RU) AS QGR ON QGR.GID = O.GoodID WHERE LEFT(O.Note,1)<>'Б' AND O.OperType IN (2, 3, 5, 8, 11) AND SUBSTRING(G.Catalog3, 178, 3)<>'' AND O.Date >= '" + dtpDateStart.Text + "' AND O.Date <= '" + dtpDateEnd.Text + "' AND O.ObjectID = '" + cbSelectObject.SelectedValue.ToString + "' GROUP BY QGR.OQ, QGR.GID, QGR.NOP, LTRIM(RTRIM(SUBSTRING(G.Catalog3, 162, 5))), SUBSTRING(G.Catalog3, 178, 3), G.Name2 HAVING ROUND(QGR.OQ, 0, 1) > 0")
 
-                    punkt = System.Environment.CurrentDirectory + "\Documents\DeclarJournal.rpt"
+                    reportPath = System.Environment.CurrentDirectory + "\Documents\DeclarJournal.rpt"
                     crpt = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                     oReportViewer = New CrystalDecisions.Windows.Forms.CrystalReportViewer
 
@@ -578,7 +578,7 @@ Partial Public Class Main
                         ds1.Tables(0).Rows(n).Item(3) = CheckAlkCode(j)
                         ds1.Tables(0).Rows(n).Item(12) = CheckAlkCode(j)
                     Next
-                    crpt.Load(punkt)
+                    crpt.Load(reportPath)
                     crpt.SetDataSource(ds1.Tables(0))
                     oReportViewer.ReportSource = crpt
 
