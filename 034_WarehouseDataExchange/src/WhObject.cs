@@ -348,11 +348,11 @@ namespace WarehouseDataExchange
                                 "UserID, " +
                                 "UserRealTime) ";
 
-            string QVS = " ";
+            string valuesClause = " ";
 
             foreach (DataRow row in recipeTable.Rows)
             {
-                QVS = "VALUES (" +
+                valuesClause = "VALUES (" +
                     row["OperType"] + ", " +
                     note + ", " +
                     row["GoodID"] + ", " +
@@ -377,7 +377,7 @@ namespace WarehouseDataExchange
                     "'" + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "')";
 
  
-                whpro.dbApp.ExecuteNonQuery(Columns + QVS);
+                whpro.dbApp.ExecuteNonQuery(Columns + valuesClause);
             }
         }
                         
@@ -2640,10 +2640,10 @@ namespace WarehouseDataExchange
                     return;
                 }
 
-                using (CsvReader cvs = new CsvReader(sourcePath))
+                using (CsvReader reader = new CsvReader(sourcePath))
                 {
-                    cvs.HasHeaderRow = true;
-                    DataTableLoad = cvs.ReadIntoDataTable();
+                    reader.HasHeaderRow = true;
+                    DataTableLoad = reader.ReadIntoDataTable();
                 }
             }
 
