@@ -43,12 +43,12 @@ namespace JalreTia
                 // a type registered in GlobalData.ServerDictionary.
                 if (cSection.ElementInformation.Properties["serverName"] != null &&
                     cSection.ElementInformation.Properties["serverType"].Value.ToString() != "" &&
-                    GlobalData.ServerDictionary.TryGetValue(cSection.ElementInformation.Properties["serverType"].Value.ToString(), out Type ttc))
+                    GlobalData.ServerDictionary.TryGetValue(cSection.ElementInformation.Properties["serverType"].Value.ToString(), out Type serverType))
                 {
 
                     // The registered type needs a public parameterless constructor. Otherwise
                     // GetConstructor returns null and the Invoke below throws.
-                    ConstructorInfo con = ttc.GetConstructor(Type.EmptyTypes);
+                    ConstructorInfo con = serverType.GetConstructor(Type.EmptyTypes);
 
                     DeviceServer server = (DeviceServer)con.Invoke(null);
 
@@ -138,10 +138,10 @@ namespace JalreTia
 
             // An unknown or empty serverType returns null, and nothing is added.
             if (ssc.ElementInformation.Properties["serverType"].Value.ToString() != "" &&
-                GlobalData.ServerDictionary.TryGetValue(ssc.ElementInformation.Properties["serverType"].Value.ToString(), out Type ttc))
+                GlobalData.ServerDictionary.TryGetValue(ssc.ElementInformation.Properties["serverType"].Value.ToString(), out Type serverType))
             {
 
-                ConstructorInfo con = ttc.GetConstructor(Type.EmptyTypes);
+                ConstructorInfo con = serverType.GetConstructor(Type.EmptyTypes);
 
                 DeviceServer server = (DeviceServer)con.Invoke(null);
 
@@ -616,15 +616,15 @@ namespace JalreTia
         // функция за достъп до текущото устройство
         public DeviceServer GetCurrentServer()
         {
-            DeviceServer dsb = GetServer(GlobalData.CurrentSection);
+            DeviceServer server = GetServer(GlobalData.CurrentSection);
 
-            if (dsb != null)
+            if (server != null)
             {
                 // Initialize is called again on every call.
-                dsb.Initialize();
+                server.Initialize();
             }
 
-            return dsb;
+            return server;
         }
 
         // функция за закачане на евент към работния процес
