@@ -168,8 +168,8 @@ Public Class WarehouseProExportToTempo
                 ' The export runs once per start: after writing, the server is disabled and
                 ' stopped, and the user is told the path.
                 Me.ServerActiveState = JalreTia.ServerActiveState.Disabled
-                Me.Started = False
                 Me.StopWorking()
+                Me.Started = False
                 MsgBox("Успешен експорт в файл: " & path, MsgBoxStyle.Information, "Информация")
             End If
         Catch ex As Exception
