@@ -267,10 +267,9 @@ Public Class WarehouseProMonthlyFees
 
                     Dim OL As New JalreTia.Operations.SaleOperation(GlobalData.WHPro)
 
-                    ' Partner is looked up by company name; on a miss Find(1) is called, and the
-                    ' sale goes to whatever that selects.
-                    If GlobalData.WHPro.partners.Find(dsPartners.Tables(0).Rows.Item(j).Item(1).ToString) <> INomenclature.SearchResultsType.Found Then
-                        GlobalData.WHPro.partners.Find(1)
+                    ' Partner is looked up by its ID; on a miss no sale is created for this row.
+                    If GlobalData.WHPro.partners.Find(CInt(dsPartners.Tables(0).Rows.Item(j).Item(0))) <> INomenclature.SearchResultsType.Found Then
+                        Continue For
                     End If
 
                     If GlobalData.WHPro.objects.Find(ServerObject) <> INomenclature.SearchResultsType.Found Then
@@ -326,7 +325,7 @@ Public Class WarehouseProMonthlyFees
                 StopWorking()
 
                 ' Row count equals the number of documents created, since the loop above saves one
-                ' sale per remaining row.
+                ' sale per remaining row; a partner no longer found by its ID is skipped but counted.
                 MsgBox("Създадохте " & dsPartners.Tables(0).Rows.Count.ToString & " документа", MsgBoxStyle.Information, "Информация")
 
             End If
@@ -460,8 +459,8 @@ Public Class WarehouseProMonthlyFees
                 End If
             Next
 
-            ' Rewrites the file through StreamWriter's default UTF-8 encoding; any error leaves
-            ' the flag as set so far.
+            ' Rewrites the file through StreamWriter's default UTF-8 encoding; any error clears
+            ' the flag.
             Using sw As New StreamWriter(DictionaryPath & "\Resources\Dictionary.bg.xml")
                 For Each line As String In oldStr
                     sw.WriteLine(line)
@@ -469,7 +468,7 @@ Public Class WarehouseProMonthlyFees
             End Using
 
         Catch ex As Exception
-
+            HaveDictionaryChanges = False
         End Try
     End Sub
 
