@@ -38,6 +38,8 @@ Public Class WarehouseProBarcodeGenerator
 
     Private GlobalGoodsGroupsIDs As String = String.Empty
 
+    Private LastTickTime As Date = Date.Now
+
     Public Sub New()
 
         _AutoStart = True
@@ -229,15 +231,19 @@ Public Class WarehouseProBarcodeGenerator
                     GenerateBarcodes()
                 Case StartTypes.EveryDay
                     Dim cTime As Date = Date.Now
-                    ' Compared to the second, which relies on the 1000 ms interval set in
-                    ' StartWorking for every start type except InterVal.
-                    If cTime.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                    ' Every whole second since the previous tick is checked, so a tick that
+                    ' arrives late does not skip the scheduled second.
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(lastTime.Date.Add(TimeToSendData.TimeOfDay), lastTime, cTime) OrElse SecondPassed(cTime.Date.Add(TimeToSendData.TimeOfDay), lastTime, cTime) Then
                         CheckForExportTypesFromList()
                         GenerateBarcodes()
                     End If
                 Case StartTypes.TimeTable
                     Dim cTime As Date = Date.Now
-                    If cTime.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(TimeToSendData, lastTime, cTime) Then
                         CheckForExportTypesFromList()
                         GenerateBarcodes()
                     End If
@@ -246,13 +252,20 @@ Public Class WarehouseProBarcodeGenerator
 
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex.Message)
-            Started = False
             Me.StopWorking()
+            Started = False
             myTimer.Stop()
             ServerMessage = Errormsg + vbCrLf + ex.Message
             ServerActiveState = ServerActiveState.IsOffline
         End Try
     End Sub
+
+    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
+        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
+        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
+        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
+        Return s > f AndAlso s <= t
+    End Function
 
     ''' <summary>
     ''' Stops the timer for the whole run so a tick cannot start a second pass over the same rows,
@@ -611,6 +624,7 @@ Looper2:
                     myTimer.Interval = 1000
                 End If
 
+                LastTickTime = Date.Now
                 myTimer.Enabled = True
                 myTimer.Start()
                 Application.DoEvents()
