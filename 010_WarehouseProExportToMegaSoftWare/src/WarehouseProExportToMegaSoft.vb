@@ -209,11 +209,11 @@ Public Class WarehouseProExportToMegaSoft
                         ' лице без фактура продажба в брой
                         dsMSReceiptsSaleNoCashProd = GlobalData.WHPro.dbApp.ExecuteDataset(" select '000100000'+cast((" & EndDate.ToString("MM") & ") as nvarchar),(case pp.Type when 1 then 'T' when 2 then 'P' else 'P' end)," & _
                                                                           "'" & EndDate.ToString("dd.MM.yyyy") & "',0,Round(Sum(case o.opertype when 27 then " & _
-                                                                          "-O.qtty*(o.PriceIn + (ABS(1 - " & vatPriceAdd & " )) *o.VatIn) else " & _
+                                                                          "-O.qtty*(o.PriceOut + (ABS(1 - " & vatPriceAdd & " )) *o.VatOut) else " & _
                                                                           "O.qtty*(o.PriceOut + (ABS(1 - " & vatPriceAdd & " )) *o.VatOut) end)," & db & ") as [Сума с ДДС],Round(Sum(case o.opertype when 27 then " & _
-                                                                          "-O.qtty*(o.PriceIn - (ABS(1 - " & vatPriceSub & " )) *o.VatIn) else " & _
+                                                                          "-O.qtty*(o.PriceOut - (ABS(1 - " & vatPriceSub & " )) *o.VatOut) else " & _
                                                                           "O.qtty*(o.PriceOut - (ABS(1 - " & vatPriceSub & " )) *o.VatOut) end)," & db & ") as [Сума без ДДС],Round(Sum(case o.opertype when 27 then " & _
-                                                                          "-o.VatIn*o.Qtty else o.VatOut*o.Qtty end)," & db & ") as [ДДС],Round(Sum(case o.opertype when 27 then " & _
+                                                                          "-o.VatOut*o.Qtty else o.VatOut*o.Qtty end)," & db & ") as [ДДС],Round(Sum(case o.opertype when 27 then " & _
                                                                           "-o.qtty else o.qtty end)," & db & ") as qtty,0,g.name,g.code,'Клиент в брой', " & _
                                                                           "           '999999991' from Operations o " & _
                                                                           "left join payments pp on (o.acct=pp.acct and o.opertype=pp.opertype and pp.mode=-1) " & _
@@ -232,11 +232,11 @@ Public Class WarehouseProExportToMegaSoft
                         ' left out.
                         dsMSGratisProd = GlobalData.WHPro.dbApp.ExecuteDataset("select '000200000'+cast((" & EndDate.ToString("MM") & ") as nvarchar),(case pp.Type when 1 then 'T' when 2 then 'P' else 'P' end)," & _
                                                                           "'" & EndDate.ToString("dd.MM.yyyy") & "',0,Round(Sum(case o.opertype when 27 then " & _
-                                                                          "-O.qtty*(o.PriceIn + (ABS(1 - " & vatPriceAdd & " )) *o.VatIn) else " & _
+                                                                          "-O.qtty*(o.PriceOut + (ABS(1 - " & vatPriceAdd & " )) *o.VatOut) else " & _
                                                                           "O.qtty*(o.PriceOut + (ABS(1 - " & vatPriceAdd & " )) *o.VatOut) end)," & db & ") as [Сума с ДДС],Round(Sum(case o.opertype when 27 then " & _
-                                                                          "-O.qtty*(o.PriceIn - (ABS(1 - " & vatPriceSub & " )) *o.VatIn) else " & _
+                                                                          "-O.qtty*(o.PriceOut - (ABS(1 - " & vatPriceSub & " )) *o.VatOut) else " & _
                                                                           "O.qtty*(o.PriceOut - (ABS(1 - " & vatPriceSub & " )) *o.VatOut) end)," & db & ") as [Сума без ДДС],Round(Sum(case o.opertype when 27 then " & _
-                                                                          "-o.VatIn*o.Qtty else o.VatOut*o.Qtty end)," & db & ") as [ДДС],Round(Sum(case o.opertype when 27 then " & _
+                                                                          "-o.VatOut*o.Qtty else o.VatOut*o.Qtty end)," & db & ") as [ДДС],Round(Sum(case o.opertype when 27 then " & _
                                                                           "-o.qtty else o.qtty end)," & db & ") as qtty,0,g.name,g.code,'Свободни продажби с карта'," & _
                                                                           "'999999995' from Operations o " & _
                                                                           "left join payments pp on (o.acct=pp.acct and o.opertype=pp.opertype and pp.mode=-1) " & _
