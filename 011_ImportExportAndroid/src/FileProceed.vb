@@ -189,6 +189,9 @@ Public Class FileProceed
                             Operation = New JalreTia.Operations.OrderOperation(JalreTia.GlobalData.WHPro)
                         Case 34
                             Operation = New JalreTia.Operations.RefundOperation(JalreTia.GlobalData.WHPro)
+                        Case Else
+                            ServerMessage = StrError & dsOperations.Tables(i).Rows(0)("Opertype").ToString & vbCrLf & dsOperations.Tables(i).Rows(0)("SaleFile").ToString
+                            Continue For
                     End Select
                 Else
                     If DocumentTypeNew = 3 Then 'Waste 
@@ -202,6 +205,12 @@ Public Class FileProceed
                     End If
                     If DocumentTypeNew = 2 Then 'Sale 
                         Operation = New JalreTia.Operations.SaleOperation(JalreTia.GlobalData.WHPro)
+                    End If
+                    If DocumentTypeNew = 1 Then 'Delivery 
+                        Operation = New JalreTia.Operations.DeliveryOperation(JalreTia.GlobalData.WHPro)
+                    End If
+                    If DocumentTypeNew = 34 Then 'Refund 
+                        Operation = New JalreTia.Operations.RefundOperation(JalreTia.GlobalData.WHPro)
                     End If
                 End If
 
