@@ -10,6 +10,7 @@ Namespace ImportExportAndroid
 
         Private Shared defString As System.Text.Encoding
         Private WithEvents myTimer As New Timers.Timer
+        Private lastSpecificRun As String = String.Empty
         Private StrNoDocumentsForImport As String = String.Empty
         Private StrImported As String = String.Empty
         Private StrDocuments As String = String.Empty
@@ -110,13 +111,17 @@ Namespace ImportExportAndroid
                     UploadDownloadFiles()
                     ImportOperations()
                 Case StartTypes.OnSpecificTime
-                    If Date.Now.ToString("HH:mm:ss") = Me.TimeToSendData.ToString("HH:mm:ss") Then
+                    Dim tickTime As Date = Date.Now
+                    If tickTime.ToString("HH:mm:ss") = Me.TimeToSendData.ToString("HH:mm:ss") AndAlso tickTime.ToString("dd/MM/yyyy HH:mm:ss") <> lastSpecificRun Then
+                        lastSpecificRun = tickTime.ToString("dd/MM/yyyy HH:mm:ss")
                         ExportFiles()
                         UploadDownloadFiles()
                         ImportOperations()
                     End If
                 Case StartTypes.OnSpecifiedDateAndTime
-                    If Date.Now.ToString("dd/MM/yyyy HH:mm:ss") = Me.TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    Dim tickTime As Date = Date.Now
+                    If tickTime.ToString("dd/MM/yyyy HH:mm:ss") = Me.TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") AndAlso tickTime.ToString("dd/MM/yyyy HH:mm:ss") <> lastSpecificRun Then
+                        lastSpecificRun = tickTime.ToString("dd/MM/yyyy HH:mm:ss")
                         ExportFiles()
                         UploadDownloadFiles()
                         ImportOperations()
@@ -141,7 +146,7 @@ Namespace ImportExportAndroid
                 Dim dt, dt1, dt2, dt3 As New DataTable
                 dt = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT Goods.ID, Goods.Code, Goods.Name, Name2, Barcode1, Barcode2, Barcode3, PriceOut2+" & VatType1 & " *PriceOut2*(v.VatValue/100) AS PriceOut, GroupID FROM Goods Left Join VatGroups v on goods.TaxGroup=v.ID WHERE IsVeryUsed<>0 AND Deleted=0 ORDER BY Goods.Name").Tables(0)
                 For i = 0 To dt.Rows.Count - 1
-                    dt.Rows(i)("PriceOut") = Math.Round(CDbl(dt.Rows(i)("PriceOut")), 2)
+                    If Not IsDBNull(dt.Rows(i)("PriceOut")) Then dt.Rows(i)("PriceOut") = Math.Round(CDbl(dt.Rows(i)("PriceOut")), 2)
                 Next
                 WriteCsv(dt, "Items")
                 dt1 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID, Code, Name FROM GoodsGroups ORDER BY Code").Tables(0)
@@ -264,6 +269,8 @@ Namespace ImportExportAndroid
                 Dim ftpWC As FtpWebRequest = Nothing
                 Dim mStream As Stream = Nothing
                 Dim fsDownLoad As New FileStream(GlobalExchangeFolder & "\" & str, FileMode.Create)
+                mResponse = Nothing
+                Try
                 ' creating FtpWebRequest instance
                 ftpWC = CType(WebRequest.Create(New Uri("ftp://" & Me.FTPServerAddress & "/" & str)), _
                     FtpWebRequest)
@@ -292,6 +299,13 @@ Namespace ImportExportAndroid
                 mStream.Close()
                 fsDownLoad.Close()
                 mResponse.Close()
+                Catch
+                    If mStream IsNot Nothing Then mStream.Close()
+                    fsDownLoad.Close()
+                    If mResponse IsNot Nothing Then mResponse.Close()
+                    File.Delete(GlobalExchangeFolder & "\" & str)
+                    Throw
+                End Try
                 ftpWC = Nothing
                 ftpWC = CType(WebRequest.Create("ftp://" & Me.FTPServerAddress & "/" & str), _
                     FtpWebRequest)
@@ -302,7 +316,7 @@ Namespace ImportExportAndroid
                 ' setting FTP server username and password
                 ftpWC.Credentials = New NetworkCredential(Me.UserLogin, Me.UserPassword)
                 Dim mResponseDel As FtpWebResponse = CType(ftpWC.GetResponse(), FtpWebResponse)
-                mResponseDel = CType(ftpWC.GetResponse(), FtpWebResponse)
+                mResponseDel.Close()
             Next
         End Sub
 
@@ -318,7 +332,7 @@ Namespace ImportExportAndroid
             Dim RemovedDups As New List(Of String)
             If dsDocList.Length > 0 Then
                 For Each fileName As String In dsDocList
-                    SplittedStr = fileName.Split("_"c)
+                    SplittedStr = Path.GetFileName(fileName).Split("_"c)
                     RemovedDups.Add(Replace(Replace(SplittedStr(0), GlobalExchangeFolder, ""), "\", ""))
                 Next
             End If
