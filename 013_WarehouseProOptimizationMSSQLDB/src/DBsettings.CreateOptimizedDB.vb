@@ -24,19 +24,22 @@ Partial Public Class DBsettings
             ' directly. The login must be allowed to run that procedure in master.
             PathCommand.CommandText = "DECLARE @retvalue int, @data_dir varchar(500) EXECUTE @retvalue = master.dbo.xp_instance_regread 'HKEY_LOCAL_MACHINE', 'SOFTWARE\Microsoft\MSSQLServer\Setup','SQLDataRoot', @param = @data_dir OUTPUT Select @data_dir+'\Data\'"
             SrvConnectionMaster.Open()
-            Dim PathReader As SqlClient.SqlDataReader = PathCommand.ExecuteReader
-            ' The query yields at most one row. If none comes back, Path stays empty and the file
-            ' names in CreateDB carry no directory.
-            Do While PathReader.Read
-                ' If the registry value is absent, @data_dir+'\Data\' is NULL under the
-                ' CONCAT_NULL_YIELDS_NULL ON that SqlClient sessions use, and GetString throws on
-                ' a NULL column.
-                Path = PathReader.GetString(0)
-            Loop
-            ' The reader is closed before the connection so SrvConnectionMaster can be reopened
-            ' for CreateDB.
-            PathReader.Close()
-            SrvConnectionMaster.Close()
+            Try
+                Dim PathReader As SqlClient.SqlDataReader = PathCommand.ExecuteReader
+                ' The query yields at most one row. If none comes back, Path stays empty and the file
+                ' names in CreateDB carry no directory.
+                Do While PathReader.Read
+                    ' If the registry value is absent, @data_dir+'\Data\' is NULL under the
+                    ' CONCAT_NULL_YIELDS_NULL ON that SqlClient sessions use, and GetString throws on
+                    ' a NULL column.
+                    Path = PathReader.GetString(0)
+                Loop
+                ' The reader is closed before the connection so SrvConnectionMaster can be reopened
+                ' for CreateDB.
+                PathReader.Close()
+            Finally
+                SrvConnectionMaster.Close()
+            End Try
 
             ' The name is used exactly as typed; no trimming is done.
             Dim dbName As String = TextBox1.Text.ToString
@@ -80,7 +83,7 @@ Partial Public Class DBsettings
             ' The ANSI_NULLS, ANSI_PADDING, ANSI_WARNINGS, CONCAT_NULL_YIELDS_NULL and
             ' QUOTED_IDENTIFIER OFF values are only database defaults. SqlClient connections turn
             ' these on for each session, which overrides them.
-            Dim CreateDB_Options As String = "ALTER DATABASE [" & dbName & "] SET COMPATIBILITY_LEVEL = 90" & vbCrLf &
+            Dim CreateDB_Options As String = "ALTER DATABASE [" & dbName & "] SET COMPATIBILITY_LEVEL = 100" & vbCrLf &
             "IF (1 = FULLTEXTSERVICEPROPERTY('IsFullTextInstalled'))" & vbCrLf &
             "begin" & vbCrLf &
             "EXEC [" & dbName & "].[dbo].[sp_fulltext_database] @action = 'enable'" & vbCrLf &
@@ -251,7 +254,7 @@ Partial Public Class DBsettings
             ") ON [Store]" & vbCrLf &
             "CREATE NONCLUSTERED INDEX [IX_Store_Goodid] ON [dbo].[Store]  " & vbCrLf &
             "( " & vbCrLf &
-            "	[ObjectID] ASC " & vbCrLf &
+            "	[GoodID] ASC " & vbCrLf &
             ")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, SORT_IN_TEMPDB = OFF, IGNORE_DUP_KEY = OFF, DROP_EXISTING = OFF, ONLINE = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [Indexes] " & vbCrLf &
             "CREATE NONCLUSTERED INDEX [IX_Store_Lot] ON [dbo].[Store]  " & vbCrLf &
             "( " & vbCrLf &
@@ -1009,8 +1012,11 @@ Partial Public Class DBsettings
 
             ' The same master connection object is reopened for each step and closed after it.
             SrvConnectionMaster.Open()
-            commandcreate.ExecuteNonQuery()
-            SrvConnectionMaster.Close()
+            Try
+                commandcreate.ExecuteNonQuery()
+            Finally
+                SrvConnectionMaster.Close()
+            End Try
             ' Progress 20 is reported only after the database and its files exist.
             OptimizeAll.ReportProgress(20)
 
@@ -1026,8 +1032,11 @@ Partial Public Class DBsettings
             SrvCommandSettings.CommandText = CreateDB_Options + newDB2 + newDB3 + newDB4
             SrvCommandSettings.CommandTimeout = 10000000
             SrvConnectionMaster.Open()
-            SrvCommandSettings.ExecuteNonQuery()
-            SrvConnectionMaster.Close()
+            Try
+                SrvCommandSettings.ExecuteNonQuery()
+            Finally
+                SrvConnectionMaster.Close()
+            End Try
             ' Progress 25 is reported after the options and all tables and indexes exist.
             OptimizeAll.ReportProgress(25)
 
@@ -1038,8 +1047,11 @@ Partial Public Class DBsettings
             SrvCommandcreateReindex1.CommandText = ReindexProcedure
             SrvCommandcreateReindex1.CommandTimeout = 10000000
             SrvConnectionNEWDB.Open()
-            SrvCommandcreateReindex1.ExecuteNonQuery()
-            SrvConnectionNEWDB.Close()
+            Try
+                SrvCommandcreateReindex1.ExecuteNonQuery()
+            Finally
+                SrvConnectionNEWDB.Close()
+            End Try
             ' Progress 30 is reported after asp_reindex exists in the new database.
             OptimizeAll.ReportProgress(30)
 
@@ -1062,14 +1074,17 @@ Partial Public Class DBsettings
             ' be appended directly.
             PathCommand.CommandText = "DECLARE @retvalue int, @data_dir varchar(500) EXECUTE @retvalue = master.dbo.xp_instance_regread 'HKEY_LOCAL_MACHINE', 'SOFTWARE\Microsoft\MSSQLServer\Setup','SQLDataRoot', @param = @data_dir OUTPUT Select @data_dir+'\Data\'"
             SrvConnectionMaster.Open()
-            Dim PathReader As SqlClient.SqlDataReader = PathCommand.ExecuteReader
-            ' At most one row comes back. Without a row, Path stays empty.
-            Do While PathReader.Read
-                Path = PathReader.GetString(0)
-            Loop
-            ' The reader is closed before the connection so it can be reopened for CreateDB.
-            PathReader.Close()
-            SrvConnectionMaster.Close()
+            Try
+                Dim PathReader As SqlClient.SqlDataReader = PathCommand.ExecuteReader
+                ' At most one row comes back. Without a row, Path stays empty.
+                Do While PathReader.Read
+                    Path = PathReader.GetString(0)
+                Loop
+                ' The reader is closed before the connection so it can be reopened for CreateDB.
+                PathReader.Close()
+            Finally
+                SrvConnectionMaster.Close()
+            End Try
 
             Dim dbName As String = TextBox1.Text.ToString
             ' Same character check as the other branch, since the name reaches the same bracketed
@@ -1269,7 +1284,7 @@ Partial Public Class DBsettings
             ") ON [Store]" & vbCrLf &
             "CREATE NONCLUSTERED INDEX [IX_Store_Goodid] ON [dbo].[Store]  " & vbCrLf &
             "( " & vbCrLf &
-            "	[ObjectID] ASC " & vbCrLf &
+            "	[GoodID] ASC " & vbCrLf &
             ")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, SORT_IN_TEMPDB = OFF, IGNORE_DUP_KEY = OFF, DROP_EXISTING = OFF, ONLINE = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [Indexes] " & vbCrLf &
             "CREATE NONCLUSTERED INDEX [IX_Store_Lot] ON [dbo].[Store]  " & vbCrLf &
             "( " & vbCrLf &
@@ -1621,7 +1636,7 @@ Partial Public Class DBsettings
             " CONSTRAINT [PK_Objects] PRIMARY KEY CLUSTERED " & vbCrLf &
             "(" & vbCrLf &
             "	[ID] ASC" & vbCrLf &
-            ")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [Indexes]" & vbCrLf &
+            ")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]" & vbCrLf &
             ") ON [PRIMARY]" & vbCrLf &
             "CREATE NONCLUSTERED INDEX [IX_Objects] ON [dbo].[Objects] " & vbCrLf &
             "(" & vbCrLf &
@@ -1962,7 +1977,7 @@ Partial Public Class DBsettings
                 " CONSTRAINT [PK_ApplicationLog] PRIMARY KEY CLUSTERED " & vbCrLf &
                 "(" & vbCrLf &
                 "	[ID] ASC" & vbCrLf &
-                ")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [Indexes]" & vbCrLf &
+                ")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]" & vbCrLf &
                 ") ON [PRIMARY]" & vbCrLf &
                 "CREATE NONCLUSTERED INDEX [IX_ApplicationLog] ON [dbo].[ApplicationLog] " & vbCrLf &
                 "(" & vbCrLf &
@@ -2021,8 +2036,11 @@ Partial Public Class DBsettings
             ' Timeout is in seconds: 10,000,000 s is about 115.7 days.
             commandcreate.CommandTimeout = 10000000
             SrvConnectionMaster.Open()
-            commandcreate.ExecuteNonQuery()
-            SrvConnectionMaster.Close()
+            Try
+                commandcreate.ExecuteNonQuery()
+            Finally
+                SrvConnectionMaster.Close()
+            End Try
             OptimizeAll.ReportProgress(20)
 
             ' Runs after CreateDB because USE of the new database cannot compile until the
@@ -2033,8 +2051,11 @@ Partial Public Class DBsettings
             SrvCommandSettings.CommandText = CreateDB_Options + newDB2 + newDB3 + newDB4
             SrvCommandSettings.CommandTimeout = 10000000
             SrvConnectionMaster.Open()
-            SrvCommandSettings.ExecuteNonQuery()
-            SrvConnectionMaster.Close()
+            Try
+                SrvCommandSettings.ExecuteNonQuery()
+            Finally
+                SrvConnectionMaster.Close()
+            End Try
             OptimizeAll.ReportProgress(25)
 
             ' Initial Catalog is the new database so asp_reindex is created there rather than in
@@ -2044,8 +2065,11 @@ Partial Public Class DBsettings
             SrvCommandcreateReindex1.CommandText = ReindexProcedure
             SrvCommandcreateReindex1.CommandTimeout = 10000000
             SrvConnectionNEWDB.Open()
-            SrvCommandcreateReindex1.ExecuteNonQuery()
-            SrvConnectionNEWDB.Close()
+            Try
+                SrvCommandcreateReindex1.ExecuteNonQuery()
+            Finally
+                SrvConnectionNEWDB.Close()
+            End Try
             OptimizeAll.ReportProgress(30)
 
             ' Set only after all three commands succeed. An exception leaves DBcreated unchanged.
