@@ -69,9 +69,12 @@ Partial Public Class DBsettings
             ' CommandTimeout is in seconds. 10000000 s is about 116 days, so a large copy is not
             ' cut off.
             datacmd.CommandTimeout = 10000000
-            dataconnect.Open()
-            datacmd.ExecuteNonQuery()
-            dataconnect.Close()
+            Try
+                dataconnect.Open()
+                datacmd.ExecuteNonQuery()
+            Finally
+                dataconnect.Close()
+            End Try
             OptimizeAll.ReportProgress(80)
             Return DBImport
         Else
@@ -97,9 +100,12 @@ Partial Public Class DBsettings
             OptimizeAll.ReportProgress(90)
             datacmd.CommandText = sqlquery
             datacmd.CommandTimeout = 10000000
-            dataconnect.Open()
-            datacmd.ExecuteNonQuery()
-            dataconnect.Close()
+            Try
+                dataconnect.Open()
+                datacmd.ExecuteNonQuery()
+            Finally
+                dataconnect.Close()
+            End Try
             OptimizeAll.ReportProgress(100)
         Else
             Return False
@@ -182,14 +188,20 @@ Partial Public Class DBsettings
                     Dim oldconnect As New SqlConnection(oldconnectdata)
                     Dim oldcmd As SqlCommand = oldconnect.CreateCommand
                     oldcmd.CommandText = oldquery
-                    oldconnect.Open()
-                    Dim oldreader As SqlDataReader
-                    oldreader = oldcmd.ExecuteReader()
-                    While oldreader.Read()
-                        DatabaseVer = oldreader.GetString(0)
-                    End While
-                    oldreader.Close()
-                    oldconnect.Close()
+                    Dim oldreader As SqlDataReader = Nothing
+                    Try
+                        oldconnect.Open()
+                        oldreader = oldcmd.ExecuteReader()
+                        While oldreader.Read()
+                            DatabaseVer = oldreader.GetString(0)
+                        End While
+                    Catch ex As Exception
+                        MsgBox(ex.Message, MsgBoxStyle.Critical, errortitle)
+                        Exit Sub
+                    Finally
+                        If oldreader IsNot Nothing Then oldreader.Close()
+                        oldconnect.Close()
+                    End Try
 
                     ' The version must equal "3.07" exactly. The controls are disabled before
                     ' starting because calling RunWorkerAsync while the worker is busy throws.
@@ -255,9 +267,16 @@ Partial Public Class DBsettings
     End Sub
 
     ''' <summary>
-    ''' This runs on the UI thread after DoWork ends, then closes the form.
+    ''' This runs on the UI thread after DoWork ends, then closes the form unless DoWork failed.
     ''' </summary>
     Private Sub OptimizeAll_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles OptimizeAll.RunWorkerCompleted
+        If e.Error IsNot Nothing Then
+            MsgBox(e.Error.Message, MsgBoxStyle.Critical)
+            OptimizeButton.Enabled = True
+            ComboBox1.Enabled = True
+            TextBox1.Enabled = True
+            Exit Sub
+        End If
         Dim resultmsg As String = ""
         Dim resulttitle As String = ""
         If Language = "bg" Then
