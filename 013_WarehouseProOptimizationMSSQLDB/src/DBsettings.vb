@@ -211,7 +211,7 @@ Partial Public Class DBsettings
         End If
 
         ' This connects to master because sp_configure changes settings for the whole server.
-        Dim myConn3 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;User ID=" & login & ";Password=" & password)
+        Using myConn3 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;User ID=" & login & ";Password=" & password)
         Dim myCmd3 As SqlCommand = myConn3.CreateCommand
         myConn3.Open()
         ' 'show advanced options' must be on and applied by RECONFIGURE first, because
@@ -226,18 +226,19 @@ Partial Public Class DBsettings
 
 
         myConn3.Close()
+        End Using
 
 
         ' Create connection, command, and reader objects.
-        Dim myConn2 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & login & ";Password=" & password)
+        Using myConn2 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & login & ";Password=" & password)
         Dim myCmd2 As SqlCommand = myConn2.CreateCommand
         ' xp_fixeddrives returns free space per drive in MB; only the row for drive C is kept, and
-        ' the batch drops ##in before it returns.
-        myCmd2.CommandText = "create table ##in (drv varchar(1),freespace int)" & _
-                             vbCrLf & "insert into ##in" & _
+        ' the batch drops #in before it returns.
+        myCmd2.CommandText = "create table #in (drv varchar(1),freespace int)" & _
+                             vbCrLf & "insert into #in" & _
                              vbCrLf & "exec master..xp_fixeddrives" & _
-                             vbCrLf & "select freespace from ##in where drv='C'" & _
-                             vbCrLf & "drop table ##in"
+                             vbCrLf & "select freespace from #in where drv='C'" & _
+                             vbCrLf & "drop table #in"
 
         Dim myReader2 As SqlDataReader
 
@@ -254,6 +255,7 @@ Partial Public Class DBsettings
         ' Close connections.
         myReader2.Close()
         myConn2.Close()
+        End Using
 
         ' The unit is MB, so 10000 is roughly the 10 GB in the message; for example, 9500 MB free
         ' closes the form.
@@ -274,7 +276,7 @@ Partial Public Class DBsettings
         ' Only DatabaseType 1 is checked against the server; every other value gets the version
         ' message.
         If DatabaseType = 1 Then
-            Dim myConn4 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & login & ";Password=" & password)
+            Using myConn4 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & login & ";Password=" & password)
             Dim myCmd4 As SqlCommand = myConn4.CreateCommand
             ' PARSENAME(...,4) takes the first dotted part of productversion, so '11.0.2100.60'
             ' gives 11; only majors 9 through 12 set @version.
@@ -303,11 +305,12 @@ Partial Public Class DBsettings
             myReader4 = myCmd4.ExecuteReader()
 
             While myReader4.Read()
-                SrvVer = myReader4.GetInt32(0)
+                If Not myReader4.IsDBNull(0) Then SrvVer = myReader4.GetInt32(0)
             End While
 
             myReader4.Close()
             myConn4.Close()
+            End Using
 
             ' Major version 9 is SQL Server 2005, which matches the message text.
             If SrvVer < 9 Then
@@ -323,7 +326,7 @@ Partial Public Class DBsettings
                 Dim lnStr As String
                 lnStr = ""
 
-                Dim myConn1 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & login & ";Password=" & password & ";Packet Size=4096;")
+                Using myConn1 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & login & ";Password=" & password & ";Packet Size=4096;")
                 Dim myCmd1 As SqlCommand = myConn1.CreateCommand
                 ' System, distribution and Reporting Services databases are left out, so the list
                 ' holds only user databases.
@@ -347,6 +350,7 @@ Partial Public Class DBsettings
                 ' Close connections.
                 myReader1.Close()
                 myConn1.Close()
+                End Using
             End If
         Else
             If Language = "bg" Then message10 = "Оптимизацията работи само със сървъри от версия Microsoft SQL Server 2005 нагоре!!!"
