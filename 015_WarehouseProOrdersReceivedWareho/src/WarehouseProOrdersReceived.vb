@@ -31,6 +31,7 @@ Public Class WarehouseProOrdersReceived
    Dim Errormsg As String = ""
    Dim ErrorCopyFile As String = ""
    Dim AutoMode As Boolean = True
+   Dim ReportFolder As String = ""
 
    Sub New()
       _FileType = False
@@ -222,6 +223,7 @@ Public Class WarehouseProOrdersReceived
                IO.Directory.CreateDirectory(DocsFolder)
             End If
          End If
+         ReportFolder = DocsFolder
          If Not IO.File.Exists(DocsFolder & "\PrintDoc.rpt") Then
             Dim data As Byte() = Nothing
             If Culture = "bg" Then
@@ -589,12 +591,12 @@ Public Class WarehouseProOrdersReceived
                         "ORDER BY operations.ID")
                   End If
                   ' The message box and the tray text use the same string. For transfers, the part
-                  ' after FromString comes from the first column of the first OperType 8 line.
+                  ' after FromString comes from the Object column of the first OperType 8 line.
                   If BoolOption0 Then
-                     MsgBox(OrderNumString & objRow.Item(0).ToString & FromString & ds1.Tables(0).Rows(0).Item(0).ToString, MsgBoxStyle.Information, "Telbebex Warehouse Pro Received orders")
+                     MsgBox(OrderNumString & objRow.Item(0).ToString & FromString & ds1.Tables(0).Rows(0).Item("Object").ToString, MsgBoxStyle.Information, "Telbebex Warehouse Pro Received orders")
                   End If
                   If BoolOption1 Then
-                     ServerMessage = OrderNumString & objRow.Item(0).ToString & FromString & ds1.Tables(0).Rows(0).Item(0).ToString
+                     ServerMessage = OrderNumString & objRow.Item(0).ToString & FromString & ds1.Tables(0).Rows(0).Item("Object").ToString
                   End If
                Else
                   If BoolOption0 Then
@@ -709,15 +711,21 @@ Public Class WarehouseProOrdersReceived
                             "ORDER BY operations.id")
                      End If
                   End If
-                  ' The template is loaded from the Documents folder under the current directory
-                  ' at print time.
-                  Dim ReportPath As String = System.Environment.CurrentDirectory & DocSubPath
+                  ' The template is loaded at print time from the Documents folder of the install
+                  ' folder, or under the current directory when no install folder was found.
+                  Dim ReportPath As String = If(ReportFolder = "", System.Environment.CurrentDirectory & DocSubPath, ReportFolder & "\PrintDoc.rpt")
                   Dim objRpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument
                   Dim CCrystalReportViewer As New CrystalDecisions.Windows.Forms.CrystalReportViewer
-                  objRpt.Load(ReportPath)
-                  objRpt.SetDataSource(ds1.Tables(0))
-                  ' Prints one collated copy; start and end page 0 print every page.
-                  objRpt.PrintToPrinter(1, True, 0, 0)
+                  Try
+                     objRpt.Load(ReportPath)
+                     objRpt.SetDataSource(ds1.Tables(0))
+                     ' Prints one collated copy; start and end page 0 print every page.
+                     objRpt.PrintToPrinter(1, True, 0, 0)
+                  Finally
+                     objRpt.Close()
+                     objRpt.Dispose()
+                     CCrystalReportViewer.Dispose()
+                  End Try
                End If
 
                ' Marking happens only in automatic mode, and only after the notice and the print.

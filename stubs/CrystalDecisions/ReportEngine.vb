@@ -16,6 +16,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
 
     ''' <summary>A report layout loaded from an .rpt file and filled from a table.</summary>
     Public Class ReportDocument
+        Inherits System.ComponentModel.Component
         Private _path As String = ""
         Private _data As DataTable
         Public ReadOnly Property PrintOptions As New CrystalDecisions.Shared.PrintOptions
@@ -63,6 +64,12 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Dim name As String = IO.Path.GetFileNameWithoutExtension(LocalPath) & "_" & DateTime.Now.ToString("yyyyMMddHHmmssfff") & "_" & Guid.NewGuid().ToString("N").Substring(0, 6) & ".txt"
             IO.File.WriteAllText(IO.Path.Combine(folder, name), page.ToString())
         End Sub
+
+        ' Ends the print job: the real engine frees the job it holds for a loaded report.
+        Public Sub Close()
+            _path = ""
+            _data = Nothing
+        End Sub
     End Class
 
 End Namespace
@@ -71,6 +78,7 @@ Namespace CrystalDecisions.Windows.Forms
 
     ''' <summary>The viewer control; the parts only hand it the report.</summary>
     Public Class CrystalReportViewer
+        Inherits System.ComponentModel.Component
         Public Property ReportSource As Object
     End Class
 
