@@ -110,6 +110,7 @@ Namespace ImportExportTelbebexClub
         End Sub
 
         Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles myTimer.Elapsed
+            Try
             Select Case StartTypeSendData
                 Case StartTypes.OnlyManually
                     ImportExportData()
@@ -127,6 +128,11 @@ Namespace ImportExportTelbebexClub
                         ImportExportData()
                     End If
             End Select
+            Catch ex As Exception
+                Managers.Logger.RegisterMessage(Me, ex)
+                ServerMessage = strErrorOccuredWhileSendOperations & vbNewLine & ex.Message
+                StopWorking()
+            End Try
         End Sub
 
         Private Sub ImportExportData()
