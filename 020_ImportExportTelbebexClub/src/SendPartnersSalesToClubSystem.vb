@@ -119,7 +119,7 @@ Public Class SendPartnersSalesToClubSystem
                     For i As Integer = 0 To dtOperations.Rows.Count - 1
                         ' Rebuilds the discounted amount from the already discounted price.
                         ' Example: price 90, discount 10, quantity 2 gives (90/0.9 - 90)*2 = 20.
-                        If dtOperations.Rows(i)("discount") > 0 Then
+                        If dtOperations.Rows(i)("discount") > 0 AndAlso dtOperations.Rows(i)("discount") < 100 Then
                             dtOperations.Rows(i)("sumdiscount") = ((dtOperations.Rows(i)("price") / (1 - (dtOperations.Rows(i)("discount") / 100))) - dtOperations.Rows(i)("price")) * dtOperations.Rows(i)("quantity")
                         End If
                     Next
@@ -159,7 +159,7 @@ Public Class SendPartnersSalesToClubSystem
     End Function
     Private Function MarkOperationInSystem(ByVal Acct As Integer, ByVal Opertype As Integer) As Boolean
         Try
-            WHPRO.dbApp.ExecuteNonQuery("INSERT INTO TelbebexClub ([OperType],[Acct],[UserRealTime]) VALUES (?,?,?)", CStr(Opertype), Acct, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            WHPRO.dbApp.ExecuteNonQuery("INSERT INTO TelbebexClub (OperType,Acct,UserRealTime) VALUES (?,?,?)", CStr(Opertype), Acct, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
             Return True
         Catch ex As Exception
             strErrorMessage = ex.Message
@@ -179,6 +179,7 @@ vbTab & "[ID] [int] IDENTITY(1,1) NOT NULL, " &
 "  WITH (PAD_INDEX = OFF, STATISTICS_NORECOMPUTE = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS = ON, ALLOW_PAGE_LOCKS = ON) ON [PRIMARY]) ON [PRIMARY] ")
             Return True
         Catch ex As Exception
+            strErrorMessage = ex.Message
             Return False
         End Try
     End Function
@@ -208,13 +209,14 @@ vbTab & "[ID] [int] IDENTITY(1,1) NOT NULL, " &
                 Return False
             End If
         Catch ex As Exception
+            strErrorMessage = ex.Message
             Return False
         End Try
     End Function
     Private Function CheckForMySQLTable() As Boolean
         Dim Exist As Boolean = False
         Try
-            WHPRO.dbApp.ExecuteDataset("Select top 1 ID from TelbebexClub")
+            WHPRO.dbApp.ExecuteDataset("Select ID from TelbebexClub limit 1")
             Exist = True
             Return True
         Catch ex As Exception
@@ -223,15 +225,16 @@ vbTab & "[ID] [int] IDENTITY(1,1) NOT NULL, " &
         Try
             If Exist = False Then
                 WHPRO.dbApp.ExecuteNonQuery("CREATE TABLE TelbebexClub(" &
-                            vbTab & vbTab & vbTab & "[ID] INT AUTO_INCREMENT PRIMARY KEY, " &
-                            vbTab & "[OperType] INT," & vbTab & vbTab & vbTab & vbTab & vbTab &
-                            "[Acct] INT," & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab &
-                            "[UserRealTime] DATETIME )")
+                            vbTab & vbTab & vbTab & "`ID` INT AUTO_INCREMENT PRIMARY KEY, " &
+                            vbTab & "`OperType` INT," & vbTab & vbTab & vbTab & vbTab & vbTab &
+                            "`Acct` INT," & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab &
+                            "`UserRealTime` DATETIME )")
                 Return True
             Else
                 Return False
             End If
         Catch ex As Exception
+            strErrorMessage = ex.Message
             Return False
         End Try
     End Function
