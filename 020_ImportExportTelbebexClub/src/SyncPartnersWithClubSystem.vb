@@ -55,7 +55,7 @@ Public Class SyncPartnersWithClubSystem
                         d = JSON.JsonConvert.DeserializeObject(Of data)(resp.data.ToString)
                         ' Any differing field rewrites all four. country is neither compared nor
                         ' stored.
-                        If (dtPartners.Rows(i)("NameFamily") <> d.NameFamily Or dtPartners.Rows(i)("city") <> d.city Or dtPartners.Rows(i)("address") <> d.address Or dtPartners.Rows(i)("email") <> d.email) Then
+                        If (Convert.ToString(dtPartners.Rows(i)("NameFamily")) <> d.NameFamily Or Convert.ToString(dtPartners.Rows(i)("city")) <> d.city Or Convert.ToString(dtPartners.Rows(i)("address")) <> d.address Or Convert.ToString(dtPartners.Rows(i)("email")) <> d.email) Then
                             If ChangePartnerData(dtPartners.Rows(i)("ID"), d.NameFamily, d.city, d.address, d.email) = False Then
 
                             Else
