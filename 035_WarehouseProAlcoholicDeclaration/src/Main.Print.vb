@@ -170,6 +170,8 @@ Partial Public Class Main
                 ' ReportDocument is loaded for each page, because each page has its own .rpt file
                 ' and data table.
                 crpt.PrintToPrinter(1, True, 0, 0)
+                crpt.Close()
+                crpt.Dispose()
 
                 ds1 = Nothing
 
@@ -187,6 +189,8 @@ Partial Public Class Main
 
                 crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                 crpt.PrintToPrinter(1, True, 0, 0)
+                crpt.Close()
+                crpt.Dispose()
 
                 ds1 = Nothing
 
@@ -240,6 +244,8 @@ Partial Public Class Main
 
                     crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                     crpt.PrintToPrinter(1, True, 0, 0)
+                    crpt.Close()
+                    crpt.Dispose()
 
                     ds1 = Nothing
 
@@ -279,6 +285,8 @@ Partial Public Class Main
 
                     crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                     crpt.PrintToPrinter(1, True, 0, 0)
+                    crpt.Close()
+                    crpt.Dispose()
                     ds1 = Nothing
                 End If
 
@@ -332,6 +340,8 @@ Partial Public Class Main
 
                     crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                     crpt.PrintToPrinter(1, True, 0, 0)
+                    crpt.Close()
+                    crpt.Dispose()
 
                     ds1 = Nothing
 
@@ -370,6 +380,8 @@ Partial Public Class Main
 
                     crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                     crpt.PrintToPrinter(1, True, 0, 0)
+                    crpt.Close()
+                    crpt.Dispose()
                     ds1 = Nothing
                 End If
 
@@ -406,6 +418,8 @@ Partial Public Class Main
 
                 crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                 crpt.PrintToPrinter(1, True, 0, 0)
+                crpt.Close()
+                crpt.Dispose()
 
 
                 ds1 = Nothing
@@ -422,6 +436,8 @@ Partial Public Class Main
 
                 crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                 crpt.PrintToPrinter(1, True, 0, 0)
+                crpt.Close()
+                crpt.Dispose()
 
                 ds1 = Nothing
 
@@ -464,8 +480,8 @@ Partial Public Class Main
 
 
                 ' This one Try covers both beer queries. When DatabaseType is not 1, ds1 is still
-                ' Nothing here, and the resulting error is reported with the same message as a
-                ' badly filled good.
+                ' Nothing here, and pages 2 and 3 are not printed.
+                If ds1 Is Nothing Then Exit Sub
                 Try
                     For n = 0 To ds1.Tables(0).Rows.Count - 1
                         j = Trim(CStr(ds1.Tables(0).Rows(n).Item(6)))
@@ -481,6 +497,8 @@ Partial Public Class Main
 
                 crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                 crpt.PrintToPrinter(1, True, 0, 0)
+                crpt.Close()
+                crpt.Dispose()
 
                 ds1 = Nothing
 
@@ -529,6 +547,8 @@ Partial Public Class Main
 
                 crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                 crpt.PrintToPrinter(1, True, 0, 0)
+                crpt.Close()
+                crpt.Dispose()
 
                 ds1 = Nothing
 
@@ -562,6 +582,8 @@ Partial Public Class Main
 
                     crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                     crpt.PrintToPrinter(1, True, 0, 0)
+                    crpt.Close()
+                    crpt.Dispose()
                     ds1 = Nothing
                 Else
                     ' Deliveries (type 1) stay one row each. Other types are summed per good and
@@ -584,6 +606,8 @@ Partial Public Class Main
 
                     crpt.PrintOptions.PrinterName = CStr(ComboPrinters.SelectedItem)
                     crpt.PrintToPrinter(1, True, 0, 0)
+                    crpt.Close()
+                    crpt.Dispose()
                     ds1 = Nothing
                 End If
             End If
