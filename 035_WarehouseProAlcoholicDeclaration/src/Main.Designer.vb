@@ -302,7 +302,7 @@ Partial Class Main
         Me.Type.DropDownWidth = 25
         Me.Type.FillWeight = 30.0!
         Me.Type.HeaderText = "Тип"
-        Me.Type.Items.AddRange(New Object() {"01", "02", "03", "04", "05", "06", "07", "08", "10", "11"})
+        Me.Type.Items.AddRange(New Object() {"01", "02", "03", "04", "05", "06", "07", "08", "09", "10", "11"})
         Me.Type.MaxDropDownItems = 11
         Me.Type.MinimumWidth = 30
         Me.Type.Name = "Type"
