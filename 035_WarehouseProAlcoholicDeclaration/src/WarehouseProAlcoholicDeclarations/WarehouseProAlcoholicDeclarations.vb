@@ -239,8 +239,8 @@ Namespace WarehouseProAlcoholicDeclarations
                 End If
             Catch ex As Exception
                 Logger.RegisterMessage(Me, ex)
-                Started = False
                 StopWorking()
+                Started = False
             End Try
             GC.Collect()
         End Sub
@@ -254,12 +254,12 @@ Namespace WarehouseProAlcoholicDeclarations
         Public Overrides Sub StopWorking()
 
             Try
-                ' Runs only after a successful start; a repeated call, such as the one from
-                ' FormClosed after an explicit stop, does nothing.
+                ' Runs only while Started is set, also after a start that failed part-way; a repeated
+                ' call, such as the one from FormClosed after an explicit stop, does nothing.
                 If Started Then
                     ' Disposing the window also ends the user's session in it; Main is cleared so
                     ' the next start builds a fresh one.
-                    Main.Dispose()
+                    If Main IsNot Nothing Then Main.Dispose()
                     Main = Nothing
                     Started = False
                     GC.Collect()
