@@ -245,8 +245,8 @@ Public Class WarehouseProDeletedDocumentsTrace
 		Catch ex As Exception
 			' Any failure stops the server and puts the error text in ServerMessage.
 			Managers.Logger.RegisterMessage(Me, ex.Message)
-			Started = False
 			StopWorking()
+			Started = False
 			ServerMessage = "Error: " & vbNewLine & ex.Message
 		End Try
 	End Sub
@@ -395,8 +395,8 @@ Public Class WarehouseProDeletedDocumentsTrace
        End Sub
 
 	Private Sub UpdateInstall()
-		' The timer is stopped while the install runs and restarted only at the end. The two
-		' early returns below do not restart it.
+		' The timer is stopped while the install runs and restarted at the end or when no
+		' operation is chosen. The early return for other database types does not restart it.
 		myTimer.Stop()
 		ServerActiveState = ServerActiveState.Working
 
@@ -413,6 +413,8 @@ Public Class WarehouseProDeletedDocumentsTrace
 		CheckForOpertypesFromList()
 		If String.IsNullOrEmpty(OperTypes) Or OperTypes=" " Then
 			MsgBox(MsgOperationIsNotChoose, MsgBoxStyle.Critical, MsgAttentionString)
+			ServerActiveState = ServerActiveState.Ready
+			myTimer.Start()
 			Return
 		End If
 
@@ -431,7 +433,7 @@ Public Class WarehouseProDeletedDocumentsTrace
 			If DS.Tables(0).Rows(0).Item(0).ToString = "Present" Then
 				Al = " Alter "
 			End If
-			' Each deleted row is written back to Operations with OperType+200 and Sign 0.
+			' Each deleted row of a chosen type is written back to Operations with OperType+200 and Sign 0.
 			' SrcDocID holds a version number: the highest existing SrcDocID for that +200
 			' type and Acct, plus one, or 1 if there is none. For example, copies 1 and 2 for
 			' acct 500 of a sale mean the next copy becomes type 202, SrcDocID 3, with "
@@ -447,6 +449,7 @@ Public Class WarehouseProDeletedDocumentsTrace
 				"d.Note+' Ver.'+cast(isnull((select max(o.srcdocid)+1 from operations o where o.opertype=d.opertype+200 and o.acct=d.acct),1) as nvarchar),   " & _
 				"isnull((select max(o.srcdocid)+1 from operations o where o.opertype=d.opertype+200 and o.acct=d.acct),1),d.UserID,getdate()  " & _
 				"from deleted d   " & _
+				"where d.opertype in (" & OperTypes & ")   " & _
 				"END ")
 		Catch ex As Exception
 			' A trigger failure is shown but does not stop the operation-type and report steps
@@ -499,6 +502,8 @@ Public Class WarehouseProDeletedDocumentsTrace
 				"    ,[RO] + ' - anulat'   " & _
 				"    ,[GR] + ' - ακυρώθηκε'   " & _
 				" FROM [OperationType]   " & _
+				" SET IDENTITY_INSERT OperationType OFF   " & _
+				" ALTER TABLE OperationType CHECK CONSTRAINT ALL   " & _
 				"")
 		End If
 

@@ -39,8 +39,8 @@ Namespace Telbebex.Data
         End Function
 
         Public Shared Function Translate(sql As String, ByRef paramCount As Integer) As String
-            ' SQL Server's switches before an INSERT of explicit IDs (037): MariaDB needs neither.
-            sql = Regex.Replace(sql, "\bALTER\s+TABLE\s+\S+\s+NOCHECK\s+CONSTRAINT\s+ALL\b|\bSET\s+IDENTITY_INSERT\s+\S+\s+(ON|OFF)\b", "", RegexOptions.IgnoreCase)
+            ' SQL Server's switches around an INSERT of explicit IDs (037): MariaDB needs none of them.
+            sql = Regex.Replace(sql, "\bALTER\s+TABLE\s+\S+\s+(NO)?CHECK\s+CONSTRAINT\s+ALL\b|\bSET\s+IDENTITY_INSERT\s+\S+\s+(ON|OFF)\b", "", RegexOptions.IgnoreCase)
             ' A batch that copies rows aside with SELECT * INTO (025 OpenCartImport), one statement a line:
             ' the lines become ;-separated statements and SELECT * INTO t FROM -> CREATE TABLE t SELECT * FROM.
             If Regex.IsMatch(sql, "\bSELECT\s+\*\s+INTO\s+\w+\s+FROM\b", RegexOptions.IgnoreCase) Then
