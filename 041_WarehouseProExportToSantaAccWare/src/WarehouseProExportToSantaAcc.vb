@@ -145,8 +145,8 @@ Public Class WarehouseProExportToSantaAcc
 
                 WriteCsv(dtBank, "BankPayments")
                 ServerActiveState = JalreTia.ServerActiveState.Waiting
-                Me.Started = False
                 StopWorking()
+                Me.Started = False
                 MsgBox("Успешен експорт.Местоположението на файловете в :" + GlobalExchangeFolder, MsgBoxStyle.Information, "Информация")
             End If
 
@@ -182,6 +182,7 @@ Public Class WarehouseProExportToSantaAcc
         Dim path = GlobalExchangeFolder.ToString() & "\Export_SantaAccount_" & PaymentType & "_" & StartDate.ToString("dd_MM_yyyy") & " - " & EndDate.ToString("dd_MM_yyyy") & ".TXT"
         ' The file is always written in code page 1251, whatever encoding ServerEncoding selects.
         Dim writer As New StreamWriter(path, False, Encoding.GetEncoding(1251))
+        Try
         Dim str_row As String = ""
         For Each row As DataRow In dt.Rows
 
@@ -194,7 +195,9 @@ Public Class WarehouseProExportToSantaAcc
             writer.WriteLine(str_row)
             str_row = ""
         Next
+        Finally
         writer.Close()
+        End Try
     End Sub
 
 
