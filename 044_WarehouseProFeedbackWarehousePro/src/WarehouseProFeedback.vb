@@ -19,6 +19,8 @@ Public Class WarehouseProFeedback
     Private WithEvents myTimer As New Timers.Timer
     Private WithEvents Device As New SerialPort()
     Private MSGError As String = ""
+    Private ReadOnly specificTimeLock As New Object
+    Private lastSpecificTimeRun As String = ""
     
     Public Sub New()
         _AutoStart = False
@@ -92,14 +94,16 @@ Public Class WarehouseProFeedback
                     Exit Select
                 Case StartTypes.SpecificTime
                     ' The comparison is exact to the second and ignores the date, so this fires
-                    ' once a day.
-                    If Date.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                    ' once a day; of the two 500 ms ticks in that second only the first runs.
+                    Dim tickTime As Date = Date.Now
+                    If tickTime.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") AndAlso FirstTickOfSecond(tickTime) Then
                         CheckForReport()
                         Readvalues()
                     End If
                     Exit Select
                 Case StartTypes.SpecificDayAndTime
-                    If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    Dim tickTime As Date = DateTime.Now
+                    If tickTime.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") AndAlso FirstTickOfSecond(tickTime) Then
                         CheckForReport()
                         Readvalues()
                     End If
@@ -108,11 +112,19 @@ Public Class WarehouseProFeedback
         Catch ex As Exception
             ' Any exception from a run stops the server.
             Logger.RegisterMessage(Me, ex.Message)
-            Started = False
             StopWorking()
+            Started = False
             ServerMessage = MSGError & vbCrLf & ex.Message
         End Try
     End Sub
+
+    Private Function FirstTickOfSecond(ByVal tickTime As Date) As Boolean
+        SyncLock specificTimeLock
+            If tickTime.ToString("yyyyMMdd HH:mm:ss") = lastSpecificTimeRun Then Return False
+            lastSpecificTimeRun = tickTime.ToString("yyyyMMdd HH:mm:ss")
+            Return True
+        End SyncLock
+    End Function
 
     Private Sub Readvalues()
         ServerActiveState = ServerActiveState.SendingData
@@ -144,8 +156,8 @@ Public Class WarehouseProFeedback
             System.Threading.Thread.Sleep(150)
             ' ReadExisting returns only what is already buffered, so the reply must arrive within
             ' the 150 ms sleep. Characters 5 to 9 of the reply are converted to Integer. A shorter
-            ' or non-numeric reply throws. Counters not yet read then stay at zero, and the port
-            ' is left open.
+            ' or non-numeric reply throws. The port is then closed and nothing is logged or
+            ' reset.
             counter1 = Device.ReadExisting.ToString.Substring(5, 5)
             q = ""
             q += Chr(2)
@@ -169,7 +181,10 @@ Public Class WarehouseProFeedback
 
             If Device.IsOpen Then Device.Close()
         Catch ex As Exception
-
+            ServerMessage = "error" & vbCrLf & ex.Message
+            ServerActiveState = ServerActiveState.NoContact
+            If Device.IsOpen Then Device.Close()
+            Exit Sub
         End Try
         Try
             ' When all three counts are zero, nothing is written, but the reset below is still
@@ -195,8 +210,7 @@ Public Class WarehouseProFeedback
         q += "00000;"
         q += Chr(3)
 
-        ' The port was closed after the reads, or left open if a read failed. Either way the guard
-        ' avoids opening it twice.
+        ' The port was closed after the reads. The guard avoids opening it twice.
         If Not Device.IsOpen Then Device.Open()
         Device.Write(q)
         If Device.IsOpen Then Device.Close()
