@@ -113,10 +113,10 @@ Public Class EditPartners
 
             Try
                 ' The birthday is kept in the BankVatCode column as "dd.MM.yyyy" text, written by
-                ' Save. It is parsed using the current culture. Text that cannot be parsed, or a
+                ' Save. It is parsed in that exact format. Text that cannot be parsed, or a
                 ' date outside the picker range of 1900-01-01 to 2020-12-31, falls back to 1
                 ' January 2000.
-                TimePickerBirthday.Value = Convert.ToDateTime(RowMol("BankVatCode"))
+                TimePickerBirthday.Value = DateTime.ParseExact(RowMol("BankVatCode").ToString(), "dd.MM.yyyy", System.Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 TimePickerBirthday.Value = DateSerial(2000, 1, 1)
             End Try
@@ -530,6 +530,7 @@ Public Class EditPartners
     Private Sub Save()
         ' Only an empty Company or a single space is rejected. Two spaces or a tab pass this
         ' check.
+        If Not ButtSave.Enabled Then Exit Sub
         If BoxCompany.Text = "" Or BoxCompany.Text = " " Then MsgBox(StrPleaseAddCompanyName, MsgBoxStyle.Exclamation, "") : Exit Sub
         Dim VisibleBox As Int32 = 1
         Dim StateBox As Int32 = 1
@@ -704,10 +705,11 @@ Public Class EditPartners
     End Sub
 
     ''' <summary>
-    ''' Double-clicking the state label toggles cbParent without CheckHaveReffer. This enables
-    ''' picking a referrer even when the checkbox is disabled.
+    ''' Double-clicking the state label toggles cbParent without CheckHaveReffer. For users of
+    ''' level 3 and above, this enables picking a referrer even when the checkbox is disabled.
     ''' </summary>
     Private Sub lblState_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles lblState.MouseDoubleClick
+        If UserLevel < 3 Then Exit Sub
         If Not cbParent.Enabled Then
             cbParent.Enabled = True
         Else
@@ -731,8 +733,8 @@ Public Class EditPartners
     End Sub
 
     ''' <summary>
-    ''' Unticking clears RefferID back to -1, so an insert records no referrer. On edit, the combo's
-    ''' selection is still read at save time.
+    ''' Unticking clears RefferID back to -1, so an insert records no referrer. It also clears the
+    ''' combo's selection, so on edit no referrer is read at save time.
     ''' </summary>
     Private Sub CheckHaveReffer_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckHaveReffer.CheckedChanged
         If CheckHaveReffer.Checked Then
@@ -741,7 +743,12 @@ Public Class EditPartners
         Else
             cbParent.Enabled = False
             btnLocator.Enabled = False
+            Dim wasLoaded As Boolean = Loaded
+            Loaded = False
+            cbParent.SelectedIndex = -1
+            Loaded = wasLoaded
             RefferID = -1
+            ButtSave.Enabled = True
         End If
     End Sub
 
@@ -760,5 +767,6 @@ Public Class EditPartners
             cbParent.SelectedValue = parentID
 
         End If
+        f.Dispose()
     End Sub
 End Class
