@@ -123,11 +123,11 @@ SelectionDone:
         ' Loaded is set before the selections below, so selecting a node from here on runs
         ' TreeView1_AfterSelect, which refills the grid for that group.
         Loaded = True
-        ' Root nodes match on the first three characters of GroupCode. Otherwise ChildNodes
+        ' Root nodes match GroupCode exactly. Otherwise ChildNodes
         ' searches each root's subtree for the exact code.
         If GroupCode <> "" Then
             For Each Node As TreeNode In TreeView1.Nodes
-                If Node.Name = Microsoft.VisualBasic.Left(GroupCode, 3) Then
+                If Node.Name = GroupCode Then
                     Node.Expand()
                     TreeView1.SelectedNode = Node
                     Exit For
@@ -263,6 +263,7 @@ SelectionDone:
             Editform.dtPartners = dtPartners
             Editform.Language = Language
             Editform.UserLevel = UserLevel
+            Editform.UserID = UserID
             Editform.ID = foundRow(0)
             Editform.Show()
             Me.Close()
@@ -304,6 +305,7 @@ SelectionDone:
         Editform.ID = 0
         Editform.Language = Language
         Editform.UserLevel = UserLevel
+        Editform.UserID = UserID
         Editform.Show()
         Me.Close()
     End Sub
@@ -560,11 +562,11 @@ do1:        done = False
                 ' Only positive commissions become payments, with OperType 36 and Mode 1.
                 ' Math.Round rounds halves to even by default, so 0.125 is stored as 0.12.
                 If dtPartners.Rows(i).Item("AddedSum") > 0 Then
-                    WHPro.dbApp.ExecuteNonQuery("INSERT INTO Payments(Acct,OperType,PartnerID,Qtty,Mode,[Sign],Date,UserID,ObjectID,UserRealTime,Type,TransactionNumber,EndDate) VALUES (0,36,?,?,1,1,?,1,1,?,2,'',?)", dtPartners.Rows(i).Item("ID"), Math.Round(dtPartners.Rows(i).Item("AddedSum"), 2), ShortDateString, DateString, ShortDateString)
+                    WHPro.dbApp.ExecuteNonQuery("INSERT INTO Payments(Acct,OperType,PartnerID,Qtty,Mode,[Sign],Date,UserID,ObjectID,UserRealTime,Type,TransactionNumber,EndDate) VALUES (0,36,?,?,1,1,?,?,1,?,2,'',?)", dtPartners.Rows(i).Item("ID"), Math.Round(dtPartners.Rows(i).Item("AddedSum"), 2), ShortDateString, UserID, DateString, ShortDateString)
                 End If
             Next
 
-            WHPro.dbApp.ExecuteNonQuery("INSERT INTO ApplicationLog(Message,UserID,UserRealtime,MessageSource) VALUES (?,1,?,'Utility Center - Multi level marketing')", Message, DateString)
+            WHPro.dbApp.ExecuteNonQuery("INSERT INTO ApplicationLog(Message,UserID,UserRealtime,MessageSource) VALUES (?,?,?,'Utility Center - Multi level marketing')", Message, UserID, DateString)
             WHPro.dbApp.CommitTransaction()
         Catch ex As Exception
             WHPro.dbApp.RollBackTransaction()
@@ -583,7 +585,14 @@ do1:        done = False
             .DataType = GetType(Boolean)
             .DefaultValue = False
         End With
-        dtPartners.Columns.Add(column1)
+        If dtPartners.Columns.Contains("Added") Then
+            For Each r As DataRow In dtPartners.Rows
+                r("Added") = False
+            Next
+        Else
+            dtPartners.Columns.Add(column1)
+        End If
+        TreeView2.Nodes.Clear()
 
         Dim row1 As DataRow
 
@@ -600,13 +609,12 @@ do1:        done = False
         ' Rows are ordered by company, so a partner can come before its referrer's node exists.
         ' Later passes attach it once the referrer is placed. At most 20 passes run.
         Do
+            HaveChild = False
             For i As Integer = 0 To dtPartners.Rows.Count - 1
                 If dtPartners.Rows(i).Item("Added") = False And Len(dtPartners.Rows(i).Item("RefferByID")) > 1 Then
                     row1 = dtPartners.Rows(i)
-                    HaveChild = True
                     CallRecursive(TreeView2, row1)
-                Else
-                    HaveChild = False
+                    If row1("Added") = True Then HaveChild = True
                 End If
             Next
             cnt = cnt + 1
