@@ -303,4 +303,15 @@ Public Class Settings
         End If
     End Sub
 
+    ''' <summary>
+    ''' While a percent cell is edited, keys go to the editing text box, so the same filter is
+    ''' attached to it.
+    ''' </summary>
+    Private Sub DGVELPoints_EditingControlShowing(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewEditingControlShowingEventArgs) Handles DGVELPoints.EditingControlShowing
+        RemoveHandler e.Control.KeyPress, AddressOf DGVELPoints_KeyPress
+        If DGVELPoints.CurrentCell.ColumnIndex = 1 Then
+            AddHandler e.Control.KeyPress, AddressOf DGVELPoints_KeyPress
+        End If
+    End Sub
+
 End Class
