@@ -150,7 +150,7 @@ Public Class WarehouseProMultilevelmarketing
                 StrAddedSum = "Accrual: {0}. Sum added: {2}"
                 StrForChoosenPeriodAllreadyHaveAddedBonuses = "For the selected period has already accrued." + vbCrLf + "Last period of the charged: {0} - {1}"
                 StrNoSumForAdding = "No amounts accrued"
-                StrRefferBy = ",invited by: {2}"
+                StrRefferBy = ",invited by: {1}"
             Case "RU"
                 StrError = "Ошибка.Описание ошибки: "
                 StrSuccessfull = "Успешно начисление: " + Now.ToString()
@@ -164,7 +164,7 @@ Public Class WarehouseProMultilevelmarketing
                 StrError = "Eroare: "
                 StrSuccessfull = "Cu succes de angajamente: " + Now.ToString()
                 StrJustForSQL = "Acest lucru doar cu modul de tip baze de date MS SQL Server"
-                StrAddedSum = "Angajamente: {0}. Suma percepută: {1} "
+                StrAddedSum = "Angajamente: {0}. Suma percepută: {2} "
                 StrForChoosenPeriodAllreadyHaveAddedBonuses = "Pentru perioada selectată a acumulat deja." + vbCrLf + "Ultima perioadă de acuzare: {0} - {1}"
                 StrNoSumForAdding = "Nu sunt sumele acumulate."
                 StrRefferBy = ",invitat de către: {1}"
@@ -175,7 +175,7 @@ Public Class WarehouseProMultilevelmarketing
     Private Sub Start()
         ' The timer is stopped so ticks cannot start another run while this one is busy or waiting
         ' on a dialog. It is restarted before the method returns unless the start type is
-        ' TurningOff.
+        ' TurningOff or the server has been stopped.
         myTimer.Stop()
         ServerActiveState = ServerActiveState.Activated
 
@@ -223,7 +223,7 @@ Public Class WarehouseProMultilevelmarketing
             StopWork = True
         End If
 
-        If StopWork Then
+        If StopWork OrElse Not Me.Started Then
             Call Me.StopWorking()
         Else
             ServerActiveState = ServerActiveState.Sleeping
@@ -244,8 +244,8 @@ Public Class WarehouseProMultilevelmarketing
             ' dd.MM.yyyy-dd.MM.yyyy". Splitting on "-" gives the start and end parts, so both
             ' formats must be changed together.
             needed_period = dt2.Rows(0).Item(0).ToString().Replace("Period: ", "").Split("-")
-            Date1 = needed_period(0)
-            Date2 = needed_period(1)
+            Date1 = DateTime.ParseExact(needed_period(0).Trim(), "dd.MM.yyyy", System.Globalization.CultureInfo.InvariantCulture)
+            Date2 = DateTime.ParseExact(needed_period(1).Trim(), "dd.MM.yyyy", System.Globalization.CultureInfo.InvariantCulture)
             ' Refuses any run whose start is on or before the last charged end date, so accrual
             ' periods can only move forward.
             If Date2 >= Me.StartDate Then
@@ -452,12 +452,12 @@ Public Class WarehouseProMultilevelmarketing
                 ' This text is what the guard at the top of AutoCharge parses. Keep the "Period: "
                 ' prefix and the "-" separator.
                 GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO ApplicationLog(Message,UserID,UserRealtime,MessageSource) VALUES (?,1,?,'Utility Center - Multi level marketing')",
-                                                        "Period: " + Me.StartDate.ToString("dd.MM.yyyy") + "-" + Me.EndDate.ToString("dd.MM.yyyy"), addDate)
+                                                        "Period: " + If(Me.StartDate <> Me.EndDate, Me.StartDate, DateTime.Now).ToString("dd.MM.yyyy") + "-" + If(Me.StartDate <> Me.EndDate, Me.EndDate, DateTime.Now).ToString("dd.MM.yyyy"), addDate)
                 Dim RefferByName As String
                 For i As Integer = 0 To ReturnCopy.Rows.Count - 1
                     If ReturnCopy.Rows(i).Item("AddedSum") > 0 Then
-                        RefferByName = StrRefferBy + ReturnCopy.Rows(i).Item("RefferByName")
-                        If RefferByName = "-1" Then RefferByName = ""
+                        RefferByName = ReturnCopy.Rows(i).Item("RefferByName").ToString()
+                        If RefferByName = "-1" Then RefferByName = "" Else RefferByName = String.Format(StrRefferBy, ReturnCopy.Rows(i).Item("Company"), RefferByName)
                         ' Arguments are {0} company, {1} referrer text and {2} sum. Each
                         ' translated StrAddedSum chooses which of them to show.
                         logMessage = String.Format(StrAddedSum, ReturnCopy.Rows(i).Item("Company"), RefferByName, ReturnCopy.Rows(i).Item("AddedSum"))
