@@ -193,8 +193,8 @@ Public Class WarehouseProGoodsOptimizer
             ' Any exception during a pass stops the server and shows the error, so no further
             ' ticks run until it is started again.
             Logger.RegisterMessage(Me, ex.Message)
-            Me.Started = False
             Me.StopWorking()
+            Me.Started = False
             Me.ServerMessage = "Error: " & vbNewLine & ex.Message
         End Try
     End Sub

@@ -177,8 +177,8 @@ Public Class WarehouseProToPrecizCX
                 ' The state is reset after the file is closed, so the plug-in can be started again
                 ' for another export.
                 ServerActiveState = JalreTia.ServerActiveState.Unknown
-                Started = False
                 StopWorking()
+                Started = False
 
                 MsgBox("Успешен експорт в файл: " & FileXML, MsgBoxStyle.Information + MsgBoxStyle.OkOnly, "Информация")
             End If

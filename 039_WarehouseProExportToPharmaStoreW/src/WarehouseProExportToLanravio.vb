@@ -189,8 +189,8 @@ Public Class WarehouseProExportToLanravio : Inherits DeviceServer
                             'записваме оправния статус и спираме сървъра
 
                             ServerActiveState = ServerActiveState.Error
-                            Started = False
                             StopWorking()
+                            Started = False
 
                             MsgBox("Не е намерена фактура с номер: " & StringOption0, MsgBoxStyle.Information + MsgBoxStyle.OkOnly, "Внимание")
 

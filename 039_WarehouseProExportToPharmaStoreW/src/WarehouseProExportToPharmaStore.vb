@@ -118,10 +118,8 @@ Public Class WarehouseProExportToPharmaStore
                 If ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0 Then
                     ds = Nothing
                     ServerActiveState = JalreTia.ServerActiveState.StoppedWithErrors
-                    ' Started is cleared before StopWorking, so StopWorking's own block (timer
-                    ' stop, base stop, "Stopped" log) is skipped here.
-                    Started = False
                     StopWorking()
+                    Started = False
                     MsgBox("Не е намерена фактура с номер: " & StringOption0, MsgBoxStyle.Information + MsgBoxStyle.OkOnly, "Внимание")
                     Exit Sub
                 End If

@@ -290,8 +290,8 @@ Public Class WarehouseProMergeOperations
             End Select
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex.Message)
-            Started = False
             StopWorking()
+            Started = False
             ServerMessage = "Error: " & vbNewLine & ex.Message
         End Try
     End Sub
