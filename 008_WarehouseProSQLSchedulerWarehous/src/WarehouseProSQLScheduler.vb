@@ -188,6 +188,7 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
     ''' StartWorking.
     ''' </summary>
     Private WithEvents myTimer As New System.Timers.Timer()
+    Private lastTimedRun As String = String.Empty
 
     '''<summary>Таймер, запускающий события по расписанию</summary>
     Private Sub myTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
@@ -198,14 +199,18 @@ Public Class WarehouseProSQLScheduler : Inherits DeviceServer
                 Maintaince()
             Case StartTypes.Time_ToDay
                 ' The match is to the second. That is why timed modes use a 500 ms interval: every
-                ' second gets at least one tick.
-                If (DateTime.Now.ToString("HH:mm:ss") = Me.TimeToSendData.ToString("HH:mm:ss")) Then
+                ' second gets at least one tick; of two ticks in one second only the first runs.
+                Dim tickTime As Date = DateTime.Now
+                If (tickTime.ToString("HH:mm:ss") = Me.TimeToSendData.ToString("HH:mm:ss")) AndAlso tickTime.ToString("dd/MM/yyyy HH:mm:ss") <> lastTimedRun Then
+                    lastTimedRun = tickTime.ToString("dd/MM/yyyy HH:mm:ss")
                     Maintaince()
                 End If
             Case StartTypes.Time_ToDate
                 ' Both date and time must match to the second, so this fires only at that single
                 ' moment.
-                If (DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = Me.TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss")) Then
+                Dim tickTime As Date = DateTime.Now
+                If (tickTime.ToString("dd/MM/yyyy HH:mm:ss") = Me.TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss")) AndAlso tickTime.ToString("dd/MM/yyyy HH:mm:ss") <> lastTimedRun Then
+                    lastTimedRun = tickTime.ToString("dd/MM/yyyy HH:mm:ss")
                     Maintaince()
                 End If
         End Select
