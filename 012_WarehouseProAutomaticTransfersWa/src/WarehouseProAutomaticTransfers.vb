@@ -535,6 +535,9 @@ Public Class WarehouseProAutomaticTransfers
                         CrystalReport.SetDataSource(d1.Tables(0))
                         CrystalReportViewer.ReportSource = CrystalReport
                         CrystalReport.PrintToPrinter(1, True, 0, 0)
+                        CrystalReport.Close()
+                        CrystalReport.Dispose()
+                        CrystalReportViewer.Dispose()
                     End If
 
                     ' Appends the marker to every unmarked line of this order, which keeps the
