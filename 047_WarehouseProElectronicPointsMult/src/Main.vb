@@ -750,7 +750,7 @@ do1:
     End Sub
 
     Private Sub btnLocator_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnLocator.Click
-        Dim form As New Locator()
+        Using form As New Locator()
         form.Language = Language
         form.dtPartners = dtPartners
         If form.ShowDialog = Windows.Forms.DialogResult.OK Then
@@ -775,6 +775,7 @@ do1:
             End If
 
         End If
+        End Using
     End Sub
 
     Private Sub TreeView2_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles TreeView2.AfterSelect

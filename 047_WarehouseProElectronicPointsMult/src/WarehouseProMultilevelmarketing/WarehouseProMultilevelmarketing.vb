@@ -479,6 +479,7 @@ Public Class WarehouseProMultilevelmarketing
                 Me.ServerMessage = StrError + vbCrLf + ex.Message
             End Try
         End If
+        ShowWarningForm.Dispose()
     End Sub
     Private Function BuildIndex(table As DataTable, keyColumnIndex As Integer) As Dictionary(Of String, DataRow)
         ' The indexer is used rather than Add, so a repeated key keeps the last row instead of
