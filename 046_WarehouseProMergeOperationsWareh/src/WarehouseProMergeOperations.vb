@@ -454,12 +454,12 @@ Public Class WarehouseProMergeOperations
                 Dim period As String = parts(1)
                 Dim dates As String() = period.Split(">")
 
-                ' CDate parses with the current culture, so the logged dd.MM.yyyy dates must
-                ' be readable in it.
-                If CDate(dates(1)) > maxMergeDate Then
+                ' The logged dates are read in the dd.MM.yyyy format they are written in,
+                ' whatever the current culture.
+                If DateTime.ParseExact(dates(1), "dd.MM.yyyy", System.Globalization.CultureInfo.InvariantCulture) > maxMergeDate Then
 
-                    StartDateMerge = CDate(dates(0))
-                    maxMergeDate = CDate(dates(1))
+                    StartDateMerge = DateTime.ParseExact(dates(0), "dd.MM.yyyy", System.Globalization.CultureInfo.InvariantCulture)
+                    maxMergeDate = DateTime.ParseExact(dates(1), "dd.MM.yyyy", System.Globalization.CultureInfo.InvariantCulture)
                 End If
 
             Next
