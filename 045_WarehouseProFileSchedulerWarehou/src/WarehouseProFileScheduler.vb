@@ -547,7 +547,7 @@ Public Class WarehouseProFileScheduler
                             End If
                             ' FileMode.Create replaces any local file of the same name.
                             Dim writer As FileStream = New FileStream(localPath, FileMode.Create)
-
+                            Try
                             requestFile = DirectCast(FtpWebRequest.Create(New Uri("ftp://" + FtpHost() + "/" + f)), FtpWebRequest)
                             requestFile.Method = WebRequestMethods.Ftp.DownloadFile
                             requestFile.UseBinary = True
@@ -572,6 +572,13 @@ Public Class WarehouseProFileScheduler
                             responseStreamFile.Close()
                             writer.Close()
                             responseFile.Close()
+                            Catch
+                                If responseStreamFile IsNot Nothing Then responseStreamFile.Close()
+                                writer.Close()
+                                If responseFile IsNot Nothing Then responseFile.Close()
+                                IO.File.Delete(localPath)
+                                Throw
+                            End Try
                             ServerMessage = "Download file: " + f
 
                             'Удаление файла
@@ -584,7 +591,7 @@ Public Class WarehouseProFileScheduler
                             requestFile.Credentials = New NetworkCredential(UserLogin, UserPassword)
 
                             responseFile = DirectCast(requestFile.GetResponse(), FtpWebResponse)
-                            responseFile = DirectCast(requestFile.GetResponse(), FtpWebResponse)
+                            responseFile.Close()
 
                         Next
                         ' Archives whatever in the exchange folder matches StringOption0 after the
