@@ -19,6 +19,7 @@ Public Class WarehouseProAutomaticTransfers
     Dim OrderNumString As String = ""
     Dim FromString As String = ""
     Dim WithEvents myTimer As New Timers.Timer
+    Private LastTickTime As Date = Date.Now
 
     Dim ds As New DataSet
     Dim ds1 As New DataSet
@@ -211,16 +212,22 @@ Public Class WarehouseProAutomaticTransfers
                     WorkWithOrders()
 
                 Case JalreTia.StartTypes.PerTime
-                    ' StartWorking ticks every second for this mode, so the time is matched to the
-                    ' second. A run fires at most once a day, and a tick that misses that second
-                    ' skips the day.
-                    If DateTime.Now.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then
+                    ' Every whole second since the previous tick is checked, so a tick that
+                    ' arrives late does not skip the scheduled second. A run fires at most once a
+                    ' day.
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(lastTime.Date.Add(TimeToGetData.TimeOfDay), lastTime, cTime) OrElse SecondPassed(cTime.Date.Add(TimeToGetData.TimeOfDay), lastTime, cTime) Then
                         WorkWithOrders()
                     End If
 
                 Case JalreTia.StartTypes.PerTimeInterval
-                    ' The date is compared too, so this mode runs only once, at that exact second.
-                    If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    ' The date is compared too, so this mode runs only once.
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(TimeToGetData, lastTime, cTime) Then
                         WorkWithOrders()
                     End If
             End Select
@@ -236,6 +243,13 @@ Public Class WarehouseProAutomaticTransfers
         GC.Collect()
 
     End Sub
+
+    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
+        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
+        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
+        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
+        Return s > f AndAlso s <= t
+    End Function
 
     ''' <summary>
     ''' Writes the four embedded report templates into Documents under the current directory, where
@@ -608,10 +622,12 @@ Public Class WarehouseProAutomaticTransfers
                                 ' One-second ticks let myTimer_Tick compare the clock to the
                                 ' second.
                                 myTimer.Interval = 1000
+                                LastTickTime = Date.Now
                                 myTimer.Enabled = True
                                 myTimer.Start()
                             Case JalreTia.StartTypes.PerTimeInterval
                                 myTimer.Interval = 1000
+                                LastTickTime = Date.Now
                                 myTimer.Enabled = True
                                 myTimer.Start()
 
