@@ -19,6 +19,7 @@ Public Class WarehouseProDeleteExportedPeriod2
 	Private OrderNumString As String = ""
 	Private FromString As String = ""
 	Private WithEvents myTimer As New System.Timers.Timer()
+	Private LastTickTime As Date = Date.Now
 	Private Culture As String = ""
 	Private NoSupportServerMsg As String = ""
 	Private Errormsg As String = ""
@@ -193,14 +194,20 @@ Public Class WarehouseProDeleteExportedPeriod2
 				Case StartTypes.VariablePeriod ' Variable period
 					Me.DeletedPeriod()
 				Case StartTypes.OncePerDay
-					' With the 1000 ms interval set in StartWorking, a run happens only when a
-					' tick lands within the configured second.
-					If DateTime.Now.ToString("HH:mm:ss") = (Me.TimeToSendData).ToString("HH:mm:ss") Then
+					' Every whole second since the previous tick is checked, so a tick that
+					' arrives late does not skip the scheduled second.
+					Dim cTime As Date = Date.Now
+					Dim lastTime As Date = Me.LastTickTime
+					Me.LastTickTime = cTime
+					If SecondPassed(lastTime.Date.Add(Me.TimeToSendData.TimeOfDay), lastTime, cTime) OrElse SecondPassed(cTime.Date.Add(Me.TimeToSendData.TimeOfDay), lastTime, cTime) Then
 
 						Me.DeletedPeriod()
 					End If
 				Case StartTypes.OncePerPeriod
-					If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = (Me.TimeToSendData).ToString("dd/MM/yyyy HH:mm:ss") Then
+					Dim cTime As Date = Date.Now
+					Dim lastTime As Date = Me.LastTickTime
+					Me.LastTickTime = cTime
+					If SecondPassed(Me.TimeToSendData, lastTime, cTime) Then
 						Me.DeletedPeriod()
 					End If
 
@@ -215,6 +222,12 @@ Public Class WarehouseProDeleteExportedPeriod2
 		End Try
 		System.GC.Collect()
 	End Sub
+	Private Function SecondPassed(scheduled As Date, fromTime As Date, toTime As Date) As Boolean
+		Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
+		Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
+		Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
+		Return s > f AndAlso s <= t
+	End Function
 	Private Sub DeletedPeriod()
 		Try
 			' The timer is stopped so ticks cannot overlap a run. It restarts only when the
@@ -362,12 +375,14 @@ Public Class WarehouseProDeleteExportedPeriod2
 							Case StartTypes.OncePerDay ' Every day
 
 								Me.myTimer.Interval = 1000
+								Me.LastTickTime = Date.Now
 								Me.myTimer.Enabled = True
 								Me.myTimer.Start()
 
 							Case StartTypes.OncePerPeriod ' Once per period
 
 								Me.myTimer.Interval = 1000
+								Me.LastTickTime = Date.Now
 								Me.myTimer.Enabled = True
 								Me.myTimer.Start()
 
