@@ -14,6 +14,7 @@ Public Class WarehouseProAutomaticRecipesCalc
     Private OrderNumString As String = ""
     Private FromString As String = ""
     Private WithEvents myTimer As New Timers.Timer
+    Private LastTickTime As Date = Date.Now
     Private ds As New DataSet
     Private ds1 As New DataSet
     Private Culture As String = ""
@@ -136,16 +137,22 @@ Public Class WarehouseProAutomaticRecipesCalc
                 Case StartTypes.MinInterval
                     WorkWithRecipes()
                 Case StartTypes.EveryDayAtExactTime
-                    ' In this mode the timer ticks every second, and a run happens only on a
-                    ' tick whose time matches TimeToGetData to the second, which is once a
-                    ' day.
-                    If DateTime.Now.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then
+                    ' In this mode the timer ticks every second. Every whole second since the
+                    ' previous tick is checked, so a tick that arrives late does not skip the
+                    ' scheduled second, which comes once a day.
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(lastTime.Date.Add(TimeToGetData.TimeOfDay), lastTime, cTime) OrElse SecondPassed(cTime.Date.Add(TimeToGetData.TimeOfDay), lastTime, cTime) Then
                         WorkWithRecipes()
                     End If
                 Case StartTypes.AfterIntervals
-                    ' The date is compared as well, so this mode runs only at the one exact
+                    ' The date is compared as well, so this mode runs only once, for the one
                     ' moment in TimeToGetData.
-                    If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(TimeToGetData, lastTime, cTime) Then
                         WorkWithRecipes()
                     End If
             End Select
@@ -159,6 +166,13 @@ Public Class WarehouseProAutomaticRecipesCalc
         End Try
         GC.Collect()
     End Sub
+
+    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
+        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
+        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
+        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
+        Return s > f AndAlso s <= t
+    End Function
 
     Private Sub WorkWithRecipes()
         Try
@@ -300,10 +314,12 @@ Public Class WarehouseProAutomaticRecipesCalc
                                 ' A one-second tick lets the tick handler test for the exact
                                 ' scheduled second.
                                 myTimer.Interval = 1 * 1000
+                                LastTickTime = Date.Now
                                 myTimer.Enabled = True
                                 myTimer.Start()
                             Case StartTypes.AfterIntervals
                                 myTimer.Interval = 1 * 1000
+                                LastTickTime = Date.Now
                                 myTimer.Enabled = True
                                 myTimer.Start()
                         End Select
