@@ -13,6 +13,7 @@ Public Class WarehouseProDeltaProExport
 #End Region
 
     Private WithEvents myTimer As New System.Timers.Timer
+    Private LastTickTime As Date = Date.Now
     Dim ds, ds1 As New DataSet
     Dim Culture As String = ""
     Dim NoSupportServerMsg As String = ""
@@ -219,9 +220,9 @@ Public Class WarehouseProDeltaProExport
 
     ''' <summary>
     ''' This runs on a thread-pool thread each time the timer elapses. StartTimeInterval exports on
-    ''' every tick. OnlyTime and OnlyDateTime tick every second and export only when the clock,
-    ''' formatted to the second, equals TimeToGetData, so they depend on a tick landing inside that
-    ''' second. OnlyDateTime also compares the date, so it can match only once. Any exception stops
+    ''' every tick. OnlyTime and OnlyDateTime tick every second. Every whole second since the
+    ''' previous tick is checked, so a tick that arrives late does not skip TimeToGetData.
+    ''' OnlyDateTime also compares the date, so it can match only once. Any exception stops
     ''' the timer and the server.
     ''' </summary>
     Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
@@ -231,10 +232,14 @@ Public Class WarehouseProDeltaProExport
                     Me.ExportData()
                 Case JalreTia.StartTypes.OnlyTime
                     Dim myTime As Date = Date.Now
-                    If myTime.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then Me.ExportData()
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = myTime
+                    If SecondPassed(lastTime.Date.Add(TimeToGetData.TimeOfDay), lastTime, myTime) OrElse SecondPassed(myTime.Date.Add(TimeToGetData.TimeOfDay), lastTime, myTime) Then Me.ExportData()
                 Case JalreTia.StartTypes.OnlyDateTime
                     Dim myTime As Date = Date.Now
-                    If myTime.ToString("dd/MM/yyyy HH:mm:ss") = TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") Then Me.ExportData()
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = myTime
+                    If SecondPassed(TimeToGetData, lastTime, myTime) Then Me.ExportData()
             End Select
 
             GC.Collect()
@@ -247,6 +252,13 @@ Public Class WarehouseProDeltaProExport
         End Try
         GC.Collect()
     End Sub
+
+    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
+        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
+        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
+        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
+        Return s > f AndAlso s <= t
+    End Function
 
 
     Private Sub AlternativeExport()
@@ -2133,10 +2145,12 @@ Public Class WarehouseProDeltaProExport
                                 myTimer.Start()
                             Case JalreTia.StartTypes.OnlyTime
                                 Me.myTimer.Interval = 1000
+                                LastTickTime = Date.Now
                                 myTimer.Enabled = True
                                 myTimer.Start()
                             Case JalreTia.StartTypes.OnlyDateTime
                                 Me.myTimer.Interval = 1000
+                                LastTickTime = Date.Now
                                 myTimer.Enabled = True
                                 myTimer.Start()
                         End Select
