@@ -25,6 +25,7 @@ Public Class WarehouseProExportWizCount
     ''' work.
     ''' </summary>
     Private WithEvents myTimer As New System.Timers.Timer
+    Private LastTickTime As Date = Date.Now
 
     ''' <summary>
     ''' Replaced by each export run and set to Nothing after the file is written.
@@ -99,17 +100,23 @@ Public Class WarehouseProExportWizCount
         Try
             Select Case StartTypeSendData
                 Case StartTypes.Time
-                    ' Compares only the hour, minute and second, ignoring the date and the
-                    ' milliseconds. The export fires when a one-second tick lands inside the
-                    ' configured second, which can happen once per day.
-                    If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                    ' Compares only the time of day, to the second. Every whole second since the
+                    ' previous tick is checked, so a tick that arrives late does not skip the
+                    ' configured second, which comes once per day.
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(lastTime.Date.Add(TimeToSendData.TimeOfDay), lastTime, cTime) OrElse SecondPassed(cTime.Date.Add(TimeToSendData.TimeOfDay), lastTime, cTime) Then
                         ExporttoWizCount()
                     End If
                 Case StartTypes.Interval
                     ExporttoWizCount()
                 Case StartTypes.DateAndTime
                     ' Includes the date, so this can match at most one second in total.
-                    If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(TimeToSendData, lastTime, cTime) Then
                         ExporttoWizCount()
                     End If
             End Select
@@ -126,6 +133,13 @@ Public Class WarehouseProExportWizCount
         End Try
         GC.Collect()
     End Sub
+
+    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
+        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
+        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
+        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
+        Return s > f AndAlso s <= t
+    End Function
 
     ''' <summary>
     ''' Builds three result sets: one header row per document keyed by (OperType, Acct), the line
@@ -506,12 +520,14 @@ Public Class WarehouseProExportWizCount
                         Case StartTypes.Time
                             ' One-second ticks, so myTimer_Tick can match the configured second.
                             myTimer.Interval = 1000
+                            LastTickTime = Date.Now
                             myTimer.Enabled = True
                             myTimer.Start()
 
                         ' Covers DateAndTime and any other value with one-second ticks.
                         Case Else
                             myTimer.Interval = 1000
+                            LastTickTime = Date.Now
                             myTimer.Enabled = True
                             myTimer.Start()
                     End Select
