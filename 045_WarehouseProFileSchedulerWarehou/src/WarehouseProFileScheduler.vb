@@ -25,6 +25,7 @@ Public Class WarehouseProFileScheduler
     Public Const SERVER_TYPE_NAME As String = "WarehousePro File Scheduler"
     Private Shared defString As Encoding
     Private WithEvents myTimer As New System.Timers.Timer()
+    Private LastTickTime As Date = Date.Now
     Dim Culture As String = ""
     Dim Errormsg As String = ""
     Dim StrNoPathToFileSystem As String = ""
@@ -212,8 +213,8 @@ Public Class WarehouseProFileScheduler
 
     ''' <summary>
     ''' For EVERYTIME the current time is compared with TimeToGetData to the second, every day. For
-    ''' ONCE_A_DAY the date is compared as well, so the run happens only at that exact moment. Both
-    ''' modes rely on the 1000 ms interval set in StartWorking so that one tick falls inside the
+    ''' ONCE_A_DAY the date is compared as well, so the run happens only once. Both modes check
+    ''' every whole second since the previous tick, so a tick that arrives late does not skip the
     ''' target second.
     ''' </summary>
     Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles myTimer.Elapsed
@@ -222,13 +223,17 @@ Public Class WarehouseProFileScheduler
                 Case StartTypes.CONTINUALY
                     WorkWithFiles()
                 Case StartTypes.EveryDayAtExactTime
-                    Dim s As String = DateTime.Now.ToString("HH:mm:ss")
-                    If s = TimeToGetData.ToString("HH:mm:ss") Then
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(lastTime.Date.Add(TimeToGetData.TimeOfDay), lastTime, cTime) OrElse SecondPassed(cTime.Date.Add(TimeToGetData.TimeOfDay), lastTime, cTime) Then
                         WorkWithFiles()
                     End If
                 Case StartTypes.ONCE_A_DAY
-                    Dim s As String = DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss")
-                    If s = TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(TimeToGetData, lastTime, cTime) Then
                         WorkWithFiles()
                     End If
             End Select
@@ -240,6 +245,13 @@ Public Class WarehouseProFileScheduler
         End Try
         GC.Collect()
     End Sub
+
+    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
+        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
+        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
+        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
+        Return s > f AndAlso s <= t
+    End Function
 
 
     Private Sub CheckFolders()
@@ -954,10 +966,12 @@ Public Class WarehouseProFileScheduler
                                 ' One tick per second lets myTimer_Tick match TimeToGetData to the
                                 ' second.
                                 myTimer.Interval = 1000
+                                LastTickTime = Date.Now
                                 myTimer.Enabled = True
                                 myTimer.Start()
                             Case StartTypes.ONCE_A_DAY
                                 myTimer.Interval = 1000
+                                LastTickTime = Date.Now
                                 myTimer.Enabled = True
                                 myTimer.Start()
                         End Select
