@@ -61,6 +61,20 @@ Public Class AndroidTests
     End Sub
 
     <Fact>
+    Public Sub DeliveryChosenAsTheType_ImportsEachDocumentAsADelivery()
+        Dim t As String = Tag(), folder As String = NewFolder()
+        Dim good As Integer = NewGood("A3" & t, 2)
+        PutDocument("E" & t, "000005", 1, "Android chosen delivery " & t, {New Double() {good, 4, 3}})
+
+        Dim server As DeviceServer = AndroidServer(folder)
+        server.DocumentType = MIOperation.Delivery
+        server.StartWorking()
+        Remove(server)
+
+        Assert.Equal(4.0, CDbl(Scalar("SELECT Qtty FROM operations WHERE OperType = 1 AND Note = ?", "Android chosen delivery " & t)))
+    End Sub
+
+    <Fact>
     Public Sub DocumentWithoutPayment_IsLeftInTheExchangeFolderAndNothingIsImported()
         Dim t As String = Tag(), folder As String = NewFolder()
         PutDocument("C" & t, "000003", 2, "Android unpaid " & t, {New Double() {1, 1, 2}}, payment:=False)

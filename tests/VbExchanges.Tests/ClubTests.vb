@@ -64,6 +64,8 @@ Public Class ClubTests
         HoldCard(cardA, "Ivan Petrov " & t, "Plovdiv")
         HoldCard(cardB, "Maria Ivanova " & t, "Varna")
         Dim a As Integer = NewCardHolder(cardA), b As Integer = NewCardHolder(cardB), c As Integer = NewCardHolder(cardC)
+        ' B's e-mail was never filled in.
+        Db().ExecuteNonQuery("UPDATE partners SET eMail = NULL WHERE ID = ?", b)
         Dim saleA As Integer = NewDocument(2, a, -1, {1, 2, 10, 0}, {2, 1, 90, 10})
         Dim refundA As Integer = NewDocument(34, a, 1, {1, 1, 10, 0})
         Dim saleB As Integer = NewDocument(2, b, -1, {2, 3, 5, 0})

@@ -90,6 +90,12 @@ Public Class ExportTests
     <Fact>
     Public Sub MegaSoft_TheOtherMethodWritesSalesAndDeliveriesToTheirOwnFiles()
         Dim data As New Sample(), folder As String = NewFolder()
+        ' A credit note with no invoice, paid in cash, takes back 1 x 12.00 (VAT 2.00) at the selling price.
+        Dim note As Integer = CInt(Scalar("SELECT GREATEST(COALESCE(MAX(Acct), 0), (SELECT COALESCE(MAX(Acct), 0) FROM operations)) FROM documents")) + 1000
+        Insert("operations", "OperType,Acct,GoodID,PartnerID,ObjectID,OperatorID,Qtty,Sign,PriceIn,PriceOut,VATIn,VATOut,Discount,CurrencyID,CurrencyRate,Date,Lot,LotID,Note,SrcDocID,UserID,UserRealTime",
+               27, note, data.Good1, data.Partner1, 1, 1, 1, 1, 6, 12, 1, 2, 0, 1, 1, data.Day2, " ", 1, "", 0, 1, Date.Now)
+        Insert("payments", "Acct,OperType,PartnerID,Qtty,Mode,Sign,Date,UserID,ObjectID,UserRealTime,Type,TransactionNumber,EndDate",
+               note, 27, data.Partner1, 12, -1, -1, data.Day2, 1, 1, Date.Now, 1, "", data.Day2)
         Run("WarehousePro Export To MegaSoft", Sub(s)
                                                    Range(s, data, folder)
                                                    s.ServerObject = "Main store"
@@ -102,6 +108,8 @@ Public Class ExportTests
         Assert.Contains(data.N2 & ";P;" & data.Day2.ToString("dd.MM.yyyy") & ";0;18;15;3;3;0;Tea " & data.T & ";GB" & data.T & ";Beta" & data.T & ";BG222" & data.T.Substring(0, 6) & ";", sales)
         Assert.Equal({data.N3 & ";P;" & data.Day2.ToString("dd.MM.yyyy") & ";0;30;25;5;5;0;Coffee " & data.T & ";GA" & data.T & ";Beta" & data.T & ";BG222" & data.T.Substring(0, 6) & ";"}, deliveries)
         Assert.False(File.Exists(Path.Combine(folder, "ExportMS_" & Today() & "_Main store.csv")))
+        Assert.Contains(File.ReadAllLines(Path.Combine(folder, "ExportMSReceiptsSaleCash_" & Today() & "_Main store.csv"), Cp1251),
+                        Function(l) l.EndsWith(";0;-12;-10;-2;-1;0;Coffee " & data.T & ";GA" & data.T & ";Клиент в брой;999999991;"))
     End Sub
 
     <Fact>

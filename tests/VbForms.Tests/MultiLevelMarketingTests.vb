@@ -57,24 +57,28 @@ Public Class MultiLevelMarketingTests
 
         ' The user continues the confirmation window as soon as it shows.
         Dim shown As Boolean = False
-        Dim clicker As New Timer With {.Interval = 200}
-        AddHandler clicker.Tick,
-            Sub()
-                For Each f As Form In Application.OpenForms
-                    If f.GetType().Name = "ShowWarning" Then
-                        shown = True
-                        clicker.Stop()
-                        CType(f.Controls.Find("btnContinue", True)(0), Button).PerformClick()
-                        Exit For
-                    End If
-                Next
+        Dim charge As Action(Of DeviceServer) =
+            Sub(s)
+                Dim clicker As New Timer With {.Interval = 200}
+                AddHandler clicker.Tick,
+                    Sub()
+                        For Each f As Form In Application.OpenForms
+                            If f.GetType().Name = "ShowWarning" Then
+                                shown = True
+                                clicker.Stop()
+                                CType(f.Controls.Find("btnContinue", True)(0), Button).PerformClick()
+                                Exit For
+                            End If
+                        Next
+                    End Sub
+                clicker.Start()
+                Try
+                    s.StartWorking()
+                Finally
+                    clicker.Dispose()
+                End Try
             End Sub
-        clicker.Start()
-        Try
-            server.StartWorking()
-        Finally
-            clicker.Dispose()
-        End Try
+        charge(server)
         Try
             Assert.True(shown, server.ServerMessage)
             Assert.False(server.Started)
@@ -85,6 +89,17 @@ Public Class MultiLevelMarketingTests
             Dim csv As String = File.ReadAllText(GlobalData.AppWorkingFolder & "Bonuses_" & Now.ToString("dd.MM.yyyy") & ".csv")
             Assert.Contains("C" & tag & ",", csv)
             Assert.Contains("C" & tag & "\B" & tag & "\A" & tag, csv)
+            ' February is charged next, after January's logged period (dd.MM.yyyy) is read under this en-US culture:
+            ' C's 999 gives A 19.98, B 29.97 and C 49.95 more.
+            charge(HostFixture.NewServer("MLM February", "WarehousePro Multi Level Marketing",
+                Sub(c)
+                    c.StartTypeSendData = StartTypes.TurningOff
+                    c.AlternativeUnload = True
+                    c.StartDate = New DateTime(2031, 2, 1)
+                    c.EndDate = New DateTime(2031, 2, 28)
+                End Sub))
+            paid = db.ExecuteDataset("SELECT PartnerID, SUM(Qtty) AS Qtty FROM Payments WHERE OperType=36 AND Mode=1 AND PartnerID IN (?,?,?) GROUP BY PartnerID ORDER BY PartnerID", ids(0), ids(1), ids(2)).Tables(0)
+            Assert.Equal(New Double() {36.98, 48.97, 64.95}, paid.Rows.Cast(Of DataRow)().Select(Function(r) Math.Round(CDbl(r("Qtty")), 2)).ToArray())
         Finally
             ' 035 reads the same column as suppliers' licences: the chain goes with the test.
             db.ExecuteNonQuery("DELETE FROM Payments WHERE PartnerID IN (?,?,?)", ids(0), ids(1), ids(2))

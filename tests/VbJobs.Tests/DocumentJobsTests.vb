@@ -49,6 +49,8 @@ Public Class DocumentJobsTests
         NewPartnersGroup(group, "F" & t.Substring(0, 2))
         Dim groupId As Integer = CInt(Scalar("SELECT ID FROM partnersgroups WHERE Name = ?", group))
         Dim first As Integer = NewPartner("FeeA" & t, groupId, "120/150", 0), second As Integer = NewPartner("FeeB" & t, groupId, "60/90", 1)
+        ' A second partner of the same name is billed on its own.
+        Dim twin As Integer = NewPartner("FeeA" & t, groupId, "30/40", 0)
 
         ' The first start relabels the dictionary and stops, asking for a restart.
         Dim server As DeviceServer = FeesServer(group)
@@ -74,7 +76,7 @@ Public Class DocumentJobsTests
             End Using
             Remove(server)
         Next
-        For Each p In {New Object() {first, 120.0}, New Object() {second, 90.0}}
+        For Each p In {New Object() {first, 120.0}, New Object() {second, 90.0}, New Object() {twin, 30.0}}
             Dim sale As DataRow() = Rows("SELECT o.Acct, o.PriceOut, o.Qtty FROM operations o JOIN goods g ON g.ID = o.GoodID WHERE o.OperType = 2 AND o.PartnerID = ? AND g.Code = ?", p(0), code)
             Assert.Single(sale)
             Assert.Equal(CDbl(p(1)), CDbl(sale(0)("PriceOut")))
