@@ -1,5 +1,5 @@
 -- Stand-in for the Warehouse Pro database (SQL Server) on MariaDB: the tables of the CREATE TABLE scripts in
--- 013_WarehouseProOptimizationMSSQLDB/src/DBsettings.CreateOptimizedDB.vb (IDENTITY -> AUTO_INCREMENT primary key, nvarchar -> VARCHAR
+-- WarehouseProOptimizationMSSQLDB/src/DBsettings.CreateOptimizedDB.vb (IDENTITY -> AUTO_INCREMENT primary key, nvarchar -> VARCHAR
 -- utf8mb4, smalldatetime -> DATETIME, float -> DOUBLE), then the plainest seed rows the jobs need.
 -- Loaded by stubs/db.sh into the database warehousepro (lower_case_table_names=1).
 

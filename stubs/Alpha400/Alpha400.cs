@@ -1,5 +1,5 @@
 // Stand-in for the alpha-400 ECR library (namespace Multisoft.alpha400Net), which no registry
-// serves. It holds only the members that 023_MultisoftAlphaECROffline calls. The registers
+// serves. It holds only the members that MultisoftAlphaECROffline calls. The registers
 // "plugged in" are those of a state file named by the environment variable ALPHA400_STATE: a JSON
 // array of registers, each with its serial number, password, PLU table and journal of receipts
 // (see README). The library keeps there what a register is sent (its PLU table) and what it was

@@ -1,5 +1,5 @@
 // Stand-in for the ImportExportMirotra CSV helper library (ImportExportMirotra.CSVHelper): the CsvWriter
-// and CsvReader members 034_WarehouseDataExchange calls. Compiled into 034's project.
+// and CsvReader members WarehouseDataExchange calls. Compiled into 034's project.
 using System;
 using System.Collections.Generic;
 using System.Data;

@@ -1,5 +1,5 @@
 #!/usr/bin/python3
-"""Stand-in for a Kasbi-02MF cash register in online mode, the device that 022_Kasbi02MFOnline
+"""Stand-in for a Kasbi-02MF cash register in online mode, the device that Kasbi_02MF_Online
 polls over RS-232. Run it behind a pseudo-terminal:
 
     socat pty,raw,echo=0,link=COM7 EXEC:"python3 stubs/ecr/kasbi02mf.py STATE.json"

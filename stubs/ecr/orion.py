@@ -1,5 +1,5 @@
 #!/usr/bin/python3
-"""Stand-in for an Orion cash register in online mode, the device that 026_OrionECROnline polls
+"""Stand-in for an Orion cash register in online mode, the device that OrionECROnline polls
 over RS-232. Run it behind a pseudo-terminal:
 
     socat pty,raw,echo=0,link=COM8 EXEC:"python3 stubs/ecr/orion.py STATE.json"

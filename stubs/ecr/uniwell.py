@@ -1,6 +1,6 @@
 #!/usr/bin/python3
 """Stand-in for a Uniwell cash register (NX-5400 / LX-EX, optionally with an NA-720) in the RS and
-NA framings (drivers 1-8) and the DX framing (driver 9) that 032_UniwellECR speaks over RS-232.
+NA framings (drivers 1-8) and the DX framing (driver 9) that UniwellECR speaks over RS-232.
 Run it behind a pseudo-terminal:
 
     socat pty,raw,echo=0,link=COM9 EXEC:"python3 stubs/ecr/uniwell.py STATE.json"

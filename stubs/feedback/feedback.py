@@ -1,5 +1,5 @@
 #!/usr/bin/python3
-"""Stand-in for the customer-feedback counter device that 044_WarehouseProFeedbackWarehousePro reads
+"""Stand-in for the customer-feedback counter device that WarehouseProFeedback reads
 over RS-232. Run it behind a pseudo-terminal:
 
     socat pty,raw,echo=0,link=COM5 EXEC:"python3 stubs/feedback/feedback.py STATE.json"

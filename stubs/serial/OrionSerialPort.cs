@@ -1,4 +1,4 @@
-// Stands in for System.IO.Ports.SerialPort in 026_OrionECROnline, which answers its register from
+// Stands in for System.IO.Ports.SerialPort in OrionECROnline, which answers its register from
 // the port's DataReceived event: Mono 6.8's SerialPort never raises that event on Linux. Compiled
 // into 026's project in its own namespace, so its `new SerialPort()` binds here. Under Mono, while
 // the port is open, a background thread raises the event (through the port's own internal

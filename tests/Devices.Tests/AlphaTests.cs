@@ -14,7 +14,7 @@ using static Devices.Tests.DeviceFixture;
 namespace Devices.Tests
 {
     /// <summary>
-    /// 023_MultisoftAlphaECROffline: PLUs to an alpha-400 register and its journal into Warehouse Pro,
+    /// MultisoftAlphaECROffline: PLUs to an alpha-400 register and its journal into Warehouse Pro,
     /// through the alpha-400 library stand-in (stubs/Alpha400) and a register in its state file.
     /// </summary>
     [Collection("Devices")]

@@ -8,7 +8,7 @@ using static Devices.Tests.DeviceFixture;
 
 namespace Devices.Tests
 {
-    /// <summary>022_Kasbi02MFOnline: the live link with a Kasbi-02MF register (stubs/ecr/kasbi02mf.py on COM7).</summary>
+    /// <summary>Kasbi_02MF_Online: the live link with a Kasbi-02MF register (stubs/ecr/kasbi02mf.py on COM7).</summary>
     [Collection("Devices")]
     public class KasbiTests
     {

@@ -8,7 +8,7 @@ using static Devices.Tests.DeviceFixture;
 
 namespace Devices.Tests
 {
-    /// <summary>026_OrionECROnline: the live link with an Orion register (stubs/ecr/orion.py on COM8).</summary>
+    /// <summary>OrionECROnline: the live link with an Orion register (stubs/ecr/orion.py on COM8).</summary>
     [Collection("Devices")]
     public class OrionTests
     {

@@ -8,7 +8,7 @@ using static Devices.Tests.DeviceFixture;
 namespace Devices.Tests
 {
     /// <summary>
-    /// 028_ScalesModule: goods and prices to the scales through the vendor's uploader
+    /// ScalesModule: goods and prices to the scales through the vendor's uploader
     /// (stubs/ScaleUploader, which stubs/install.sh puts where the module looks for it; it keeps the scale's PLU memory).
     /// </summary>
     [Collection("Devices")]

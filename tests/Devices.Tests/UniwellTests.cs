@@ -12,7 +12,7 @@ using static Devices.Tests.DeviceFixture;
 
 namespace Devices.Tests
 {
-    /// <summary>032_UniwellECR: groups and PLUs to a Uniwell register and its Z reports back (stubs/ecr/uniwell.py on COM9).</summary>
+    /// <summary>UniwellECR: groups and PLUs to a Uniwell register and its Z reports back (stubs/ecr/uniwell.py on COM9).</summary>
     [Collection("Devices")]
     public class UniwellTests
     {
