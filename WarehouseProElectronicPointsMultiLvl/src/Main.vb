@@ -751,30 +751,30 @@ do1:
 
     Private Sub btnLocator_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnLocator.Click
         Using form As New Locator()
-        form.Language = Language
-        form.dtPartners = dtPartners
-        If form.ShowDialog = Windows.Forms.DialogResult.OK Then
-            Dim PartnerID As Integer = form.PartnerID
-            If PartnerID > 0 Then
-                ' Shows every partner regardless of group, with an empty referrer column, so that
-                ' the chosen partner can be found.
-                DataGridView1.Rows.Clear()
+            form.Language = Language
+            form.dtPartners = dtPartners
+            If form.ShowDialog = Windows.Forms.DialogResult.OK Then
+                Dim PartnerID As Integer = form.PartnerID
+                If PartnerID > 0 Then
+                    ' Shows every partner regardless of group, with an empty referrer column, so that
+                    ' the chosen partner can be found.
+                    DataGridView1.Rows.Clear()
 
-                If dtPartners.Rows.Count > 0 Then
-                    For i As Integer = 0 To dtPartners.Rows.Count - 1
-                        DataGridView1.Rows.Add(dtPartners.Rows(i).Item("ID"), dtPartners.Rows(i).Item("Code"), dtPartners.Rows(i).Item("Company"), dtPartners.Rows(i).Item("Mol"), "")
+                    If dtPartners.Rows.Count > 0 Then
+                        For i As Integer = 0 To dtPartners.Rows.Count - 1
+                            DataGridView1.Rows.Add(dtPartners.Rows(i).Item("ID"), dtPartners.Rows(i).Item("Code"), dtPartners.Rows(i).Item("Company"), dtPartners.Rows(i).Item("Mol"), "")
+                        Next
+                    End If
+
+                    For i As Integer = 0 To DataGridView1.Rows.Count - 1
+                        If DataGridView1.Rows(i).Cells("ID").Value = PartnerID Then
+                            DataGridView1.CurrentCell = DataGridView1.Rows(i).Cells(2)
+                            Exit Sub
+                        End If
                     Next
                 End If
 
-                For i As Integer = 0 To DataGridView1.Rows.Count - 1
-                    If DataGridView1.Rows(i).Cells("ID").Value = PartnerID Then
-                        DataGridView1.CurrentCell = DataGridView1.Rows(i).Cells(2)
-                        Exit Sub
-                    End If
-                Next
             End If
-
-        End If
         End Using
     End Sub
 

@@ -183,20 +183,20 @@ Public Class WarehouseProExportToSantaAcc
         ' The file is always written in code page 1251, whatever encoding ServerEncoding selects.
         Dim writer As New StreamWriter(path, False, Encoding.GetEncoding(1251))
         Try
-        Dim str_row As String = ""
-        For Each row As DataRow In dt.Rows
+            Dim str_row As String = ""
+            For Each row As DataRow In dt.Rows
 
-            For Each Col As DataColumn In dt.Columns
-                ' Column order follows the SELECT list. Every value, including the last, is
-                ' followed by ';', so each line ends with a semicolon. Numbers use the current
-                ' culture's decimal separator.
-                str_row = str_row + row(Col).ToString + ";"
+                For Each Col As DataColumn In dt.Columns
+                    ' Column order follows the SELECT list. Every value, including the last, is
+                    ' followed by ';', so each line ends with a semicolon. Numbers use the current
+                    ' culture's decimal separator.
+                    str_row = str_row + row(Col).ToString + ";"
+                Next
+                writer.WriteLine(str_row)
+                str_row = ""
             Next
-            writer.WriteLine(str_row)
-            str_row = ""
-        Next
         Finally
-        writer.Close()
+            writer.Close()
         End Try
     End Sub
 

@@ -560,30 +560,30 @@ Public Class WarehouseProFileScheduler
                             ' FileMode.Create replaces any local file of the same name.
                             Dim writer As FileStream = New FileStream(localPath, FileMode.Create)
                             Try
-                            requestFile = DirectCast(FtpWebRequest.Create(New Uri("ftp://" + FtpHost() + "/" + f)), FtpWebRequest)
-                            requestFile.Method = WebRequestMethods.Ftp.DownloadFile
-                            requestFile.UseBinary = True
-                            requestFile.Credentials = New NetworkCredential(UserLogin, UserPassword)
+                                requestFile = DirectCast(FtpWebRequest.Create(New Uri("ftp://" + FtpHost() + "/" + f)), FtpWebRequest)
+                                requestFile.Method = WebRequestMethods.Ftp.DownloadFile
+                                requestFile.UseBinary = True
+                                requestFile.Credentials = New NetworkCredential(UserLogin, UserPassword)
 
-                            responseFile = DirectCast(requestFile.GetResponse(), FtpWebResponse)
+                                responseFile = DirectCast(requestFile.GetResponse(), FtpWebResponse)
 
-                            responseStreamFile = responseFile.GetResponseStream()
+                                responseStreamFile = responseFile.GetResponseStream()
 
-                            Dim iSize As Long = responseFile.ContentLength
-                            Dim iRead As Integer = 2048
-                            Dim buffer(iRead - 1) As Byte
+                                Dim iSize As Long = responseFile.ContentLength
+                                Dim iRead As Integer = 2048
+                                Dim buffer(iRead - 1) As Byte
 
-                            Dim numIn As Integer
-                            numIn = responseStreamFile.Read(buffer, 0, iRead)
-
-                            While numIn > 0
-                                writer.Write(buffer, 0, numIn)
+                                Dim numIn As Integer
                                 numIn = responseStreamFile.Read(buffer, 0, iRead)
-                            End While
 
-                            responseStreamFile.Close()
-                            writer.Close()
-                            responseFile.Close()
+                                While numIn > 0
+                                    writer.Write(buffer, 0, numIn)
+                                    numIn = responseStreamFile.Read(buffer, 0, iRead)
+                                End While
+
+                                responseStreamFile.Close()
+                                writer.Close()
+                                responseFile.Close()
                             Catch
                                 If responseStreamFile IsNot Nothing Then responseStreamFile.Close()
                                 writer.Close()

@@ -212,49 +212,49 @@ Partial Public Class DBsettings
 
         ' This connects to master because sp_configure changes settings for the whole server.
         Using myConn3 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;User ID=" & login & ";Password=" & password)
-        Dim myCmd3 As SqlCommand = myConn3.CreateCommand
-        myConn3.Open()
-        ' 'show advanced options' must be on and applied by RECONFIGURE first, because
-        ' sp_configure only accepts 'xp_cmdshell' once advanced options are visible.
-        myCmd3.CommandText = "sp_configure 'show advanced options', 1" & _
+            Dim myCmd3 As SqlCommand = myConn3.CreateCommand
+            myConn3.Open()
+            ' 'show advanced options' must be on and applied by RECONFIGURE first, because
+            ' sp_configure only accepts 'xp_cmdshell' once advanced options are visible.
+            myCmd3.CommandText = "sp_configure 'show advanced options', 1" & _
+                                     vbCrLf & "RECONFIGURE"
+            myCmd3.ExecuteNonQuery()
+
+            myCmd3.CommandText = "sp_configure 'xp_cmdshell', 1" & _
                                  vbCrLf & "RECONFIGURE"
-        myCmd3.ExecuteNonQuery()
-
-        myCmd3.CommandText = "sp_configure 'xp_cmdshell', 1" & _
-                             vbCrLf & "RECONFIGURE"
-        myCmd3.ExecuteNonQuery()
+            myCmd3.ExecuteNonQuery()
 
 
-        myConn3.Close()
+            myConn3.Close()
         End Using
 
 
         ' Create connection, command, and reader objects.
         Using myConn2 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & login & ";Password=" & password)
-        Dim myCmd2 As SqlCommand = myConn2.CreateCommand
-        ' xp_fixeddrives returns free space per drive in MB; only the row for drive C is kept, and
-        ' the batch drops #in before it returns.
-        myCmd2.CommandText = "create table #in (drv varchar(1),freespace int)" & _
-                             vbCrLf & "insert into #in" & _
-                             vbCrLf & "exec master..xp_fixeddrives" & _
-                             vbCrLf & "select freespace from #in where drv='C'" & _
-                             vbCrLf & "drop table #in"
+            Dim myCmd2 As SqlCommand = myConn2.CreateCommand
+            ' xp_fixeddrives returns free space per drive in MB; only the row for drive C is kept, and
+            ' the batch drops #in before it returns.
+            myCmd2.CommandText = "create table #in (drv varchar(1),freespace int)" & _
+                                 vbCrLf & "insert into #in" & _
+                                 vbCrLf & "exec master..xp_fixeddrives" & _
+                                 vbCrLf & "select freespace from #in where drv='C'" & _
+                                 vbCrLf & "drop table #in"
 
-        Dim myReader2 As SqlDataReader
+            Dim myReader2 As SqlDataReader
 
-        ' Open connection and read the free space.
-        myConn2.Open()
-        myReader2 = myCmd2.ExecuteReader()
+            ' Open connection and read the free space.
+            myConn2.Open()
+            myReader2 = myCmd2.ExecuteReader()
 
-        ' With one row for C this reads that value; if C is absent, freespace keeps its previous
-        ' value, which starts at 0 and so fails the check below.
-        While myReader2.Read()
-            freespace = myReader2.GetInt32(0)
-        End While
+            ' With one row for C this reads that value; if C is absent, freespace keeps its previous
+            ' value, which starts at 0 and so fails the check below.
+            While myReader2.Read()
+                freespace = myReader2.GetInt32(0)
+            End While
 
-        ' Close connections.
-        myReader2.Close()
-        myConn2.Close()
+            ' Close connections.
+            myReader2.Close()
+            myConn2.Close()
         End Using
 
         ' The unit is MB, so 10000 is roughly the 10 GB in the message; for example, 9500 MB free
@@ -277,39 +277,39 @@ Partial Public Class DBsettings
         ' message.
         If DatabaseType = 1 Then
             Using myConn4 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & login & ";Password=" & password)
-            Dim myCmd4 As SqlCommand = myConn4.CreateCommand
-            ' PARSENAME(...,4) takes the first dotted part of productversion, so '11.0.2100.60'
-            ' gives 11; only majors 9 through 12 set @version.
-            myCmd4.CommandText = "declare @version as int" & _
-                                vbCrLf & "if (select PARSENAME(cast((SELECT  SERVERPROPERTY('productversion')) as varchar),4)) = 10" & _
-                                vbCrLf & "begin" & _
-                                vbCrLf & "set @version = 10" & _
-                                vbCrLf & "end" & _
-                                vbCrLf & "if (select PARSENAME(cast((SELECT  SERVERPROPERTY('productversion')) as varchar),4)) = 9" & _
-                                vbCrLf & "begin" & _
-                                vbCrLf & "set @version = 9" & _
-                                vbCrLf & "end" & _
-                                vbCrLf & "if (select PARSENAME(cast((SELECT  SERVERPROPERTY('productversion')) as varchar),4)) = 11" & _
-                                vbCrLf & "begin" & _
-                                vbCrLf & "set @version = 11" & _
-                                vbCrLf & "end" & _
-                                vbCrLf & "if (select PARSENAME(cast((SELECT  SERVERPROPERTY('productversion')) as varchar),4)) = 12" & _
-                                vbCrLf & "begin" & _
-                                vbCrLf & "set @version = 12" & _
-                                vbCrLf & "end" & _
-                                vbCrLf & "select cast(@version as int)"
+                Dim myCmd4 As SqlCommand = myConn4.CreateCommand
+                ' PARSENAME(...,4) takes the first dotted part of productversion, so '11.0.2100.60'
+                ' gives 11; only majors 9 through 12 set @version.
+                myCmd4.CommandText = "declare @version as int" & _
+                                    vbCrLf & "if (select PARSENAME(cast((SELECT  SERVERPROPERTY('productversion')) as varchar),4)) = 10" & _
+                                    vbCrLf & "begin" & _
+                                    vbCrLf & "set @version = 10" & _
+                                    vbCrLf & "end" & _
+                                    vbCrLf & "if (select PARSENAME(cast((SELECT  SERVERPROPERTY('productversion')) as varchar),4)) = 9" & _
+                                    vbCrLf & "begin" & _
+                                    vbCrLf & "set @version = 9" & _
+                                    vbCrLf & "end" & _
+                                    vbCrLf & "if (select PARSENAME(cast((SELECT  SERVERPROPERTY('productversion')) as varchar),4)) = 11" & _
+                                    vbCrLf & "begin" & _
+                                    vbCrLf & "set @version = 11" & _
+                                    vbCrLf & "end" & _
+                                    vbCrLf & "if (select PARSENAME(cast((SELECT  SERVERPROPERTY('productversion')) as varchar),4)) = 12" & _
+                                    vbCrLf & "begin" & _
+                                    vbCrLf & "set @version = 12" & _
+                                    vbCrLf & "end" & _
+                                    vbCrLf & "select cast(@version as int)"
 
-            Dim myReader4 As SqlDataReader
+                Dim myReader4 As SqlDataReader
 
-            myConn4.Open()
-            myReader4 = myCmd4.ExecuteReader()
+                myConn4.Open()
+                myReader4 = myCmd4.ExecuteReader()
 
-            While myReader4.Read()
-                If Not myReader4.IsDBNull(0) Then SrvVer = myReader4.GetInt32(0)
-            End While
+                While myReader4.Read()
+                    If Not myReader4.IsDBNull(0) Then SrvVer = myReader4.GetInt32(0)
+                End While
 
-            myReader4.Close()
-            myConn4.Close()
+                myReader4.Close()
+                myConn4.Close()
             End Using
 
             ' Major version 9 is SQL Server 2005, which matches the message text.
@@ -327,29 +327,29 @@ Partial Public Class DBsettings
                 lnStr = ""
 
                 Using myConn1 As New SqlConnection("Data Source=" & server & ";Initial Catalog=master;Persist Security Info=True;User ID=" & login & ";Password=" & password & ";Packet Size=4096;")
-                Dim myCmd1 As SqlCommand = myConn1.CreateCommand
-                ' System, distribution and Reporting Services databases are left out, so the list
-                ' holds only user databases.
-                myCmd1.CommandText = "SELECT name FROM dbo.sysdatabases where name not in ('distribution','ReportServer','ReportServerTempDB','tempdb','master','model','msdb')"
+                    Dim myCmd1 As SqlCommand = myConn1.CreateCommand
+                    ' System, distribution and Reporting Services databases are left out, so the list
+                    ' holds only user databases.
+                    myCmd1.CommandText = "SELECT name FROM dbo.sysdatabases where name not in ('distribution','ReportServer','ReportServerTempDB','tempdb','master','model','msdb')"
 
-                Dim myReader1 As SqlDataReader
+                    Dim myReader1 As SqlDataReader
 
-                myConn1.Open()
-                myReader1 = myCmd1.ExecuteReader()
+                    myConn1.Open()
+                    myReader1 = myCmd1.ExecuteReader()
 
-                ' BeginUpdate and EndUpdate stop the list from repainting once for each added
-                ' name.
-                ComboBox1.BeginUpdate()
-                While myReader1.Read()
+                    ' BeginUpdate and EndUpdate stop the list from repainting once for each added
+                    ' name.
+                    ComboBox1.BeginUpdate()
+                    While myReader1.Read()
 
-                    ComboBox1.Items.Add(myReader1.GetString(0))
+                        ComboBox1.Items.Add(myReader1.GetString(0))
 
-                End While
-                ComboBox1.EndUpdate()
+                    End While
+                    ComboBox1.EndUpdate()
 
-                ' Close connections.
-                myReader1.Close()
-                myConn1.Close()
+                    ' Close connections.
+                    myReader1.Close()
+                    myConn1.Close()
                 End Using
             End If
         Else

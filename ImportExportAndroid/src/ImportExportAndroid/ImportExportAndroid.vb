@@ -271,34 +271,34 @@ Namespace ImportExportAndroid
                 Dim fsDownLoad As New FileStream(GlobalExchangeFolder & "\" & str, FileMode.Create)
                 mResponse = Nothing
                 Try
-                ' creating FtpWebRequest instance
-                ftpWC = CType(WebRequest.Create(New Uri("ftp://" & Me.FTPServerAddress & "/" & str)), _
-                    FtpWebRequest)
-                ftpWC.Method = WebRequestMethods.Ftp.DownloadFile
-                ftpWC.UseBinary = True
-                ' setting FTP server username and password
-                ftpWC.Credentials = New NetworkCredential(Me.UserLogin, Me.UserPassword)
+                    ' creating FtpWebRequest instance
+                    ftpWC = CType(WebRequest.Create(New Uri("ftp://" & Me.FTPServerAddress & "/" & str)), _
+                        FtpWebRequest)
+                    ftpWC.Method = WebRequestMethods.Ftp.DownloadFile
+                    ftpWC.UseBinary = True
+                    ' setting FTP server username and password
+                    ftpWC.Credentials = New NetworkCredential(Me.UserLogin, Me.UserPassword)
 
-                ' getting FTP web response which holds the response stream
-                mResponse = CType(ftpWC.GetResponse(), FtpWebResponse)
-                ' retrieving streaming object
-                mStream = mResponse.GetResponseStream()
-                ' setting buffer size
-                Dim bufferSize As Integer = 2048
-                ' creating buffer (byte array)
-                Dim buffer As Byte() = New Byte(bufferSize - 1) {}
-                ' retrieving file size
-                size = mResponse.ContentLength
-                ' retrieving file data to buffer of streaming object
-                Dim readCount As Integer = mStream.Read(buffer, 0, bufferSize)
-                ' writing buffer content to stream, and looping to download file
-                Do While readCount > 0
-                    fsDownLoad.Write(buffer, 0, readCount)
-                    readCount = mStream.Read(buffer, 0, bufferSize)
-                Loop
-                mStream.Close()
-                fsDownLoad.Close()
-                mResponse.Close()
+                    ' getting FTP web response which holds the response stream
+                    mResponse = CType(ftpWC.GetResponse(), FtpWebResponse)
+                    ' retrieving streaming object
+                    mStream = mResponse.GetResponseStream()
+                    ' setting buffer size
+                    Dim bufferSize As Integer = 2048
+                    ' creating buffer (byte array)
+                    Dim buffer As Byte() = New Byte(bufferSize - 1) {}
+                    ' retrieving file size
+                    size = mResponse.ContentLength
+                    ' retrieving file data to buffer of streaming object
+                    Dim readCount As Integer = mStream.Read(buffer, 0, bufferSize)
+                    ' writing buffer content to stream, and looping to download file
+                    Do While readCount > 0
+                        fsDownLoad.Write(buffer, 0, readCount)
+                        readCount = mStream.Read(buffer, 0, bufferSize)
+                    Loop
+                    mStream.Close()
+                    fsDownLoad.Close()
+                    mResponse.Close()
                 Catch
                     If mStream IsNot Nothing Then mStream.Close()
                     fsDownLoad.Close()

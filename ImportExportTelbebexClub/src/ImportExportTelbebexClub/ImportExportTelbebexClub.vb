@@ -111,23 +111,23 @@ Namespace ImportExportTelbebexClub
 
         Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles myTimer.Elapsed
             Try
-            Select Case StartTypeSendData
-                Case StartTypes.OnlyManually
-                    ImportExportData()
-                Case StartTypes.SendDataEvery
-                    ImportExportData()
-                Case StartTypes.SendDataAtTime
-                    ' Only the time of day is compared, so this fires once per day at that second.
-                    ' Local time is used.
-                    If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                Select Case StartTypeSendData
+                    Case StartTypes.OnlyManually
                         ImportExportData()
-                    End If
-                Case StartTypes.SendDataAtDateTime
-                    ' Date and time must both match, so this fires only at that one moment.
-                    If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    Case StartTypes.SendDataEvery
                         ImportExportData()
-                    End If
-            End Select
+                    Case StartTypes.SendDataAtTime
+                        ' Only the time of day is compared, so this fires once per day at that second.
+                        ' Local time is used.
+                        If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                            ImportExportData()
+                        End If
+                    Case StartTypes.SendDataAtDateTime
+                        ' Date and time must both match, so this fires only at that one moment.
+                        If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                            ImportExportData()
+                        End If
+                End Select
             Catch ex As Exception
                 Managers.Logger.RegisterMessage(Me, ex)
                 ServerMessage = strErrorOccuredWhileSendOperations & vbNewLine & ex.Message
