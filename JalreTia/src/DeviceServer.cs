@@ -1650,6 +1650,17 @@ namespace JalreTia
             ServerActiveState = ServerActiveState.Stopped;
         }
         /// <summary>
+        /// Whether the whole second of scheduled comes after that of fromTime and not after that of toTime. A
+        /// plug-in's timer checks each tick's time against the previous tick's, so a late tick skips no second.
+        /// </summary>
+        protected static bool SecondPassed(DateTime scheduled, DateTime fromTime, DateTime toTime)
+        {
+            long s = scheduled.Ticks - scheduled.Ticks % TimeSpan.TicksPerSecond;
+            long f = fromTime.Ticks - fromTime.Ticks % TimeSpan.TicksPerSecond;
+            long t = toTime.Ticks - toTime.Ticks % TimeSpan.TicksPerSecond;
+            return s > f && s <= t;
+        }
+        /// <summary>
         /// The base class has no log and returns an empty string, never null.
         /// </summary>
         public virtual string ReportLog()

@@ -167,13 +167,6 @@ Public Class WarehouseProAutomaticRecipesCalc
         GC.Collect()
     End Sub
 
-    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
-        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
-        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
-        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
-        Return s > f AndAlso s <= t
-    End Function
-
     Private Sub WorkWithRecipes()
         Try
             ' The timer is stopped for the whole run so ticks cannot start overlapping runs.

@@ -244,13 +244,6 @@ Public Class WarehouseProAutomaticTransfers
 
     End Sub
 
-    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
-        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
-        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
-        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
-        Return s > f AndAlso s <= t
-    End Function
-
     ''' <summary>
     ''' Writes the four embedded report templates into Documents under the current directory, where
     ''' WorkWithOrders loads the print template from. Failures are ignored.

@@ -260,13 +260,6 @@ Public Class WarehouseProBarcodeGenerator
         End Try
     End Sub
 
-    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
-        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
-        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
-        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
-        Return s > f AndAlso s <= t
-    End Function
-
     ''' <summary>
     ''' Stops the timer for the whole run so a tick cannot start a second pass over the same rows,
     ''' then restarts it only on success.

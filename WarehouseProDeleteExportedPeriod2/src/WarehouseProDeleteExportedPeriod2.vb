@@ -222,12 +222,6 @@ Public Class WarehouseProDeleteExportedPeriod2
 		End Try
 		System.GC.Collect()
 	End Sub
-	Private Function SecondPassed(scheduled As Date, fromTime As Date, toTime As Date) As Boolean
-		Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
-		Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
-		Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
-		Return s > f AndAlso s <= t
-	End Function
 	Private Sub DeletedPeriod()
 		Try
 			' The timer is stopped so ticks cannot overlap a run. It restarts only when the

@@ -134,13 +134,6 @@ Public Class WarehouseProExportWizCount
         GC.Collect()
     End Sub
 
-    Private Function SecondPassed(ByVal scheduled As Date, ByVal fromTime As Date, ByVal toTime As Date) As Boolean
-        Dim s As Long = scheduled.Ticks - scheduled.Ticks Mod TimeSpan.TicksPerSecond
-        Dim f As Long = fromTime.Ticks - fromTime.Ticks Mod TimeSpan.TicksPerSecond
-        Dim t As Long = toTime.Ticks - toTime.Ticks Mod TimeSpan.TicksPerSecond
-        Return s > f AndAlso s <= t
-    End Function
-
     ''' <summary>
     ''' Builds three result sets: one header row per document keyed by (OperType, Acct), the line
     ''' items, and the per-rate VAT sums. A file is written only when at least one header row
