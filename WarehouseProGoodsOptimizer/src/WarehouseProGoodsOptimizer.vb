@@ -18,6 +18,7 @@ Public Class WarehouseProGoodsOptimizer
 
     Private WithEvents myTimer As New Timers.Timer
     Private GlobalOpertype As Integer = 0
+    Private LastTickTime As Date = Date.Now
     Private GlobalGoodsGroupsIDs As String = ""
 
     Private MsgString As String = ""
@@ -176,15 +177,21 @@ Public Class WarehouseProGoodsOptimizer
                     CheckForOpertypesFromList()
                     Optimize()
                 Case StartTypes.AtTime
-                    ' Times are compared as strings down to the second, so the pass runs only on a
-                    ' tick whose clock second equals TimeToSendData.
-                    If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                    ' The timer ticks once a minute, so every whole second since the previous tick
+                    ' is checked against TimeToSendData's time of day.
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(lastTime.Date.Add(TimeToSendData.TimeOfDay), lastTime, cTime) OrElse SecondPassed(cTime.Date.Add(TimeToSendData.TimeOfDay), lastTime, cTime) Then
                         CheckForOpertypesFromList()
                         Optimize()
                     End If
                 Case StartTypes.AtDateTime
                     ' The date must match as well, so this fires at most once.
-                    If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(TimeToSendData, lastTime, cTime) Then
                         CheckForOpertypesFromList()
                         Optimize()
                     End If
@@ -441,13 +448,14 @@ ReproduceAgain:
         ' --- Split 
         Dim ConfigArray() As String
         ConfigArray = Me.OptionList.Split(";")
+        GlobalOpertype = 0
 
         ' --- Compare value with that in the top
         For i = 0 To ConfigArray.Length - 1
 
             ' Entries are compared in list order and each match overwrites GlobalOpertype, so with
             ' several boxes checked only the last matching one runs. An entry that matches nothing
-            ' leaves the previous value in place, and nothing here resets it to 0.
+            ' leaves the value in place; with no matching entry it stays 0.
             Select Case ConfigArray.GetValue(i)
 
                 Case "Маркиране на стоки като често-използвани"
@@ -571,6 +579,7 @@ ReproduceAgain:
                 ' 900000 ms. Every other start type polls once a minute, and the tick handler
                 ' checks the time.
                 Me.myTimer.Interval = If(Me.StartTypeSendData = StartTypes.AtInterval, Me.SendDataInterval * 60000, 60000)
+                LastTickTime = Date.Now
                 myTimer.Enabled = True
                 myTimer.Start()
 

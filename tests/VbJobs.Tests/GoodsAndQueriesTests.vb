@@ -33,6 +33,33 @@ Public Class GoodsAndQueriesTests
             Assert.Equal(0, CInt(Scalar("SELECT Deleted FROM goods WHERE ID = ?", outside)))
             Assert.Equal("Updated 1 goods as deleted" & vbCrLf & "1 as used", server.ServerMessage)
             Assert.False(server.Started)
+
+            ' With every option unticked the next start changes nothing.
+            Db.ExecuteNonQuery("UPDATE goods SET Deleted = 0 WHERE ID = ?", empty)
+            server.OptionList = ""
+            server.StartWorking()
+            Assert.Equal(0, CInt(Scalar("SELECT Deleted FROM goods WHERE ID = ?", empty)))
+        Finally
+            Remove(server)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GoodsOptimizer_AtTimeRunsOnTheMinuteTickAfterItsSecond()
+        Dim t As String = Tag()
+        Dim group As Integer = NewGoodsGroup("Opt" & t)
+        Dim empty As Integer = NewGood("OPTF" & t, group, 1)
+        Insert("store", "ObjectID,GoodID,Qtty,Price,Lot,LotID,LotOrder", 1, empty, 0, 1, " ", 1, 1)
+        Dim server As DeviceServer = NewServer("WarehousePro Goods Optimizer", Sub(s)
+                                                                                   s.StartTypeSendData = StartTypes.AtTime
+                                                                                   s.TimeToSendData = Date.Now.AddSeconds(2)
+                                                                                   s.OptionList = "Маркиране на стоки като изтрити;"
+                                                                                   s.GoodsGroupList = "Opt" & t & ";"
+                                                                               End Sub)
+        Try
+            server.StartWorking()
+            Assert.True(PumpUntil(Function() CInt(Scalar("SELECT Deleted FROM goods WHERE ID = ?", empty)) = -1, 75))
+            Assert.True(server.Started)
         Finally
             Remove(server)
         End Try
