@@ -1062,7 +1062,7 @@ Public Class WarehouseProDeltaProExport
         writer.WriteEndDocument()
         writer.Close()
         ServerMessage = "Успешен експорт." & "Местоположение на файловете: " & vbNewLine & FileName
-        Me.StopWorking()
+        If CInt(StartTypeGetData) <> JalreTia.StartTypes.StartTimeInterval AndAlso CInt(StartTypeGetData) <> JalreTia.StartTypes.OnlyTime Then Me.StopWorking()
     End Sub
 
     ''' <summary>
@@ -1995,7 +1995,7 @@ Public Class WarehouseProDeltaProExport
         writer.WriteEndDocument()
         writer.Close()
         ServerMessage = "Успешен експорт." & "Местоположение на файловете: " & vbNewLine & FileName
-        Me.StopWorking()
+        If CInt(StartTypeGetData) <> JalreTia.StartTypes.StartTimeInterval AndAlso CInt(StartTypeGetData) <> JalreTia.StartTypes.OnlyTime Then Me.StopWorking()
 
     End Sub
 
@@ -2065,6 +2065,8 @@ Public Class WarehouseProDeltaProExport
                 End If
             Next
 
+            ' The modes that repeat keep the server started, and their timer runs again.
+            If Started Then Me.myTimer.Start()
             Me.ServerActiveState = JalreTia.ServerActiveState.Idle
         Catch ex As Exception
             JalreTia.Managers.Logger.RegisterMessage(Me, ex)
@@ -2173,8 +2175,8 @@ Public Class WarehouseProDeltaProExport
     End Sub
     Public Overrides Sub StopWorking()
         Try
-            ' StopWorking is called from several places, including the end of each export. The
-            ' Started check makes repeated calls do nothing.
+            ' StopWorking is called from several places, including the end of an export that
+            ' does not repeat. The Started check makes repeated calls do nothing.
             If Started Then
                 Started = False
                 myTimer.Stop()
