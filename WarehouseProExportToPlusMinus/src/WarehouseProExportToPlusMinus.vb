@@ -406,7 +406,7 @@ Public Class WarehouseProExportToPlusMinus
                                                     "  (CASE d.opertype WHEN 2 THEN '" & strConsumer & "'+p.Company2 when 16 then '" & strConsumer & "'+p.Company2 when 26 then '" & strConsumer & "'+p.Company2 when 27 then '" & strConsumer & "'+p.Company2 WHEN 1 THEN '" & strPrefix & "'+g.Name END) as [АНАЛДЕБ], " & _
                                                     " (CASE d.opertype WHEN 2 THEN '" & strPrefix & "'+g.Name when 16 then '" & strPrefix & "'+g.Name when 26 then '" & strPrefix & "'+g.Name when 27 then '" & strPrefix & "'+g.Name WHEN 1 THEN '" & strSupplier & "'+p.Company2 END) as [АНАЛКРЕ], " & _
                                                     " (CASE d.opertype WHEN 2 THEN '" & ConsumerCreditField & "' when 16 then '" & ConsumerCreditField & "' when 26 then '" & ConsumerCreditField & "' when 27 then '" & ConsumerCreditField & "' WHEN 1 THEN g." & GoodDebitField & "  END) as [ДЕБИТ], " & _
-                                                    " (CASE d.opertype WHEN 2 THEN g." & GoodCreditField & " when 16 then g." & GoodCreditField & " when 26 then g." & GoodCreditField & " when 27 then g." & GoodCreditField & " WHEN 1 THEN  " & ConsumerDebitField & " END) as [КРЕДИТ], " & _
+                                                    " (CASE d.opertype WHEN 2 THEN g." & GoodCreditField & " when 16 then g." & GoodCreditField & " when 26 then g." & GoodCreditField & " when 27 then g." & GoodCreditField & " WHEN 1 THEN  '" & ConsumerDebitField.Replace("'", "''") & "' END) as [КРЕДИТ], " & _
                                                     " 		 Cast(d.invoicenumber as bigint) as [ДОКУМ.No], " & _
                                                     "		 (CASE d.opertype WHEN 2 THEN '-ФЕ' when 16 then '-ФЕ' when 26 then '-ФЕ' when 27 then '-ФЕ' WHEN 1 THEN '+ФЕ' END) as [ДОКУМЕНТ], " & _
                                                     "		 o.Qtty as [КОЛИЧЕСТВО], " & _
@@ -425,10 +425,11 @@ Public Class WarehouseProExportToPlusMinus
 
         ' The files are written when either invoices or partners were found.
         If dtI.Rows.Count > 0 Or dtPartners.Rows.Count > 0 Then
-            WritePartnersFile(dtPartners)
-
-            WriteTransferFile(CompanyName, dtI, dtS, dtO, strPrefix)
-            MsgBox("Успешен експорт", MsgBoxStyle.Information, "Информация")
+            ' Both files are written; a failure leaves its message in ServerMessage instead of the
+            ' success message.
+            If WritePartnersFile(dtPartners) And WriteTransferFile(CompanyName, dtI, dtS, dtO, strPrefix) Then
+                MsgBox("Успешен експорт", MsgBoxStyle.Information, "Информация")
+            End If
         Else
             Me.ServerMessage = "Няма данни за експорт"
         End If

@@ -155,6 +155,8 @@ Public Class ExportTests
             RunJob(server)
             Assert.True(server.Started)
             Assert.True(PumpUntil(Function() File.Exists(Path.Combine(folder, "ExportDeltaPro__" & Db.DatabaseName & ".xml")), 10))
+            ' The export repeats the next day, so the server stays started.
+            Assert.False(PumpUntil(Function() Not server.Started, 3))
         Finally
             Remove(server)
         End Try
@@ -208,19 +210,21 @@ Public Class ExportTests
         Assert.Equal({String.Join(vbTab, "GB" & data.T, "Tea " & data.T, "3", "pcs", "5", "5", "20000101", " ", "ACC-B", "")}, lines)
     End Sub
 
+    Private Shared Sub PlusMinus6(s As ServerSectionConfig, data As Sample, folder As String)
+        Range(s, data, folder)
+        s.OptionList = "Версия 6;"
+        s.GoodsIDField = GoodIDFields.Catalog1
+        s.GoodsIDField1 = GoodIDFields.Catalog2
+        s.StringOption0 = "401/1"
+        s.StringOption1 = "411"
+        s.StringOption2 = "602"
+        s.StringOption3 = "702"
+    End Sub
+
     <Fact>
     Public Sub PlusMinus_Version6_WritesThePartnerParametersAndTheTransferFile()
         Dim data As New Sample(), folder As String = NewFolder()
-        Run("WarehousePro Export To PlusMinus", Sub(s)
-                                                    Range(s, data, folder)
-                                                    s.OptionList = "Версия 6;"
-                                                    s.GoodsIDField = GoodIDFields.Catalog1
-                                                    s.GoodsIDField1 = GoodIDFields.Catalog2
-                                                    s.StringOption0 = "'401'"
-                                                    s.StringOption1 = "411"
-                                                    s.StringOption2 = "602"
-                                                    s.StringOption3 = "702"
-                                                End Sub)
+        Run("WarehousePro Export To PlusMinus", Sub(s) PlusMinus6(s, data, folder))
 
         Dim partners As String() = File.ReadAllLines(Path.Combine(folder, "PartnerParams.txt"), Cp1251)
         Assert.Contains("КЛИЕНТИ\ALPHA" & data.T & "\ПАРАМЕТРИ\БУЛСТАТ\111" & data.T.Substring(0, 6), partners)
@@ -232,6 +236,22 @@ Public Class ExportTests
         Assert.Contains("20" & vbTab & "Import" & vbTab & "01" & vbTab & "1" & vbTab & "00:00:00" & vbTab & data.Day1.ToString("yyyyMMdd") & vbTab & "5" & vbTab & CLng(data.N1) & vbTab & "-ФЕ" & vbTab &
                         "КЛИЕНТИ:Alpha" & data.T & vbTab & "0" & vbTab & "Recipient " & data.N1 & vbTab & "30" & vbTab & "1" & vbTab & "FALSE" & vbTab & "TRUE" & vbTab, transfer)
         Assert.Contains("Main store" & vbTab & "1" & vbTab & "СТОКИ:Coffee " & data.T & vbTab & "1" & vbTab & "5" & vbTab & "5" & vbTab, transfer)
+        ' The supplier account is written as it was set.
+        Assert.Contains(transfer, Function(l) l.Contains(vbTab & "401/1" & vbTab & CLng(data.N3) & vbTab))
+    End Sub
+
+    <Fact>
+    Public Sub PlusMinus_AFolderThatIsNotThereShowsTheFailureNotSuccess()
+        Dim data As New Sample()
+        Dim server As DeviceServer = NewServer("WarehousePro Export To PlusMinus", Sub(s) PlusMinus6(s, data, Path.Combine(NewFolder(), "gone")))
+        Dim said As List(Of String)
+        Try
+            said = RunJob(server)
+        Finally
+            Remove(server)
+        End Try
+        Assert.Empty(said)
+        Assert.StartsWith("Настъпила е грешка", server.ServerMessage)
     End Sub
 
     <Fact>
