@@ -142,22 +142,21 @@ Public Class ShowWarning
 
         iStep = 0
         Do
+            bResult = False
             For i = 0 To dtPartners.Rows.Count - 1
                 ' A row whose parent node is not yet in the tree keeps Added False and is retried
                 ' in the next pass, so a child listed before its parent needs an extra pass.
                 If dtPartners.Rows(i)("Added") = False And Len(dtPartners.Rows(i)("RefferByID")) > 1 Then
                     DataRowLast1 = dtPartners.Rows(i)
-                    bResult = True
                     CallRecursive(TreeView2, DataRowLast1)
-                Else
-                    bResult = False
+                    If DataRowLast1("Added") = True Then bResult = True
                 End If
             Next
 
             iStep += 1
 
-            ' bResult holds the outcome for the last row scanned only, so another pass runs only
-            ' when that row was pending; 20 passes is the cap either way.
+            ' bResult tells whether this pass placed a row, so another pass runs only then; 20
+            ' passes is the cap either way.
             If iStep = 20 Then
                 Exit Do
             ElseIf bResult = True Then

@@ -34,6 +34,12 @@ Public Class MultiLevelMarketingTests
             ids.Add(CInt(db.ExecuteScalar("SELECT ID FROM Partners WHERE Code=?", name & tag)))
             parent = ids.Last().ToString()
         Next
+        ' C also invited D, whom the list (by company) shows before C; a first-level partner with no sales comes last.
+        For Each p In {New String() {"0D", parent, " "}, New String() {"ЯЯ", " ", "1"}}
+            db.ExecuteNonQuery("INSERT INTO Partners (Code, Company, Company2, BankAcct, BankVATName, Type, Deleted, GroupID) VALUES (?,?,?,?,?,0,0,1)",
+                               p(0) & tag, p(0) & tag, p(0) & tag, p(2), p(1))
+            ids.Add(CInt(db.ExecuteScalar("SELECT ID FROM Partners WHERE Code=?", p(0) & tag)))
+        Next
         ' Sales in January 2031: A 100, B 200, C 300; C's February sale is outside the period.
         For Each s In {New Object() {0, 100, "2031-01-10"}, New Object() {1, 200, "2031-01-15"}, New Object() {2, 300, "2031-01-20"}, New Object() {2, 999, "2031-02-02"}}
             db.ExecuteNonQuery("INSERT INTO Payments (Acct, OperType, PartnerID, Qtty, Mode, Sign, Date, UserID, ObjectID, Type) VALUES (1,2,?,?,-1,-1,?,1,1,1)",
@@ -56,7 +62,7 @@ Public Class MultiLevelMarketingTests
         my("Field2") = "2;0;0"
 
         ' The user continues the confirmation window as soon as it shows.
-        Dim shown As Boolean = False
+        Dim shown As Boolean = False, treeHasD As Boolean = False
         Dim charge As Action(Of DeviceServer) =
             Sub(s)
                 Dim clicker As New Timer With {.Interval = 200}
@@ -65,6 +71,7 @@ Public Class MultiLevelMarketingTests
                         For Each f As Form In Application.OpenForms
                             If f.GetType().Name = "ShowWarning" Then
                                 shown = True
+                                treeHasD = CType(f.Controls.Find("TreeView2", True)(0), TreeView).Nodes.Find(CStr(ids(3)), True).Length = 1
                                 clicker.Stop()
                                 CType(f.Controls.Find("btnContinue", True)(0), Button).PerformClick()
                                 Exit For
@@ -81,6 +88,7 @@ Public Class MultiLevelMarketingTests
         charge(server)
         Try
             Assert.True(shown, server.ServerMessage)
+            Assert.True(treeHasD)
             Assert.False(server.Started)
             Dim paid As DataTable = db.ExecuteDataset("SELECT PartnerID, Qtty FROM Payments WHERE OperType=36 AND Mode=1 AND PartnerID IN (?,?,?) ORDER BY PartnerID", ids(0), ids(1), ids(2)).Tables(0)
             ' A: 100 x 5 % + 200 x 3 % (B) + 300 x 2 % (C) = 17; B: 200 x 5 % + 300 x 3 % = 19; C: 300 x 5 % = 15.
@@ -102,8 +110,8 @@ Public Class MultiLevelMarketingTests
             Assert.Equal(New Double() {36.98, 48.97, 64.95}, paid.Rows.Cast(Of DataRow)().Select(Function(r) Math.Round(CDbl(r("Qtty")), 2)).ToArray())
         Finally
             ' 035 reads the same column as suppliers' licences: the chain goes with the test.
-            db.ExecuteNonQuery("DELETE FROM Payments WHERE PartnerID IN (?,?,?)", ids(0), ids(1), ids(2))
-            db.ExecuteNonQuery("DELETE FROM Partners WHERE ID IN (?,?,?)", ids(0), ids(1), ids(2))
+            db.ExecuteNonQuery("DELETE FROM Payments WHERE PartnerID IN (?,?,?,?,?)", ids.Cast(Of Object)().ToArray())
+            db.ExecuteNonQuery("DELETE FROM Partners WHERE ID IN (?,?,?,?,?)", ids.Cast(Of Object)().ToArray())
         End Try
     End Sub
 
