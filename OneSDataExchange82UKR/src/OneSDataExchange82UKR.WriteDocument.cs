@@ -1,6 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
+using System.IO;
+using System.Text;
+using System.Xml;
 using JalreTia;
 using JalreTia.Managers;
 
@@ -10,8 +13,8 @@ namespace OneSDataExchange82UKR
     {
         /// <summary>
         /// Writes one document as an object element of the exchange XML through the shared writer.
-        /// POS sales are followed by a second cash-receipt object. Any exception stops the document
-        /// part-way and is only logged (see the catch below).
+        /// POS sales are followed by a second cash-receipt object. Any exception leaves the document
+        /// out and is only logged (see the catch below).
         /// </summary>
         void WriteDocument(Document document)
         {
@@ -85,9 +88,11 @@ namespace OneSDataExchange82UKR
             // selection is empty.
             if (document.DocType == MIOperation.Dissasembly) document.DocType = MIOperation.Assembly;
 
-            // Every element is appended to the shared writer. Anything written before an exception
-            // stays in the output.
-            XMLObject xmlObject = new XMLObject(__xmlWriter);
+            // Every element is written to the document's own buffer and copied to the shared writer
+            // once the whole document is written, so a document that fails part-way leaves nothing.
+            StringBuilder documentXml = new StringBuilder();
+            XmlWriter documentWriter = XmlWriter.Create(documentXml, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment });
+            XMLObject xmlObject = new XMLObject(documentWriter);
             string ss = "";
             try
             {
@@ -102,7 +107,7 @@ namespace OneSDataExchange82UKR
                 xmlObject.WriteLinkEndElement();
                 // This switch writes header properties per type. Every Dict lookup below throws
                 // KeyNotFoundException for an unknown firm, warehouse, partner, currency, price
-                // type or item, and that aborts the document at that point.
+                // type or item, and that leaves the document out.
                 switch (document.DocType)
                 {
                     case MIOperation.Assembly:
@@ -389,7 +394,7 @@ namespace OneSDataExchange82UKR
                         xmlObject.WritePropertyRaw("ДоговорКонтрагента", Guides["Contract"], document.Contract);
                         // BaseDocument must be a number already registered in DictOperations by an
                         // earlier document in this run. Otherwise the lookup throws and the
-                        // invoice stops after its partly written header.
+                        // invoice is left out.
                         xmlObject.WritePropertyRaw("ДокументОснование", "ДокументСсылка.РеализацияТоваровУслуг", DictOperations[document.BaseDocument]);
                         xmlObject.WriteProperty("КратностьВзаиморасчетов", "Число", "1");
                         xmlObject.WriteProperty("КурсВзаиморасчетов", "Число", "1");
@@ -636,7 +641,7 @@ namespace OneSDataExchange82UKR
                     xmlObject.WritePropertyRaw("Организация", Guides["Firm"], DictFirm[document.Firm]);
                     // The whole sale total goes into one receipt row. Its VAT amount is left
                     // empty, and the VAT rate comes from DictVAT key "0", which must exist or the
-                    // receipt stops part-way.
+                    // sale and its receipt are left out.
                     xmlObject.WriteProperty("СуммаДокумента", "Число", document.SumOut);
                     xmlObject.WriteProperty("СчетКасса", "ПланСчетовСсылка.Хозрасчетный", "301");
                     xmlObject.WriteTablePartStartElement("ПриемРозничнойВыручки");
@@ -653,12 +658,14 @@ namespace OneSDataExchange82UKR
                     xmlObject.WriteTablePartEndElement();
                     xmlObject.WriteObjectEndElement();
                 }
+                documentWriter.Close();
+                using (XmlReader reader = XmlReader.Create(new StringReader(documentXml.ToString()), new XmlReaderSettings { ConformanceLevel = ConformanceLevel.Fragment }))
+                    __xmlWriter.WriteNode(reader, true);
             }
             catch (Exception e)
             {
                 // Only the message is logged. The exception is not rethrown, so the export
-                // continues with the next document, and any elements already written for this one
-                // remain in the output.
+                // continues with the next document, and nothing of this one is written.
                 Logger.RegisterMessage(this, e.Message);
             }
         }

@@ -77,6 +77,9 @@ namespace Shops.Tests
         [Fact]
         public void Export_WritesTheRulesTheReferencesAndTheSaleWithItsTwoLines()
         {
+            // An earlier sale whose partner is no longer in Warehouse Pro is left out, and the file goes on.
+            int lost = NewSale();
+            GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE operations SET PartnerID = 999999 WHERE OperType = 2 AND Acct = ?", lost);
             int acct = NewSale();
 
             XDocument file = Export(DateTime.Today, DateTime.Today, "");
@@ -89,6 +92,7 @@ namespace Shops.Tests
             Assert.Contains("Demo Company Ltd", Objects(file, "СправочникСсылка.Организации").Select(o => Property(o, "Наименование")));
             Assert.Contains("Retail customer", Objects(file, "СправочникСсылка.Контрагенты").Select(o => Property(o, "Наименование")));
 
+            Assert.DoesNotContain(lost.ToString(), Objects(file, "ДокументСсылка.РеализацияТоваровУслуг").Select(o => Property(o.Element("Ссылка"), "Номер")));
             XElement sale = Objects(file, "ДокументСсылка.РеализацияТоваровУслуг").Single(o => Property(o.Element("Ссылка"), "Номер") == acct.ToString());
             Assert.Equal("1", Item(sale, "Контрагент"));
             XElement[] rows = sale.Element("ТабличнаяЧасть").Elements("Запись").ToArray();
