@@ -1184,6 +1184,7 @@ ContinueLoop:
                                 ' it.
                                 If paymentsTable.Rows(payIdx)("Mode") = -1 Then
                                     paymentsTable.Rows(payIdx)("NewQtty") = CDbl(operationsTable.Rows(opIdx)("Qtty"))
+                                    paymentsTable.Rows(payIdx)("ForCorrect") = 1
                                     debtQtty = CDbl(paymentsTable.Rows(payIdx)("NewQtty"))
                                 End If
                                 For nextIdx As Int16 = payIdx To paymentsTable.Rows.Count - 1
@@ -1191,7 +1192,7 @@ ContinueLoop:
                                         If paymentsTable.Rows(nextIdx)("Mode") <> -1 Then paidQtty = paidQtty + paymentsTable.Rows(nextIdx)("Qtty")
                                     Else
                                         If paidQtty > debtQtty Then
-                                            paymentsTable.Rows(nextIdx)("Qtty") = paidQtty - debtQtty
+                                            paymentsTable.Rows(nextIdx)("NewQtty") = paidQtty - debtQtty
                                             paymentsTable.Rows(nextIdx)("ForCorrect") = 1
                                             ' Moving payIdx forward makes the outer loop resume
                                             ' after the row just marked.
@@ -1212,7 +1213,7 @@ ContinueLoop:
             If paymentsTable.Rows.Count > 0 Then
                 For corrIdx As Int16 = 0 To paymentsTable.Rows.Count - 1
                     If paymentsTable.Rows(corrIdx)("ForCorrect") = 1 Then
-                        db.ExecuteNonQuery("Update Payments Set Qtty=? where Acct=? and Opertype=?", paymentsTable.Rows(corrIdx)("NewQtty"), paymentsTable.Rows(corrIdx)("Acct"), paymentsTable.Rows(corrIdx)("Opertype"))
+                        db.ExecuteNonQuery("Update Payments Set Qtty=? where Acct=? and Opertype=? and [Mode]=?", paymentsTable.Rows(corrIdx)("NewQtty"), paymentsTable.Rows(corrIdx)("Acct"), paymentsTable.Rows(corrIdx)("Opertype"), paymentsTable.Rows(corrIdx)("Mode"))
                     End If
                     If paymentsTable.Rows(corrIdx)("ForCorrect") = 0 Then
                         foundAcct = 0

@@ -238,9 +238,10 @@ Public Class DocumentJobsTests
         NewOperation(2, sales(0), a, partner, 1, 1, -1, 1, 10, day)
         NewOperation(2, sales(0), b, partner, 1, 2, -1, 1, 10, day)
         NewOperation(2, sales(1), a, partner, 1, 3, -1, 1, 10, day)
+        ' The first sale (30) was paid as 25: the merged debt takes the merged sale's total, 60.
         For Each acct In sales
             For Each mode In {-1, 1}
-                Insert("payments", "Acct,OperType,PartnerID,Qtty,Mode,Sign,Date,UserID,ObjectID,UserRealTime,Type,TransactionNumber,EndDate", acct, 2, partner, 30, mode, 1, day, 1, 1, Date.Now, 1, "", day)
+                Insert("payments", "Acct,OperType,PartnerID,Qtty,Mode,Sign,Date,UserID,ObjectID,UserRealTime,Type,TransactionNumber,EndDate", acct, 2, partner, If(acct = sales(0), 25, 30), mode, 1, day, 1, 1, Date.Now, 1, "", day)
             Next
         Next
         Dim made As Integer() = {NewAcct(6), NewAcct(6) + 1}
@@ -263,7 +264,7 @@ Public Class DocumentJobsTests
         Dim sold As DataRow() = Rows("SELECT Acct, GoodID, Qtty FROM operations WHERE OperType = 2 AND PartnerID = ? ORDER BY GoodID", partner)
         Assert.Equal({sales(1), sales(1)}, sold.Select(Function(r) CInt(r("Acct"))))
         Assert.Equal({4.0, 2.0}, sold.Select(Function(r) CDbl(r("Qtty"))))
-        Assert.Equal({"-1:60", "1:60"}, Rows("SELECT Mode, Qtty FROM payments WHERE OperType = 2 AND Acct IN (?, ?) ORDER BY Mode", sales(0), sales(1)).Select(Function(r) r("Mode").ToString() & ":" & r("Qtty").ToString()))
+        Assert.Equal({"-1:60", "1:55"}, Rows("SELECT Mode, Qtty FROM payments WHERE OperType = 2 AND Acct IN (?, ?) ORDER BY Mode", sales(0), sales(1)).Select(Function(r) r("Mode").ToString() & ":" & r("Qtty").ToString()))
         Assert.Equal({made(1) & ":6:3", made(1) & ":5:5"}, Rows("SELECT Acct, OperType, Qtty FROM operations WHERE OperType IN (5, 6) AND PartnerID = ? ORDER BY OperType DESC", partner).Select(Function(r) r("Acct").ToString() & ":" & r("OperType").ToString() & ":" & r("Qtty").ToString()))
         Assert.Equal({"7:1:6"}, Rows("SELECT OperType, Sign, Profit FROM cashbook WHERE Date = ?", day).Select(Function(r) r("OperType").ToString() & ":" & r("Sign").ToString() & ":" & r("Profit").ToString()))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM applicationlog WHERE MessageSource = 'Utility Center Merge Operations' AND Message = ?", "Merge operations," & day.ToString("dd.MM.yyyy") & ">" & day.ToString("dd.MM.yyyy"))))
