@@ -872,9 +872,9 @@ namespace WarehouseProRebuildStore
                         dbAccessPathLable.Visible = true;
                         btAccessPath.Enabled = whprosettings ? false : true;
                         btAccessPath.Visible = whprosettings ? false : true;
-                        // With caller-supplied settings the path is shown but fixed. Otherwise it
-                        // starts empty for the user to browse.
-                        tbdbAccessPath.Text = whprosettings ? activeDatabase : "";
+                        // The set path is shown; with caller-supplied settings it is fixed,
+                        // otherwise the user may browse for another.
+                        tbdbAccessPath.Text = activeDatabase;
                         tbdbAccessPath.Enabled = whprosettings ? false : true;
 
                         break;
