@@ -176,7 +176,7 @@ namespace Warehouse.ObviZaDataExchange
         {
             // Customers are matched by e-mail only. A missing e-mail is searched as "", which
             // matches every partner stored with an empty e-mail.
-            object id = WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE eMail = ?", new object[] { order.OrderCustomerEmail ?? "" });
+            object id = WHPro.config.DatabaseType == TDBAccessType.MySql ? null : WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE eMail = ?", new object[] { order.OrderCustomerEmail ?? "" });
             if (WHPro.config.DatabaseType == TDBAccessType.MySql)
             {
                 id = WHPro.dbApp.ExecuteScalar("SELECT ID FROM partners WHERE eMail = ? LIMIT 1", new object[] { order.OrderCustomerEmail ?? "" });
@@ -468,7 +468,7 @@ namespace Warehouse.ObviZaDataExchange
         {
             TPartner p = new TPartner();
 
-            object id = WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE eMail = ?", new object[] { order.OrderCustomerEmail ?? "" });
+            object id = WHPro.config.DatabaseType == TDBAccessType.MySql ? null : WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE eMail = ?", new object[] { order.OrderCustomerEmail ?? "" });
             if (WHPro.config.DatabaseType == TDBAccessType.MySql)
             {
                 id = WHPro.dbApp.ExecuteScalar("SELECT ID FROM partners WHERE eMail = ? LIMIT 1", new object[] { order.OrderCustomerEmail ?? "" });
