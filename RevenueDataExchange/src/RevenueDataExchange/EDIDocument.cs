@@ -1869,7 +1869,7 @@ _xmlObj.WriteElementString("TYPE", "3");
       // The "IN" prefix is added before the insert, so it is the stored invoice number.
       Header.DocumentNumber = "IN"+ Header.DocumentNumber;
       JalreTia.GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO documents(Acct, InvoiceNumber, OperType, InvoiceDate, DocumentType, ExternalInvoiceDate, ExternalInvoiceNumber, PaymentType, Recipient, EGN, Provider, TaxDate, Reason, Description, Place) VALUES(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)",
-        operOperType, Header.DocumentNumber, operAcct, DateTime.Now, 0, Convert.ToDateTime(Header.DocumentDate), 1, Parties.Invoicee.Name, " ", Parties.Seller.Name, Convert.ToDateTime(Header.DocumentDate), Header.Remarks, Header.Delivery.DeliveryLocationNumber
+        operOperType, Header.DocumentNumber, operAcct, DateTime.Now, 0, Convert.ToDateTime(Header.DocumentDate), Header.DocumentNumber, 1, Parties.Invoicee.Name, " ", Parties.Seller.Name, Convert.ToDateTime(Header.DocumentDate), Header.Remarks, " ", Header.Delivery.DeliveryLocationNumber
       );
     }
     /// <summary>
