@@ -478,10 +478,10 @@ Public Class WarehouseProAutomaticTransfers
 
                 Dim linesRead As Integer = 0
 
-                ' A transfer to its own source ends the whole loop. Later orders wait for the next
-                ' run, and this order stays unmarked.
+                ' A transfer to its own source is skipped and this order stays unmarked; the orders
+                ' after it are still turned.
                 If ToObject.Name = InObject.Name And OperType = 8 Then
-                    Exit For
+                    Continue For
                 Else
                     ' linesRead counts every line, whether or not it was added.
                     For Each dr0 In orderLines.Tables(0).Rows

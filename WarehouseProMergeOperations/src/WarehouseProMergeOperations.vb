@@ -94,6 +94,7 @@ Public Class WarehouseProMergeOperations
     Private Shared defString As Encoding
     Private DS As New DataSet
     Private WithEvents myTimer As New System.Timers.Timer
+    Private LastTickTime As Date = Date.Now
     Private MsgString As String = ""
     Private MsgStringBG As String = "Обединяване на операции"
     Private MsgStringEN As String = "Merge operations"
@@ -265,8 +266,8 @@ Public Class WarehouseProMergeOperations
 
     ''' <summary>
     ''' Elapsed runs on a thread-pool thread. In AllData mode every tick merges. The other modes
-    ''' tick once a minute and merge only when the clock text equals the configured time to the
-    ''' second; the periodic mode also needs the same date.
+    ''' tick once a minute and merge when the configured time's second passed since the previous
+    ''' tick; the periodic mode also needs the same date.
     ''' </summary>
     Private Sub myTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
         Try
@@ -276,13 +277,19 @@ Public Class WarehouseProMergeOperations
                     CheckDates()
                     MergeOperations()
                 Case StartTypes.DailyAllData
-                    If DateTime.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(lastTime.Date.Add(TimeToSendData.TimeOfDay), lastTime, cTime) OrElse SecondPassed(cTime.Date.Add(TimeToSendData.TimeOfDay), lastTime, cTime) Then
                         CheckForOpertypesFromList()
                         CheckDates()
                         MergeOperations()
                     End If
                 Case StartTypes.PeriodicallyAllData
-                    If DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    Dim cTime As Date = Date.Now
+                    Dim lastTime As Date = LastTickTime
+                    LastTickTime = cTime
+                    If SecondPassed(TimeToSendData, lastTime, cTime) Then
                         CheckForOpertypesFromList()
                         CheckDates()
                         MergeOperations()
@@ -1344,6 +1351,7 @@ ContinueLoop:
                 ' AllData ticks every SendDataInterval minutes, so 15 gives 900000 ms. The
                 ' other modes tick every minute and check the clock in myTimer_Tick.
                 myTimer.Interval = If(StartTypeSendData = StartTypes.AllData, SendDataInterval * 60000, 60000)
+                LastTickTime = Date.Now
                 myTimer.Enabled = True
                 myTimer.Start()
 

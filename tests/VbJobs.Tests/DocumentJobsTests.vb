@@ -123,6 +123,33 @@ Public Class DocumentJobsTests
         Assert.DoesNotContain("TRB" & t, page)
     End Sub
 
+    ''' <summary>An order from the transfer's own target is left as it is; the order after it is turned.</summary>
+    <Fact>
+    Public Sub AutomaticTransfers_SkipsAnOrderFromTheTargetAndTurnsTheNext()
+        Dim t As String = Tag()
+        Dim branch As Integer = Insert("objects", "Code,Name,Name2,PriceGroup,IsVeryUsed,GroupID,Deleted", "B" & t.Substring(0, 4), "Branch " & t, "Branch " & t, 1, -1, 1, 0)
+        Dim partner As Integer = NewPartner("Trf" & t, 1)
+        Dim good As Integer = NewGood("TRT" & t, 1, 1)
+        Dim own As Integer = NewAcct(19), other As Integer = own + 1
+        NewOperation(19, own, good, partner, 1, 1, 0, 1, 2, Date.Today)
+        NewOperation(19, other, good, partner, branch, 2, 0, 1, 2, Date.Today)
+        Dim server As DeviceServer = NewServer("WarehousePro Automatic Transfers", Sub(s)
+                                                                                       s.StartTypeGetData = StartTypes.OnRequest
+                                                                                       s.DocumentType = MIOperation.SaleOrder
+                                                                                       s.OptionList = "Transfer;"
+                                                                                       s.ServerObject = "Main store"
+                                                                                   End Sub)
+        Try
+            server.StartWorking()
+        Finally
+            Remove(server)
+        End Try
+
+        Dim marked As String = "SELECT COUNT(*) FROM operations WHERE OperType = 19 AND Acct = ? AND Note LIKE '%Processed:Transfers;%'"
+        Assert.Equal(0, CInt(Scalar(marked, own)))
+        Assert.Equal(1, CInt(Scalar(marked, other)))
+    End Sub
+
     Private Shared Function ExportedPeriodServer(options As String, mark As Boolean, from As Date) As DeviceServer
         Return NewServer("WarehousePro Delete Exported Period", Sub(s)
                                                                     s.StartTypeSendData = StartTypes.EventExport
@@ -268,6 +295,24 @@ Public Class DocumentJobsTests
         Assert.Equal({made(1) & ":6:3", made(1) & ":5:5"}, Rows("SELECT Acct, OperType, Qtty FROM operations WHERE OperType IN (5, 6) AND PartnerID = ? ORDER BY OperType DESC", partner).Select(Function(r) r("Acct").ToString() & ":" & r("OperType").ToString() & ":" & r("Qtty").ToString()))
         Assert.Equal({"7:1:6"}, Rows("SELECT OperType, Sign, Profit FROM cashbook WHERE Date = ?", day).Select(Function(r) r("OperType").ToString() & ":" & r("Sign").ToString() & ":" & r("Profit").ToString()))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM applicationlog WHERE MessageSource = 'Utility Center Merge Operations' AND Message = ?", "Merge operations," & day.ToString("dd.MM.yyyy") & ">" & day.ToString("dd.MM.yyyy"))))
+    End Sub
+
+    <Fact>
+    Public Sub MergeOperations_DailyMergesOnTheMinuteTickAfterItsSecond()
+        Dim day As Date = PastDay()
+        Dim server As DeviceServer = NewServer("WarehousePro Merge Operations", Sub(s)
+                                                                                    s.StartTypeSendData = StartTypes.DailyAllData
+                                                                                    s.TimeToSendData = Date.Now.AddSeconds(2)
+                                                                                    s.OptionList = "Cashbook;"
+                                                                                    s.StartDate = day
+                                                                                    s.EndDate = day
+                                                                                End Sub)
+        Try
+            server.StartWorking()
+            Assert.True(PumpUntil(Function() CInt(Scalar("SELECT COUNT(*) FROM applicationlog WHERE MessageSource = 'Utility Center Merge Operations' AND Message = ?", "Merge operations," & day.ToString("dd.MM.yyyy") & ">" & day.ToString("dd.MM.yyyy"))) = 1, 75))
+        Finally
+            Remove(server)
+        End Try
     End Sub
 
 End Class
