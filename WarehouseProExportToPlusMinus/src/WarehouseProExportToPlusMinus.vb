@@ -571,11 +571,9 @@ Public Class WarehouseProExportToPlusMinus
         r.Append(vbNewLine)
         For I As Integer = 0 To dt.Columns.Count - 1
             If dt.Columns(I).ColumnName <> "InvoiceNumber" And dt.Columns(I).ColumnName <> "OperType" Then
-                ' CStr throws on DBNull, so a null in any exported column, such as an empty
-                ' recipient, aborts the whole transfer file through the Catch in
-                ' WriteTransferFile. Numbers are written with the current culture's decimal
-                ' separator.
-                r.Append(CStr(dt.Rows(row).Item(I)) & delimiter)
+                ' A null, such as an empty recipient, is written as an empty field. Numbers are
+                ' written with the current culture's decimal separator.
+                r.Append(dt.Rows(row).Item(I) & delimiter)
             End If
         Next
         r.Append(vbNewLine)
@@ -629,8 +627,8 @@ Public Class WarehouseProExportToPlusMinus
             ' АНАЛДЕБ, АНАЛКРЕ and ДОКУМЕНТ are taken from the first matching row only. With no
             ' match they stay empty, and the closing VAT block is still written.
             If dt.Rows(I).Item("InvoiceNumber") = InvoiceNumber And dt.Rows(I).Item("OperType") = Opertype Then
-                DEB1 = CStr(dt.Rows(I).Item("АНАЛДЕБ"))
-                CRE1 = CStr(dt.Rows(I).Item("АНАЛКРЕ"))
+                DEB1 = dt.Rows(I).Item("АНАЛДЕБ").ToString
+                CRE1 = dt.Rows(I).Item("АНАЛКРЕ").ToString
                 VAT_Field = CStr(dt.Rows(I).Item("ДОКУМЕНТ"))
                 Exit For
             End If
@@ -646,7 +644,7 @@ Public Class WarehouseProExportToPlusMinus
                 R.Append(vbNewLine)
                 For j As Integer = 0 To dt.Columns.Count - 1
                     If dt.Columns(j).ColumnName <> "InvoiceNumber" And dt.Columns(j).ColumnName <> "OperType" Then
-                        R.Append(CStr(dt.Rows(I).Item(j)) & delimiter)
+                        R.Append(dt.Rows(I).Item(j) & delimiter)
                     End If
                 Next
                 R.Append(vbNewLine)

@@ -163,6 +163,8 @@ Public Class WarehouseProExportWizCount
         End If
 
         Dim Condition As String = " "
+        ' The marking mode takes the items and VAT rows of the documents it selected.
+        Dim ItemsCondition As String = ""
         Dim count As Integer = 0
 
         ' AlternativeUnload selects by date range only. The other mode selects by the 'Marked'
@@ -237,6 +239,7 @@ Public Class WarehouseProExportWizCount
             ' change.
             For Each row As DataRow In ds.Tables(0).Rows
                 Condition &= "(opertype=" & row(0).ToString & " and acct=" & row(1).ToString & " )  or "
+                ItemsCondition &= "(o.OperType=" & row(0).ToString & " AND o.Acct=" & row(1).ToString & ") OR "
                 count += 1
             Next
 
@@ -244,41 +247,38 @@ Public Class WarehouseProExportWizCount
                 ' Drops the trailing "or ", 3 characters, so the WHERE clause ends with a closing
                 ' parenthesis.
                 Condition = Left(Condition, Len(Condition) - 3)
-                ' Prefixes 'Marked' to Note, which is what the NOT LIKE '%Marked%' filter above
-                ' tests. Marking happens before the item query and the file write.
-                GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations set note='Marked'+note where " & Condition & " ")
             End If
         End If
 
-        ' Always filtered by the date range, whichever mode built the headers. The GROUP BY over
-        ' every selected field collapses operation rows that are identical in good, date,
-        ' quantity, prices and discount. Opertype and Acct must stay the first two columns,
-        ' because WriteItemsToXML skips them.
+        ' Filtered by the date range with AlternativeUnload, else by the documents the marking
+        ' mode selected. The GROUP BY over every selected field collapses operation rows that are
+        ' identical in good, date, quantity, prices and discount. Opertype and Acct must stay the
+        ' first two columns, because WriteItemsToXML skips them.
         dtItems = GlobalData.WHPro.dbApp.ExecuteDataset("Select o.Opertype,o.Acct,g.Code as Good_Code,Qtty, o.PriceIn, o.PriceOut, o.Discount,o.VATIn,o.VATOut" &
                        " FROM (((SELECT GoodID, OperType, Acct, VATIn, VATOut, [Date], Qtty, PriceIn, PriceOut, Discount FROM operations GROUP BY GoodID, OperType, Acct, VATIn, VATOut, [Date], Qtty, PriceIn, PriceOut, Discount) o  " &
                       " LEFT JOIN documents d ON (o.OperType = d.OperType AND o.Acct = d.Acct) LEFT JOIN Goods g on o.GoodID=g.id) LEFT JOIN VATGroups VG on g.TaxGroup=vg.ID) " &
-                       " WHERE ((o.OperType = 1 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')  " &
+                       " WHERE " & If(AlternativeUnload, "((o.OperType = 1 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')  " &
                                         " OR (o.OperType = 1 AND d.InvoiceNumber IS NULL AND o.Date BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
                                         "(o.OperType = 34 AND d.InvoiceNumber IS NULL AND o.Date BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
                                         "((o.OperType = 2 OR o.OperType = 16) AND d.InvoiceNumber IS NULL AND o.Date BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
                                         "((o.OperType = 2 OR o.OperType = 16) AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
                                         "(o.OperType = 26 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
-                                        "(o.OperType = 27 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')) " &
+                                        "(o.OperType = 27 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')) ", "(" & ItemsCondition & "1=0) ") &
                                          " GROUP BY o.GoodID, o.OperType, o.Acct, o.[Date],g.code,o.Qtty,o.PriceIn,o.PriceOut,o.Discount,o.VATIn,o.VATOut "
                                      ).Tables(0)
 
         ' Cnt is concatenated as text, "1" or "0". GoodID is in the GROUP BY, so a document gets
         ' one row per good and rate, not one per rate.
-        dtVATVat = GlobalData.WHPro.dbApp.ExecuteDataset("Select o.Opertype,o.Acct,Sum(o.Qtty*o.PriceIn-o.Qtty*o.VATIn*" & Cnt & ") as SumInWithoutVat, Sum(VATIn) as SumVatIn, Sum(o.Qtty*o.PriceOut-o.Qtty*o.VATOut*" & Cnt & ") as SumOutWithoutVat,Sum(VATOut) as SumVatOut,vg.VATValue " &
+        dtVATVat = GlobalData.WHPro.dbApp.ExecuteDataset("Select o.Opertype,o.Acct,Sum(o.Qtty*o.PriceIn-o.Qtty*o.VATIn*" & Cnt & ") as SumInWithoutVat, Sum(o.Qtty*o.VATIn) as SumVatIn, Sum(o.Qtty*o.PriceOut-o.Qtty*o.VATOut*" & Cnt & ") as SumOutWithoutVat,Sum(o.Qtty*o.VATOut) as SumVatOut,vg.VATValue " &
                          " FROM (((Select GoodID, OperType, Acct, VATIn, VATOut, [Date],Qtty,PriceIn,PriceOut FROM operations GROUP BY GoodID, OperType, Acct, VATIn, VATOut,[Date], Qtty, PriceIn, PriceOut) o " &
                          " LEFT JOIN documents d ON (o.OperType = d.OperType AND o.Acct = d.Acct) LEFT JOIN Goods g on o.GoodID=g.id) LEFT JOIN VATGroups VG on g.TaxGroup=vg.ID) " &
-                         " WHERE ((o.OperType = 1 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')  " &
+                         " WHERE " & If(AlternativeUnload, "((o.OperType = 1 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')  " &
                                         " OR (o.OperType = 1 AND d.InvoiceNumber IS NULL AND o.Date BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
                                         "(o.OperType = 34 AND d.InvoiceNumber IS NULL AND o.Date BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
                                         "((o.OperType = 2 OR o.OperType = 16) AND d.InvoiceNumber IS NULL AND o.Date BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
                                         "((o.OperType = 2 OR o.OperType = 16) AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
                                         "(o.OperType = 26 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
-                                        "(o.OperType = 27 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')) " &
+                                        "(o.OperType = 27 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')) ", "(" & ItemsCondition & "1=0) ") &
                                         " GROUP BY o.GoodID, o.OperType, o.Acct, o.[Date],vg.VATValue"
                                      ).Tables(0)
 
@@ -378,6 +378,9 @@ Public Class WarehouseProExportWizCount
             Hour.ToString & Minute.ToString & Second.ToString & ".xml"
 
             WriteXML(FileName, ds, dtVATVat, dtItems)
+            ' Prefixes 'Marked' to Note, which is what the NOT LIKE '%Marked%' filter above
+            ' tests. Marking happens only once the file is written.
+            If Not AlternativeUnload Then GlobalData.WHPro.dbApp.ExecuteNonQuery("Update operations set note='Marked'+note where " & Condition & " ")
             ds = Nothing
             ServerActiveState = JalreTia.ServerActiveState.Started
 

@@ -388,7 +388,7 @@ Public Class WarehouseProExportToWorkFlow
         & "d.ExternalInvoiceNumber as [Към ф-ра номер за КИ]," _
         & "convert(nvarchar(10),ISNULL(d.ExternalInvoiceDate,''),104) as [Към ф-ра дата за КИ]," _
         & "d.reason as [ReasonDKI],d.Opertype as Opertype From Documents d Left Join Operations o on d.OperType=o.OperType and o.Acct=d.acct" _
-        & " left join Partners p on o.partnerid=p.id left join objects ob on o.objectID=ob.ID where d.opertype in (1,2,16,26,27,37)" _
+        & " left join Partners p on o.partnerid=p.id left join objects ob on o.objectID=ob.ID where d.opertype in (1,2,16,26,27,37,38)" _
         & " and d.InvoiceDate>='" & Me.StartDate.ToString("yyyy.MM.dd") _
         & "' and d.InvoiceDate<='" & Me.EndDate.ToString("yyyy.MM.dd") _
         & "' group by d.InvoiceNumber,d.InvoiceDate,p.Company2,d.opertype,d.PaymentType,d.ExternalInvoiceDate,d.ExternalInvoiceNumber,d.reason,ob.Name,p.bulstat,d.opertype order by d.invoicenumber"

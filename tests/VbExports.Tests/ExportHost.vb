@@ -69,7 +69,7 @@ Partial Public Module Host
         End Function
 
         ''' <summary>A document of the type with its lines {good, qtty, price with VAT, VAT} and its payment.</summary>
-        Private Function NewDocument(operType As Integer, number As String, day As Date, partner As Integer, paymentType As Integer, ParamArray lines As Object()()) As Integer
+        Public Function NewDocument(operType As Integer, number As String, day As Date, partner As Integer, paymentType As Integer, ParamArray lines As Object()()) As Integer
             Dim acct As Integer = CInt(Scalar("SELECT COALESCE(MAX(Acct), 0) FROM operations WHERE OperType = ?", operType)) + 1000 + New Random().Next(0, 100000)
             Dim sign As Integer = If(operType = 1, 1, -1), total As Double = 0
             For Each l As Object() In lines

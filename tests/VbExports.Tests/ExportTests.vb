@@ -224,6 +224,9 @@ Public Class ExportTests
     <Fact>
     Public Sub PlusMinus_Version6_WritesThePartnerParametersAndTheTransferFile()
         Dim data As New Sample(), folder As String = NewFolder()
+        ' A sale whose partner is no longer there.
+        Dim lost As String = (CLng(data.N3) + 1).ToString("0000000000")
+        data.NewDocument(2, lost, data.Day2, 999999, 1, {data.Good1, 1, 12, 2})
         Run("WarehousePro Export To PlusMinus", Sub(s) PlusMinus6(s, data, folder))
 
         Dim partners As String() = File.ReadAllLines(Path.Combine(folder, "PartnerParams.txt"), Cp1251)
@@ -238,6 +241,8 @@ Public Class ExportTests
         Assert.Contains("Main store" & vbTab & "1" & vbTab & "СТОКИ:Coffee " & data.T & vbTab & "1" & vbTab & "5" & vbTab & "5" & vbTab, transfer)
         ' The supplier account is written as it was set.
         Assert.Contains(transfer, Function(l) l.Contains(vbTab & "401/1" & vbTab & CLng(data.N3) & vbTab))
+        ' The sale without a partner is written with an empty partner field.
+        Assert.Contains(transfer, Function(l) l.Contains(vbTab & CLng(lost) & vbTab & "-ФЕ" & vbTab & vbTab))
     End Sub
 
     <Fact>
@@ -293,6 +298,8 @@ Public Class ExportTests
     <Fact>
     Public Sub WizCount_ExportsTheUnmarkedDocumentsThenMarksThemSoTheyGoOutOnce()
         Dim data As New Sample(), folder As String = NewFolder()
+        ' Documents on other days, not yet marked, go out too.
+        Dim other As New Sample()
         Dim server As DeviceServer = NewServer("WarehousePro Export To WizCount", Sub(s)
                                                                                      Range(s, data, folder)
                                                                                      s.StartTypeSendData = StartTypes.None
@@ -311,6 +318,10 @@ Public Class ExportTests
         Assert.Equal("Marked", CStr(Scalar("SELECT MIN(Note) FROM operations WHERE OperType = 2 AND Acct = ?", data.S1)))
         Assert.Equal("Marked", CStr(Scalar("SELECT MIN(Note) FROM operations WHERE OperType = 1 AND Acct = ?", data.D1)))
         Assert.Equal({"GA" & data.T & "|2|12|2", "GB" & data.T & "|1|6|1"}, s1.Element("OperationItems").Elements().Select(Function(i) i.Element("Good_Code").Value & "|" & i.Element("Qtty").Value & "|" & i.Element("PriceOut").Value & "|" & i.Element("VATOut").Value))
+        ' The VAT of each line counts every unit: 2 x 2 + 1 x 1.
+        Assert.Equal(5.0, s1.Element("Vats").Elements().Sum(Function(v) CDbl(v.Element("SumVatOut").Value)))
+        Dim o1 As XElement = xml.Root.Elements("ExportData").Single(Function(e) e.Element("InvoiceNo").Value = other.N1)
+        Assert.Equal(2, o1.Element("OperationItems").Elements().Count())
 
         ' A second run finds nothing new: no file, and it says so.
         Dim again As DeviceServer = NewServer("WarehousePro Export To WizCount", Sub(s)
@@ -324,6 +335,22 @@ Public Class ExportTests
         End Try
         Assert.Empty(Directory.GetFiles(again.GlobalExchangeFolder))
         Assert.Equal("Successfull export 0 document(s) ", again.ServerMessage)
+    End Sub
+
+    <Fact>
+    Public Sub WizCount_AFileThatIsNotWrittenLeavesTheDocumentsUnmarked()
+        Dim data As New Sample()
+        Dim server As DeviceServer = NewServer("WarehousePro Export To WizCount", Sub(s)
+                                                                                     Range(s, data, Path.Combine(NewFolder(), "gone"))
+                                                                                     s.StartTypeSendData = StartTypes.None
+                                                                                 End Sub)
+        Try
+            GlobalData.ServerManager.StartServer(server.ServerId)
+        Finally
+            Remove(server)
+        End Try
+        Assert.StartsWith("Error:", server.ServerMessage)
+        Assert.Equal("", CStr(Scalar("SELECT MIN(Note) FROM operations WHERE OperType = 2 AND Acct = ?", data.S1)))
     End Sub
 
     <Fact>
@@ -347,6 +374,25 @@ Public Class ExportTests
         ' A delivery's total with VAT adds its own VAT (VATIn), not the sale's.
         Assert.StartsWith(data.N3 & vbTab & "1" & vbTab & data.N3 & vbTab & data.Day2.ToString("dd.MM.yyyy") & vbTab & "30" & vbTab & "5" & vbTab & "35" & vbTab, lines(i))
         Assert.StartsWith(data.N3 & vbTab & "2" & vbTab & "30" & vbTab & "Coffee " & data.T, lines(i + 1))
+    End Sub
+
+    <Fact>
+    Public Sub WorkFlow_Version2_WritesEachHeaderWithItsOwnLines()
+        Dim data As New Sample(), folder As String = NewFolder()
+        ' A credit note (38) numbered before the range's other documents.
+        Dim credit As String = (CLng(data.N1) - 1).ToString("0000000000")
+        data.NewDocument(38, credit, data.Day1, data.Partner2, 1, {data.Good2, 1, 6, 1})
+        Run("WarehousePro Export To WorkFlow", Sub(s)
+                                                   Range(s, data, folder)
+                                                   s.OptionList = "Версия 2 - 2014;"
+                                               End Sub)
+
+        Dim lines As String() = File.ReadAllLines(Path.Combine(folder, "ExportWF_" & Today() & ".txt"), Cp1251)
+        For Each number In {credit, data.N1}
+            Dim i As Integer = Array.FindIndex(lines, Function(l) l.StartsWith("F" & vbTab) AndAlso l.Split(CChar(vbTab))(9) = number)
+            Assert.True(i >= 0, String.Join(vbLf, lines))
+            Assert.Equal(number, lines(i + 1).Split(CChar(vbTab))(2))
+        Next
     End Sub
 
 End Class
