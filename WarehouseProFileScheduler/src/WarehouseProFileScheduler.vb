@@ -397,7 +397,8 @@ Public Class WarehouseProFileScheduler
     ''' <summary>
     ''' One pass over the exchange folder. The timer is stopped first because System.Timers.Timer
     ''' raises Elapsed on pool threads and would otherwise start a second pass while a long transfer
-    ''' is still running. The timer is restarted only at the normal end of this method.
+    ''' is still running. The timer is restarted when the pass ends, also by an error or an early
+    ''' return, unless the pass stopped the server.
     ''' </summary>
     Private Sub WorkWithFiles()
         Try
@@ -911,13 +912,16 @@ Public Class WarehouseProFileScheduler
             End If
 
 
-            ServerActiveState = ServerActiveState.Enabled
-            myTimer.Start()
             GC.Collect()
         Catch ex As Exception
             Logger.RegisterMessage(Me, ex)
             ServerMessage = Errormsg & vbNewLine & ex.Message
             GC.Collect()
+        Finally
+            If Started Then
+                ServerActiveState = ServerActiveState.Enabled
+                myTimer.Start()
+            End If
         End Try
     End Sub
 

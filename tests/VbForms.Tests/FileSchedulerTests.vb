@@ -139,6 +139,31 @@ Public Class FileSchedulerTests
         End Try
     End Sub
 
+    ''' <summary>A pass that fails (no sender address to mail from) leaves the scheduler waiting for its next time.</summary>
+    <Fact>
+    Public Sub AFailedPass_LeavesTheSchedulerReadyForItsNextTime()
+        Dim folder As String = Path.Combine(NewFolder(), "out")
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "a.txt"), "first file")
+        Dim server As DeviceServer = HostFixture.NewServer("Files", TypeName,
+            Sub(s)
+                s.StartTypeGetData = StartTypes.EveryDayAtExactTime
+                s.TimeToGetData = Date.Now.AddSeconds(2)
+                s.GlobalExchangeFolder = folder
+                s.Interface = Interfaces.SMTP
+                s.OptionList = "Upload;"
+            End Sub)
+        GlobalData.ServerManager.StartServer(server.ServerId)
+        Try
+            Dim started As String = server.ServerMessage
+            Assert.True(HostFixture.WaitUntil(Function() server.ServerMessage <> started, 20))
+            Assert.True(HostFixture.WaitUntil(Function() server.ServerActiveState = ServerActiveState.Enabled, 5))
+            Assert.True(server.Started)
+        Finally
+            server.StopWorking()
+        End Try
+    End Sub
+
     Private Shared Sub RunOnce(settings As Action(Of ServerSectionConfig), folder As String)
         Dim server As DeviceServer = HostFixture.NewServer("Files", TypeName,
             Sub(s)
