@@ -10,6 +10,7 @@ using System.Collections.Generic;
 using JalreTia.Operations;
 using Telbebex.Operations;
 using System.Text;
+using System.Runtime.CompilerServices;
 
 namespace OrionECROnline
 {
@@ -414,8 +415,8 @@ namespace OrionECROnline
                 }
 
                 // Normalizes the code as a number, so leading zeros from the 14-character field
-                // are dropped. A non-numeric code throws and is logged below, and _item then keeps
-                // its earlier value.
+                // are dropped. A non-numeric code throws and is logged below, and is answered as
+                // an absent item.
                 code = Convert.ToDecimal(code).ToString();
 
                 // The free-sum path tries a good whose code matches the section number. If there
@@ -541,6 +542,7 @@ namespace OrionECROnline
             catch (Exception ex)
             {
                 Logger.RegisterMessage(this, ex);
+                _item = new ItemStruct() { ErrorCode = ErrorCodes.ItemInfoAbsent, Name = "" };
             }
         }
 
@@ -719,8 +721,9 @@ namespace OrionECROnline
 
         /// <summary>
         /// Each tick polls the next register in turn with a scan packet, but only when no request
-        /// is arriving or being answered.
+        /// is arriving or being answered. It and PortDataReceived run one at a time.
         /// </summary>
+        [MethodImpl(MethodImplOptions.Synchronized)]
         private void ScanPacketTick(object sender, EventArgs e)
         {
             if (startCollect || dataCollected) return;
@@ -1439,8 +1442,10 @@ namespace OrionECROnline
 
         /// <summary>
         /// Collects bytes until a full request frame is held, then builds and writes the answer.
-        /// This runs on the serial port's event thread, while polling runs on the timer.
+        /// This runs on the serial port's event thread, while polling runs on the timer, never both
+        /// at once.
         /// </summary>
+        [MethodImpl(MethodImplOptions.Synchronized)]
         private void PortDataReceived(object sender, SerialDataReceivedEventArgs e)
         {
             _port.DiscardOutBuffer();

@@ -92,15 +92,21 @@ namespace Devices.Tests
         public void UnknownItem_IsRefused_AndAPaymentWithNoReceiptIsAnsweredReceiptInvalid()
         {
             int number = new Random().Next(30001, 60000);
+            TestGoods g = NewGoods();
             using (var ecr = new PtyDevice("COM8", "orion.py", Register(
                 new { @do = "sale", code = "99999999999999", qty = 1, first = true },
-                new { @do = "pay", number })))
+                new { @do = "pay", number },
+                // A code that is not a number, after a good that was found.
+                new { @do = "sale", code = g.Codes[0], qty = 1, first = true },
+                new { @do = "sale", code = "AB-12", qty = 1 })))
             {
-                Run(NewOrion(30), () => ecr.State["log"].Count() >= 2);
+                Run(NewOrion(30), () => ecr.State["log"].Count() >= 4);
 
                 JArray log = (JArray)ecr.State["log"];
                 Assert.Equal(1, (int)log[0]["error"]);   // ErrorCodes.ItemInfoAbsent
                 Assert.Equal(4, (int)log[1]["error"]);   // ErrorCodes.ReceiptInvalid
+                Assert.Equal(0, (int)log[2]["error"]);
+                Assert.Equal(1, (int)log[3]["error"]);
                 Assert.Equal(0, Convert.ToInt32(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT COUNT(*) FROM ecrreceipts WHERE ECRID = '12' AND ReceiptID = ?", number)));
             }
         }
