@@ -174,8 +174,8 @@ namespace Warehouse.ObviZaDataExchange
 
         public void SaveCustomer(_Order order)
         {
-            // Customers are matched by e-mail only. A missing e-mail is searched as "", which
-            // matches every partner stored with an empty e-mail.
+            // Customers are matched by e-mail only. An order without an e-mail matches no one and
+            // makes a new partner.
             object id = WHPro.config.DatabaseType == TDBAccessType.MySql ? null : WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE eMail = ?", new object[] { order.OrderCustomerEmail ?? "" });
             if (WHPro.config.DatabaseType == TDBAccessType.MySql)
             {
@@ -183,7 +183,7 @@ namespace Warehouse.ObviZaDataExchange
             }
             // When no partner matches, partnerID is 0 and the Find below is expected to fail,
             // which leads to creating a new partner.
-            int partnerID = id == null ? 0 : Convert.ToInt32(id);
+            int partnerID = id == null || string.IsNullOrEmpty(order.OrderCustomerEmail) ? 0 : Convert.ToInt32(id);
 
             // Find selects the partner in WHPro.partners. The else branch edits that selected
             // record.
@@ -275,7 +275,7 @@ namespace Warehouse.ObviZaDataExchange
                 operation.baseOperation.DocDate = DateTime.Now;
                 operation.baseOperation.DocNote = "Document" + order.OrderID + ";";
 
-                double tform = Convert.ToDouble(order.OrderTotalPayAmount);
+                double tform = Convert.ToDouble(order.OrderTotalPayAmount, System.Globalization.CultureInfo.InvariantCulture);
 
                 foreach (_Order._OrderItem row in order.OrderItems)
                 {
@@ -283,8 +283,8 @@ namespace Warehouse.ObviZaDataExchange
                     // added to feed codes.
                     int id = GetGoodID(row.OrderItemProductCode.Split('-')[0]);
                     ((Nomenclature)WHPro.goods).Find(id);
-                    double price = Convert.ToDouble(row.OrderItemPrice);
-                    double quantity = Convert.ToDouble(row.OrderItemQty);
+                    double price = Convert.ToDouble(row.OrderItemPrice, System.Globalization.CultureInfo.InvariantCulture);
+                    double quantity = Convert.ToDouble(row.OrderItemQty, System.Globalization.CultureInfo.InvariantCulture);
                     string pos1option1 = "";
                     string pos1option2 = "";
                     string pos1option3 = "";
@@ -348,7 +348,7 @@ namespace Warehouse.ObviZaDataExchange
                     if (((Nomenclature)WHPro.goods).Find(id) != INomenclature.SearchResultsType.Found)
                         ((Nomenclature)WHPro.goods).Find(1);
 
-                    double price = Convert.ToDouble(row.OrderTotalLineAmount);
+                    double price = Convert.ToDouble(row.OrderTotalLineAmount, System.Globalization.CultureInfo.InvariantCulture);
                     double quantity = 1;
 
                     string pos1option1 = "";
@@ -383,7 +383,7 @@ namespace Warehouse.ObviZaDataExchange
                 ((JalreTia.Operations.OrderOperation)operation).Init(WHPro.partners.Partner, WHPro.objects.Object);
                 operation.baseOperation.DocNote = "Document" + order.OrderID + ";";
 
-                double tform = Convert.ToDouble(order.OrderTotalPayAmount);
+                double tform = Convert.ToDouble(order.OrderTotalPayAmount, System.Globalization.CultureInfo.InvariantCulture);
 
                 double count = 1;
                 foreach (_Order._OrderItem row in order.OrderItems)
@@ -391,8 +391,8 @@ namespace Warehouse.ObviZaDataExchange
                     int id = GetGoodID(row.OrderItemProductCode.Split('-')[0]);
                     ((Nomenclature)WHPro.goods).Find(id);
 
-                    double price = Convert.ToDouble(row.OrderItemPrice);
-                    double quantity = Convert.ToDouble(row.OrderItemQty);
+                    double price = Convert.ToDouble(row.OrderItemPrice, System.Globalization.CultureInfo.InvariantCulture);
+                    double quantity = Convert.ToDouble(row.OrderItemQty, System.Globalization.CultureInfo.InvariantCulture);
                     string pos1option1 = "";
                     string pos1option2 = "";
                     string pos1option3 = "";
@@ -447,7 +447,7 @@ namespace Warehouse.ObviZaDataExchange
                     if (((Nomenclature)WHPro.goods).Find(id) != INomenclature.SearchResultsType.Found)
                         ((Nomenclature)WHPro.goods).Find(1);
 
-                    double price = Convert.ToDouble(row.OrderTotalLineAmount);
+                    double price = Convert.ToDouble(row.OrderTotalLineAmount, System.Globalization.CultureInfo.InvariantCulture);
                     double quantity = 1;
                     // On client orders the total lines are added without option values.
                     operation.AddByID(id, quantity, price);
@@ -467,6 +467,8 @@ namespace Warehouse.ObviZaDataExchange
         private void GetPartner(_Order order)
         {
             TPartner p = new TPartner();
+            // Without an e-mail the partner is the one SaveCustomer has just added.
+            if (string.IsNullOrEmpty(order.OrderCustomerEmail)) return;
 
             object id = WHPro.config.DatabaseType == TDBAccessType.MySql ? null : WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE eMail = ?", new object[] { order.OrderCustomerEmail ?? "" });
             if (WHPro.config.DatabaseType == TDBAccessType.MySql)

@@ -86,7 +86,7 @@ namespace Shops.Tests
         [Fact]
         public void Get_SavesTheOrdersOfAKnownAndANewCustomerAsSalesAndMarksThemDone()
         {
-            int first = new Random().Next(100000, 900000), second = first + 1;
+            int first = new Random().Next(100000, 900000), second = first + 1, third = first + 2;
             string known = "known" + first + "@example.com", fresh = "new" + first + "@example.com";
             GlobalData.WHPro.partners.Partner = new TPartner { Code = "K" + first, Company = "Known customer " + first, email = known, GroupID = 1 };
             Assert.True(GlobalData.WHPro.partners.Add());
@@ -97,20 +97,36 @@ namespace Shops.Tests
             if (GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ID FROM partnersgroups WHERE Code = 'AAB'") == null)
                 GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO partnersgroups (Code, Name) VALUES ('AAB', 'Shops')");
             GlobalData.UpdateProperty("ObvizaLastOrderNumber", "0");
+            // A partner without an e-mail, which an order without one must leave as it is.
+            GlobalData.WHPro.partners.Partner = new TPartner { Code = "B" + first, Company = "Blank " + first, email = "", GroupID = 1 };
+            Assert.True(GlobalData.WHPro.partners.Add());
+            DataTable blank = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT ID, Company FROM partners WHERE eMail = '' ORDER BY ID").Tables[0];
 
             using (StandIn shop = NewShop())
             {
                 File.WriteAllText(Path.Combine(shop.Folder, "orders.xml"), "<Orders>" +
                     Order(first, known, "Ann", "Known", Line("1001", "2", "5.5") + Line("1002-BIG", "1", "1.8")) +
-                    Order(second, fresh, "Bob", "New", Line("1002", "3", "1.8")) + "</Orders>");
+                    Order(second, fresh, "Bob", "New", Line("1002", "3", "1.8")) +
+                    Order(third, "", "Cy", "Nomail", Line("1002", "1", "1.8")) + "</Orders>");
                 DeviceServer server = NewExchange(shop, "1");
                 server.StartWorking();
-                Host.Run(server, "GetDataFromERP");
+                // The shop's amounts have a decimal point on a machine whose numbers have a comma.
+                System.Globalization.CultureInfo culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+                System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("bg-BG");
+                try
+                {
+                    Host.Run(server, "GetDataFromERP");
+                }
+                finally
+                {
+                    System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+                }
                 server.StopWorking();
 
                 DataTable sale1 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT GoodID, Qtty, PriceOut, PartnerID FROM operations WHERE OperType = 2 AND Note LIKE ? ORDER BY GoodID", "Document" + first + ";%").Tables[0];
                 Assert.Equal(new[] { 1, 2 }, sale1.Rows.Cast<DataRow>().Select(r => Convert.ToInt32(r["GoodID"])));
                 Assert.Equal(new[] { 2.0, 1.0 }, sale1.Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r["Qtty"])));
+                Assert.Equal(new[] { 5.5, 1.8 }, sale1.Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r["PriceOut"])));
                 Assert.All(sale1.Rows.Cast<DataRow>(), r => Assert.Equal(knownID, Convert.ToInt32(r["PartnerID"])));
                 DataTable sale2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.GoodID, o.Qtty, p.Company, p.GroupID, g.Name AS GroupName FROM operations o JOIN partners p ON p.ID = o.PartnerID " +
                                                                         "LEFT JOIN partnersgroups g ON g.ID = p.GroupID WHERE o.OperType = 2 AND o.Note LIKE ?", "Document" + second + ";%").Tables[0];
@@ -118,13 +134,16 @@ namespace Shops.Tests
                 Assert.Equal(3.0, Convert.ToDouble(sale2.Rows[0]["Qtty"]));
                 Assert.Equal("Bob New", sale2.Rows[0]["Company"]);
                 Assert.Equal("ObviZa", sale2.Rows[0]["GroupName"]);
-                Assert.Equal(new[] { first + " 5", second + " 5" }, File.ReadAllLines(Path.Combine(shop.Folder, "status.log")));
-                Assert.Equal(second.ToString(), GlobalData.GetApplicationProperty("ObvizaLastOrderNumber", "0"));
+                // The order without an e-mail makes its own partner and touches no other.
+                Assert.Equal("Cy Nomail", GlobalData.WHPro.dbApp.ExecuteScalar("SELECT p.Company FROM operations o JOIN partners p ON p.ID = o.PartnerID WHERE o.OperType = 2 AND o.Note LIKE ?", "Document" + third + ";%"));
+                Assert.All(blank.Rows.Cast<DataRow>(), r => Assert.Equal(r["Company"], GlobalData.WHPro.dbApp.ExecuteScalar("SELECT Company FROM partners WHERE ID = ?", r["ID"])));
+                Assert.Equal(new[] { first + " 5", second + " 5", third + " 5" }, File.ReadAllLines(Path.Combine(shop.Folder, "status.log")));
+                Assert.Equal(third.ToString(), GlobalData.GetApplicationProperty("ObvizaLastOrderNumber", "0"));
 
                 // The next poll asks only for orders after the last one saved: nothing comes again.
                 Host.Run(server, "GetDataFromERP");
-                Assert.Equal(2, File.ReadAllLines(Path.Combine(shop.Folder, "status.log")).Length);
-                Assert.EndsWith("getorders " + second, File.ReadAllLines(Path.Combine(shop.Folder, "calls.log")).Last());
+                Assert.Equal(3, File.ReadAllLines(Path.Combine(shop.Folder, "status.log")).Length);
+                Assert.EndsWith("getorders " + third, File.ReadAllLines(Path.Combine(shop.Folder, "calls.log")).Last());
             }
         }
 
