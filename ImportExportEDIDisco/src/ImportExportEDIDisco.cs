@@ -507,8 +507,8 @@ namespace ImportExportEDIDisco
             string startDate = System.DateTime.Now.ToString("yyyy-MM-dd");
 
             // The 'UCDisco' configuration row holds the start date for automatic mode. Once the
-            // export has run it is set to tomorrow's date, so with a run on 2024-03-10 the next
-            // automatic run selects operations dated 2024-03-11 or later.
+            // export has run it is set to the day of the run, so with a run on 2024-03-10 the
+            // next automatic run selects operations dated 2024-03-10 or later.
             Object o = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT Value FROM Configuration WHERE [Key] = 'UCDisco'");
             // On the first run there is no 'UCDisco' row yet. The start falls back to the earliest
             // sale date (OperType = 2), or to today if there are no sales, and a row is inserted
@@ -705,10 +705,9 @@ namespace ImportExportEDIDisco
                 // earlier copy.
                 File.Copy(name, XmlDatabaseFolder + "\\INVOICE" + Path.GetFileNameWithoutExtension(name) + ".xml", true);
             }
-            // The saved value is always tomorrow, not the date of the last exported operation.
-            // Sales entered later with today's date fall before the next start date and are not
-            // picked up by a later automatic run.
-            endDate = System.DateTime.Now.AddDays(1).ToString("yyyy-MM-dd");
+            // The saved value is always today, not the date of the last exported operation, so
+            // sales entered later with today's date are picked up by the next automatic run.
+            endDate = System.DateTime.Now.ToString("yyyy-MM-dd");
             // Only automatic mode moves the saved start date. A manual StartDate/EndDate export
             // leaves it unchanged.
             if (BoolOption1)

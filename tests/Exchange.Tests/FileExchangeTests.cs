@@ -119,7 +119,7 @@ namespace Exchange.Tests
             Assert.True(File.Exists(Path.Combine(GlobalData.AppWorkingFolder, "XMLDatabaseZALVIVIA", "INVOICE" + id + ".csv")));
         }
 
-        private DeviceServer Disco(string folder, bool send)
+        private DeviceServer Disco(string folder, bool send, bool automatic = false)
         {
             return ExchangeFixture.NewServer("Import/Export EDI Disco", s =>
             {
@@ -132,7 +132,23 @@ namespace Exchange.Tests
                 s.EndDate = DateTime.Today;
                 s.StartTypeSendData = send ? StartTypes.Immediately : StartTypes.Off;
                 s.StartTypeGetData = send ? StartTypes.Off : StartTypes.Immediately;
+                s.BoolOption1 = automatic;
             });
+        }
+
+        [Fact]
+        public void EdiDisco_AutomaticModeSendsASaleBookedAfterARunOnTheSameDay()
+        {
+            var g = Data.Goods();
+            string folder = Path.Combine(fx.Work, "disco" + Uniq());
+            int partner = Data.Partner("D" + Uniq());
+            Data.Sale(partner, g, 1, 5.5, 1, 1.8);
+            ExchangeFixture.RunOnce(Disco(folder, true, true));
+            int later = Data.Sale(partner, g, 2, 5.5, 3, 1.8);
+            Data.Invoice(later, "78" + later);
+            ExchangeFixture.RunOnce(Disco(folder, true, true));
+            Assert.Contains(Directory.GetFiles(Path.Combine(folder, "OUT"), "Sales_*.xml").Select(XDocument.Load),
+                            d => d.Root.Elements("SalesDocument").Any(e => e.Element("InvoiceNumber").Value == "78" + later));
         }
 
         [Fact]

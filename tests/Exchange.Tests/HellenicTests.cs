@@ -16,14 +16,10 @@ namespace Exchange.Tests
 
         private static string Uniq() { return Guid.NewGuid().ToString("N").Substring(0, 6); }
 
-        [Fact]
-        public void BeldaTix_UploadsTheSalesPayloadOverFtps()
+        private DeviceServer BeldaTix(bool automatic = false)
         {
-            var g = Data.Goods();
             int port = fx.Ftps;
-            string code = "H" + Uniq();
-            int acct = Data.Sale(Data.Partner(code), g, 2, 5.5, 3, 1.8);
-            var server = ExchangeFixture.NewServer("Import/Export ERP Hellenic FTP", s =>
+            return ExchangeFixture.NewServer("Import/Export ERP Hellenic FTP", s =>
             {
                 s.Interface = Interfaces.FTP;
                 s.FTPServerAddress = "127.0.0.1";
@@ -37,12 +33,25 @@ namespace Exchange.Tests
                 s.EndDate = DateTime.Today.AddDays(1);
                 s.StartTypeSendData = StartTypes.Operation;
                 s.StartTypeGetData = StartTypes.UtilityStart;
+                s.BoolOption1 = automatic;
             });
+        }
 
-            ExchangeFixture.RunOnce(server);
+        private XDocument[] Payloads()
+        {
+            return Directory.GetFiles(Path.Combine(fx.Work, "ftps", "home", "hellenic", "1"), "1_*.xml").Select(XDocument.Load).ToArray();
+        }
 
-            string remote = Path.Combine(fx.Work, "ftps", "home", "hellenic", "1");
-            XDocument payload = Directory.GetFiles(remote, "1_*.xml").Select(XDocument.Load)
+        [Fact]
+        public void BeldaTix_UploadsTheSalesPayloadOverFtps()
+        {
+            var g = Data.Goods();
+            string code = "H" + Uniq();
+            int acct = Data.Sale(Data.Partner(code), g, 2, 5.5, 3, 1.8);
+
+            ExchangeFixture.RunOnce(BeldaTix());
+
+            XDocument payload = Payloads()
                 .Single(d => d.Descendants("InvoiceNumber").Any(i => i.Value == acct.ToString()));
             XElement sale = payload.Descendants("InvoiceNumber").Single(i => i.Value == acct.ToString()).Parent;
             Assert.Equal(code, sale.Element("OutletNumber").Value);
@@ -50,6 +59,18 @@ namespace Exchange.Tests
             Assert.Contains(payload.Descendants("OutletEntry"), o => o.Element("DeliverTo").Element("OutletNumber").Value == code);
             Assert.Equal("1", payload.Root.Attribute("WholesalerID").Value);
             Assert.Empty(Directory.GetFiles(Path.Combine(GlobalData.AppWorkingFolder, "Exchange", "OUT"), "*.xml"));
+        }
+
+        [Fact]
+        public void BeldaTix_AutomaticModeSendsASaleBookedAfterARunOnTheSameDay()
+        {
+            var g = Data.Goods();
+            int partner = Data.Partner("H" + Uniq());
+            Data.Sale(partner, g, 1, 5.5, 1, 1.8);
+            ExchangeFixture.RunOnce(BeldaTix(true));
+            int later = Data.Sale(partner, g, 2, 5.5, 3, 1.8);
+            ExchangeFixture.RunOnce(BeldaTix(true));
+            Assert.Contains(Payloads(), d => d.Descendants("InvoiceNumber").Any(i => i.Value == later.ToString()));
         }
 
         private DeviceServer IxtaRo(string folder, bool send, string store = "")

@@ -682,7 +682,7 @@ namespace BeldaTix
                 //тук се взима от оперативната база данни
                 object obj = GlobalData.WHPro.dbApp.ExecuteScalar("SELECT Value FROM Configuration WHERE [Key] = 'UCHellenic'");
                 // With no 'UCHellenic' marker, the first run starts at the earliest OperType 2
-                // date. It then stores today's date as the marker. Later runs start from the
+                // date. It then stores yesterday's date as the marker. Later runs start from the
                 // stored marker.
                 if (obj == null)
                 {
@@ -692,7 +692,7 @@ namespace BeldaTix
 					// table is not null and is handed straight to Convert.ToDateTime.
 					if (obj == null) obj = DateTime.Now;
                     startDate = Convert.ToDateTime(obj).ToString("yyyy-MM-dd") ;
-					GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO Configuration ([Key], [Value], [UserID]) VALUES ('UCHellenic','" + DateTime.Now.ToString("yyyy-MM-dd") + "', 1)");
+					GlobalData.WHPro.dbApp.ExecuteNonQuery("INSERT INTO Configuration ([Key], [Value], [UserID]) VALUES ('UCHellenic','" + DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd") + "', 1)");
                 }
                 else
                 {
@@ -804,9 +804,10 @@ namespace BeldaTix
 					}
 				}
                 if (currentDayTransaction != null) periodSales.Transaction.Add(currentDayTransaction);
-                // In automatic mode the marker is advanced to endDate, which is today, once the
-                // rows above have been read without error. The next run then begins after today.
-                if (BoolOption1) GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE Configuration SET [Value] = '" + endDate + "' WHERE [Key] = 'UCHellenic'");
+                // In automatic mode the marker is advanced to the day before endDate, which is
+                // today, once the rows above have been read without error. The next run then
+                // begins with today, so sales booked later today are sent too.
+                if (BoolOption1) GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE Configuration SET [Value] = '" + Convert.ToDateTime(endDate).AddDays(-1).ToString("yyyy-MM-dd") + "' WHERE [Key] = 'UCHellenic'");
             }
             catch (Exception ex)
             {
