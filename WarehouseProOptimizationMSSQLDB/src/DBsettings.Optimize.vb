@@ -30,7 +30,8 @@ Partial Public Class DBsettings
             ' The cursor reads sys.tables of the new database, because the connection's Initial
             ' Catalog is newdata. Each table there is emptied and refilled from the table of the
             ' same name in the old database. The old table must have every column the new one
-            ' lists.
+            ' lists. Constraint checks are off while the tables fill and on again once all are
+            ' filled.
             query = "Declare @name as varchar(max)" + vbCrLf _
                     + "DECLARE DB_cursor CURSOR FOR" + vbCrLf _
                     + "select  name  from sys.tables" + vbCrLf _
@@ -62,7 +63,8 @@ Partial Public Class DBsettings
                     + "    FETCH NEXT FROM DB_cursor into @name;" + vbCrLf _
                     + "    END" + vbCrLf _
                     + "CLOSE DB_cursor" + vbCrLf _
-                    + "DEALLOCATE DB_cursor"
+                    + "DEALLOCATE DB_cursor" + vbCrLf _
+                    + "EXEC sp_MSforeachtable 'ALTER TABLE ? CHECK CONSTRAINT ALL'"
 
             OptimizeAll.ReportProgress(40)
             datacmd.CommandText = query

@@ -560,7 +560,7 @@ namespace WarehouseProRebuildStore
                 try
                 {
                     connection.Open();
-                    cmdselect = new SqlCommand(CreateIndexesQuery, connection);
+                    cmdselect = new SqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 10000 };
                     cmdselect.ExecuteNonQuery();
                     connection.Close();
                 }
@@ -570,7 +570,7 @@ namespace WarehouseProRebuildStore
                 try
                 {
                     connection.Open();
-                    cmdselect = new SqlCommand(cmdSelectConfig, connection);
+                    cmdselect = new SqlCommand(cmdSelectConfig, connection) { CommandTimeout = 10000 };
                     SqlDataReader sqlselect = cmdselect.ExecuteReader();
                     // dt is emptied first, so only this database's rows decide workWithLots and
                     // rounding.
@@ -665,7 +665,7 @@ namespace WarehouseProRebuildStore
                         try
                         {
                             connection.Open();
-                            cmdselect = new SqlCommand(CreateIndexesQuery, connection);
+                            cmdselect = new SqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 10000 };
                             cmdselect.ExecuteNonQuery();
                             connection.Close();
                         }
@@ -684,7 +684,7 @@ namespace WarehouseProRebuildStore
                             try
                             {
                                 connection.Open();
-                                cmdselect = new SqlCommand(CreateIndexesQuery, connection);
+                                cmdselect = new SqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 10000 };
                                 cmdselect.ExecuteNonQuery();
                                 connection.Close();
                             }
@@ -700,7 +700,7 @@ namespace WarehouseProRebuildStore
                             try
                             {
                                 connection.Open();
-                                cmdselect = new SqlCommand(CreateIndexesQuery, connection);
+                                cmdselect = new SqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 10000 };
                                 cmdselect.ExecuteNonQuery();
                                 connection.Close();
                             }
@@ -718,7 +718,7 @@ namespace WarehouseProRebuildStore
                             try
                             {
                                 connection.Open();
-                                cmdselect = new SqlCommand(CreateIndexesQuery, connection);
+                                cmdselect = new SqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 10000 };
                                 cmdselect.ExecuteNonQuery();
                                 connection.Close();
                             }
@@ -734,7 +734,7 @@ namespace WarehouseProRebuildStore
                             try
                             {
                                 connection.Open();
-                                cmdselect = new SqlCommand(CreateIndexesQuery, connection);
+                                cmdselect = new SqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 10000 };
                                 cmdselect.ExecuteNonQuery();
                                 connection.Close();
                             }
@@ -772,7 +772,7 @@ namespace WarehouseProRebuildStore
                 try
                 {
                     connection.Open();
-                    cmdselect = new MySqlCommand(cmdSelectConfig, connection);
+                    cmdselect = new MySqlCommand(cmdSelectConfig, connection) { CommandTimeout = 1000 };
                     MySqlDataReader sqlselect = cmdselect.ExecuteReader();
                     dt.Clear();
                     dt.Load(sqlselect, LoadOption.OverwriteChanges);
@@ -850,7 +850,7 @@ namespace WarehouseProRebuildStore
                         try
                         {
                             connection.Open();
-                            cmdselect = new MySqlCommand(CreateIndexesQuery, connection);
+                            cmdselect = new MySqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 1000 };
                             cmdselect.ExecuteNonQuery();
                             connection.Close();
                         }
@@ -864,7 +864,7 @@ namespace WarehouseProRebuildStore
                         try
                         {
                             connection.Open();
-                            cmdselect = new MySqlCommand(CreateIndexesQuery, connection);
+                            cmdselect = new MySqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 1000 };
                             cmdselect.ExecuteNonQuery();
                             connection.Close();
                         }
@@ -878,7 +878,7 @@ namespace WarehouseProRebuildStore
                         try
                         {
                             connection.Open();
-                            cmdselect = new MySqlCommand(CreateIndexesQuery, connection);
+                            cmdselect = new MySqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 1000 };
                             cmdselect.ExecuteNonQuery();
                             connection.Close();
                         }
@@ -892,7 +892,7 @@ namespace WarehouseProRebuildStore
                         try
                         {
                             connection.Open();
-                            cmdselect = new MySqlCommand(CreateIndexesQuery, connection);
+                            cmdselect = new MySqlCommand(CreateIndexesQuery, connection) { CommandTimeout = 1000 };
                             cmdselect.ExecuteNonQuery();
                             connection.Close();
                         }
