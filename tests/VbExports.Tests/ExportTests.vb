@@ -295,11 +295,8 @@ Public Class ExportTests
         Assert.All(Directory.GetFiles(folder), Sub(f) Assert.Equal(0L, New FileInfo(f).Length))
     End Sub
 
-    <Fact>
-    Public Sub WizCount_ExportsTheUnmarkedDocumentsThenMarksThemSoTheyGoOutOnce()
-        Dim data As New Sample(), folder As String = NewFolder()
-        ' Documents on other days, not yet marked, go out too.
-        Dim other As New Sample()
+    ''' <summary>One WizCount export of the sample's range into the folder.</summary>
+    Private Shared Function WizCount(data As Sample, folder As String) As DeviceServer
         Dim server As DeviceServer = NewServer("WarehousePro Export To WizCount", Sub(s)
                                                                                      Range(s, data, folder)
                                                                                      s.StartTypeSendData = StartTypes.None
@@ -310,6 +307,15 @@ Public Class ExportTests
         Finally
             Remove(server)
         End Try
+        Return server
+    End Function
+
+    <Fact>
+    Public Sub WizCount_ExportsTheUnmarkedDocumentsThenMarksThemSoTheyGoOutOnce()
+        Dim data As New Sample(), folder As String = NewFolder()
+        ' Documents on other days, not yet marked, go out too.
+        Dim other As New Sample()
+        WizCount(data, folder)
 
         Dim file As String = Directory.GetFiles(folder, "WarehouseProExport_*.xml").Single()
         Dim xml As XDocument = XDocument.Load(file)
@@ -324,15 +330,7 @@ Public Class ExportTests
         Assert.Equal(2, o1.Element("OperationItems").Elements().Count())
 
         ' A second run finds nothing new: no file, and it says so.
-        Dim again As DeviceServer = NewServer("WarehousePro Export To WizCount", Sub(s)
-                                                                                    Range(s, data, NewFolder())
-                                                                                    s.StartTypeSendData = StartTypes.None
-                                                                                End Sub)
-        Try
-            GlobalData.ServerManager.StartServer(again.ServerId)
-        Finally
-            Remove(again)
-        End Try
+        Dim again As DeviceServer = WizCount(data, NewFolder())
         Assert.Empty(Directory.GetFiles(again.GlobalExchangeFolder))
         Assert.Equal("Successfull export 0 document(s) ", again.ServerMessage)
     End Sub
@@ -340,15 +338,7 @@ Public Class ExportTests
     <Fact>
     Public Sub WizCount_AFileThatIsNotWrittenLeavesTheDocumentsUnmarked()
         Dim data As New Sample()
-        Dim server As DeviceServer = NewServer("WarehousePro Export To WizCount", Sub(s)
-                                                                                     Range(s, data, Path.Combine(NewFolder(), "gone"))
-                                                                                     s.StartTypeSendData = StartTypes.None
-                                                                                 End Sub)
-        Try
-            GlobalData.ServerManager.StartServer(server.ServerId)
-        Finally
-            Remove(server)
-        End Try
+        Dim server As DeviceServer = WizCount(data, Path.Combine(NewFolder(), "gone"))
         Assert.StartsWith("Error:", server.ServerMessage)
         Assert.Equal("", CStr(Scalar("SELECT MIN(Note) FROM operations WHERE OperType = 2 AND Acct = ?", data.S1)))
     End Sub
