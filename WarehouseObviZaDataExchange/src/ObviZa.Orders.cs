@@ -496,18 +496,20 @@ namespace Warehouse.ObviZaDataExchange
 
         /// <summary>
         /// Returns 1 when nothing matches, so an unknown code is booked against good 1. Barcode3 is
-        /// matched as a substring, and the first matching row wins.
+        /// matched as a substring; a good whose code or first two barcodes equal the text wins over
+        /// one that only holds it in Barcode3.
         /// </summary>
         private int GetGoodID(string parameter)
         {
             int id = 1;
             DataSet ds =
-                WHPro.dbApp.ExecuteDataset("SELECT goods.ID as ID FROM goods WHERE Code = ? OR Barcode1 = ? OR  Barcode2 = ? OR Barcode3 LIKE ? ", new object[] { parameter, parameter, parameter, "%" + parameter + "%" });
+                WHPro.dbApp.ExecuteDataset("SELECT goods.ID as ID, Code, Barcode1, Barcode2 FROM goods WHERE Code = ? OR Barcode1 = ? OR  Barcode2 = ? OR Barcode3 LIKE ? ", new object[] { parameter, parameter, parameter, "%" + parameter + "%" });
             if (ds.Tables[0].Rows.Count > 0)
             {
-                if (ds.Tables[0].Rows[0]["ID"].GetType() == typeof(DBNull))
+                DataRow row = Array.Find(ds.Tables[0].Select(), r => parameter.Equals(r["Code"]) || parameter.Equals(r["Barcode1"]) || parameter.Equals(r["Barcode2"])) ?? ds.Tables[0].Rows[0];
+                if (row["ID"].GetType() == typeof(DBNull))
                     return 1;
-                id = Convert.ToInt32(ds.Tables[0].Rows[0]["ID"]);
+                id = Convert.ToInt32(row["ID"]);
             }
             else//За нова доставка и купони
             {

@@ -113,6 +113,8 @@ namespace Shops.Tests
                 // The shop's amounts have a decimal point on a machine whose numbers have a comma.
                 System.Globalization.CultureInfo culture = System.Threading.Thread.CurrentThread.CurrentCulture;
                 System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("bg-BG");
+                // Good 1's third barcode holds good 2's code, which the order lines give.
+                GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE goods SET Barcode3 = '41002' WHERE ID = 1");
                 try
                 {
                     Host.Run(server, "GetDataFromERP");
@@ -120,6 +122,7 @@ namespace Shops.Tests
                 finally
                 {
                     System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+                    GlobalData.WHPro.dbApp.ExecuteNonQuery("UPDATE goods SET Barcode3 = '' WHERE ID = 1");
                 }
                 server.StopWorking();
 
@@ -131,6 +134,7 @@ namespace Shops.Tests
                 DataTable sale2 = GlobalData.WHPro.dbApp.ExecuteDataset("SELECT o.GoodID, o.Qtty, p.Company, p.GroupID, g.Name AS GroupName FROM operations o JOIN partners p ON p.ID = o.PartnerID " +
                                                                         "LEFT JOIN partnersgroups g ON g.ID = p.GroupID WHERE o.OperType = 2 AND o.Note LIKE ?", "Document" + second + ";%").Tables[0];
                 Assert.Equal(1, sale2.Rows.Count);
+                Assert.Equal(2, Convert.ToInt32(sale2.Rows[0]["GoodID"]));
                 Assert.Equal(3.0, Convert.ToDouble(sale2.Rows[0]["Qtty"]));
                 Assert.Equal("Bob New", sale2.Rows[0]["Company"]);
                 Assert.Equal("ObviZa", sale2.Rows[0]["GroupName"]);
