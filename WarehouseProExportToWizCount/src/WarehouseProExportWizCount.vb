@@ -251,11 +251,11 @@ Public Class WarehouseProExportWizCount
         End If
 
         ' Filtered by the date range with AlternativeUnload, else by the documents the marking
-        ' mode selected. The GROUP BY over every selected field collapses operation rows that are
-        ' identical in good, date, quantity, prices and discount. Opertype and Acct must stay the
+        ' mode selected. The inner GROUP BY joins a document's lines of one good, date, prices and
+        ' discount into one row with their summed quantity. Opertype and Acct must stay the
         ' first two columns, because WriteItemsToXML skips them.
         dtItems = GlobalData.WHPro.dbApp.ExecuteDataset("Select o.Opertype,o.Acct,g.Code as Good_Code,Qtty, o.PriceIn, o.PriceOut, o.Discount,o.VATIn,o.VATOut" &
-                       " FROM (((SELECT GoodID, OperType, Acct, VATIn, VATOut, [Date], Qtty, PriceIn, PriceOut, Discount FROM operations GROUP BY GoodID, OperType, Acct, VATIn, VATOut, [Date], Qtty, PriceIn, PriceOut, Discount) o  " &
+                       " FROM (((SELECT GoodID, OperType, Acct, VATIn, VATOut, [Date], SUM(Qtty) AS Qtty, PriceIn, PriceOut, Discount FROM operations GROUP BY GoodID, OperType, Acct, VATIn, VATOut, [Date], PriceIn, PriceOut, Discount) o  " &
                       " LEFT JOIN documents d ON (o.OperType = d.OperType AND o.Acct = d.Acct) LEFT JOIN Goods g on o.GoodID=g.id) LEFT JOIN VATGroups VG on g.TaxGroup=vg.ID) " &
                        " WHERE " & If(AlternativeUnload, "((o.OperType = 1 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')  " &
                                         " OR (o.OperType = 1 AND d.InvoiceNumber IS NULL AND o.Date BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &
@@ -270,7 +270,7 @@ Public Class WarehouseProExportWizCount
         ' Cnt is concatenated as text, "1" or "0". GoodID is in the GROUP BY, so a document gets
         ' one row per good and rate, not one per rate.
         dtVATVat = GlobalData.WHPro.dbApp.ExecuteDataset("Select o.Opertype,o.Acct,Sum(o.Qtty*o.PriceIn-o.Qtty*o.VATIn*" & Cnt & ") as SumInWithoutVat, Sum(o.Qtty*o.VATIn) as SumVatIn, Sum(o.Qtty*o.PriceOut-o.Qtty*o.VATOut*" & Cnt & ") as SumOutWithoutVat,Sum(o.Qtty*o.VATOut) as SumVatOut,vg.VATValue " &
-                         " FROM (((Select GoodID, OperType, Acct, VATIn, VATOut, [Date],Qtty,PriceIn,PriceOut FROM operations GROUP BY GoodID, OperType, Acct, VATIn, VATOut,[Date], Qtty, PriceIn, PriceOut) o " &
+                         " FROM (((Select GoodID, OperType, Acct, VATIn, VATOut, [Date],SUM(Qtty) AS Qtty,PriceIn,PriceOut FROM operations GROUP BY GoodID, OperType, Acct, VATIn, VATOut,[Date], PriceIn, PriceOut) o " &
                          " LEFT JOIN documents d ON (o.OperType = d.OperType AND o.Acct = d.Acct) LEFT JOIN Goods g on o.GoodID=g.id) LEFT JOIN VATGroups VG on g.TaxGroup=vg.ID) " &
                          " WHERE " & If(AlternativeUnload, "((o.OperType = 1 AND d.InvoiceDate BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "')  " &
                                         " OR (o.OperType = 1 AND d.InvoiceNumber IS NULL AND o.Date BETWEEN '" & StartDate.ToString("yyyy-MM-dd") & "' AND '" & EndDate.ToString("yyyy-MM-dd") & "') OR " &

@@ -315,6 +315,9 @@ Public Class ExportTests
         Dim data As New Sample(), folder As String = NewFolder()
         ' Documents on other days, not yet marked, go out too.
         Dim other As New Sample()
+        ' A sale with the same line twice.
+        Dim twice As String = (CLng(other.N3) + 1).ToString("0000000000")
+        data.NewDocument(2, twice, data.Day1, data.Partner1, 1, {data.Good1, 1, 12, 2}, {data.Good1, 1, 12, 2})
         WizCount(data, folder)
 
         Dim file As String = Directory.GetFiles(folder, "WarehouseProExport_*.xml").Single()
@@ -328,6 +331,8 @@ Public Class ExportTests
         Assert.Equal(5.0, s1.Element("Vats").Elements().Sum(Function(v) CDbl(v.Element("SumVatOut").Value)))
         Dim o1 As XElement = xml.Root.Elements("ExportData").Single(Function(e) e.Element("InvoiceNo").Value = other.N1)
         Assert.Equal(2, o1.Element("OperationItems").Elements().Count())
+        Dim w As XElement = xml.Root.Elements("ExportData").Single(Function(e) e.Element("InvoiceNo").Value = twice)
+        Assert.Equal({2.0, 4.0}, {w.Element("OperationItems").Elements().Sum(Function(i) CDbl(i.Element("Qtty").Value)), w.Element("Vats").Elements().Sum(Function(v) CDbl(v.Element("SumVatOut").Value))})
 
         ' A second run finds nothing new: no file, and it says so.
         Dim again As DeviceServer = WizCount(data, NewFolder())
