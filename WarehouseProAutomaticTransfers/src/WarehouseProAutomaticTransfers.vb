@@ -483,7 +483,7 @@ Public Class WarehouseProAutomaticTransfers
                 If ToObject.Name = InObject.Name And OperType = 8 Then
                     Continue For
                 Else
-                    ' linesRead counts every line, whether or not it was added.
+                    ' linesRead counts the lines added.
                     For Each dr0 In orderLines.Tables(0).Rows
                         ' With AlternativeUnload set, a line is added only when stock at the
                         ' target exceeds the ordered quantity. Stock 10 against quantity 4 is
@@ -491,15 +491,16 @@ Public Class WarehouseProAutomaticTransfers
                         If AlternativeUnload Then
                             If dr0(4) > dr0(1) Then
                                 val.AddByID(dr0(0), dr0(1))
+                                linesRead = linesRead + 1
                             End If
                         Else
                             val.AddByID(dr0(0), dr0(1))
+                            linesRead = linesRead + 1
                         End If
-                        linesRead = linesRead + 1
                     Next
 
-                    ' An order with no lines is skipped without being marked, so it is read again
-                    ' on every run.
+                    ' An order with no line added is skipped without being marked, so it is read
+                    ' again on every run.
                     If linesRead = 0 Then
                         Continue For
                     End If

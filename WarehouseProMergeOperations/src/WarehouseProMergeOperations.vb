@@ -304,10 +304,11 @@ Public Class WarehouseProMergeOperations
     End Sub
     ''' <summary>
     ''' OptionList holds the checked captions joined by ';', so each item must match a caption
-    ''' from Initialize exactly, in one of the four languages. Flags are only ever set to 1
-    ''' here; nothing in this class sets them back to 0.
+    ''' from Initialize exactly, in one of the four languages. Each call clears the flags
+    ''' first, so a type taken off the list is merged no more.
     ''' </summary>
     Private Sub CheckForOpertypesFromList()
+        Opertype = 0 : Opertype1 = 0 : Opertype2 = 0
         For Each item In OptionList.Split(";"c)
             Select Case item
                 Case "Продажба"
@@ -599,9 +600,9 @@ ContinueLoop:
                 ' A net of exactly 0 falls to the second branch and writes a row of 0 under
                 ' OperType 5.
                 If CDbl(dr("suma")) > 0 Then
-                    db.ExecuteNonQuery("INSERT INTO CashBook ([Date],[Desc],OperType,[Sign],Profit,UserID,UserRealtime,ObjectID) VALUES ('" & toDate.ToString("yyyy-MM-dd") & "','" & MsgDescription & "',7,1," & CDbl(dr("suma")).ToString() & ",1,Getdate()," & CInt(dr("ObjectID")).ToString() & ")")
+                    db.ExecuteNonQuery("INSERT INTO CashBook ([Date],[Desc],OperType,[Sign],Profit,UserID,UserRealtime,ObjectID) VALUES ('" & toDate.ToString("yyyy-MM-dd") & "','" & MsgDescription & "',7,1," & CDbl(dr("suma")).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1,Getdate()," & CInt(dr("ObjectID")).ToString() & ")")
                 Else
-                    db.ExecuteNonQuery("INSERT INTO CashBook ([Date],[Desc],OperType,[Sign],Profit,UserID,UserRealtime,ObjectID) VALUES ('" & toDate.ToString("yyyy-MM-dd") & "','" & MsgDescription & "',5,-1," & CDbl(Math.Abs(dr("suma"))).ToString() & ",1,Getdate()," & CInt(dr("ObjectID")).ToString() & ")")
+                    db.ExecuteNonQuery("INSERT INTO CashBook ([Date],[Desc],OperType,[Sign],Profit,UserID,UserRealtime,ObjectID) VALUES ('" & toDate.ToString("yyyy-MM-dd") & "','" & MsgDescription & "',5,-1," & CDbl(Math.Abs(dr("suma"))).ToString(System.Globalization.CultureInfo.InvariantCulture) & ",1,Getdate()," & CInt(dr("ObjectID")).ToString() & ")")
                 End If
 
             Next

@@ -97,6 +97,9 @@ Public Class DocumentJobsTests
         Dim order As Integer = NewAcct(19)
         NewOperation(19, order, stocked, partner, 1, 4, 0, 1, 2, Date.Today)
         NewOperation(19, order, scarce, partner, 1, 20, 0, 1, 2, Date.Today)
+        ' An order of nothing the store can serve waits for its stock.
+        Dim waiting As Integer = NewPartner("Owt" & t, 1), unserved As Integer = order + 1
+        NewOperation(19, unserved, scarce, waiting, 1, 20, 0, 1, 2, Date.Today)
         Dim server As DeviceServer = NewServer("WarehousePro Automatic Transfers", Sub(s)
                                                                                        s.StartTypeGetData = StartTypes.OnRequest
                                                                                        s.DocumentType = MIOperation.SaleOrder
@@ -117,6 +120,8 @@ Public Class DocumentJobsTests
         Assert.Equal(stocked, CInt(sale(0)("GoodID")))
         Assert.Equal(4.0, CDbl(sale(0)("Qtty")))
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM operations WHERE OperType = 19 AND Acct = ? AND Note LIKE '%Processed:Transfers;%'", order)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM operations WHERE OperType = 2 AND PartnerID = ?", waiting)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM operations WHERE OperType = 19 AND Acct = ? AND Note LIKE '%Processed:Transfers;%'", unserved)))
         ' Orders other tests left are turned and printed too; this order's page is the one with its goods.
         Dim page As String = Directory.GetFiles(printed, "PrintDocEN_*.txt").Select(Function(f) File.ReadAllText(f)).Single(Function(p) p.Contains("TRA" & t))
         Assert.Contains("Report: PrintDocEN.rpt", page)
@@ -276,7 +281,7 @@ Public Class DocumentJobsTests
         NewOperation(6, made(1), c, partner, 1, 2, 1, 2, 0, day)
         NewOperation(5, made(0), a, partner, 1, 1, -1, 1, 0, day)
         NewOperation(5, made(1), a, partner, 1, 4, -1, 1, 0, day)
-        For Each p In {New Object() {10, 1}, New Object() {4, -1}}
+        For Each p In {New Object() {10.5, 1}, New Object() {4, -1}}
             Insert("cashbook", "Date,`Desc`,OperType,Sign,Profit,UserID,UserRealtime,ObjectID", day, "x", 1, p(1), p(0), 1, Date.Now, 1)
         Next
         Dim server As DeviceServer = NewServer("WarehousePro Merge Operations", Sub(s)
@@ -285,15 +290,31 @@ Public Class DocumentJobsTests
                                                                                     s.StartDate = day
                                                                                     s.EndDate = day
                                                                                 End Sub)
+        ' On a machine whose numbers have a decimal comma.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("bg-BG")
+        Try
+            server.StartWorking()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        ' Sales taken off the list are left as they are on the next run.
+        Dim later As Date = PastDay(), other As Integer = NewPartner("Mrl" & t, 1)
+        NewOperation(2, NewAcct(2), a, other, 1, 1, -1, 1, 10, later)
+        NewOperation(2, NewAcct(2), a, other, 1, 1, -1, 1, 10, later)
+        server.OptionList = "Cashbook;"
+        server.StartDate = later
+        server.EndDate = later
         server.StartWorking()
         Remove(server)
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(DISTINCT Acct) FROM operations WHERE OperType = 2 AND PartnerID = ?", other)))
 
         Dim sold As DataRow() = Rows("SELECT Acct, GoodID, Qtty FROM operations WHERE OperType = 2 AND PartnerID = ? ORDER BY GoodID", partner)
         Assert.Equal({sales(1), sales(1)}, sold.Select(Function(r) CInt(r("Acct"))))
         Assert.Equal({4.0, 2.0}, sold.Select(Function(r) CDbl(r("Qtty"))))
         Assert.Equal({"-1:60", "1:55"}, Rows("SELECT Mode, Qtty FROM payments WHERE OperType = 2 AND Acct IN (?, ?) ORDER BY Mode", sales(0), sales(1)).Select(Function(r) r("Mode").ToString() & ":" & r("Qtty").ToString()))
         Assert.Equal({made(1) & ":6:3", made(1) & ":5:5"}, Rows("SELECT Acct, OperType, Qtty FROM operations WHERE OperType IN (5, 6) AND PartnerID = ? ORDER BY OperType DESC", partner).Select(Function(r) r("Acct").ToString() & ":" & r("OperType").ToString() & ":" & r("Qtty").ToString()))
-        Assert.Equal({"7:1:6"}, Rows("SELECT OperType, Sign, Profit FROM cashbook WHERE Date = ?", day).Select(Function(r) r("OperType").ToString() & ":" & r("Sign").ToString() & ":" & r("Profit").ToString()))
+        Assert.Equal({"7:1:6.5"}, Rows("SELECT OperType, Sign, Profit FROM cashbook WHERE Date = ?", day).Select(Function(r) r("OperType").ToString() & ":" & r("Sign").ToString() & ":" & r("Profit").ToString()))
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM applicationlog WHERE MessageSource = 'Utility Center Merge Operations' AND Message = ?", "Merge operations," & day.ToString("dd.MM.yyyy") & ">" & day.ToString("dd.MM.yyyy"))))
     End Sub
 
