@@ -135,12 +135,23 @@ namespace Exchange.Tests
 
             var server = Revenue(false);
             ExchangeFixture.RunOnce(server);
-            ExchangeFixture.RunOnce(server);
+            // On a MySQL database the supplier is found again by its tax number.
+            server.StartWorking();
+            GlobalData.WHPro.config.DatabaseType = Telbebex.Common.TDBAccessType.MySql;
+            try
+            {
+                ExchangeFixture.PumpUntil(() => !server.Started, 60);
+            }
+            finally
+            {
+                GlobalData.WHPro.config.DatabaseType = Telbebex.Common.TDBAccessType.SQL;
+            }
 
             var rows = Data.WH.dbApp.ExecuteDataset("SELECT goods.Code, operations.Qtty, operations.PartnerID FROM operations, goods WHERE goods.ID = operations.GoodID AND OperType = 1 AND Note = ? ORDER BY operations.ID", "Document" + number + ";").Tables[0];
             Assert.Equal(new[] { g[0].Code + ":5", newCode + ":7" }, rows.Rows.Cast<System.Data.DataRow>().Select(r => r["Code"] + ":" + Convert.ToDouble(r["Qtty"])));
             Assert.Equal("Supplier " + tin, Data.WH.dbApp.ExecuteScalar("SELECT Company FROM partners WHERE ID = ?", rows.Rows[0]["PartnerID"]));
             Assert.Equal(1, Convert.ToInt32(Data.WH.dbApp.ExecuteScalar("SELECT COUNT(*) FROM goods WHERE Code = ?", newCode)));
+            Assert.Equal(1, Convert.ToInt32(Data.WH.dbApp.ExecuteScalar("SELECT COUNT(*) FROM partners WHERE Bulstat = ?", tin)));
             Assert.True(File.ReadAllText(Directory.GetFiles(Path.Combine(fx.Work, "web", "requests"), "*_get_buyer_waybills.xml").Max()).Contains("<create_date_s>2026-12-09"));
         }
     }

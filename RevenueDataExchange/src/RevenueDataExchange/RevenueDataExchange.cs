@@ -608,10 +608,10 @@ namespace RevenueDataExchange
             
             try
             {
-                var id = WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE Bulstat = '" + customer.SELLER_TIN.Replace("'", "''") + "'");
+                var id = WHPro.config.DatabaseType == Telbebex.Common.TDBAccessType.MySql ? null : WHPro.dbApp.ExecuteScalar("SELECT TOP 1 ID FROM partners WHERE Bulstat = '" + customer.SELLER_TIN.Replace("'", "''") + "'");
                 if (WHPro.config.DatabaseType == Telbebex.Common.TDBAccessType.MySql)
                 {
-                    id = WHPro.dbApp.ExecuteScalar("SELECT ID FROM partners WHERE eMail = '" + customer.SELLER_TIN.Replace("'", "''") + "' LIMIT 1");
+                    id = WHPro.dbApp.ExecuteScalar("SELECT ID FROM partners WHERE Bulstat = '" + customer.SELLER_TIN.Replace("'", "''") + "' LIMIT 1");
                 }
                 int idNum = 0;
                 if (id == null || !int.TryParse(id.ToString(), out idNum)) idNum=0;
