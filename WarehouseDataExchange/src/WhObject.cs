@@ -1326,6 +1326,7 @@ namespace WarehouseDataExchange
                 }
                 catch
                 {
+                    throw;
                 }
             }
 

@@ -201,6 +201,21 @@ namespace DataExchange.Tests
         }
 
         [Fact]
+        public void Documents_AnInvoiceThatCannotBeReadStopsTheExportWithItsError()
+        {
+            DateTime date = NewDay();
+            // An invoice saved without a payment type.
+            Db.ExecuteNonQuery("INSERT INTO documents (Acct, InvoiceNumber, OperType, InvoiceDate, DocumentType, Recipient) VALUES (?, ?, 2, ?, 0, ?)", 3, "0000000073", date, "Third");
+            string folder = NewFolder();
+            DeviceServer server = NewServer(FileTypes.Xml, date, folder);
+
+            Run(server, true);
+
+            Assert.False(File.Exists(Path.Combine(folder, "Documents.xml")));
+            Assert.DoesNotContain("Export", server.ServerMessage);
+        }
+
+        [Fact]
         public void Get_AddsAGoodOfAnUnknownCodeAndKeepsItsValues()
         {
             DateTime date = NewDay();
