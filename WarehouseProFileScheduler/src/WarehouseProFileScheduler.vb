@@ -654,7 +654,7 @@ Public Class WarehouseProFileScheduler
                     Try
                         requestStream = hwrequest.GetRequestStream()
                     Catch ex As Exception
-                        MsgBox("An error occurred while attempting to connect to the remote server.  The following error occurred while attempting to connect:" & ControlChars.CrLf & ControlChars.CrLf & ex.Message)
+                        Throw New Exception("An error occurred while attempting to connect to the remote server.  The following error occurred while attempting to connect:" & ControlChars.CrLf & ControlChars.CrLf & ex.Message, ex)
                     End Try
 
                     localFile = New System.IO.FileStream(fileToSendName, IO.FileMode.Open, IO.FileAccess.Read)
@@ -757,6 +757,7 @@ Public Class WarehouseProFileScheduler
                     Try
                         requestStream = hwrequest.GetRequestStream()
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     localFile = New System.IO.FileStream(fileToSendName, IO.FileMode.Open, IO.FileAccess.Read)
@@ -857,6 +858,7 @@ Public Class WarehouseProFileScheduler
                         requestStream = hwrequest.GetRequestStream()
                     Catch ex As Exception
                         ServerMessage = Errormsg & vbNewLine & ex.Message
+                        Throw
                     End Try
 
                     localFile = New System.IO.FileStream(fileToSendName, IO.FileMode.Open, IO.FileAccess.Read)

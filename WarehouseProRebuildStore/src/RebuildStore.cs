@@ -964,15 +964,9 @@ namespace WarehouseProRebuildStore
 
                 OleDbDataReader dr = cmd.ExecuteReader();
 
-                while (dr.Read())
-                {
-                    // SELECT TOP 1 1 returns a row only when the table exists and holds data. A
-                    // missing table throws an error, which the catch turns into false.
-                    if (Int32.Parse(dr.GetValue(0).ToString()) == 1)
-                    {
-                        indexOperationsExist = true;
-                    }
-                }
+                // The query runs whenever the table exists, empty or not. A missing table throws
+                // an error, which the catch turns into false.
+                indexOperationsExist = true;
             }
             catch 
             {
@@ -990,13 +984,7 @@ namespace WarehouseProRebuildStore
 
                 Conn.Open();
                 OleDbDataReader dr = cmd.ExecuteReader();
-                while (dr.Read())
-                {
-                    if (Int32.Parse(dr.GetValue(0).ToString()) == 1)
-                    {
-                        indexOpertationsQttys = true;
-                    }
-                }
+                indexOpertationsQttys = true;
             }
             catch
             {
@@ -1222,8 +1210,7 @@ namespace WarehouseProRebuildStore
             {
 
                 // A Store row with no operations is compared against 0 through Iif(IsNull), so its
-                // quantity is reset to zero. When a single location is given, the r.objectid
-                // filter drops those rows with no operations.
+                // quantity is reset to zero, for all locations or for the single one given.
                 cmdGetConfig = objectID == -2 ? 
                     "SELECT s.ObjectID,s.GoodID, Iif(IsNull([r.qtty]), 0, [r.qtty]) as qtty" +
                    "  FROM [Store] s LEFT JOIN (SELECT o.ObjectID as ObjectID,o.GoodID as GoodID,ROUND(SUM(o.[Qtty] * o.[Sign])," + rounding +
@@ -1233,7 +1220,7 @@ namespace WarehouseProRebuildStore
                     "SELECT s.ObjectID,s.GoodID, Iif(IsNull([r.qtty]), 0, [r.qtty]) as qtty" +
                    "  FROM [Store] s LEFT JOIN (SELECT o.ObjectID as ObjectID,o.GoodID as GoodID,ROUND(SUM(o.[Qtty] * o.[Sign])," + rounding +
                    ") as Qtty FROM  [Operations] o Group By o.ObjectID,o.GoodID) r  on  s.GoodID  = r.GoodID AND s.ObjectID = r.ObjectID " +
-                   " WHERE s.qtty <> Iif(IsNull([r.qtty]), 0, [r.qtty]) and s.Objectid = " + objectID + " and r.objectid = " + objectID;
+                   " WHERE s.qtty <> Iif(IsNull([r.qtty]), 0, [r.qtty]) and s.Objectid = " + objectID;
                 OleDbCommand cmd = new OleDbCommand(cmdGetConfig, Conn);
 
                 Conn.Open();
