@@ -145,6 +145,7 @@ namespace Exchange.Tests
             finally
             {
                 GlobalData.WHPro.config.DatabaseType = Telbebex.Common.TDBAccessType.SQL;
+                if (server.Started) server.StopWorking();
             }
 
             var rows = Data.WH.dbApp.ExecuteDataset("SELECT goods.Code, operations.Qtty, operations.PartnerID FROM operations, goods WHERE goods.ID = operations.GoodID AND OperType = 1 AND Note = ? ORDER BY operations.ID", "Document" + number + ";").Tables[0];
